@@ -1,0 +1,38 @@
+Imports System.ComponentModel
+Imports BaseClasses.Resources.RU.ErrRes
+Imports System.Web.UI
+Imports System.Web.UI.WebControls
+
+Namespace BaseClasses.Web.UI.WebControls
+  '''	BaseClasses extension to the standard ASP.NET BaseValidator to handle MM/DD/YYYY
+  '''	and other common date formats.
+  ''' <seealso cref="BaseValidator">
+  <ToolboxData("<{0}:ShortDateValidator runat=server></{0}:ShortDateValidator>"), DefaultProperty("Text")> _
+  Public Class ShortDateValidator
+    Inherits BaseValidator
+
+    Public Sub New()
+      Me.ClientValidationFunction = "Fev_ShortDateValidatorEvaluateIsValid"
+    End Sub
+
+    Protected Overrides Function EvaluateIsValid() As Boolean
+      Dim ValueToValidate As String = GetValueToValidate()
+      ' Empty input passes; whether a value is required is not checked here.
+      If IsNothing(ValueToValidate) OrElse ValueToValidate = "" Then
+        Return True
+      End If
+
+      Try
+        ' The implicit String to Date conversion uses the current culture's date order. It also
+        ' accepts forms such as a time alone, and it throws on text it cannot read.
+        Dim d As Date = ValueToValidate
+      Catch
+        Return False
+      End Try
+
+      Return True
+    End Function
+
+  End Class
+
+End Namespace

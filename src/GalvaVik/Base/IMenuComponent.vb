@@ -1,0 +1,15 @@
+Imports System.Web
+Imports System.Web.UI
+Namespace GalvaVik.Base
+
+#Region "IMenuComponent interface"
+  ''' <summary>
+  ''' Implemented by items whose highlighting a menu sets through one string.
+  ''' </summary>
+  Public Interface IMenuComponent
+    ' Property to control by the SimpleMenu
+    Property HiliteSettings() As String
+  End Interface
+#End Region
+
+End Namespace
