@@ -1,0 +1,9 @@
+<%@ Page Language="C#" %>
+<!DOCTYPE html>
+<html>
+<head><title>Back end example</title></head>
+<body>
+  <h1>Back end example</h1>
+  <p>Application class: <%= Context.ApplicationInstance.GetType().BaseType.FullName %></p>
+</body>
+</html>

@@ -1,0 +1,20 @@
+-- The example schema and data of the site (MariaDB).
+CREATE DATABASE IF NOT EXISTS backend;
+USE backend;
+
+DROP TABLE IF EXISTS Products;
+CREATE TABLE Products (
+  ProductID INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  ProductName VARCHAR(80) NOT NULL,
+  Category VARCHAR(40) NULL,
+  UnitPrice DECIMAL(10,2) NULL,
+  InStock TINYINT(1) NOT NULL DEFAULT 1,
+  ContactEmail VARCHAR(120) NULL,
+  AddedOn DATETIME NULL
+);
+INSERT INTO Products (ProductName, Category, UnitPrice, InStock, ContactEmail, AddedOn) VALUES
+ ('Green tea', 'Drinks', 4.50, 1, 'tea@example.com', '2026-01-05 10:00:00'),
+ ('Black coffee', 'Drinks', 6.25, 1, 'coffee@example.com', '2026-02-11 09:30:00'),
+ ('Rye bread', 'Bakery', 3.10, 0, NULL, '2026-03-20 08:15:00'),
+ ('Butter', 'Dairy', 2.75, 1, 'dairy@example.com', '2026-04-02 12:00:00'),
+ ('Cheddar', 'Dairy', 7.90, 1, 'dairy@example.com', '2026-05-17 16:45:00');
