@@ -175,7 +175,7 @@ Namespace BaseClasses.Data
         End Sub
 
         ''' <include file='..\..\doc\Comments.xml' path='CodeComments/ClassFunctions/Function[@name="CopyRecord"]/*' />
-        Public Function CopyRecord() As IRecord Implements IRecord.CopyRecord
+        Public Function CopyRecord() As IRecord Implements IPrimaryKeyRecord.CopyRecord
             ' The copy is a new record with no ID of its own until one is set.
             Dim rec As PrimaryKeyRecord = DirectCast(TableAccess.CreateRecord(Nothing), PrimaryKeyRecord)
 
@@ -191,7 +191,7 @@ Namespace BaseClasses.Data
 
 
         ''' <include file='..\..\doc\Comments.xml' path='CodeComments/ClassFunctions/Function[@name="GetWritableRecord"]/*' />
-        Public Function GetWritableRecord() As IRecord Implements IRecord.GetWritableRecord
+        Public Function GetWritableRecord() As IRecord Implements IPrimaryKeyRecord.GetWritableRecord
 
             ' A writable record is returned as is, not copied.
             If Not IsReadOnly Then Return Me

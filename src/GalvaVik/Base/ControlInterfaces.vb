@@ -9,42 +9,6 @@ Imports GalvaVik.Base.Data.SqlProvider
 
 Namespace GalvaVik.Base
 
-  ''' <summary>
-  ''' Extends IRecord with a cache key, validity and writability flags, and per-column change
-  ''' tracking.
-  ''' </summary>
-  Public Interface ICacheableRecord
-    Inherits IRecord
-
-    Property IsValid() As Boolean
-    Property IsWritable() As Boolean
-    Property IsAutoSaveEnabled() As Boolean
-    Property VirtualID() As String
-    Property RecordValue() As RecordValue
-    Property ValuesChanged() As Boolean()
-    Function GetCacheHashKey() As RecordCacheHashKey
-    Function GetInternalValue(ByVal col As BaseColumn) As ColumnValue
-    Sub SetInternalValue(ByVal col As BaseColumn, ByVal val As ColumnValue)
-    Function GetInternalValue(ByVal key As ForeignKey) As KeyValue
-    Sub SetInternalValue(ByVal key As ForeignKey, ByVal val As KeyValue)
-    Function GetInternalValue(ByVal key As PrimaryKey) As KeyValue
-    Sub SetInternalValue(ByVal key As PrimaryKey, ByVal val As KeyValue)
-    Sub SetInternalValue(ByVal val As CheckSumValue)
-    ''' <summary>
-    ''' Change state is tracked per column, and IsAnyValueChanged and ClearValuesChanged act on all
-    ''' columns at once.
-    ''' </summary>
-    Function IsValueChanged(ByVal col As BaseColumn) As Boolean
-    Sub SetIsValueChanged(ByVal col As BaseColumn, ByVal bIsChanged As Boolean)
-    ReadOnly Property IsAnyValueChanged() As Boolean
-    Sub ClearValuesChanged()
-    ''' <summary>
-    ''' Handlers registered on a transaction should be unregistered from the same transaction, since
-    ''' the event subscription keeps a reference to this record.
-    ''' </summary>
-    Sub RegisterTransactionEventHandlers(ByVal trans As SqlTransaction)
-    Sub UnregisterTransactionEventHandlers(ByVal trans As SqlTransaction)
-  End Interface
 
 
 #Region "Data Bound Component Interfaces"
@@ -173,14 +137,5 @@ Namespace GalvaVik.Base
     Event LoadedData(ByVal sender As Object, ByVal e As EventArgs)
   End Interface
 
-  Public Interface ISavesData
-    ''' <summary>
-    ''' The CancelEventArgs lets a handler ask for the save to be skipped by setting Cancel.
-    ''' </summary>
-    Event SavingData(ByVal sender As Object, ByVal e As CancelEventArgs)
-    ' Note that Insert/Update trigger events occur before this
-    ' This event occurs after the Insert/Update event
-    Event SavedData(ByVal sender As Object, ByVal e As EventArgs)
-  End Interface
 
 End Namespace

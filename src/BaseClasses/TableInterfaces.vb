@@ -1,14 +1,10 @@
 Imports System.Xml.Serialization
 
-Imports GalvaVik.Base.Data
+Imports BaseClasses.Data
 Imports System.Web.UI
 
 
-Namespace GalvaVik.Base
-
-  Public Interface ITableSource
-    Function GetTable() As TableAccess
-  End Interface
+Namespace BaseClasses
 
   Public Interface ITable
     Property TableDefinition() As TableDefinition
@@ -29,28 +25,31 @@ Namespace GalvaVik.Base
     ''' <summary>
     ''' Counts are Long here but Integer in the paging out parameters.
     ''' </summary>
-    Function GetRecordCount(ByVal filter As BaseFilter, ByVal orderBy As SqlBuilderSortOrder) As Long
+    Function GetRecordListCount(ByVal filter As BaseFilter, ByVal orderBy As SqlBuilderSortOrder) As Long
     Function GetColumnValues(ByVal selectCol As SqlBuilderColumnSelection, ByVal filter As BaseFilter, ByVal orderBy As SqlBuilderSortOrder, ByVal pageIndex As Integer, ByVal pageSize As Integer, ByRef totalItems As Integer) As String()
     Function GetColumnValues(ByVal selectCol As SqlBuilderColumnSelection, ByVal filter As BaseFilter, ByVal orderBy As SqlBuilderSortOrder, ByVal pageIndex As Integer, ByVal pageSize As Integer) As String()
-    Function GetStatistics(ByVal selectCol As SqlBuilderColumnSelection, ByVal filter As BaseFilter, ByVal orderBy As SqlBuilderSortOrder, ByVal pageIndex As Integer, ByVal pageSize As Integer) As String
+    Function GetColumnStatistics(ByVal selectCol As SqlBuilderColumnSelection, ByVal filter As BaseFilter, ByVal orderBy As SqlBuilderSortOrder, ByVal pageIndex As Integer, ByVal pageSize As Integer) As String
     Function ExportRecordData(ByVal filter As BaseFilter) As String
     Function CreateRecord() As IRecord
     Function CreateRecord(ByVal tempId As String) As IRecord
     Sub DeleteRecords(ByVal filter As BaseFilter)
     Function GetColumnValues(ByVal selectCol As SqlBuilderColumnSelection, ByVal filter As BaseFilter, ByVal orderBy As SqlBuilderSortOrder) As String()
+    Function GetRecordList(ByVal join As BaseFilter, ByVal filter As BaseFilter, ByVal groupBy As GroupBy, ByVal orderBy As OrderBy, ByVal pageIndex As Integer, ByVal pageSize As Integer, ByRef totalRows As Integer) As ArrayList
+    Function GetRecordList(ByVal id As KeyValue, ByVal join As BaseFilter, ByVal filter As BaseFilter, ByVal groupBy As GroupBy, ByVal orderBy As OrderBy, ByVal pageIndex As Integer, ByVal pageSize As Integer, Optional ByRef totalRows As Integer = 0) As ArrayList
+    Function GetRecordList(ByVal ids() As KeyValue, ByVal join As BaseFilter, ByVal filter As BaseFilter, ByVal groupBy As GroupBy, ByVal orderBy As OrderBy, ByVal pageIndex As Integer, ByVal pageSize As Integer, ByRef totalRows As Integer) As ArrayList
   End Interface
 
-  Public Interface ITableWithPrimaryKey
+  Public Interface IPrimaryKeyTable
     Inherits ITable
 
 
-    Sub DeleteRecord(ByVal id As KeyValue)
+    Sub DeleteRecordData(ByVal id As KeyValue)
     ''' <summary>
     ''' The String overload takes the id in text form, and the KeyValue overload takes the typed
     ''' key.
     ''' </summary>
-    Function GetRecord(ByVal id As String, ByVal isWritable As Boolean) As IRecord
-    Function GetRecord(ByVal id As KeyValue, ByVal isWritable As Boolean) As IRecord
+    Function GetRecordData(ByVal id As String, ByVal isWritable As Boolean) As IRecord
+    Function GetRecordData(ByVal id As KeyValue, ByVal isWritable As Boolean) As IRecord
   End Interface
 
   Public Interface IUserTable
@@ -78,14 +77,4 @@ Namespace GalvaVik.Base
     ReadOnly Property UserRoleTable() As IUserRoleTable
   End Interface
 
-  Public Interface ITableComponent
-    Inherits IDataUpdater, IRecordComponentContainer, ITableSource, IFilterable, IEventConsumer, IRebindableControl, IDataBoundComponent
-
-    ''' <summary>
-    ''' Selects a record by its position among the component's records, unlike the container
-    ''' GetRecord, which takes a requester.
-    ''' </summary>
-    Function GetRecord(ByVal recordIndex As Integer, ByVal bReadWrite As Boolean) As IRecord
-    Function GetRecords() As ICollection
-  End Interface
 End Namespace

@@ -1,23 +1,23 @@
 Imports System.Reflection
 Imports System.Web.UI
 
-Imports GalvaVik.Base.Utils
-Imports GalvaVik.Base.Data.SqlProvider
-Imports GalvaVik.Base.Resources
-Imports GalvaVik.Base.Resources.RU.ErrRes
+Imports BaseClasses.Utils
+Imports BaseClasses.Data.SqlProvider
+Imports BaseClasses.Resources
+Imports BaseClasses.Resources.RU.ErrRes
 
-Namespace GalvaVik.Base.Data
+Namespace BaseClasses.Data
 
 ''' <summary>
 ''' This is the base class for accessing a database table.
 '''
-''' It should contain all the table specific information, invaribant data related to a TableAccess instance
+''' It should contain all the table specific information, invaribant data related to a BaseTable instance
 ''' such as columns information, XY constraints, but should have client state, and it is shared by
 ''' all users.
 ''' </summary>
 ''' <remarks></remarks>
 <Serializable()> _
-Public MustInherit Class TableAccess
+Public MustInherit Class BaseTable
 	Implements ITable 'base interface
 	Private Const UniqueTableAlias As String = "ISD_UNIQUE_TABLE_ALIAS_{0}"
 
@@ -61,9 +61,9 @@ Public MustInherit Class TableAccess
 	End Property
 
 	''' <summary>
-	''' Get a data fetching service provider for the TableAccess,
+	''' Get a data fetching service provider for the BaseTable,
 	''' this is transient, not persisted.  It needs to be set
-	''' before TableAccess is being used.
+	''' before BaseTable is being used.
 	''' </summary>
 	Public Property DataAdapter() As IRelationalDataAdapter
 		Get
@@ -164,7 +164,7 @@ Public MustInherit Class TableAccess
 	'''	Get and set the inner filter of the table access.  When it is set, it will be AND'd 
 	'''	to all the subsequent query with the application filter.
 	'''	Note that this filter is transient, it is not serialized or preserved, it needs to
-	'''	be set before TableAccess is being used.
+	'''	be set before BaseTable is being used.
 	''' </summary>
 	Public Overridable Property InnerFilter() As BaseFilter
 		Get
@@ -188,15 +188,15 @@ Public MustInherit Class TableAccess
 	End Sub
 
 	''' <summary>
-	''' Use this static method to create instance of TableAccess class.
-	''' It tries to create the TableAccess instance by first invoking its constructor through 
+	''' Use this static method to create instance of BaseTable class.
+	''' It tries to create the BaseTable instance by first invoking its constructor through 
 	''' Instance static property, if that fails, then try to invoke the default constructor.
 	''' </summary>
 	''' <param name="typeName">the fully qualified assembly name of the table access class</param>
-	''' <returns>instance of TableAccess, it returns NULL if it fails.</returns>
-	''' <remarks>It is recommended that every TableAccess subclass implements a public static 
+	''' <returns>instance of BaseTable, it returns NULL if it fails.</returns>
+	''' <remarks>It is recommended that every BaseTable subclass implements a public static 
 	''' readonly property called Instance.  This property calls the default constructor.</remarks>
-	Public Shared Function CreateInstance(ByVal typeName As String) As TableAccess
+	Public Shared Function CreateInstance(ByVal typeName As String) As BaseTable
 		' InvokeMember looks for Instance with DeclaredOnly, so the member must be declared on the
 		' type itself; an inherited one is not found.
 		Try
@@ -208,27 +208,27 @@ Public MustInherit Class TableAccess
 			Dim instance As Object = tableAccessClass.InvokeMember("Instance", Reflection.BindingFlags.DeclaredOnly Or Reflection.BindingFlags.Static Or Reflection.BindingFlags.Public Or Reflection.BindingFlags.GetField Or Reflection.BindingFlags.GetProperty, Nothing, tableAccessClass, New Object() {})
 
 			' Is it of the correct type?
-			If (Not IsNothing(instance)) AndAlso (TypeOf instance Is TableAccess) Then
-				Return CType(instance, TableAccess)
+			If (Not IsNothing(instance)) AndAlso (TypeOf instance Is BaseTable) Then
+				Return CType(instance, BaseTable)
 			Else
 				' Look for the no-arg constructor.
 				instance = tableAccessClass.GetConstructor((New Type() {})).Invoke(Nothing)
 
-				If (Not IsNothing(instance)) AndAlso (TypeOf instance Is TableAccess) Then
-					Return CType(instance, TableAccess)
+				If (Not IsNothing(instance)) AndAlso (TypeOf instance Is BaseTable) Then
+					Return CType(instance, BaseTable)
 				End If
 			End If
 
 		Catch ex As System.TypeLoadException
 			' A TypeLoadException is wrapped in the same exception type, so callers can still
 			' catch load failures on their own.
-			Throw New System.TypeLoadException(String.Format("Unable to create TableAccess instance of Type '{0}'.", typeName), ex)
+			Throw New System.TypeLoadException(String.Format("Unable to create BaseTable instance of Type '{0}'.", typeName), ex)
 		Catch ex As Exception
-			Throw New Exception(String.Format("Unable to create TableAccess instance of Type '{0}'.", typeName), ex)
+			Throw New Exception(String.Format("Unable to create BaseTable instance of Type '{0}'.", typeName), ex)
 		End Try
 
-		' Reached when neither Instance nor the constructor produced a TableAccess.
-		Throw New Exception(String.Format("Unable to create TableAccess instance of Type '{0}'.", typeName))
+		' Reached when neither Instance nor the constructor produced a BaseTable.
+		Throw New Exception(String.Format("Unable to create BaseTable instance of Type '{0}'.", typeName))
 	End Function
 
 	''' <summary>
@@ -236,7 +236,7 @@ Public MustInherit Class TableAccess
 	''' </summary>
 	''' <param name="t">the table access to turn into a string</param>
 	''' <returns>the serialized string</returns>
-	Public Overloads Shared Function SerializeToXml(ByVal t As TableAccess) As String
+	Public Overloads Shared Function SerializeToXml(ByVal t As BaseTable) As String
 		' Only the type name is written. Deserializing builds a fresh instance through
 		' CreateInstance, so adapter, filter and record class settings are not carried over.
 		Return t.GetType.AssemblyQualifiedName
@@ -247,7 +247,7 @@ Public MustInherit Class TableAccess
 	''' </summary>
 	''' <param name="s">the string that contains the serialized table access</param>
 	''' <returns>the table access that's deserialized</returns>
-	Public Overloads Shared Function DeserializeFromXml(ByVal s As String) As TableAccess
+	Public Overloads Shared Function DeserializeFromXml(ByVal s As String) As BaseTable
 		Return CreateInstance(s)
 	End Function
 
@@ -257,7 +257,7 @@ Public MustInherit Class TableAccess
 	''' <param name="obj1">use this object to compare for equality</param>
 	''' <param name="obj2">compare with this object for equality</param>
 	''' <returns>true if both are the same</returns>
-	Public Overloads Shared Function Equals(ByVal obj1 As TableAccess, ByVal obj2 As TableAccess) As Boolean
+	Public Overloads Shared Function Equals(ByVal obj1 As BaseTable, ByVal obj2 As BaseTable) As Boolean
 		If IsNothing(obj1) AndAlso IsNothing(obj2) Then
 			Return True
 		End If
@@ -278,9 +278,9 @@ Public MustInherit Class TableAccess
 			If Me Is obj Then ' same object
 				Return True
 			End If
-			' Equality is by table definition only. A non-TableAccess argument or a Nothing
+			' Equality is by table definition only. A non-BaseTable argument or a Nothing
 			' definition throws inside the Try and gives False.
-			Return (Me.TableDefinition.Equals(CType(obj, TableAccess).TableDefinition))
+			Return (Me.TableDefinition.Equals(CType(obj, BaseTable).TableDefinition))
 		Catch
 			Return False
 		End Try
@@ -425,7 +425,7 @@ Public MustInherit Class TableAccess
 	 ByVal orderBy As SqlBuilderSortOrder, ByVal pageIndex As Int32, ByVal pageSize As Int32, ByRef totalItems As Int32) As ArrayList Implements ITable.GetRecordList
 		Try
 			If TraceUtils.IsTraceEnabled Then
-				TraceUtils.Trace_DataAccess(True, "TableAccess.GetList(KeyValue(),...) on " + Me.TableDefinition.Name)
+				TraceUtils.Trace_DataAccess(True, "BaseTable.GetList(KeyValue(),...) on " + Me.TableDefinition.Name)
 			End If
 
 			If IsNothing(ids) Then Throw New ArgumentNullException("ids")
@@ -461,7 +461,7 @@ Public MustInherit Class TableAccess
 			Return GetRecordList(completeCompound, orderBy, pageIndex, pageSize, totalItems)
 		Finally
 			If TraceUtils.IsTraceEnabled Then
-				TraceUtils.Trace_DataAccess(False, "TableAccess.GetList(KeyValue(),...) on " + Me.TableDefinition.Name)
+				TraceUtils.Trace_DataAccess(False, "BaseTable.GetList(KeyValue(),...) on " + Me.TableDefinition.Name)
 			End If
 		End Try
 	End Function
@@ -478,37 +478,37 @@ Public MustInherit Class TableAccess
 	''' <summary>
 	''' GetList() takes an optional filter, which will be 'AND'ed with the
 	''' InnerFilter at run-time.  This allows for dynamic filtering against
-	''' a shared TableAccess.  It also sorts if necessary.
+	''' a shared BaseTable.  It also sorts if necessary.
 	''' 
 	''' Once it receives the call from the consumer, GetList() will construct
 	''' two objects: a Selection and a Filter for the DataAdapter to use.
 	''' We put them together in this function.
 	''' </summary>
-	''' <param name="filter">The filter to run on the TableAccess details.</param>
+	''' <param name="filter">The filter to run on the BaseTable details.</param>
 	''' <param name="orderBy">SqlBuilderSortOrder object, if non-null, to impart sort order.</param>
 	''' <returns>An array of matching rows.</returns>
 	Private Function GetList(ByVal id As KeyValue, ByVal filter As BaseFilter, _
 	 ByVal orderBy As SqlBuilderSortOrder, ByVal pageIndex As Int32, ByVal pageSize As Int32, ByRef totalItems As Int32) As ArrayList Implements ITable.GetRecordList
 		Try
 			If TraceUtils.IsTraceEnabled Then
-				TraceUtils.Trace_DataAccess(True, "TableAccess.GetList(KeyValue,...) on " + Me.TableDefinition.Name)
+				TraceUtils.Trace_DataAccess(True, "BaseTable.GetList(KeyValue,...) on " + Me.TableDefinition.Name)
 			End If
 			If IsNothing(id) Then Throw New ArgumentNullException("id")
 
 			' first see if we can serve this request from the cache
-			If pageIndex = TableAccess.MIN_PAGE_NUMBER AndAlso pageSize = 1 AndAlso _
+			If pageIndex = BaseTable.MIN_PAGE_NUMBER AndAlso pageSize = 1 AndAlso _
 			 IsNothing(filter) AndAlso IsNothing(orderBy) Then
 				' This path is reached only for page 0 of size 1 with no filter and no sort. A
 				' primary key is tried first, and the default key is used only when there is no
 				' primary key or the id does not fit it.
 				If Me.TableDefinition.IsHasPrimaryKey AndAlso Me.TableDefinition.PrimaryKey.IsValidValue(id) Then
 					' This is a concreate table with primary key
-					If TypeOf Me Is ITableWithPrimaryKey Then
+					If TypeOf Me Is IPrimaryKeyTable Then
 						' On a primary key table, an exception from GetRecord is swallowed. A
 						' missing record gives an empty list with totalItems 0, and no query is
 						' run.
 						Try
-							Dim record As IRecord = CType(Me, ITableWithPrimaryKey).GetRecord(id, False)
+							Dim record As IRecord = CType(Me, IPrimaryKeyTable).GetRecordData(id, False)
 							If Not IsNothing(record) Then
 								totalItems = 1
 
@@ -534,7 +534,7 @@ Public MustInherit Class TableAccess
 							Dim rec As IRecord = trans.GetCachedRecord(BaseRecord.CreateHashKey(Me, id, False))
 							If Not IsNothing(rec) Then
 								If TraceUtils.IsTraceEnabled Then
-									TraceUtils.Trace_TransactionCacheAccess(True, "TableAccess.GetList(KeyValue, ...) on " + Me.TableDefinition.Name)
+									TraceUtils.Trace_TransactionCacheAccess(True, "BaseTable.GetList(KeyValue, ...) on " + Me.TableDefinition.Name)
 								End If
 
 								totalItems = 1
@@ -544,7 +544,7 @@ Public MustInherit Class TableAccess
 								Return ret
 							Else
 								If TraceUtils.IsTraceEnabled Then
-									TraceUtils.Trace_TransactionCacheAccess(False, "TableAccess.GetList(KeyValue, ...) on " + Me.TableDefinition.Name)
+									TraceUtils.Trace_TransactionCacheAccess(False, "BaseTable.GetList(KeyValue, ...) on " + Me.TableDefinition.Name)
 								End If
 							End If
 						End If
@@ -569,7 +569,7 @@ Public MustInherit Class TableAccess
 			Return GetRecordList(completeCompound, orderBy, pageIndex, pageSize, totalItems)
 		Finally
 			If TraceUtils.IsTraceEnabled Then
-				TraceUtils.Trace_DataAccess(False, "TableAccess.GetList(KeyValue,...) on " + Me.TableDefinition.Name)
+				TraceUtils.Trace_DataAccess(False, "BaseTable.GetList(KeyValue,...) on " + Me.TableDefinition.Name)
 			End If
 		End Try
 	End Function
@@ -691,7 +691,7 @@ Public MustInherit Class TableAccess
 			' Enter and leave traces are paired through Finally, so the leave trace is written
 			' even when the call throws.
 			If TraceUtils.IsTraceEnabled Then
-				TraceUtils.Trace_DataAccess(True, "TableAccess.GetList on " + Me.TableDefinition.Name)
+				TraceUtils.Trace_DataAccess(True, "BaseTable.GetList on " + Me.TableDefinition.Name)
 			End If
 
 			' convert the GetList() into a series of RecordValues.
@@ -703,7 +703,7 @@ Public MustInherit Class TableAccess
 				' Paging is turned into a row offset of pageIndex * pageSize, so the product must
 				' fit in an Int32. For example, pageIndex 2 and pageSize 25 skip 50 rows, but
 				' pageIndex 2 with pageSize MAX_BATCH_SIZE is already out of range.
-				If (pageSize > TableAccess.MAX_BATCH_SIZE) Then Throw New ArgumentOutOfRangeException("pageSize", pageSize, "pageSize > TableAccess.MAX_BATCH_SIZE")
+				If (pageSize > BaseTable.MAX_BATCH_SIZE) Then Throw New ArgumentOutOfRangeException("pageSize", pageSize, "pageSize > BaseTable.MAX_BATCH_SIZE")
 
 				' first see if we can satisfy this call locally
 				Dim key As String = SqlTransaction.GetListCacheHashKey(Me.GetType, "GL", requestedCols, workingSelCols, distinctSelCols, filter, orderBy, pageIndex, pageSize)
@@ -722,7 +722,7 @@ Public MustInherit Class TableAccess
 						Dim resCopy As ArrayList = CType(cached.First, ArrayList)
 						Dim totalRowsCopy As Int32 = CType(cached.Second, Int32)
 						If TraceUtils.IsTraceEnabled Then
-							TraceUtils.Trace_TransactionCacheAccess(True, "TableAccess.GetList(...) on " + Me.TableDefinition.Name)
+							TraceUtils.Trace_TransactionCacheAccess(True, "BaseTable.GetList(...) on " + Me.TableDefinition.Name)
 						End If
 						totalRows = totalRowsCopy
 						' The caller gets a shallow copy of the cached list, so adding or removing
@@ -733,7 +733,7 @@ Public MustInherit Class TableAccess
 				End If
 
 				If TraceUtils.IsTraceEnabled Then
-					TraceUtils.Trace_TransactionCacheAccess(False, "TableAccess.GetList(...) on " + Me.TableDefinition.Name)
+					TraceUtils.Trace_TransactionCacheAccess(False, "BaseTable.GetList(...) on " + Me.TableDefinition.Name)
 				End If
 
 				' when we get to this point, it means that we couldn't find it in the cache
@@ -741,7 +741,7 @@ Public MustInherit Class TableAccess
 				Dim combinedFilter As BaseFilter = Me.PrepareFinalFilter(filter)
 
 				' Create the transaction after we check cache
-				transaction = SqlTransaction.GetOrCreateTransaction("TableAccess.GetList")
+				transaction = SqlTransaction.GetOrCreateTransaction("BaseTable.GetList")
 
 				' Obtain the raw record values
 				Dim recordValues As ArrayList = Me.DataAdapter.GetRecordValues(Me.TableDefinition, requestedCols, workingSelCols, distinctSelCols, _
@@ -816,7 +816,7 @@ Public MustInherit Class TableAccess
 						End If
 					Next rv
 
-					'New style TableAccess will not return Nothing indicating no data
+					'New style BaseTable will not return Nothing indicating no data
 					'If there are no values, returning EmptyArray since empty data is 
 					'valid data - will explore returning Nothing to indicate no data at 
 					'a later date
@@ -848,7 +848,7 @@ Public MustInherit Class TableAccess
 			End Try
 		Finally
 			If TraceUtils.IsTraceEnabled Then
-				TraceUtils.Trace_DataAccess(False, "TableAccess.GetList on " + Me.TableDefinition.Name)
+				TraceUtils.Trace_DataAccess(False, "BaseTable.GetList on " + Me.TableDefinition.Name)
 			End If
 		End Try
 	End Function
@@ -858,10 +858,10 @@ Public MustInherit Class TableAccess
 	''' </summary>
 	''' <param name="filter">A BaseFilter that designates what's limited</param>
 	''' <returns>The number of rows matching the given selection and filter</returns>
-	Public Overridable Function GetRecordCount(ByVal filter As BaseFilter, ByVal orderBy As SqlBuilderSortOrder) As Long Implements ITable.GetRecordCount
+	Public Overridable Function GetRecordListCount(ByVal filter As BaseFilter, ByVal orderBy As SqlBuilderSortOrder) As Long Implements ITable.GetRecordListCount
 		Try
 			If TraceUtils.IsTraceEnabled Then
-				TraceUtils.Trace_DataAccess(True, "TableAccess.GetCount on " + Me.TableDefinition.Name)
+				TraceUtils.Trace_DataAccess(True, "BaseTable.GetCount on " + Me.TableDefinition.Name)
 			End If
 
 			Dim col As BaseColumn
@@ -887,7 +887,7 @@ Public MustInherit Class TableAccess
 
 			Dim transaction As SqlTransaction = Nothing
 			Try
-				transaction = SqlTransaction.GetOrCreateTransaction("TableAccess.GetCount")
+				transaction = SqlTransaction.GetOrCreateTransaction("BaseTable.GetCount")
 				Dim results As Long = Me.DataAdapter.GetCount(Me.TableDefinition, selectCol, combinedFilter)
 
 				Return results
@@ -900,7 +900,7 @@ Public MustInherit Class TableAccess
 			End Try
 		Finally
 			If TraceUtils.IsTraceEnabled Then
-				TraceUtils.Trace_DataAccess(False, "TableAccess.GetCount on " + Me.TableDefinition.Name)
+				TraceUtils.Trace_DataAccess(False, "BaseTable.GetCount on " + Me.TableDefinition.Name)
 			End If
 		End Try
 	End Function
@@ -933,7 +933,7 @@ Public MustInherit Class TableAccess
 	 ByVal orderBy As SqlBuilderSortOrder, ByVal pageIndex As Int32, ByVal pageSize As Int32, ByRef totalItems As Int32) As String() Implements ITable.GetColumnValues
 		Try
 			If TraceUtils.IsTraceEnabled Then
-				TraceUtils.Trace_DataAccess(True, "TableAccess.DrillDown on " + Me.TableDefinition.Name)
+				TraceUtils.Trace_DataAccess(True, "BaseTable.DrillDown on " + Me.TableDefinition.Name)
 			End If
 
 			If IsNothing(selectCol) Then Throw New ArgumentNullException("selectCol")
@@ -973,7 +973,7 @@ Public MustInherit Class TableAccess
 			' verify pagination parameters
 			If (pageIndex < 0) Then Throw New ArgumentOutOfRangeException("pageIndex", pageIndex, RU.GetErrMsg(MustBeNonNegative))
 			If (pageSize < 0) Then Throw New ArgumentOutOfRangeException("pageSize", pageSize, RU.GetErrMsg(MustBeNonNegative))
-			If (pageSize > TableAccess.MAX_BATCH_SIZE) Then Throw New ArgumentOutOfRangeException("pageSize", pageSize, "pageSize > TableAccess.MAX_BATCH_SIZE")
+			If (pageSize > BaseTable.MAX_BATCH_SIZE) Then Throw New ArgumentOutOfRangeException("pageSize", pageSize, "pageSize > BaseTable.MAX_BATCH_SIZE")
 
 			' first see if we can satisfy this call locally
 			Dim key As String = SqlTransaction.GetListCacheHashKey(Me.GetType, "DD", selectCol, Nothing, Nothing, filter, orderBy, pageIndex, pageSize)
@@ -988,7 +988,7 @@ Public MustInherit Class TableAccess
 					Dim resCopy As String() = CType(cached.First, String())
 					Dim totalRowsCopy As Int32 = CType(cached.Second, Int32)
 					If TraceUtils.IsTraceEnabled Then
-						TraceUtils.Trace_TransactionCacheAccess(True, "TableAccess.DrillDown(...) on " + Me.TableDefinition.Name)
+						TraceUtils.Trace_TransactionCacheAccess(True, "BaseTable.DrillDown(...) on " + Me.TableDefinition.Name)
 					End If
 					totalItems = totalRowsCopy
 					Return CType(resCopy.Clone, String())
@@ -996,7 +996,7 @@ Public MustInherit Class TableAccess
 			End If
 
 			If TraceUtils.IsTraceEnabled Then
-				TraceUtils.Trace_TransactionCacheAccess(False, "TableAccess.DrillDown(...) on " + Me.TableDefinition.Name)
+				TraceUtils.Trace_TransactionCacheAccess(False, "BaseTable.DrillDown(...) on " + Me.TableDefinition.Name)
 			End If
 
 			' Finally, null the given column from the selection, change the Operation to DrillDown, and
@@ -1027,7 +1027,7 @@ Public MustInherit Class TableAccess
 
 			Dim transaction As SqlTransaction = Nothing
 			Try
-				transaction = SqlTransaction.GetOrCreateTransaction("TableAccess.DrillDown")
+				transaction = SqlTransaction.GetOrCreateTransaction("BaseTable.DrillDown")
 				Dim recordValues As ArrayList = Me.DataAdapter.GetColumnValues(Me.TableDefinition, selectCol, workingSelectCol, distinctSelectCol, _
 				 combinedFilter, orderBy, pageIndex * pageSize, pageSize, totalItems)
 
@@ -1063,7 +1063,7 @@ Public MustInherit Class TableAccess
 			End Try
 		Finally
 			If TraceUtils.IsTraceEnabled Then
-				TraceUtils.Trace_DataAccess(False, "TableAccess.DrillDown on " + Me.TableDefinition.Name)
+				TraceUtils.Trace_DataAccess(False, "BaseTable.DrillDown on " + Me.TableDefinition.Name)
 			End If
 		End Try
 	End Function
@@ -1083,11 +1083,11 @@ Public MustInherit Class TableAccess
 	''' <param name="selectCol">The statistic we want to run.  Can be any value.</param>
 	''' <param name="filter">The filter to overlay on the selection</param>
 	''' <returns>Rendering of record statistic for the given selection and filter</returns>
-	Public Overridable Function GetStatistics(ByVal selectCol As SqlBuilderColumnSelection, ByVal filter As BaseFilter, _
-	 ByVal orderBy As SqlBuilderSortOrder, ByVal pageIndex As Int32, ByVal pageSize As Int32) As String Implements ITable.GetStatistics
+	Public Overridable Function GetColumnStatistics(ByVal selectCol As SqlBuilderColumnSelection, ByVal filter As BaseFilter, _
+	 ByVal orderBy As SqlBuilderSortOrder, ByVal pageIndex As Int32, ByVal pageSize As Int32) As String Implements ITable.GetColumnStatistics
 		Try
 			If TraceUtils.IsTraceEnabled Then
-				TraceUtils.Trace_DataAccess(True, "TableAccess.GetStats on " + Me.TableDefinition.Name)
+				TraceUtils.Trace_DataAccess(True, "BaseTable.GetStats on " + Me.TableDefinition.Name)
 			End If
 
 			Dim col As BaseColumn
@@ -1114,7 +1114,7 @@ Public MustInherit Class TableAccess
 
 			Dim transaction As SqlTransaction = Nothing
 			Try
-				transaction = SqlTransaction.GetOrCreateTransaction("TableAccess.GetStats")
+				transaction = SqlTransaction.GetOrCreateTransaction("BaseTable.GetStats")
 				' The adapter fills totalItems, but the value is not used.
 				Dim totalItems As Int32 = 0 ' ignore totalItems
 
@@ -1139,7 +1139,7 @@ Public MustInherit Class TableAccess
 			End Try
 		Finally
 			If TraceUtils.IsTraceEnabled Then
-				TraceUtils.Trace_DataAccess(False, "TableAccess.GetStats on " + Me.TableDefinition.Name)
+				TraceUtils.Trace_DataAccess(False, "BaseTable.GetStats on " + Me.TableDefinition.Name)
 			End If
 		End Try
 	End Function
@@ -1152,7 +1152,7 @@ Public MustInherit Class TableAccess
 	Public Overridable Function ExportRecordData(ByVal filter As BaseFilter) As String Implements ITable.ExportRecordData
 		Try
 			If TraceUtils.IsTraceEnabled Then
-				TraceUtils.Trace_DataAccess(True, "TableAccess.Export on " + Me.TableDefinition.Name)
+				TraceUtils.Trace_DataAccess(True, "BaseTable.Export on " + Me.TableDefinition.Name)
 			End If
 
 			' add the table access level filter 
@@ -1160,7 +1160,7 @@ Public MustInherit Class TableAccess
 
 			Dim transaction As SqlTransaction = Nothing
 			Try
-				transaction = SqlTransaction.GetOrCreateTransaction("TableAccess.Export")
+				transaction = SqlTransaction.GetOrCreateTransaction("BaseTable.Export")
 
 				Dim col As BaseColumn
 				Dim isWriteable As Boolean = True
@@ -1185,7 +1185,7 @@ Public MustInherit Class TableAccess
 
 				' step 1. get the recordValue
 				Dim dataOnly As String = Me.DataAdapter.ExportRecordData(Me.TableDefinition, requestedCol, workingSelectCol, distinctSelectCol, _
-				 combinedFilter, Nothing, 0, TableAccess.MAX_BATCH_SIZE, totalRows, "CSV")
+				 combinedFilter, Nothing, 0, BaseTable.MAX_BATCH_SIZE, totalRows, "CSV")
 
 				' step2, generate the title
 				Dim args As New SqlGenerationArgs
@@ -1208,7 +1208,7 @@ Public MustInherit Class TableAccess
 			End Try
 		Finally
 			If TraceUtils.IsTraceEnabled Then
-				TraceUtils.Trace_DataAccess(False, "TableAccess.Export on " + Me.TableDefinition.Name)
+				TraceUtils.Trace_DataAccess(False, "BaseTable.Export on " + Me.TableDefinition.Name)
 			End If
 		End Try
 	End Function
@@ -1276,7 +1276,7 @@ Public MustInherit Class TableAccess
 		If Not IsNothing(trans) Then
 			' With throwOnError False, an unknown RecordClassName yields Nothing here instead of
 			' throwing.
-			cachekey = New RecordCacheHashKey(True, Not (TypeOf Me Is ITableWithPrimaryKey), System.Type.GetType(Me.RecordClassName, False, True), Nothing, tempId)
+			cachekey = New RecordCacheHashKey(True, Not (TypeOf Me Is IPrimaryKeyTable), System.Type.GetType(Me.RecordClassName, False, True), Nothing, tempId)
 			' The same tempId within one transaction returns the record already created for it, so
 			' repeated handlers do not add duplicate new records.
 			Dim rec As IRecord = trans.GetCachedRecord(cachekey)
@@ -1358,17 +1358,17 @@ Public MustInherit Class TableAccess
 
 		Try
 			If TraceUtils.IsTraceEnabled Then
-				TraceUtils.Trace_DataAccess(True, "TableAccess.DeleteRecords on " + Me.TableDefinition.Name)
+				TraceUtils.Trace_DataAccess(True, "BaseTable.DeleteRecords on " + Me.TableDefinition.Name)
 			End If
 
 			' delete all the records
 			Dim count As Int32
 			' All matching rows are deleted in one call, from offset 0 with MAX_BATCH_SIZE rows.
 			' The deleted count is not returned.
-			Me.DataAdapter.DeleteRecords(Me.TableDefinition, combinedFilter, Nothing, 0, TableAccess.MAX_BATCH_SIZE, count)
+			Me.DataAdapter.DeleteRecords(Me.TableDefinition, combinedFilter, Nothing, 0, BaseTable.MAX_BATCH_SIZE, count)
 		Finally
 			If TraceUtils.IsTraceEnabled Then
-				TraceUtils.Trace_DataAccess(False, "TableAccess.DeleteRecords on " + Me.TableDefinition.Name)
+				TraceUtils.Trace_DataAccess(False, "BaseTable.DeleteRecords on " + Me.TableDefinition.Name)
 			End If
 		End Try
 	End Sub

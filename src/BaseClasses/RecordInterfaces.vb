@@ -1,9 +1,10 @@
 Imports System.Xml.Serialization 
 Imports System.ComponentModel
 
-Imports GalvaVik.Base.Data
+Imports BaseClasses.Data
+Imports BaseClasses.Data.SqlProvider
 
-Namespace GalvaVik.Base
+Namespace BaseClasses
 
 
   Public Interface IRecord
@@ -24,6 +25,7 @@ Namespace GalvaVik.Base
     Sub Create()
     Function GetDefaultID() As KeyValue
     Function EvaluateExpression(ByVal expression As String) As Object
+    Property TableAccess() As BaseTable
 
   End Interface
 
@@ -56,11 +58,12 @@ Namespace GalvaVik.Base
     Function GetUserRoles() As String()
   End Interface
 
-  Public Interface IRecordWithPrimaryKey
+  Public Interface IPrimaryKeyRecord
     Inherits IRecord
 
     Sub DeleteRecord()
     Function CopyRecord() As IRecord
+    Function GetWritableRecord() As IRecord
 
 	Function GetID() As KeyValue
     Sub SetID(ByVal val As KeyValue)
@@ -79,14 +82,66 @@ Namespace GalvaVik.Base
     Event DeletedRecord(ByVal sender As Object, ByVal e As EventArgs)
     Event UpdatingRecord(ByVal sender As Object, ByVal e As CancelEventArgs)
     Event UpdatedRecord(ByVal sender As Object, ByVal e As EventArgs)
+    Event ReadingRecord(ByVal sender As Object, ByVal e As CancelEventArgs)
+    Event ReadRecord(ByVal sender As Object, ByVal e As EventArgs)
+    Sub OnReadRecord(ByVal e As EventArgs)
   End Interface
 
 
-  Public Interface IRecordWithCheckSum
+  Public Interface ICheckSumRecord
     Inherits IRecord
 
     Function GetCheckSumValue() As CheckSumValue
     Sub SetCheckSumValue(ByVal val As CheckSumValue)
+  End Interface
+
+  ''' <summary>
+  ''' Extends IRecord with a cache key, validity and writability flags, and per-column change
+  ''' tracking.
+  ''' </summary>
+  Public Interface ICacheableRecord
+    Inherits IRecord
+
+    Property IsValid() As Boolean
+    Property IsWritable() As Boolean
+    Property IsAutoSaveEnabled() As Boolean
+    Property IsSaved() As Boolean
+    Property IsExistsInDatabase() As Boolean
+    Property VirtualID() As String
+    Property RecordValue() As RecordValue
+    Property ValuesChanged() As Boolean()
+    Function GetCacheHashKey() As RecordCacheHashKey
+    Function GetInternalValue(ByVal col As BaseColumn) As ColumnValue
+    Sub SetInternalValue(ByVal col As BaseColumn, ByVal val As ColumnValue)
+    Function GetInternalValue(ByVal key As ForeignKey) As KeyValue
+    Sub SetInternalValue(ByVal key As ForeignKey, ByVal val As KeyValue)
+    Function GetInternalValue(ByVal key As PrimaryKey) As KeyValue
+    Sub SetInternalValue(ByVal key As PrimaryKey, ByVal val As KeyValue)
+    Sub SetInternalValue(ByVal val As CheckSumValue)
+    ''' <summary>
+    ''' Change state is tracked per column, and IsAnyValueChanged and ClearValuesChanged act on all
+    ''' columns at once.
+    ''' </summary>
+    Function IsValueChanged(ByVal col As BaseColumn) As Boolean
+    Sub SetIsValueChanged(ByVal col As BaseColumn, ByVal bIsChanged As Boolean)
+    ReadOnly Property IsAnyValueChanged() As Boolean
+    Sub ClearValuesChanged()
+    ''' <summary>
+    ''' Handlers registered on a transaction should be unregistered from the same transaction, since
+    ''' the event subscription keeps a reference to this record.
+    ''' </summary>
+    Sub RegisterTransactionEventHandlers(ByVal trans As SqlTransaction)
+    Sub UnregisterTransactionEventHandlers(ByVal trans As SqlTransaction)
+  End Interface
+
+  Public Interface ISavesData
+    ''' <summary>
+    ''' The CancelEventArgs lets a handler ask for the save to be skipped by setting Cancel.
+    ''' </summary>
+    Event SavingData(ByVal sender As Object, ByVal e As CancelEventArgs)
+    ' Note that Insert/Update trigger events occur before this
+    ' This event occurs after the Insert/Update event
+    Event SavedData(ByVal sender As Object, ByVal e As EventArgs)
   End Interface
 
 End Namespace

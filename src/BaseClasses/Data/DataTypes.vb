@@ -4,13 +4,12 @@ Option Explicit On
 Imports System.Diagnostics
 Imports System.Data.OleDb
 Imports System.Data.OracleClient
-Imports GalvaVik.Base.Configuration.DatabaseConnection
-Imports GalvaVik.Base.Data.DB
-Imports GalvaVik.Base.Data.SqlProvider.AdapterMetaData
-Imports GalvaVik.Base.Resources
-Imports GalvaVik.Base.Utils.StringUtils
+Imports BaseClasses.Configuration.DatabaseConnection
+Imports BaseClasses.Data.SqlProvider.AdapterMetaData
+Imports BaseClasses.Resources
+Imports BaseClasses.Utils.StringUtils
 
-Namespace GalvaVik.Base.Data
+Namespace BaseClasses.Data
 Public Class DataTypes
 
   '******************************************************************************************************
@@ -208,6 +207,22 @@ Public Class DataTypes
       Return True
     End If
     Return False
+  End Function
+
+  '* Given the database specific string type name, this method tells whether its values are
+  '* Unicode text (national character types).
+  Public Shared Function IsDbTypeUnicodeString(ByVal dbType As String) As Boolean
+    Select Case InvariantLCase(dbType)
+      Case "nchar", "nvarchar", "ntext", "nclob", "nvarchar2", "wchar", "varwchar", "longvarwchar", "bstr"
+        Return True
+    End Select
+    Return False
+  End Function
+
+  '* Given the database specific string type name, this method tells whether it holds a time of
+  '* day only.
+  Public Shared Function IsDbTypeTime(ByVal dbType As String) As Boolean
+    Return InvariantLCase(dbType) = "time"
   End Function
 
 #End Region
