@@ -242,6 +242,32 @@ Namespace BaseClasses.Data
             Me.New(ta, Nothing)
         End Sub
 
+        ''' <summary>
+        ''' Create a record of the table ta: a new, writable record with all values null when rec
+        ''' is Nothing, else a copy of rec's values and state.
+        ''' </summary>
+        Protected Sub New(ByVal ta As BaseTable, ByVal rec As BaseRecord)
+            Me.TableAccess = ta
+            If IsNothing(rec) Then
+                Me._RecordValue = New RecordValue(ta.SelectedColumns.Count)
+                Me._ColumnChanged = New Boolean(ta.SelectedColumns.Count - 1) {}
+                Me._IsWritable = True
+                Me._IsValid = True
+            Else
+                If Not IsNothing(rec._RecordValue) Then
+                    Me._RecordValue = New RecordValue(CType(rec._RecordValue.ColumnValues.Clone, ColumnValue()), rec._RecordValue.CheckSumValue)
+                End If
+                If Not IsNothing(rec._ColumnChanged) Then Me._ColumnChanged = CType(rec._ColumnChanged.Clone, Boolean())
+                Me._PrimaryKeyValue = rec._PrimaryKeyValue
+                Me._TemporaryId = rec._TemporaryId
+                Me._IsValid = rec._IsValid
+                Me._IsSaved = rec._IsSaved
+                Me._IsWritable = rec._IsWritable
+                Me._IsExistsInDatabase = rec._IsExistsInDatabase
+                Me._IsAutoSaveEnabled = rec._IsAutoSaveEnabled
+            End If
+        End Sub
+
 #Region "Save data methods"
 
         Private Sub OnSaveHelper()
@@ -274,6 +300,25 @@ Namespace BaseClasses.Data
             Throw New InvalidOperationException(BaseClasses.Resources.RU.GetErrMsg_TableDoesNotAllowRecordUpdate(Me.TableAccess.TableDefinition))
         End Sub
 
+        ''' <summary>
+        ''' Insert the current values into the database as a new row.
+        ''' </summary>
+        Protected Overridable Sub InsertRecordData()
+            Try
+                Dim id As KeyValue = TableAccess.DataAdapter.InsertRecord(TableAccess.TableDefinition, Me.RecordValue, Me.ValuesChanged)
+                Me.PrimaryKeyValue = id
+                Me.IsExistsInDatabase = True
+                Me.IsSaved = True
+                Me.ClearValuesChanged()
+
+                Dim t As SqlTransaction = SqlTransaction.GetExistingTransaction
+                t.CacheRecord(Me, False)
+            Finally
+                ' The row is read back on the next use, with the values the database gave it.
+                Me.IsValid = False
+            End Try
+        End Sub
+
 #End Region
 
 #Region "IRecord"
@@ -283,13 +328,13 @@ Namespace BaseClasses.Data
         ''' </summary>
         Public Property TableAccess() As BaseTable Implements IRecord.TableAccess
 
-        Public Overridable ReadOnly Property IsReadOnly() As Boolean
+        Public Overridable ReadOnly Property IsReadOnly() As Boolean Implements IRecord.IsReadOnly
             Get
                 Return Not Me.IsWritable
             End Get
         End Property
 
-        Public Overridable ReadOnly Property IsCreated() As Boolean
+        Public Overridable ReadOnly Property IsCreated() As Boolean Implements IRecord.IsCreated
             Get
                 Return Me.IsExistsInDatabase
             End Get
@@ -446,7 +491,7 @@ Namespace BaseClasses.Data
 
         Private _IsValid As Boolean
 
-        Private Property IsValid() As Boolean Implements ICacheableRecord.IsValid
+        Protected Property IsValid() As Boolean Implements ICacheableRecord.IsValid
             Get
                 Return Me._IsValid
             End Get
@@ -680,6 +725,40 @@ Namespace BaseClasses.Data
             Me.RecordValue.CheckSumValue = val
         End Sub
 
+        Public Function GetCacheHashKey() As RecordCacheHashKey Implements ICacheableRecord.GetCacheHashKey
+            Dim id As KeyValue = Nothing
+            If Me.IsExistsInDatabase Then id = Me.GetDefaultID()
+            Return New RecordCacheHashKey(Me.IsWritable, Not (TypeOf Me.TableAccess Is IPrimaryKeyTable), Me.GetType, id, Me.VirtualID)
+        End Function
+
+        Public Function IsValueChanged(ByVal col As BaseColumn) As Boolean Implements ICacheableRecord.IsValueChanged
+            Dim colIndex As Integer = Me.GetColumnIndex(col)
+            If colIndex < 0 OrElse IsNothing(Me._ColumnChanged) OrElse colIndex >= Me._ColumnChanged.Length Then Return False
+            Return Me._ColumnChanged(colIndex)
+        End Function
+
+        Protected Sub SetIsValueChanged(ByVal col As BaseColumn, ByVal bIsChanged As Boolean) Implements ICacheableRecord.SetIsValueChanged
+            Dim colIndex As Integer = Me.GetColumnIndex(col)
+            If colIndex < 0 Then Return
+            If IsNothing(Me._ColumnChanged) OrElse Me._ColumnChanged.Length <= colIndex Then
+                Dim changed As Boolean() = New Boolean(Me.TableAccess.SelectedColumns.Count - 1) {}
+                If Not IsNothing(Me._ColumnChanged) Then Array.Copy(Me._ColumnChanged, changed, Me._ColumnChanged.Length)
+                Me._ColumnChanged = changed
+            End If
+            Me._ColumnChanged(colIndex) = bIsChanged
+        End Sub
+
+        Public ReadOnly Property IsAnyValueChanged() As Boolean Implements ICacheableRecord.IsAnyValueChanged
+            Get
+                If IsNothing(Me._ColumnChanged) Then Return False
+                Return Array.IndexOf(Me._ColumnChanged, True) >= 0
+            End Get
+        End Property
+
+        Public Sub ClearValuesChanged() Implements ICacheableRecord.ClearValuesChanged
+            Me._ColumnChanged = New Boolean(Me.TableAccess.SelectedColumns.Count - 1) {}
+        End Sub
+
 #End Region
 
 #Region "GetValue / SetValue for column"
@@ -815,7 +894,7 @@ Lset:
         ''' <remarks>
         ''' An exception is thrown if the key does not belong to the record
         ''' </remarks>
-        Public Overridable Sub SetValue(ByVal val As KeyValue, ByVal key As ForeignKey)
+        Public Overridable Sub SetValue(ByVal val As KeyValue, ByVal key As ForeignKey) Implements IRecord.SetValue
             'Error-checking code
             If IsNothing(key) Then
                 Throw New System.ArgumentNullException("key")
@@ -850,7 +929,7 @@ Lset:
             Return col.FormatValue(Me.GetValue(col))
         End Function
 
-        Public Overridable Sub SetString(ByVal val As String, ByVal col As BaseColumn)
+        Public Overridable Sub SetString(ByVal val As String, ByVal col As BaseColumn) Implements IRecord.SetString
             Me.SetValue(col.ParseValue(val), col)
         End Sub
 
@@ -1240,6 +1319,34 @@ Lset:
 #End Region
 
 #Region "RecordBase methods"
+        ''' <summary>
+        ''' The record as an element named name, with one child element a column, named by the
+        ''' column's internal name and holding its value as text (empty for a null value).
+        ''' </summary>
+        Public Function SerializeXML(ByVal name As String) As System.Xml.XmlElement
+            Dim elem As System.Xml.XmlElement = XmlDataObjectDefinition.MakeXmlElementNode(name)
+            For Each col As BaseColumn In Me.TableAccess.SelectedColumns
+                Dim val As ColumnValue = Me.GetInternalValue(col)
+                Dim text As String = ""
+                If Not IsNothing(val) AndAlso Not val.IsNull Then text = val.ToString()
+                elem.AppendChild(XmlDataObjectDefinition.MakeXmlElementNode(col.InternalName, text))
+            Next
+            Return elem
+        End Function
+
+        ''' <summary>
+        ''' Read the column values back from the form SerializeXML writes.
+        ''' </summary>
+        Public Sub DeSerializeFromXml(ByVal xml As String)
+            Dim elem As System.Xml.XmlElement = XmlDataObjectDefinition.MakeXmlElementFromString(xml)
+            For Each col As BaseColumn In Me.TableAccess.SelectedColumns
+                Dim child As System.Xml.XmlElement = elem(col.InternalName)
+                If Not IsNothing(child) Then
+                    Me.SetInternalValue(col, col.ParseDatabaseValue(child.InnerText))
+                End If
+            Next
+        End Sub
+
         Public Function GetValue(fieldName As String) As ColumnValue
 
             Dim colarr() As BaseColumn

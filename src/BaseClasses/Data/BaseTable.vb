@@ -21,6 +21,35 @@ Public MustInherit Class BaseTable
 	Implements ITable 'base interface
 	Private Const UniqueTableAlias As String = "ISD_UNIQUE_TABLE_ALIAS_{0}"
 
+	''' <summary>
+	''' The columns a record of this table holds values for, in the order of its values.
+	''' </summary>
+	Public ReadOnly Property SelectedColumns() As ColumnList
+		Get
+			Return Me.TableDefinition.ColumnList
+		End Get
+	End Property
+
+	''' <summary>
+	''' A connection to this table's database, for work outside a transaction.
+	''' </summary>
+	Public Function GetConnection() As IDbConnection
+		Return SqlProvider.SqlProvider.GetConnectionByName(Me.DataAdapter.ConnectionName)
+	End Function
+
+	''' <summary>
+	''' The sort order in the form the data adapter takes.
+	''' </summary>
+	Private Shared Function ToOrderBy(ByVal sortOrder As SqlBuilderSortOrder) As OrderBy
+		If IsNothing(sortOrder) Then Return Nothing
+		Dim result As New OrderBy(sortOrder.ExpandForeignKeyColums, sortOrder.IsCaseInSensitive)
+		result.IsCaseInSensitive = sortOrder.IsCaseInSensitive
+		For Each item As SqlBuilderSortDirection In sortOrder.Items
+			result.AddColumn(item.Column, item.AliasInfo, CType(item.OrderDirection, OrderByItem.OrderDir))
+		Next
+		Return result
+	End Function
+
 	' holds the table metadata, this data needs to be serialized.
 	Private _TableDefinition As TableDefinition = Nothing
 
@@ -435,7 +464,7 @@ Public MustInherit Class BaseTable
 			If ids.Length = 1 Then
 				' A single key skips the OR compound and goes through the single-key path, which
 				' can answer from the cache.
-				Return Me.GetList(ids(0), filter, orderBy, pageIndex, pageSize, totalItems)
+				Return Me.GetRecordList(ids(0), filter, orderBy, pageIndex, pageSize, totalItems)
 			End If
 
 			' Combine the KeyValues into a filter; we know that we have at least
@@ -487,7 +516,7 @@ Public MustInherit Class BaseTable
 	''' <param name="filter">The filter to run on the BaseTable details.</param>
 	''' <param name="orderBy">SqlBuilderSortOrder object, if non-null, to impart sort order.</param>
 	''' <returns>An array of matching rows.</returns>
-	Private Function GetList(ByVal id As KeyValue, ByVal filter As BaseFilter, _
+	Public Overridable Function GetRecordList(ByVal id As KeyValue, ByVal filter As BaseFilter, _
 	 ByVal orderBy As SqlBuilderSortOrder, ByVal pageIndex As Int32, ByVal pageSize As Int32, ByRef totalItems As Int32) As ArrayList Implements ITable.GetRecordList
 		Try
 			If TraceUtils.IsTraceEnabled Then
@@ -579,7 +608,7 @@ Public MustInherit Class BaseTable
 	''' </summary>
 	Public Function GetList(ByVal id As KeyValue, ByVal filter As BaseFilter, _
 	 ByVal orderBy As SqlBuilderSortOrder, ByVal pageIndex As Int32, ByVal pageSize As Int32) As ArrayList
-		Return GetList(id, filter, orderBy, pageIndex, pageSize, 0)
+		Return GetRecordList(id, filter, orderBy, pageIndex, pageSize, 0)
 	End Function
 
 	''' <summary>
@@ -687,6 +716,16 @@ Public MustInherit Class BaseTable
 	Public Overridable Function GetList(ByVal requestedCols As SqlBuilderColumnSelection, ByVal workingSelCols As SqlBuilderColumnSelection, _
 	 ByVal distinctSelCols As SqlBuilderColumnSelection, ByVal filter As BaseFilter, _
 	 ByVal orderBy As SqlBuilderSortOrder, ByVal pageIndex As Int32, ByVal pageSize As Int32, ByRef totalRows As Int32) As ArrayList
+		Return GetRecordList(requestedCols, workingSelCols, distinctSelCols, Nothing, filter, Nothing, ToOrderBy(orderBy), pageIndex, pageSize, totalRows, False)
+	End Function
+
+	''' <summary>
+	''' The records of the given selections, with a join filter, a group by and a sort order;
+	''' the list every other form comes to.
+	''' </summary>
+	Public Overridable Function GetRecordList(ByVal requestedCols As SqlBuilderColumnSelection, ByVal workingSelCols As SqlBuilderColumnSelection, _
+	 ByVal distinctSelCols As SqlBuilderColumnSelection, ByVal join As BaseFilter, ByVal filter As BaseFilter, ByVal groupBy As GroupBy, _
+	 ByVal orderBy As OrderBy, ByVal pageIndex As Int32, ByVal pageSize As Int32, ByRef totalRows As Int32, ByVal fromDataSource As Boolean) As ArrayList
 		Try
 			' Enter and leave traces are paired through Finally, so the leave trace is written
 			' even when the call throws.
@@ -706,7 +745,7 @@ Public MustInherit Class BaseTable
 				If (pageSize > BaseTable.MAX_BATCH_SIZE) Then Throw New ArgumentOutOfRangeException("pageSize", pageSize, "pageSize > BaseTable.MAX_BATCH_SIZE")
 
 				' first see if we can satisfy this call locally
-				Dim key As String = SqlTransaction.GetListCacheHashKey(Me.GetType, "GL", requestedCols, workingSelCols, distinctSelCols, filter, orderBy, pageIndex, pageSize)
+				Dim key As String = SqlTransaction.GetListCacheHashKey(Me.GetType, "GL", requestedCols, workingSelCols, distinctSelCols, join, filter, orderBy, pageIndex, pageSize)
 
 				' The cache key above covers every selection, the filter, the sort, the page index
 				' and the page size, so only an identical request is served from the cache. The
@@ -745,7 +784,7 @@ Public MustInherit Class BaseTable
 
 				' Obtain the raw record values
 				Dim recordValues As ArrayList = Me.DataAdapter.GetRecordValues(Me.TableDefinition, requestedCols, workingSelCols, distinctSelCols, _
-				 combinedFilter, orderBy, pageIndex * pageSize, pageSize, totalRows)
+				 join, combinedFilter, groupBy, orderBy, pageIndex * pageSize, pageSize, totalRows, fromDataSource)
 
 				' The transaction is released as soon as the rows are fetched and then set to
 				' Nothing, so the Finally below does not release it a second time.
@@ -888,7 +927,7 @@ Public MustInherit Class BaseTable
 			Dim transaction As SqlTransaction = Nothing
 			Try
 				transaction = SqlTransaction.GetOrCreateTransaction("BaseTable.GetCount")
-				Dim results As Long = Me.DataAdapter.GetCount(Me.TableDefinition, selectCol, combinedFilter)
+				Dim results As Long = Me.DataAdapter.GetCount(Me.TableDefinition, selectCol, Nothing, combinedFilter)
 
 				Return results
 			Catch ex As Exception
@@ -976,7 +1015,7 @@ Public MustInherit Class BaseTable
 			If (pageSize > BaseTable.MAX_BATCH_SIZE) Then Throw New ArgumentOutOfRangeException("pageSize", pageSize, "pageSize > BaseTable.MAX_BATCH_SIZE")
 
 			' first see if we can satisfy this call locally
-			Dim key As String = SqlTransaction.GetListCacheHashKey(Me.GetType, "DD", selectCol, Nothing, Nothing, filter, orderBy, pageIndex, pageSize)
+			Dim key As String = SqlTransaction.GetListCacheHashKey(Me.GetType, "DD", selectCol, Nothing, Nothing, Nothing, filter, ToOrderBy(orderBy), pageIndex, pageSize)
 
 			' The cached string array is copied on return, so callers cannot change the cached
 			' array.
@@ -1029,7 +1068,7 @@ Public MustInherit Class BaseTable
 			Try
 				transaction = SqlTransaction.GetOrCreateTransaction("BaseTable.DrillDown")
 				Dim recordValues As ArrayList = Me.DataAdapter.GetColumnValues(Me.TableDefinition, selectCol, workingSelectCol, distinctSelectCol, _
-				 combinedFilter, orderBy, pageIndex * pageSize, pageSize, totalItems)
+				 Nothing, combinedFilter, Nothing, ToOrderBy(orderBy), pageIndex * pageSize, pageSize, totalItems)
 
 				' extract the records themselves
 				Dim results(recordValues.Count - 1) As String
@@ -1119,7 +1158,7 @@ Public MustInherit Class BaseTable
 				Dim totalItems As Int32 = 0 ' ignore totalItems
 
 				Dim record As RecordValue = Me.DataAdapter.GetStatistic(Me.TableDefinition, selectCol, selectStatCol, distinctSelectCol, _
-				 combinedFilter, orderBy, pageIndex * pageSize, pageSize, totalItems)
+				 Nothing, combinedFilter, Nothing, ToOrderBy(orderBy), pageIndex * pageSize, pageSize, totalItems)
 
 				' now, since we ignore totalItems, look into the record and get the stat we asked for.
 				Dim value As ColumnValue = record.ColumnValues(0)
@@ -1185,7 +1224,7 @@ Public MustInherit Class BaseTable
 
 				' step 1. get the recordValue
 				Dim dataOnly As String = Me.DataAdapter.ExportRecordData(Me.TableDefinition, requestedCol, workingSelectCol, distinctSelectCol, _
-				 combinedFilter, Nothing, 0, BaseTable.MAX_BATCH_SIZE, totalRows, "CSV")
+				 Nothing, combinedFilter, Nothing, Nothing, 0, BaseTable.MAX_BATCH_SIZE, totalRows, "CSV")
 
 				' step2, generate the title
 				Dim args As New SqlGenerationArgs
@@ -1373,6 +1412,57 @@ Public MustInherit Class BaseTable
 		End Try
 	End Sub
 
+	''' <summary>
+	''' The records that match the join and filter, grouped and sorted, all columns selected.
+	''' </summary>
+	Public Overridable Function GetRecordList(ByVal join As BaseFilter, ByVal filter As BaseFilter, ByVal groupBy As GroupBy, ByVal orderBy As OrderBy, _
+	 ByVal pageIndex As Int32, ByVal pageSize As Int32, ByRef totalRows As Int32) As ArrayList Implements ITable.GetRecordList
+		Dim isWriteable As Boolean = True
+		Dim selectCol As New SqlBuilderColumnSelection(False, False)
+		For Each col As BaseColumn In Me.TableDefinition.ColumnList
+			selectCol.AddColumn(col, SqlBuilderColumnOperation.OperationType.None)
+			If isWriteable Then
+				isWriteable = col.IsValuesUpdatable(DataAdapter.AdapterMetaData)
+			End If
+		Next col
+		Dim workingSelectCol As SqlBuilderColumnSelection = CType(selectCol.Clone, SqlBuilderColumnSelection)
+		Dim distinctSelectCol As SqlBuilderColumnSelection = CType(selectCol.Clone, SqlBuilderColumnSelection)
+		distinctSelectCol.IsDistinct = isWriteable
+
+		Return GetRecordList(selectCol, workingSelectCol, distinctSelectCol, join, filter, groupBy, orderBy, pageIndex, pageSize, totalRows, False)
+	End Function
+
+	''' <summary>
+	''' The records with the given key that also match the join and filter.
+	''' </summary>
+	Public Overridable Function GetRecordList(ByVal id As KeyValue, ByVal join As BaseFilter, ByVal filter As BaseFilter, ByVal groupBy As GroupBy, ByVal orderBy As OrderBy, _
+	 ByVal pageIndex As Int32, ByVal pageSize As Int32, Optional ByRef totalRows As Int32 = 0) As ArrayList Implements ITable.GetRecordList
+		If IsNothing(id) Then Throw New ArgumentNullException("id")
+		Return GetRecordList(New KeyValue() {id}, join, filter, groupBy, orderBy, pageIndex, pageSize, totalRows)
+	End Function
+
+	''' <summary>
+	''' The records with any of the given keys that also match the join and filter.
+	''' </summary>
+	Public Overridable Function GetRecordList(ByVal ids() As KeyValue, ByVal join As BaseFilter, ByVal filter As BaseFilter, ByVal groupBy As GroupBy, ByVal orderBy As OrderBy, _
+	 ByVal pageIndex As Int32, ByVal pageSize As Int32, ByRef totalRows As Int32) As ArrayList Implements ITable.GetRecordList
+		If IsNothing(ids) Then Throw New ArgumentNullException("ids")
+		If ids.Length < 1 Then Throw New ArgumentException("ids.length = 0", "ids")
+
+		Dim keyCompound As New CompoundFilter(CompoundFilter.CompoundingOperators.Or_Operator)
+		For Each id As KeyValue In ids
+			If IsNothing(id) Then Throw New ArgumentException("One or more KeyValue items in the ids array is Nothing.", "ids")
+			keyCompound.AddFilter(Me.CreateSubFilterForPrimaryKeyValue(id))
+		Next
+		Dim completeCompound As New CompoundFilter(CompoundFilter.CompoundingOperators.And_Operator)
+		completeCompound.AddFilter(keyCompound)
+		If Not IsNothing(filter) Then
+			completeCompound.AddFilter(filter)
+		End If
+
+		Return GetRecordList(join, completeCompound, groupBy, orderBy, pageIndex, pageSize, totalRows)
+	End Function
+
 	Public Function PrepareFinalFilter(ByVal filter As BaseFilter) As BaseFilter
 		' InnerFilter is always ANDed in, so no caller filter can widen the rows this table access
 		' reaches.
@@ -1401,7 +1491,7 @@ Public MustInherit Class BaseTable
 		Dim tableAlias As String = col.InternalName
 
 		' get the alias name, in case of virtual tables, it is unique for each table
-		If col.TableDefinition.TableType = GalvaVik.Base.Data.TableDefinition.TableTypes.Virtual Then
+		If col.TableDefinition.TableType = TableDefinition.TableTypes.Virtual Then
 			' Virtual tables are aliased by column position, so the third column becomes
 			' ISD_UNIQUE_TABLE_ALIAS_2. A column missing from ColumnList gets index -1.
 			tableAlias = String.Format(UniqueTableAlias, col.TableDefinition.ColumnList.IndexOf(col))
