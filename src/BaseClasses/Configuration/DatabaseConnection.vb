@@ -46,6 +46,17 @@ Public Class DatabaseConnection
         ANSI_STD = 5
         MS_SQL_AZURE = 6
         MS_SQL_SERVER_CE = 7
+        Firebird = 8
+        ''' <summary>
+        ''' Other names for the types above, as the adapter and table-definition code spells them.
+        ''' </summary>
+        MICROSOFTSQLSERVER2003 = MS_SQL_SERVER
+        MICROSOFTSQLSERVER2005 = MS_SQL_SERVER
+        MICROSOFTSQLSERVER2008 = MS_SQL_SERVER
+        SqlServer = MS_SQL_SERVER
+        MICROSOFTACCESS2003 = MS_ACCESS
+        Access = MS_ACCESS
+        SQLCE = MS_SQL_SERVER_CE
     End Enum
 
     Public Delegate Function ShouldGenerateStoreProceduresDelegate(ByVal dbconn As DatabaseConnection) As Boolean

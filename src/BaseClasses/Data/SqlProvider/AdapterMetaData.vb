@@ -55,6 +55,7 @@ Namespace BaseClasses.Data.SqlProvider
 			Access
 			Oracle
 			MySQL
+			SQLCE
 		End Enum
 
 		Public Enum SQLGenerationType

@@ -1,47 +1,52 @@
-Option Explicit On
-Option Strict On
-
 Imports System.Data
 Imports System.Data.SqlClient
 Imports System.Data.OleDb
 Imports System.Data.OracleClient
-Imports GalvaVik.Base.Configuration
-Imports GalvaVik.Base.Data
+Imports MySql.Data.MySqlClient
+Imports BaseClasses.Configuration
+Imports BaseClasses.Data
 
-Namespace GalvaVik.Base.Data.SqlProvider
+Namespace BaseClasses.Data.SqlProvider
 
   Public Class SqlProvider
 
-    Public Shared Function GetDbType(ByVal dbConnection As IDbConnection) As DatabaseConnection.ServerType
-      ' Only these three concrete connection classes are recognised. Nothing, or any other
+    Public Shared Function GetConnectionType(ByVal dbConnection As IDbConnection) As DatabaseConnection.ConnectionType
+      ' Only the concrete connection classes below are recognised. Nothing, or any other
       ' IDbConnection, gives UNKNOWN, and the factory methods below then return Nothing.
       If TypeOf dbConnection Is SqlConnection Then
-        Return DatabaseConnection.ServerType.MS_SQL_SERVER
+        Return DatabaseConnection.ConnectionType.SQLCLIENT
+      ElseIf TypeOf dbConnection Is MySqlConnection Then
+        Return DatabaseConnection.ConnectionType.MYSQLCLIENT
       ElseIf TypeOf dbConnection Is OleDbConnection Then
-        Return DatabaseConnection.ServerType.MS_ACCESS
+        Return DatabaseConnection.ConnectionType.OLEDB
       ElseIf TypeOf dbConnection Is OracleConnection Then
-        Return DatabaseConnection.ServerType.ORACLE
+        Return DatabaseConnection.ConnectionType.ORACLECLIENT
+      ElseIf SqlCEProvider.IsSqlCEConnection(dbConnection) Then
+        Return DatabaseConnection.ConnectionType.SQLCECLIENT
       End If
 
-      Return DatabaseConnection.ServerType.UNKNOWN
+      Return DatabaseConnection.ConnectionType.UNKNOWN
     End Function
 
+    ''' <summary>
+    ''' The connection named in the connectionStrings section of Web.config, parsed with its
+    ''' providerName; Nothing when the name is not there.
+    ''' </summary>
+    Private Shared Function GetDatabaseConnection(ByVal connectionName As String) As DatabaseConnection
+      If String.IsNullOrEmpty(connectionName) Then Return Nothing
+      Dim setting As System.Configuration.ConnectionStringSettings = System.Configuration.ConfigurationManager.ConnectionStrings(connectionName)
+      If setting Is Nothing Then Return Nothing
+      Return DatabaseConnection.Parse(connectionName, setting.ConnectionString, setting.ProviderName)
+    End Function
 
+    ''' <summary>
+    ''' An empty string means the name is not in Web.config; SqlTransaction then looks in its
+    ''' NameStringTable.
+    ''' </summary>
     Public Shared Function GetConnectionString(ByVal connectionName As String) As String
-      Dim cn As String
-      ' Access is the only type that passes True as the second argument. An unknown or
-      ' unconfigured type returns Nothing instead of a string.
-      Select Case ApplicationSettings.Current.GetConnectionType(connectionName)
-        Case DatabaseConnection.ServerType.MS_SQL_SERVER _
-            , DatabaseConnection.ServerType.ORACLE
-          cn = ApplicationSettings.Current.GetConnectionString(connectionName, False)
-        Case DatabaseConnection.ServerType.MS_ACCESS
-          cn = ApplicationSettings.Current.GetConnectionString(connectionName, True)
-        Case Else
-          cn = Nothing
-      End Select
-
-      Return cn
+      Dim dbConn As DatabaseConnection = GetDatabaseConnection(connectionName)
+      If dbConn Is Nothing Then Return ""
+      Return dbConn.ConnectionString
     End Function
 
 
@@ -63,65 +68,57 @@ Namespace GalvaVik.Base.Data.SqlProvider
 
     End Function
 
-    Public Shared Function GetConnection(ByVal typeOfServer As DatabaseConnection.ServerType _
+    Public Shared Function GetConnection(ByVal typeOfConnection As DatabaseConnection.ConnectionType _
                                        , ByVal connectionString As String) As IDbConnection
 
-      Dim dbConnection As IDbConnection
+      Dim dbConnection As IDbConnection = Nothing
       ' An unrecognised type matches no case, so dbConnection stays Nothing and Nothing is
       ' returned. The connection is created but not opened; the caller owns it and must close it.
-      Select Case typeOfServer
-        Case DatabaseConnection.ServerType.MS_ACCESS
+      Select Case typeOfConnection
+        Case DatabaseConnection.ConnectionType.OLEDB
           dbConnection = New OleDb.OleDbConnection(connectionString)
-        Case DatabaseConnection.ServerType.MS_SQL_SERVER
+        Case DatabaseConnection.ConnectionType.SQLCLIENT
           dbConnection = New SqlClient.SqlConnection(connectionString)
-        Case DatabaseConnection.ServerType.ORACLE
+        Case DatabaseConnection.ConnectionType.ORACLECLIENT
           dbConnection = New OracleClient.OracleConnection(connectionString)
+        Case DatabaseConnection.ConnectionType.MYSQLCLIENT
+          dbConnection = New MySqlConnection(connectionString)
+        Case DatabaseConnection.ConnectionType.SQLCECLIENT
+          dbConnection = SqlCEProvider.GetSqlCEConnection(connectionString)
       End Select
 
       Return dbConnection
     End Function
 
     Public Shared Function GetConnectionByName(ByVal connectionName As String) As IDbConnection
-
-      Dim cn As String
-      Dim dbConnection As IDbConnection
-
-      Dim sqlType As DatabaseConnection.ServerType
-
-      ' This repeats the type selection in GetConnectionString. An unknown type creates no
-      ' connection and returns Nothing.
-      sqlType = ApplicationSettings.Current.GetConnectionType(connectionName)
-      Select Case sqlType
-        Case DatabaseConnection.ServerType.MS_SQL_SERVER _
-            , DatabaseConnection.ServerType.ORACLE
-          cn = ApplicationSettings.Current.GetConnectionString(connectionName, False)
-          dbConnection = GetConnection(sqlType, cn)
-
-        Case DatabaseConnection.ServerType.MS_ACCESS
-          cn = ApplicationSettings.Current.GetConnectionString(connectionName, True)
-          dbConnection = GetConnection(sqlType, cn)
-
-      End Select
-      Return dbConnection
+      ' A name that is not in Web.config creates no connection and returns Nothing.
+      Dim dbConn As DatabaseConnection = GetDatabaseConnection(connectionName)
+      If dbConn Is Nothing Then Return Nothing
+      Return GetConnection(dbConn.TypeOfConnection, dbConn.ConnectionString)
     End Function
 
     Public Shared Function GetCommand(ByVal dbCommandString As String _
                               , ByVal dbConnection As IDbConnection) As IDbCommand
 
-      Dim dbCommand As IDbCommand
+      Dim dbCommand As IDbCommand = Nothing
 
-      ' Each DirectCast matches the type that GetDbType just detected, so these casts succeed. An
+      ' Each DirectCast matches the type that GetConnectionType just detected, so these casts succeed. An
       ' unknown connection returns Nothing.
-      Select Case GetDbType(dbConnection)
-        Case DatabaseConnection.ServerType.MS_SQL_SERVER
+      Select Case GetConnectionType(dbConnection)
+        Case DatabaseConnection.ConnectionType.SQLCLIENT
           dbCommand = New SqlClient.SqlCommand(dbCommandString _
                         , DirectCast(dbConnection, SqlConnection))
-        Case DatabaseConnection.ServerType.MS_ACCESS
+        Case DatabaseConnection.ConnectionType.OLEDB
           dbCommand = New OleDb.OleDbCommand(dbCommandString _
                         , DirectCast(dbConnection, OleDbConnection))
-        Case DatabaseConnection.ServerType.ORACLE
+        Case DatabaseConnection.ConnectionType.ORACLECLIENT
           dbCommand = New OracleClient.OracleCommand(dbCommandString _
                         , DirectCast(dbConnection, OracleConnection))
+        Case DatabaseConnection.ConnectionType.MYSQLCLIENT
+          dbCommand = New MySqlCommand(dbCommandString _
+                        , DirectCast(dbConnection, MySqlConnection))
+        Case DatabaseConnection.ConnectionType.SQLCECLIENT
+          dbCommand = SqlCEProvider.GetSqlCECommand(dbConnection, dbCommandString)
       End Select
 
       Return dbCommand
@@ -134,13 +131,17 @@ Namespace GalvaVik.Base.Data.SqlProvider
       ' connection's provider. GetParameter, GetParameterValue and SetParameterValue cast
       ' paramType back to that same provider's enum, so it should come from this method for the
       ' same connection.
-      Select Case GetDbType(dbConnection)
-        Case DatabaseConnection.ServerType.MS_SQL_SERVER
+      Select Case GetConnectionType(dbConnection)
+        Case DatabaseConnection.ConnectionType.SQLCLIENT
           Return DataTypes.DbTypeToSqlDbType(dbType)
-        Case DatabaseConnection.ServerType.MS_ACCESS
+        Case DatabaseConnection.ConnectionType.OLEDB
           Return DataTypes.DbTypeToOleDbType(dbType, DatabaseConnection.ServerType.MS_ACCESS)
-        Case DatabaseConnection.ServerType.ORACLE
+        Case DatabaseConnection.ConnectionType.ORACLECLIENT
           Return DataTypes.DbTypeToOracleType(dbType)
+        Case DatabaseConnection.ConnectionType.MYSQLCLIENT
+          Return DbTypeToMySqlDbType(dbType)
+        Case DatabaseConnection.ConnectionType.SQLCECLIENT
+          Return DataTypes.DbTypeToSqlDbType(dbType)
         Case Else
           Return Nothing
       End Select
@@ -154,13 +155,17 @@ Namespace GalvaVik.Base.Data.SqlProvider
 
       ' paramType is cast to the enum of the detected provider. The parameter name is passed
       ' through exactly as given.
-      Select Case GetDbType(dbConnection)
-        Case DatabaseConnection.ServerType.MS_SQL_SERVER
+      Select Case GetConnectionType(dbConnection)
+        Case DatabaseConnection.ConnectionType.SQLCLIENT
           dbParameter = New SqlClient.SqlParameter(dbParamString, CType(paramType, SqlDbType))
-        Case DatabaseConnection.ServerType.MS_ACCESS
+        Case DatabaseConnection.ConnectionType.OLEDB
           dbParameter = New OleDb.OleDbParameter(dbParamString, CType(paramType, OleDb.OleDbType))
-        Case DatabaseConnection.ServerType.ORACLE
+        Case DatabaseConnection.ConnectionType.ORACLECLIENT
           dbParameter = New OracleClient.OracleParameter(dbParamString, CType(paramType, OracleClient.OracleType))
+        Case DatabaseConnection.ConnectionType.MYSQLCLIENT
+          dbParameter = New MySqlParameter(dbParamString, CType(paramType, MySqlDbType))
+        Case DatabaseConnection.ConnectionType.SQLCECLIENT
+          dbParameter = SqlCEProvider.GetSqlCEParameter(dbParamString, paramType)
         Case Else
           dbParameter = Nothing
       End Select
@@ -186,7 +191,7 @@ Namespace GalvaVik.Base.Data.SqlProvider
       End If
 
       Dim paramValue As Object
-      If GetDbType(dbConnection) = DatabaseConnection.ServerType.MS_SQL_SERVER Then
+      If GetConnectionType(dbConnection) = DatabaseConnection.ConnectionType.SQLCLIENT Then
         Dim SqlDataType As SqlDbType
         SqlDataType = CType(paramType, SqlDbType)
         Select Case SqlDataType
@@ -208,7 +213,7 @@ Namespace GalvaVik.Base.Data.SqlProvider
             paramValue = value
         End Select
 
-      ElseIf GetDbType(dbConnection) = DatabaseConnection.ServerType.MS_ACCESS Then
+      ElseIf GetConnectionType(dbConnection) = DatabaseConnection.ConnectionType.OLEDB Then
         Dim oleDbDataType As OleDb.OleDbType
         oleDbDataType = CType(paramType, OleDb.OleDbType)
         Select Case oleDbDataType
@@ -227,7 +232,7 @@ Namespace GalvaVik.Base.Data.SqlProvider
             paramValue = value
         End Select
 
-      ElseIf GetDbType(dbConnection) = DatabaseConnection.ServerType.ORACLE Then
+      ElseIf GetConnectionType(dbConnection) = DatabaseConnection.ConnectionType.ORACLECLIENT Then
         Dim oracleDataType As OracleClient.OracleType
         oracleDataType = CType(paramType, OracleClient.OracleType)
         ' Oracle converts only DateTime text. GUID text and all other types are passed on as the
@@ -238,6 +243,18 @@ Namespace GalvaVik.Base.Data.SqlProvider
           Case Else
             paramValue = value
         End Select
+
+      ElseIf GetConnectionType(dbConnection) = DatabaseConnection.ConnectionType.MYSQLCLIENT Then
+        ' MySQL, like Oracle, converts only date and time text.
+        Select Case CType(paramType, MySqlDbType)
+          Case MySqlDbType.DateTime, MySqlDbType.Date, MySqlDbType.Timestamp
+            paramValue = DateTime.Parse(value.ToString)
+          Case Else
+            paramValue = value
+        End Select
+
+      ElseIf GetConnectionType(dbConnection) = DatabaseConnection.ConnectionType.SQLCECLIENT Then
+        paramValue = value
 
       Else
 
@@ -265,9 +282,11 @@ Namespace GalvaVik.Base.Data.SqlProvider
         paramValue = GetParameterValue(paramType, value, dbConnection)
       End If
 
-      ' All three branches assign the same value. A parameter of any other provider type is left
+      ' These branches assign the same value. A parameter of any other provider type is left
       ' unchanged.
       If TypeOf param Is OleDb.OleDbParameter Then
+        param.Value = paramValue
+      ElseIf TypeOf param Is MySqlParameter OrElse SqlCEProvider.IsSqlCEParameter(param) Then
         param.Value = paramValue
       ElseIf TypeOf param Is SqlClient.SqlParameter Then
         param.Value = paramValue
@@ -285,6 +304,61 @@ Namespace GalvaVik.Base.Data.SqlProvider
       End If
     End Sub
 
+    ''' <summary>
+    ''' The MySqlDbType for a column's database type name, such as "int", "varchar(50)" or
+    ''' "datetime". A name the provider does not know is sent as VarChar.
+    ''' </summary>
+    Private Shared Function DbTypeToMySqlDbType(ByVal dbType As String) As MySqlDbType
+      Dim name As String = If(dbType, "").Trim().ToLowerInvariant()
+      If name.IndexOf("("c) >= 0 Then name = name.Substring(0, name.IndexOf("("c)).Trim()
+      Dim unsigned As Boolean = name.EndsWith(" unsigned", StringComparison.Ordinal)
+      If unsigned Then name = name.Substring(0, name.Length - 9).Trim()
+      Select Case name
+        Case "int", "integer", "mediumint"
+          Return If(unsigned, MySqlDbType.UInt32, MySqlDbType.Int32)
+        Case "bigint"
+          Return If(unsigned, MySqlDbType.UInt64, MySqlDbType.Int64)
+        Case "smallint"
+          Return If(unsigned, MySqlDbType.UInt16, MySqlDbType.Int16)
+        Case "tinyint", "bool", "boolean"
+          Return If(unsigned, MySqlDbType.UByte, MySqlDbType.Byte)
+        Case "bit"
+          Return MySqlDbType.Bit
+        Case "decimal", "numeric", "dec", "fixed"
+          Return MySqlDbType.Decimal
+        Case "float"
+          Return MySqlDbType.Float
+        Case "double", "real"
+          Return MySqlDbType.Double
+        Case "date"
+          Return MySqlDbType.Date
+        Case "datetime"
+          Return MySqlDbType.DateTime
+        Case "timestamp"
+          Return MySqlDbType.Timestamp
+        Case "time"
+          Return MySqlDbType.Time
+        Case "year"
+          Return MySqlDbType.Year
+        Case "char"
+          Return MySqlDbType.String
+        Case "text", "tinytext", "mediumtext", "longtext"
+          Return MySqlDbType.Text
+        Case "blob", "tinyblob", "mediumblob", "longblob"
+          Return MySqlDbType.Blob
+        Case "binary"
+          Return MySqlDbType.Binary
+        Case "varbinary"
+          Return MySqlDbType.VarBinary
+        Case "enum"
+          Return MySqlDbType.Enum
+        Case "set"
+          Return MySqlDbType.Set
+        Case Else
+          Return MySqlDbType.VarChar
+      End Select
+    End Function
+
     Public Shared Sub SubstituteParameterNames(ByVal command As IDbCommand)
       ' This method is only needed for OleDb since it uses naked question mark
       ' characters as parameters, whereas Sql includes named parameters in
@@ -296,16 +370,20 @@ Namespace GalvaVik.Base.Data.SqlProvider
     Public Shared Function GetDataAdapter(ByVal command As IDbCommand _
                                     , ByVal dbConnection As IDbConnection) As IDataAdapter
 
-      Dim dataAdapter As IDataAdapter
+      Dim dataAdapter As IDataAdapter = Nothing
       ' The command must come from the same provider as dbConnection. Otherwise the DirectCast
       ' throws InvalidCastException.
-      Select Case GetDbType(dbConnection)
-        Case DatabaseConnection.ServerType.MS_SQL_SERVER
+      Select Case GetConnectionType(dbConnection)
+        Case DatabaseConnection.ConnectionType.SQLCLIENT
           dataAdapter = New SqlClient.SqlDataAdapter(DirectCast(command, SqlClient.SqlCommand))
-        Case DatabaseConnection.ServerType.MS_ACCESS
+        Case DatabaseConnection.ConnectionType.OLEDB
           dataAdapter = New OleDb.OleDbDataAdapter(DirectCast(command, OleDb.OleDbCommand))
-        Case DatabaseConnection.ServerType.ORACLE
+        Case DatabaseConnection.ConnectionType.ORACLECLIENT
           dataAdapter = New OracleClient.OracleDataAdapter(DirectCast(command, OracleClient.OracleCommand))
+        Case DatabaseConnection.ConnectionType.MYSQLCLIENT
+          dataAdapter = New MySqlDataAdapter(DirectCast(command, MySqlCommand))
+        Case DatabaseConnection.ConnectionType.SQLCECLIENT
+          dataAdapter = SqlCEProvider.GetSqlCEDataAdapter(command)
         Case Else
           dataAdapter = Nothing
       End Select
@@ -330,6 +408,10 @@ Namespace GalvaVik.Base.Data.SqlProvider
         Return DirectCast(da, OleDb.OleDbDataAdapter).Fill(ds, startRecord, batchSize, tableName)
       ElseIf GetType(OracleClient.OracleDataAdapter).IsInstanceOfType(da) Then
         Return DirectCast(da, OracleClient.OracleDataAdapter).Fill(ds, startRecord, batchSize, tableName)
+      ElseIf GetType(MySqlDataAdapter).IsInstanceOfType(da) Then
+        Return DirectCast(da, MySqlDataAdapter).Fill(ds, startRecord, batchSize, tableName)
+      ElseIf SqlCEProvider.IsInstanceOfType(da) Then
+        Return SqlCEProvider.GetRows(da, ds, startRecord, batchSize, tableName)
       Else
         Return 0
       End If
@@ -346,7 +428,7 @@ Namespace GalvaVik.Base.Data.SqlProvider
         Dim sqlDataReader As SqlDataReader
         Dim oledbDataReader As OleDbDataReader
         Dim typename As String
-        If GetDbType(dbConnection) = DatabaseConnection.ServerType.MS_SQL_SERVER Then
+        If GetConnectionType(dbConnection) = DatabaseConnection.ConnectionType.SQLCLIENT Then
           ' Reads SQL Server data types into CLR data types.
           ' GetDateTime(), GetBoolean(), GetInt32(), etc...
           sqlDataReader = CType(reader, SqlDataReader)
@@ -438,7 +520,7 @@ Namespace GalvaVik.Base.Data.SqlProvider
             End Select
           End If
 
-        ElseIf GetDbType(dbConnection) = DatabaseConnection.ServerType.MS_ACCESS Then
+        ElseIf GetConnectionType(dbConnection) = DatabaseConnection.ConnectionType.OLEDB Then
           ' Reads OleDb data types into CLR data types.
           ' GetDateTime(), GetBoolean(), GetInt32(), etc...
           oledbDataReader = CType(reader, OleDbDataReader)
@@ -571,7 +653,7 @@ Namespace GalvaVik.Base.Data.SqlProvider
             End Select
           End If
 
-        ElseIf GetDbType(dbConnection) = DatabaseConnection.ServerType.ORACLE Then
+        ElseIf GetConnectionType(dbConnection) = DatabaseConnection.ConnectionType.ORACLECLIENT Then
 
         End If
 

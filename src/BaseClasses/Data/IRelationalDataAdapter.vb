@@ -7,14 +7,13 @@ Imports System.Xml.Schema
 
 Imports System.ComponentModel
 
-Imports GalvaVik.Base.Data
-Imports GalvaVik.Base.Data.SqlProvider
+Imports BaseClasses.Data.SqlProvider
 
 Imports Drawing = System.Drawing
 Imports System.Web.UI.WebControls
 
 
-Namespace GalvaVik.Base
+Namespace BaseClasses.Data
 
   ''' <summary>
   ''' Every call takes the TableDefinition, so one adapter can serve any table.
@@ -22,10 +21,13 @@ Namespace GalvaVik.Base
   Public Interface IRelationalDataAdapter
 
 
+    Property ConnectionName() As String
+
     ReadOnly Property AdapterMetaData() As AdapterMetaData
 
     Function GetCount(ByVal table As TableDefinition, _
               ByVal distinctSelection As SqlBuilderColumnSelection, _
+              ByVal join As BaseFilter, _
               ByVal filter As BaseFilter) As Long
 
     ''' <summary>
@@ -36,17 +38,21 @@ Namespace GalvaVik.Base
               ByVal requestedSelection As SqlBuilderColumnSelection, _
               ByVal workingSelection As SqlBuilderColumnSelection, _
               ByVal distinctSelection As SqlBuilderColumnSelection, _
+              ByVal join As BaseFilter, _
               ByVal filter As BaseFilter, _
-              ByVal sortOrder As SqlBuilderSortOrder, _
+              ByVal groupBy As GroupBy, _
+              ByVal sortOrder As OrderBy, _
               ByVal startIndex As Integer, ByVal count As Integer, _
-              ByRef totalCount As Integer) As ArrayList
+              ByRef totalCount As Integer, ByVal fromDataSource As Boolean) As ArrayList
 
     Function GetColumnValues(ByVal table As TableDefinition, _
               ByVal requestedSelection As SqlBuilderColumnSelection, _
               ByVal workingSelection As SqlBuilderColumnSelection, _
               ByVal distinctSelection As SqlBuilderColumnSelection, _
+              ByVal join As BaseFilter, _
               ByVal filter As BaseFilter, _
-              ByVal sortOrder As SqlBuilderSortOrder, _
+              ByVal groupBy As GroupBy, _
+              ByVal sortOrder As OrderBy, _
               ByVal startIndex As Integer, ByVal count As Integer, _
               ByRef totalCount As Integer) As ArrayList
 
@@ -54,8 +60,10 @@ Namespace GalvaVik.Base
               ByVal requestedSelection As SqlBuilderColumnSelection, _
               ByVal workingSelection As SqlBuilderColumnSelection, _
               ByVal distinctSelection As SqlBuilderColumnSelection, _
+              ByVal join As BaseFilter, _
               ByVal filter As BaseFilter, _
-              ByVal sortOrder As SqlBuilderSortOrder, _
+              ByVal groupBy As GroupBy, _
+              ByVal sortOrder As OrderBy, _
               ByVal startIndex As Integer, ByVal count As Integer, _
               ByRef totalCount As Integer) As RecordValue
 
@@ -67,22 +75,24 @@ Namespace GalvaVik.Base
               ByVal requestedSelection As SqlBuilderColumnSelection, _
               ByVal workingSelection As SqlBuilderColumnSelection, _
               ByVal distinctSelection As SqlBuilderColumnSelection, _
+              ByVal join As BaseFilter, _
               ByVal filter As BaseFilter, _
-              ByVal sortOrder As SqlBuilderSortOrder, _
+              ByVal groupBy As GroupBy, _
+              ByVal sortOrder As OrderBy, _
               ByVal startIndex As Integer, ByVal count As Integer, _
               ByRef totalCount As Integer, ByVal format As String) As String
 
     ''' <summary>
-    ''' Returns the new record's key. columnsChanges carries one flag per value alongside recValue.
+    ''' Returns the new record's key. columnsChanged carries one flag per value alongside recValue.
     ''' </summary>
     Function InsertRecord(ByVal table As TableDefinition, _
               ByVal recValue As RecordValue, _
-              ByVal columnsChanges() As Boolean) As KeyValue
+              ByVal columnsChanged() As Boolean) As KeyValue
 
     Sub UpdateRecord(ByVal table As TableDefinition, _
               ByVal recordId As KeyValue, _
               ByVal recValue As RecordValue, _
-              ByVal columnsChanges() As Boolean)
+              ByVal columnsChanged() As Boolean)
 
     ''' <summary>
     ''' Takes the same sort and range arguments as the read methods and reports totalCount through a
@@ -90,7 +100,7 @@ Namespace GalvaVik.Base
     ''' </summary>
     Sub DeleteRecords(ByVal table As TableDefinition, _
               ByVal filter As BaseFilter, _
-              ByVal sortOrder As SqlBuilderSortOrder, _
+              ByVal sortOrder As OrderBy, _
               ByVal startIndex As Integer, ByVal count As Integer, _
               ByRef totalCount As Integer)
   End Interface

@@ -1,4 +1,4 @@
-Namespace GalvaVik.Base
+Namespace BaseClasses.Data
 
   ''' <summary>
   '''   IAdapterSqlFragmentEncoder interface - sets the semantics for the
@@ -9,7 +9,7 @@ Namespace GalvaVik.Base
     ''' <summary>
     ''' Every method takes the adapter so that encoding can follow the target database.
     ''' </summary>
-    Function EncodeIdentifier(ByVal name As String, ByVal adapter As IRelationalDataAdapter) As String
+    Function EncodeIdentifier(ByVal name As String, ByVal encodeAsUnicode As Boolean, ByVal adapter As IRelationalDataAdapter) As String
     Function Encode(ByVal operation As Data.SqlBuilderColumnOperation.OperationType, ByVal adapter As IRelationalDataAdapter) As String
     Function Encode(ByVal col As Data.BaseColumn, ByVal aliasInfo As Data.IdentifierAliasInfo, ByVal operation As Data.SqlBuilderColumnOperation.OperationType, ByVal adapter As IRelationalDataAdapter) As String
     Function Encode(ByVal tableDef As Data.TableDefinition, ByVal adapter As IRelationalDataAdapter) As String
@@ -17,8 +17,8 @@ Namespace GalvaVik.Base
     ''' <summary>
     ''' Each overload turns a .NET value into SQL literal text for the given adapter.
     ''' </summary>
-    Function Encode(ByVal operand As String, ByVal adapter As IRelationalDataAdapter) As String
-    Function Encode(ByVal operand As DateTime, ByVal adapter As IRelationalDataAdapter) As String
+    Function Encode(ByVal operand As String, ByVal encodeAsUnicode As Boolean, ByVal adapter As IRelationalDataAdapter) As String
+    Function Encode(ByVal operand As DateTime, ByVal adapter As IRelationalDataAdapter, Optional ByVal timeOnly As Boolean = False) As String
     Function Encode(ByVal operand As Long, ByVal adapter As IRelationalDataAdapter) As String
     Function Encode(ByVal operand As Double, ByVal adapter As IRelationalDataAdapter) As String
     Function Encode(ByVal operand As Decimal, ByVal adapter As IRelationalDataAdapter) As String
@@ -38,6 +38,11 @@ Namespace GalvaVik.Base
     Function GetConcatOperator(ByVal adapter As IRelationalDataAdapter) As String
     Function GetTrueValue(ByVal adapter As IRelationalDataAdapter) As String
     Function GetFalseValue(ByVal adapter As IRelationalDataAdapter) As String
+    ''' <summary>
+    ''' True where the database stores an empty string as NULL. It is the default property, so
+    ''' encoder(adapter) reads it.
+    ''' </summary>
+    Default ReadOnly Property IsEmptyStringEqualsNull(ByVal adapter As IRelationalDataAdapter) As Boolean
   End Interface
 
 End Namespace
