@@ -5,8 +5,8 @@ Public Class DynamicMySqlAdapter
 	
 	Public Sub New()
 		MyBase.New()
-		Me.AdapterMetaData.AdapterType = SqlProvider.AdapterMetaData.SQLAdapterType.MySQL
-		Me.AdapterMetaData.SQLGeneration = SqlProvider.AdapterMetaData.SQLGenerationType.Inline
+		Me.AdapterMetaData.AdapterType = AdapterMetaData.SQLAdapterType.MySQL
+		Me.AdapterMetaData.SQLGeneration = AdapterMetaData.SQLGenerationType.Inline
 	End Sub
 	
 	Public Sub New(ByVal connectionName As String)

@@ -8,15 +8,14 @@ Imports System.Data.OracleClient
 
 Imports IDataBaseTRansaction = System.Data.IDbtransaction
 
-Imports GalvaVik.Base.Data.Sql
-Imports GalvaVik.Base.Data.SqlProvider.RDbAdapterUtils
+Imports BaseClasses.Data.SqlProvider.RDbAdapterUtils
 Imports System.Text
 
 Imports System.Runtime.InteropServices
 #End Region
 
 
-Namespace GalvaVik.Base.Data.SqlProvider
+Namespace BaseClasses.Data.SqlProvider
 ''' <summary>
 ''' Every operation calls the "&lt;Owner&gt;.&lt;TableStoredProcPrefix&gt;.&lt;name&gt;" procedure
 ''' with parameters bound by name. The connection and transaction come from the current
@@ -38,7 +37,7 @@ Public Class StoredProceduresOracleAdapter
 #End Region
 
 #Region "Properties"
-	Public Overridable Property ConnectionName() As String
+	Public Overridable Property ConnectionName() As String Implements IRelationalDataAdapter.ConnectionName
     	Get
     		Return _ConnectionName
     	End Get
@@ -96,20 +95,31 @@ Public Class StoredProceduresOracleAdapter
 #Region "SELECT Methods"
 
     ''' <summary>
+    ''' The procedures take one WHERE text: a join filter is ANDed to the filter.
+    ''' </summary>
+    Protected Shared Function JoinFilter(ByVal join As BaseFilter, ByVal filter As BaseFilter) As BaseFilter
+        If join Is Nothing Then Return filter
+        If filter Is Nothing Then Return join
+        Return New CompoundFilter(CompoundFilter.CompoundingOperators.And_Operator, join, filter)
+    End Function
+
+    ''' <summary>
     ''' The count comes back through the ByRef total of GetRecordValues as an Integer and is widened
     ''' to Long.
     ''' </summary>
-    Public Overridable Function GetCount(ByVal table As TableDefinition, ByVal distinctSelection As SqlBuilderColumnSelection, ByVal filter As BaseFilter) As Long Implements IRelationalDataAdapter.GetCount
+    Public Overridable Function GetCount(ByVal table As TableDefinition, ByVal distinctSelection As SqlBuilderColumnSelection, ByVal join As BaseFilter, ByVal filter As BaseFilter) As Long Implements IRelationalDataAdapter.GetCount
+            filter = JoinFilter(join, filter)
  		Dim count As Integer = 0
 		' startIndex 1 keeps this call off the primary-key shortcut above, which fires only at
 		' index 0. GetParameters then sends page 2 and batch size 0. Only the p_total_size output
 		' is used here.
-		Me.GetRecordValues(table, distinctSelection, Nothing, Nothing, filter, Nothing, 1, 0, count)
+		Me.GetRecordValues(table, distinctSelection, Nothing, Nothing, Nothing, filter, Nothing, Nothing, 1, 0, count, False)
 
 		Return count
     End Function
 
-    Public Overridable Function GetRecordValues(ByVal table As TableDefinition, ByVal requestedSelection As SqlBuilderColumnSelection, ByVal workingSelection As SqlBuilderColumnSelection, ByVal distinctSelection As SqlBuilderColumnSelection, ByVal filter As BaseFilter, ByVal sortOrder As SqlBuilderSortOrder, ByVal startIndex As Integer, ByVal count As Integer, ByRef totalCount As Integer) As ArrayList Implements IRelationalDataAdapter.GetRecordValues
+    Public Overridable Function GetRecordValues(ByVal table As TableDefinition, ByVal requestedSelection As SqlBuilderColumnSelection, ByVal workingSelection As SqlBuilderColumnSelection, ByVal distinctSelection As SqlBuilderColumnSelection, ByVal join As BaseFilter, ByVal filter As BaseFilter, ByVal groupBy As GroupBy, ByVal sortOrder As OrderBy, ByVal startIndex As Integer, ByVal count As Integer, ByRef totalCount As Integer, ByVal fromDataSource As Boolean) As ArrayList Implements IRelationalDataAdapter.GetRecordValues
+            filter = JoinFilter(join, filter)
 
         ' A primary-key filter at index 0 skips GetList and reads the single row through
         ' GetRecord. If Nothing comes back, the list is empty and totalCount keeps the caller's
@@ -232,7 +242,8 @@ Public Class StoredProceduresOracleAdapter
     End Function
 
 
-	Public Overridable Function GetColumnValues(ByVal table As TableDefinition, ByVal requestedSelection As SqlBuilderColumnSelection, ByVal workingSelection As SqlBuilderColumnSelection, ByVal distinctSelection As SqlBuilderColumnSelection, ByVal filter As BaseFilter, ByVal sortOrder As SqlBuilderSortOrder, ByVal startIndex As Integer, ByVal count As Integer, ByRef totalCount As Integer) As ArrayList Implements IRelationalDataAdapter.GetColumnValues
+	Public Overridable Function GetColumnValues(ByVal table As TableDefinition, ByVal requestedSelection As SqlBuilderColumnSelection, ByVal workingSelection As SqlBuilderColumnSelection, ByVal distinctSelection As SqlBuilderColumnSelection, ByVal join As BaseFilter, ByVal filter As BaseFilter, ByVal groupBy As GroupBy, ByVal sortOrder As OrderBy, ByVal startIndex As Integer, ByVal count As Integer, ByRef totalCount As Integer) As ArrayList Implements IRelationalDataAdapter.GetColumnValues
+            filter = JoinFilter(join, filter)
 
 		If table Is Nothing Then Throw New ArgumentNullException("table")
 		If requestedSelection Is Nothing Then Throw New ArgumentNullException("requestedSelection")
@@ -256,17 +267,17 @@ Public Class StoredProceduresOracleAdapter
 
 		Dim pSelectionStr As String = selection.ToSql(GenArgs, joinList)
 
-		Dim tmpSortOrder As SqlBuilderSortOrder = sortOrder
+		Dim tmpSortOrder As OrderBy = sortOrder
 		If (tmpSortOrder IsNot Nothing) Then
-			tmpSortOrder = CType(sortOrder.Clone(), SqlBuilderSortOrder)
-			tmpSortOrder = CType(tmpSortOrder.Resolve(GenArgs, joinList), SqlBuilderSortOrder)
+			tmpSortOrder = CType(sortOrder.Clone(), OrderBy)
+			tmpSortOrder = CType(tmpSortOrder.Resolve(GenArgs, joinList), OrderBy)
 
 			' A DISTINCT query must list every ORDER BY column in its select list, so missing sort
 			' columns are added here. pSelectionStr was built before this step, so p_select_str
 			' holds only the requested columns. The selection with the sort columns goes out as
 			' p_select_str_b.
 			If (isDistinct) Then
-				For Each sortBy As SqlBuilderSortDirection In tmpSortOrder.Items
+				For Each sortBy As OrderByItem In tmpSortOrder.Items
 					If selection.GetColumn(sortBy.Column) Is Nothing Then
 						selection.AddColumn(sortBy.Column, sortBy.AliasInfo, SqlBuilderColumnOperation.OperationType.None)
 					End If
@@ -383,7 +394,8 @@ Public Class StoredProceduresOracleAdapter
 	End Function
 
 
-	Public Overridable Function GetStatistic(ByVal table As TableDefinition, ByVal requestedSelection As SqlBuilderColumnSelection, ByVal workingSelection As SqlBuilderColumnSelection, ByVal distinctSelection As SqlBuilderColumnSelection, ByVal filter As BaseFilter, ByVal sortOrder As SqlBuilderSortOrder, ByVal startIndex As Integer, ByVal count As Integer, ByRef totalCount As Integer) As RecordValue Implements IRelationalDataAdapter.GetStatistic
+	Public Overridable Function GetStatistic(ByVal table As TableDefinition, ByVal requestedSelection As SqlBuilderColumnSelection, ByVal workingSelection As SqlBuilderColumnSelection, ByVal distinctSelection As SqlBuilderColumnSelection, ByVal join As BaseFilter, ByVal filter As BaseFilter, ByVal groupBy As GroupBy, ByVal sortOrder As OrderBy, ByVal startIndex As Integer, ByVal count As Integer, ByRef totalCount As Integer) As RecordValue Implements IRelationalDataAdapter.GetStatistic
+            filter = JoinFilter(join, filter)
 
         Dim selectionStr As String = Nothing
         Dim whereStr As String = Nothing
@@ -472,7 +484,8 @@ Public Class StoredProceduresOracleAdapter
 
     End Function
 
-    Public Overridable Function ExportRecordData(ByVal table As TableDefinition, ByVal requestedSelection As SqlBuilderColumnSelection, ByVal workingSelection As SqlBuilderColumnSelection, ByVal distinctSelection As SqlBuilderColumnSelection, ByVal filter As BaseFilter, ByVal sortOrder As SqlBuilderSortOrder, ByVal startIndex As Integer, ByVal count As Integer, ByRef totalCount As Integer, ByVal format As String) As String Implements IRelationalDataAdapter.ExportRecordData
+    Public Overridable Function ExportRecordData(ByVal table As TableDefinition, ByVal requestedSelection As SqlBuilderColumnSelection, ByVal workingSelection As SqlBuilderColumnSelection, ByVal distinctSelection As SqlBuilderColumnSelection, ByVal join As BaseFilter, ByVal filter As BaseFilter, ByVal groupBy As GroupBy, ByVal sortOrder As OrderBy, ByVal startIndex As Integer, ByVal count As Integer, ByRef totalCount As Integer, ByVal format As String) As String Implements IRelationalDataAdapter.ExportRecordData
+            filter = JoinFilter(join, filter)
         If table Is Nothing Then Throw New ArgumentNullException("table")
         If requestedSelection Is Nothing Then Throw New ArgumentNullException("requestedSelection")
 
@@ -484,7 +497,7 @@ Public Class StoredProceduresOracleAdapter
 
         ' Paging is refused only for a start past the first row with a count below MAX_BATCH_SIZE.
         ' startIndex 0 always passes.
-        If lowerLimit > 1 AndAlso count < TableAccess.MAX_BATCH_SIZE Then
+        If lowerLimit > 1 AndAlso count < BaseTable.MAX_BATCH_SIZE Then
             Throw New NotImplementedException("Export does not currently support paging.")
         End If
 
@@ -945,7 +958,7 @@ Public Class StoredProceduresOracleAdapter
     ''' Deletes the records for the specified table that satisfy the supplied filter.
     ''' </summary>
     ''' <param name="filter">A BaseFilter that indicates which records to delete.</param>
-	Public Overridable Sub DeleteRecords(ByVal table As TableDefinition, ByVal filter As BaseFilter, ByVal sortOrder As SqlBuilderSortOrder, ByVal startIndex As Integer, ByVal count As Integer, ByRef totalCount As Integer) Implements IRelationalDataAdapter.DeleteRecords
+	Public Overridable Sub DeleteRecords(ByVal table As TableDefinition, ByVal filter As BaseFilter, ByVal sortOrder As OrderBy, ByVal startIndex As Integer, ByVal count As Integer, ByRef totalCount As Integer) Implements IRelationalDataAdapter.DeleteRecords
 
         ' The single-record path fires only when startIndex is 1, unlike GetRecordValues, which
         ' uses 0. Any other index sends even a primary-key filter to DeleteRecords as a WHERE
@@ -1022,7 +1035,7 @@ Public Class StoredProceduresOracleAdapter
 	''' Outputs whose source is Nothing are left untouched. A Nothing joinList is replaced by an
 	''' empty one.
 	''' </summary>
-	Protected Sub GetParameters(ByVal selection As SqlBuilderColumnSelection, ByVal filter As BaseFilter, ByVal sortOrder As SqlBuilderSortOrder, ByVal joinList As TableJoinList, ByVal startIndex As Integer, ByVal count As Integer, ByRef selectStr AS String, ByRef whereStr AS String, ByRef sortStr AS String, ByRef joinStr AS String, ByRef pageNumber AS Integer, ByRef batchsize AS Integer)
+	Protected Sub GetParameters(ByVal selection As SqlBuilderColumnSelection, ByVal filter As BaseFilter, ByVal sortOrder As OrderBy, ByVal joinList As TableJoinList, ByVal startIndex As Integer, ByVal count As Integer, ByRef selectStr AS String, ByRef whereStr AS String, ByRef sortStr AS String, ByRef joinStr AS String, ByRef pageNumber AS Integer, ByRef batchsize AS Integer)
 		If joinList Is Nothing Then
 			joinList = new TableJoinList()
 		End If
@@ -1039,7 +1052,7 @@ Public Class StoredProceduresOracleAdapter
 		End If
 
 		If sortOrder IsNot Nothing Then
-			Dim tmpsortOrder As SqlBuilderSortOrder = CType(sortOrder.Resolve(GenArgs, joinList), SqlBuilderSortOrder)
+			Dim tmpsortOrder As OrderBy = CType(sortOrder.Resolve(GenArgs, joinList), OrderBy)
 			sortStr = tmpsortOrder.ToSql(GenArgs, joinList)
 		End If
 
@@ -1075,8 +1088,8 @@ Public Class StoredProceduresOracleAdapter
 	''' Returns a new sort order, built from clones so the caller's sort and the table default are
 	''' not changed. It is Nothing when there is no sort, no default and no orderable column.
 	''' </summary>
-	Protected Function GetFinalOrderBy(ByVal table As TableDefinition, ByVal requestedSelection As SqlBuilderColumnSelection, ByVal sortOrder As SqlBuilderSortOrder) As SqlBuilderSortOrder
-		Dim finalSortOrder As SqlBuilderSortOrder = Nothing
+	Protected Function GetFinalOrderBy(ByVal table As TableDefinition, ByVal requestedSelection As SqlBuilderColumnSelection, ByVal sortOrder As OrderBy) As OrderBy
+		Dim finalSortOrder As OrderBy = Nothing
 
         ' With no sort given, the table default is used. If that is empty too, the first selected
         ' column whose database ordering is allowed is sorted ascending, so paged results have a
@@ -1086,13 +1099,13 @@ Public Class StoredProceduresOracleAdapter
             ' (if that col is not in the selection, the original sort order of the table will be unpredictable)
 
             ' Clone the default sort order object
-            finalSortOrder = CType(table.DefaultSort.Clone(), SqlBuilderSortOrder)
+            finalSortOrder = CType(table.DefaultSort.Clone(), OrderBy)
 
             If finalSortOrder Is Nothing OrElse finalSortOrder.Items.Length = 0 Then
                 For Each c As SqlBuilderColumnOperation In requestedSelection.Items
                     If c.Column.IsDbOrderAllowed(Me.AdapterMetaData) Then
-                        finalSortOrder = New SqlBuilderSortOrder(True, True)
-                        finalSortOrder.AddColumn(c.Column, SqlBuilderSortDirection.OrderDir.Asc)
+                        finalSortOrder = New OrderBy(True, True)
+                        finalSortOrder.AddColumn(c.Column, OrderByItem.OrderDir.Asc)
                         Exit For
                     End If
                 Next
@@ -1100,16 +1113,16 @@ Public Class StoredProceduresOracleAdapter
         Else
             ' get the sort order that has been specified 
             ' (specified order takes precedence over the default order)
-            finalSortOrder = CType(sortOrder.Clone(), SqlBuilderSortOrder)
+            finalSortOrder = CType(sortOrder.Clone(), OrderBy)
 
             ' The default sort columns not already present are added after the requested ones as
             ' tie-breakers. A request for Name descending, with a default of Id and Name
             ' ascending, gives Name descending, then Id ascending.
             If table.defaultSort IsNot Nothing AndAlso table.defaultSort.Items.Length > 0 Then
                 ' Make a copy, because the copy contains an array if unmarked direction sortbys, which we need.
-                Dim defaultOrderItems() As SqlBuilderSortDirection = (CType(table.defaultSort.Clone(), SqlBuilderSortOrder)).Items
+                Dim defaultOrderItems() As OrderByItem = (CType(table.defaultSort.Clone(), OrderBy)).Items
                 ' Combine with the old sort order
-                For Each defaultOrderItem As SqlBuilderSortDirection In defaultOrderItems
+                For Each defaultOrderItem As OrderByItem In defaultOrderItems
                     ' See if it's already as sortBy item
                     If finalSortOrder.GetColumn(defaultOrderItem.Column) Is Nothing Then
                         finalSortOrder.AddColumn(defaultOrderItem.Column, defaultOrderItem.AliasInfo, defaultOrderItem.OrderDirection)

@@ -1,10 +1,10 @@
 #Region " Imports "
 Imports System.Text
-Imports GalvaVik.Base.Utils
+Imports BaseClasses.Utils
 
 #End Region
 
-Namespace GalvaVik.Base.Data.SqlProvider
+Namespace BaseClasses.Data.SqlProvider
 
 	Public Class DynamicAccessAdapter
 		Inherits MicrosoftDynamicSQLAdapter
@@ -27,7 +27,10 @@ Namespace GalvaVik.Base.Data.SqlProvider
 		''' <summary>Exports records and returns the data in a string as CSV.</summary>
 		''' <remarks>Distinct selection logic must be overwritten by sub-classes. Some adapters do not have way to do distinct selection</remarks>
 		Public Overrides Function ExportRecordData(ByVal table As TableDefinition, ByVal requestedSelection As SqlBuilderColumnSelection, ByVal workingSelection As SqlBuilderColumnSelection, ByVal distinctSelection As SqlBuilderColumnSelection, _
-		ByVal filter As BaseFilter, ByVal sortOrder As SqlBuilderSortOrder, ByVal startIndex As Integer, ByVal count As Integer, ByRef totalCount As Integer, ByVal format As String) As String
+		ByVal join As BaseFilter, ByVal filter As BaseFilter, ByVal groupBy As GroupBy, ByVal sortOrder As OrderBy, ByVal startIndex As Integer, ByVal count As Integer, ByRef totalCount As Integer, ByVal format As String) As String
+			If Not join Is Nothing Then
+				filter = If(filter Is Nothing, join, New CompoundFilter(CompoundFilter.CompoundingOperators.And_Operator, join, filter))
+			End If
 			If table Is Nothing Then Throw New ArgumentNullException("table")
 			If requestedSelection Is Nothing Then Throw New ArgumentNullException("selection")
 
@@ -36,7 +39,7 @@ Namespace GalvaVik.Base.Data.SqlProvider
 			End If
 			Dim selectToUse As String
 			Dim currentPage As Integer = startIndex + 1
-			If (currentPage > 1 And count < TableAccess.MAX_BATCH_SIZE) Then
+			If (currentPage > 1 And count < BaseTable.MAX_BATCH_SIZE) Then
 				Throw New Exception("Export does not support paging.")
 			End If
 
@@ -111,7 +114,7 @@ Namespace GalvaVik.Base.Data.SqlProvider
 				' create datasets from the retrieved data
 				' Fixed for PATMD-890
 				Dim recordList As New ArrayList
-				RDbAdapterUtils.MakeObjects(sqlSelectColumns, reader, recordList, TableAccess.MAX_BATCH_SIZE)
+				RDbAdapterUtils.MakeObjects(sqlSelectColumns, reader, recordList, BaseTable.MAX_BATCH_SIZE)
 
 				Dim exportValues As StringBuilder
 				exportValues = New StringBuilder
@@ -140,7 +143,7 @@ Namespace GalvaVik.Base.Data.SqlProvider
 				Return exportValues.ToString()
 			Catch ex As Exception
 				Dim errorMessage As String = String.Format("Error in {0}.ExportRecordValues()" & vbCrLf & "Query: {1}", Me.GetType.ToString, sqlSelectQuery)
-				MiscUtils.LogGalvaVikEvent(errorMessage & vbCrLf & ex.ToString, EventLogEntryType.Warning)
+				MiscUtils.LogApplicationEvent(errorMessage & vbCrLf & ex.ToString, EventLogEntryType.Warning, False)
 				Dim innex As Exception = RDbAdapterUtils.ConvertDBException(cn, ex, "Unable to Export records. ", Me.AdapterMetaData.AdapterType)
 				Throw innex
 			Finally

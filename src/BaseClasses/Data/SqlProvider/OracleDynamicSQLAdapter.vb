@@ -1,15 +1,15 @@
 Imports System.Data.Common
 Imports System.Text
-Imports GalvaVik.Base.Data
-Imports GalvaVik.Base.Utils
+Imports BaseClasses.Data
+Imports BaseClasses.Utils
 
-Namespace GalvaVik.Base.Data.SqlProvider
+Namespace BaseClasses.Data.SqlProvider
     ''' <summary>
     ''' Oracle adapter for the generated data layer: each call builds SQL text through GenArgs and
     ''' runs it on the current transaction's connection for ConnectionName. Failures are logged as
     ''' warnings and rethrown as converted database exceptions.
     ''' </summary>
-    Public MustInherit Class OracleDynamicSQLAdapter
+    Public Class OracleDynamicSQLAdapter
         Implements IRelationalDataAdapter
 
 
@@ -35,7 +35,7 @@ Namespace GalvaVik.Base.Data.SqlProvider
 #Region " ConnectionName "
         Private _ConnectionName As String
 
-        Public Overridable Property ConnectionName() As String
+        Public Overridable Property ConnectionName() As String Implements IRelationalDataAdapter.ConnectionName
             Get
                 Return _ConnectionName
             End Get
@@ -79,11 +79,22 @@ Namespace GalvaVik.Base.Data.SqlProvider
 #End Region
 
 #Region " Select methods "
+
+        ''' <summary>
+        ''' This adapter renders one filter: a join filter is ANDed to the filter.
+        ''' </summary>
+        Protected Shared Function JoinFilter(ByVal join As BaseFilter, ByVal filter As BaseFilter) As BaseFilter
+            If join Is Nothing Then Return filter
+            If filter Is Nothing Then Return join
+            Return New CompoundFilter(CompoundFilter.CompoundingOperators.And_Operator, join, filter)
+        End Function
+
         ''' <summary>
         ''' Counts matching rows in the current transaction. The filter and selection are turned
         ''' into SQL first, since both can add joins to tableJoins.
         ''' </summary>
-        Public Overridable Function GetCount(ByVal table As TableDefinition, ByVal selection As SqlBuilderColumnSelection, ByVal filter As BaseFilter) As Long Implements IRelationalDataAdapter.GetCount
+        Public Overridable Function GetCount(ByVal table As TableDefinition, ByVal selection As SqlBuilderColumnSelection, ByVal join As BaseFilter, ByVal filter As BaseFilter) As Long Implements IRelationalDataAdapter.GetCount
+            filter = JoinFilter(join, filter)
             Dim connection As IDbConnection
             Dim countQuery As String
             Dim fromClause As String
@@ -192,7 +203,7 @@ Namespace GalvaVik.Base.Data.SqlProvider
             Catch ex As Exception
                 Dim msg As String = String.Format("Error in {0}.GetCount()" & ControlChars.NewLine & "Query: {1}", Me.GetType.ToString, countQuery)
 
-                MiscUtils.LogGalvaVikEvent(msg & ControlChars.NewLine & ex.ToString, EventLogEntryType.Warning)
+                MiscUtils.LogApplicationEvent(msg & ControlChars.NewLine & ex.ToString, EventLogEntryType.Warning, False)
 
                 ' connection is still Nothing if the failure came before it was obtained.
                 Dim exNew As Exception = RDbAdapterUtils.ConvertDBException(connection, ex, "", Me.AdapterMetaData.AdapterType)
@@ -232,13 +243,14 @@ Namespace GalvaVik.Base.Data.SqlProvider
                                                     ByVal requestedSelection As SqlBuilderColumnSelection, _
                                                     ByVal workingSelection As SqlBuilderColumnSelection, _
                                                     ByVal distinctSelection As SqlBuilderColumnSelection, _
-                                                    ByVal filter As BaseFilter, ByVal sortOrder As SqlBuilderSortOrder, _
+                                                    ByVal join As BaseFilter, ByVal filter As BaseFilter, ByVal groupBy As GroupBy, ByVal sortOrder As OrderBy, _
                                                     ByVal startIndex As Integer, ByVal count As Integer, _
-                                                    ByRef totalCount As Integer) As ArrayList Implements IRelationalDataAdapter.GetRecordValues
+                                                    ByRef totalCount As Integer, ByVal fromDataSource As Boolean) As ArrayList Implements IRelationalDataAdapter.GetRecordValues
+            filter = JoinFilter(join, filter)
             ' The count uses distinctSelection, so totalCount reflects distinct rows when DISTINCT
             ' applies. A zero count or a count below 1 returns an empty list before the page query
             ' runs, so the range checks in GetRecordValuesEx never see count < 1 from here.
-            totalCount = CInt(GetCount(table, distinctSelection, filter))
+            totalCount = CInt(GetCount(table, distinctSelection, Nothing, filter))
             If totalCount = 0 OrElse count < 1 Then
                 Return New ArrayList(0)
             End If
@@ -263,7 +275,7 @@ Namespace GalvaVik.Base.Data.SqlProvider
         ''' <param name="distinctSelection">distinctSelection is an object of the SqlBuilderColumnSelection class and defines if 
         ''' duplicate records should be excluded.</param>
         ''' <param name="filter">filter is an object of BaseFilter and defines which records should be selected.</param>
-        ''' <param name="sortOrder">sortOrder is an object of the SqlBuilderSortOrder class and defines the sort order of the selected records.</param>
+        ''' <param name="sortOrder">sortOrder is an object of the OrderBy class and defines the sort order of the selected records.</param>
         ''' <param name="startIndex">startIndex is the the start index for the records wanted.</param>
         ''' <param name="count">count is the number of records wanted.</param>
         ''' <param name="totalCount">totalCount is the actual total number of matching records in the database.</param>
@@ -274,7 +286,7 @@ Namespace GalvaVik.Base.Data.SqlProvider
                                              ByVal requestedSelection As SqlBuilderColumnSelection, _
                                              ByVal workingSelection As SqlBuilderColumnSelection, _
                                              ByVal distinctSelection As SqlBuilderColumnSelection, _
-                                             ByVal filter As BaseFilter, ByVal sortOrder As SqlBuilderSortOrder, _
+                                             ByVal join As BaseFilter, ByVal filter As BaseFilter, ByVal groupBy As GroupBy, ByVal sortOrder As OrderBy, _
                                              ByVal startIndex As Integer, ByVal count As Integer, _
                                              ByVal totalCount As Integer) As ArrayList
             ' The caller's startIndex is 0-based; the paging query works with 1-based ROWNUM
@@ -401,7 +413,7 @@ Namespace GalvaVik.Base.Data.SqlProvider
             If Not table.DefaultSort Is Nothing AndAlso CType(table.DefaultSort.Items, Array).Length > 0 Then
                 ' hasDefaultSort ends True only when the default sort has items and every one of
                 ' its columns is in the outer selection; a single missing column turns it off.
-                Dim order As SqlBuilderSortDirection
+                Dim order As OrderByItem
                 For Each order In table.DefaultSort.Items
                     hasDefaultSort = True
                     If outerSelection.GetColumn(order.Column) Is Nothing Then
@@ -410,17 +422,17 @@ Namespace GalvaVik.Base.Data.SqlProvider
                     End If
                 Next
             End If
-            Dim sortOrderWithResolvedColumns As SqlBuilderSortOrder = Nothing
-            Dim outerOrder As SqlBuilderSortDirection
+            Dim sortOrderWithResolvedColumns As OrderBy = Nothing
+            Dim outerOrder As OrderByItem
 
             ' The caller's sort keeps precedence. When hasDefaultSort is set, default sort columns
             ' are appended only if the caller's sort lacks them.
             If Not sortOrder Is Nothing AndAlso CType(sortOrder.Items, Array).Length > 0 Then
                 ' make a copy of the sortOrder object so that the 
                 ' original is not modified.Note that calling the 
-                ' Clone method on the SqlBuilderSortOrder object results
+                ' Clone method on the OrderBy object results
                 ' in only a shallow copy of the object, i.e.
-                ' the underlying SqlBuilderSortDirection objects 
+                ' the underlying OrderByItem objects 
                 ' are not copied but only the list references.
                 sortOrderWithResolvedColumns = sortOrder.Clone()
                 If hasDefaultSort Then
@@ -429,7 +441,7 @@ Namespace GalvaVik.Base.Data.SqlProvider
                     ' It's important not to sort the actual table default sort as the sort is used
                     ' to generate SQL in other places, and we don't want to corrupt that definition.
 
-                    For Each outerOrder In CType(table.DefaultSort.Clone, SqlBuilderSortOrder).Items
+                    For Each outerOrder In CType(table.DefaultSort.Clone, OrderBy).Items
                         If sortOrderWithResolvedColumns.GetColumn(outerOrder.Column) Is Nothing Then
                             sortOrderWithResolvedColumns.AddColumn(outerOrder.Column, outerOrder.AliasInfo, outerOrder.OrderDirection)
                         End If
@@ -438,17 +450,17 @@ Namespace GalvaVik.Base.Data.SqlProvider
             ElseIf hasDefaultSort Then
                 ' make a copy of the table.DefaultSort object.
                 ' See note above.
-                sortOrderWithResolvedColumns = CType(table.DefaultSort.Clone, SqlBuilderSortOrder)
+                sortOrderWithResolvedColumns = CType(table.DefaultSort.Clone, OrderBy)
             End If
 
             ' Without a caller or default sort a new sort order is created; otherwise the order is
             ' resolved against the same join list as the filter and selections.
             If sortOrderWithResolvedColumns Is Nothing Then
-                sortOrderWithResolvedColumns = New SqlBuilderSortOrder(True, True)
+                sortOrderWithResolvedColumns = New OrderBy(True, True)
             Else
                 ''''' resolve the columns in the sortOrder if it was specified
                 ''''' by the consumer. Note that UserSortOrder object is already resolved.
-                sortOrderWithResolvedColumns = CType(sortOrderWithResolvedColumns.Resolve(GenArgs, tableJoins), SqlBuilderSortOrder)
+                sortOrderWithResolvedColumns = CType(sortOrderWithResolvedColumns.Resolve(GenArgs, tableJoins), OrderBy)
             End If
 
             ''''' If the outer select is marked as DISTINCT, then
@@ -469,12 +481,12 @@ Namespace GalvaVik.Base.Data.SqlProvider
                                 sbai = New IdentifierAliasInfo()
                                 sbai.CurrentTableAlias = col.AliasInfo.CurrentTableAlias
                             End If
-                            sortOrderWithResolvedColumns.AddColumn(col.Column, sbai, SqlBuilderSortDirection.OrderDir.Asc)
+                            sortOrderWithResolvedColumns.AddColumn(col.Column, sbai, OrderByItem.OrderDir.Asc)
                         End If
                     End If
                 Next
                 ''''' Need to fetch the sort order columns in the inner table
-                For Each innerOrder As SqlBuilderSortDirection In sortOrderWithResolvedColumns.Items
+                For Each innerOrder As OrderByItem In sortOrderWithResolvedColumns.Items
                     ' Sort columns added here get no output alias yet; the alias loop further down
                     ' assigns one.
                     If innerSelection.GetColumn(innerOrder.Column) Is Nothing Then
@@ -484,22 +496,22 @@ Namespace GalvaVik.Base.Data.SqlProvider
             Else
                 ''''' This query is not distinct
 
-                Dim tableDefaultSort As SqlBuilderSortOrder = table.DefaultSort
+                Dim tableDefaultSort As OrderBy = table.DefaultSort
                 'create the inner default stable order by ensuring that the inner query
                 'has all the columns needed and nothing else.
-                For Each innerOrder As SqlBuilderSortDirection In tableDefaultSort.Items
+                For Each innerOrder As OrderByItem In tableDefaultSort.Items
                     ' The table's default sort columns are appended as tie-breakers so page
                     ' boundaries stay stable between calls. table.DefaultSort is read here without
                     ' a Nothing check, so any table reaching this branch needs one.
                     If sortOrderWithResolvedColumns.GetColumn(innerOrder.Column) Is Nothing Then
                         'keep the default sort unqualified.
-                        sortOrderWithResolvedColumns.AddColumn(innerOrder.Column, Nothing, SqlBuilderSortDirection.OrderDir.Asc)
+                        sortOrderWithResolvedColumns.AddColumn(innerOrder.Column, Nothing, OrderByItem.OrderDir.Asc)
                     End If
                 Next
 
                 ' Every ORDER BY column must come out of the inner query, since the order columns
                 ' are re-pointed to inner aliases below.
-                For Each innerOrder As SqlBuilderSortDirection In sortOrderWithResolvedColumns.Items
+                For Each innerOrder As OrderByItem In sortOrderWithResolvedColumns.Items
                     If innerSelection.GetColumn(innerOrder.Column) Is Nothing Then
                         innerSelection.AddColumn(innerOrder.Column, innerOrder.AliasInfo, SqlBuilderColumnOperation.OperationType.None)
                     End If
@@ -531,7 +543,7 @@ Namespace GalvaVik.Base.Data.SqlProvider
             ' Each sort entry is re-pointed to its inner column's alias, falling back to the
             ' subquery alias. The loops above guarantee every sort column is in innerSelection;
             ' GetColumn would otherwise return Nothing here.
-            For Each innerOrder As SqlBuilderSortDirection In sortOrderWithResolvedColumns.Items
+            For Each innerOrder As OrderByItem In sortOrderWithResolvedColumns.Items
                 Dim resolvedInnerColumn As SqlBuilderColumnOperation
                 resolvedInnerColumn = innerSelection.GetColumn(innerOrder.Column)
                 innerOrder.AliasInfo = New IdentifierAliasInfo()
@@ -599,7 +611,7 @@ Namespace GalvaVik.Base.Data.SqlProvider
             Catch ex As Exception
                 Dim msg As String = String.Format("Error in {0}.GetRecordValues()" & ControlChars.NewLine & "Query: {1}", Me.GetType.ToString, pagingQuery)
 
-                MiscUtils.LogGalvaVikEvent(msg & ControlChars.NewLine & ex.ToString, EventLogEntryType.Warning)
+                MiscUtils.LogApplicationEvent(msg & ControlChars.NewLine & ex.ToString, EventLogEntryType.Warning, False)
 
                 Dim exNew As Exception = RDbAdapterUtils.ConvertDBException(connection, ex, "Unable to get records. ", Me.AdapterMetaData.AdapterType)
                 Throw exNew
@@ -613,8 +625,9 @@ Namespace GalvaVik.Base.Data.SqlProvider
         ''' <summary>
         ''' Returns the same result as GetRecordValues with the same arguments.
         ''' </summary>
-        Public Overridable Function GetColumnValues(ByVal table As TableDefinition, ByVal requestedSelection As SqlBuilderColumnSelection, ByVal workingSelection As SqlBuilderColumnSelection, ByVal distinctSelection As SqlBuilderColumnSelection, ByVal filter As BaseFilter, ByVal sortOrder As SqlBuilderSortOrder, ByVal startIndex As Integer, ByVal count As Integer, ByRef totalCount As Integer) As ArrayList Implements IRelationalDataAdapter.GetColumnValues
-            Dim records As ArrayList = GetRecordValues(table, requestedSelection, workingSelection, distinctSelection, filter, sortOrder, startIndex, count, totalCount)
+        Public Overridable Function GetColumnValues(ByVal table As TableDefinition, ByVal requestedSelection As SqlBuilderColumnSelection, ByVal workingSelection As SqlBuilderColumnSelection, ByVal distinctSelection As SqlBuilderColumnSelection, ByVal join As BaseFilter, ByVal filter As BaseFilter, ByVal groupBy As GroupBy, ByVal sortOrder As OrderBy, ByVal startIndex As Integer, ByVal count As Integer, ByRef totalCount As Integer) As ArrayList Implements IRelationalDataAdapter.GetColumnValues
+            filter = JoinFilter(join, filter)
+            Dim records As ArrayList = GetRecordValues(table, requestedSelection, workingSelection, distinctSelection, Nothing, filter, groupBy, sortOrder, startIndex, count, totalCount, False)
             Return records
         End Function
 
@@ -622,8 +635,9 @@ Namespace GalvaVik.Base.Data.SqlProvider
         ''' Expects the request to produce exactly one row. More than one throws; an empty list
         ''' makes records(0) raise ArgumentOutOfRangeException from ArrayList.
         ''' </summary>
-        Public Overridable Function GetStatistic(ByVal table As TableDefinition, ByVal requestedSelection As SqlBuilderColumnSelection, ByVal workingSelection As SqlBuilderColumnSelection, ByVal distinctSelection As SqlBuilderColumnSelection, ByVal filter As BaseFilter, ByVal sortOrder As SqlBuilderSortOrder, ByVal startIndex As Integer, ByVal count As Integer, ByRef totalCount As Integer) As RecordValue Implements IRelationalDataAdapter.GetStatistic
-            Dim records As ArrayList = GetRecordValues(table, requestedSelection, workingSelection, distinctSelection, filter, sortOrder, startIndex, count, totalCount)
+        Public Overridable Function GetStatistic(ByVal table As TableDefinition, ByVal requestedSelection As SqlBuilderColumnSelection, ByVal workingSelection As SqlBuilderColumnSelection, ByVal distinctSelection As SqlBuilderColumnSelection, ByVal join As BaseFilter, ByVal filter As BaseFilter, ByVal groupBy As GroupBy, ByVal sortOrder As OrderBy, ByVal startIndex As Integer, ByVal count As Integer, ByRef totalCount As Integer) As RecordValue Implements IRelationalDataAdapter.GetStatistic
+            filter = JoinFilter(join, filter)
+            Dim records As ArrayList = GetRecordValues(table, requestedSelection, workingSelection, distinctSelection, Nothing, filter, groupBy, sortOrder, startIndex, count, totalCount, False)
             If (records.Count > 1) Then
                 Throw New ArgumentOutOfRangeException("The statistics function should not returm more than one record.")
             End If
@@ -635,7 +649,8 @@ Namespace GalvaVik.Base.Data.SqlProvider
         ''' startIndex and count only feed the paging check and the SingleRow choice; the query
         ''' itself has no row limit.
         ''' </summary>
-        Public Overridable Function ExportRecordData(ByVal table As TableDefinition, ByVal requestedSelection As SqlBuilderColumnSelection, ByVal workingSelection As SqlBuilderColumnSelection, ByVal distinctSelection As SqlBuilderColumnSelection, ByVal filter As BaseFilter, ByVal sortOrder As SqlBuilderSortOrder, ByVal startIndex As Integer, ByVal count As Integer, ByRef totalCount As Integer, ByVal format As String) As String Implements IRelationalDataAdapter.ExportRecordData
+        Public Overridable Function ExportRecordData(ByVal table As TableDefinition, ByVal requestedSelection As SqlBuilderColumnSelection, ByVal workingSelection As SqlBuilderColumnSelection, ByVal distinctSelection As SqlBuilderColumnSelection, ByVal join As BaseFilter, ByVal filter As BaseFilter, ByVal groupBy As GroupBy, ByVal sortOrder As OrderBy, ByVal startIndex As Integer, ByVal count As Integer, ByRef totalCount As Integer, ByVal format As String) As String Implements IRelationalDataAdapter.ExportRecordData
+            filter = JoinFilter(join, filter)
             Dim connection As IDbConnection
 
             If table Is Nothing Then
@@ -651,7 +666,7 @@ Namespace GalvaVik.Base.Data.SqlProvider
             Dim pageIndex As Integer = startIndex + 1
             ' Paging is refused only when a later start is combined with a count below
             ' MAX_BATCH_SIZE. A startIndex of 0 always passes.
-            If pageIndex > 1 And count < TableAccess.MAX_BATCH_SIZE Then
+            If pageIndex > 1 And count < BaseTable.MAX_BATCH_SIZE Then
                 Throw New Exception("Export does not support paging.")
             End If
 
@@ -718,7 +733,7 @@ Namespace GalvaVik.Base.Data.SqlProvider
             Catch ex As Exception
                 Dim msg As String = String.Format("Error in {0}.ExportRecordValues()" & ControlChars.NewLine & "Query: {1}", Me.GetType.ToString, query)
 
-                MiscUtils.LogGalvaVikEvent(msg & ControlChars.NewLine & ex.ToString, EventLogEntryType.Warning)
+                MiscUtils.LogApplicationEvent(msg & ControlChars.NewLine & ex.ToString, EventLogEntryType.Warning, False)
 
                 Dim exNew As Exception = RDbAdapterUtils.ConvertDBException(connection, ex, "Unable to Export records. ", Me.AdapterMetaData.AdapterType)
 
@@ -811,7 +826,7 @@ Namespace GalvaVik.Base.Data.SqlProvider
             Catch ex As Exception
                 Dim msg As String = String.Format("Error in {0}.InsertRecord()" & ControlChars.NewLine & "Query: {1}", Me.GetType.ToString, sql)
 
-                MiscUtils.LogGalvaVikEvent(msg & ControlChars.NewLine & ex.ToString, EventLogEntryType.Warning)
+                MiscUtils.LogApplicationEvent(msg & ControlChars.NewLine & ex.ToString, EventLogEntryType.Warning, False)
 
                 Dim exNew As Exception = RDbAdapterUtils.ConvertDBException(connection, ex, "Unable to create record. ", Me.AdapterMetaData.AdapterType)
                 Throw exNew
@@ -851,7 +866,7 @@ Namespace GalvaVik.Base.Data.SqlProvider
             Catch ex As Exception
                 Dim msg As String = String.Format("Error in {0}.UpdateRecord()" & ControlChars.NewLine & "Query: {1}", Me.GetType.ToString, sql)
 
-                MiscUtils.LogGalvaVikEvent(msg & ControlChars.NewLine & ex.ToString, EventLogEntryType.Warning)
+                MiscUtils.LogApplicationEvent(msg & ControlChars.NewLine & ex.ToString, EventLogEntryType.Warning, False)
 
                 Dim exNew As Exception = RDbAdapterUtils.ConvertDBException(connection, ex, "Unable to update record. ", Me.AdapterMetaData.AdapterType)
                 Throw exNew
@@ -865,7 +880,7 @@ Namespace GalvaVik.Base.Data.SqlProvider
         ''' </summary>
         Public Overridable Sub DeleteRecords(ByVal table As TableDefinition, _
                                               ByVal filter As BaseFilter, _
-                                              ByVal sortOrder As SqlBuilderSortOrder, _
+                                              ByVal sortOrder As OrderBy, _
                                               ByVal startIndex As Integer, ByVal count As Integer, ByRef totalCount As Integer) Implements IRelationalDataAdapter.DeleteRecords
             Dim pageIndex As Integer = startIndex + 1
             If pageIndex < 1 Then
@@ -875,7 +890,7 @@ Namespace GalvaVik.Base.Data.SqlProvider
                 Throw New ArgumentOutOfRangeException("count", count, Nothing)
             End If
 
-            If pageIndex > 1 OrElse count < TableAccess.MAX_BATCH_SIZE Then
+            If pageIndex > 1 OrElse count < BaseTable.MAX_BATCH_SIZE Then
                 Throw New InvalidOperationException("Paging is not supported in DeleteRecords")
             End If
 
@@ -909,7 +924,7 @@ Namespace GalvaVik.Base.Data.SqlProvider
             Catch ex As Exception
                 Dim msg As String = String.Format("Error in {0}.DeleteRecords()" & ControlChars.NewLine & "Query: {1}", Me.GetType.ToString, query)
 
-                MiscUtils.LogGalvaVikEvent(msg & ControlChars.NewLine & ex.ToString, EventLogEntryType.Warning)
+                MiscUtils.LogApplicationEvent(msg & ControlChars.NewLine & ex.ToString, EventLogEntryType.Warning, False)
 
                 Dim exNew As Exception = RDbAdapterUtils.ConvertDBException(connection, ex, "Unable to update record. ", Me.AdapterMetaData.AdapterType)
                 Throw exNew
