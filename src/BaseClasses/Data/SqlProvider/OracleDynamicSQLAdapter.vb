@@ -255,7 +255,7 @@ Namespace BaseClasses.Data.SqlProvider
                 Return New ArrayList(0)
             End If
 
-            Dim records As ArrayList = GetRecordValuesEx(table, requestedSelection, workingSelection, distinctSelection, filter, sortOrder, startIndex, count, totalCount)
+            Dim records As ArrayList = GetRecordValuesEx(table, requestedSelection, workingSelection, distinctSelection, Nothing, filter, groupBy, sortOrder, startIndex, count, totalCount)
             Return records
         End Function
 
@@ -474,7 +474,7 @@ Namespace BaseClasses.Data.SqlProvider
                 ' ascending, and each sort column is added to the inner selection below. This
                 ' gives a repeatable row order from page to page.
                 For Each col As SqlBuilderColumnOperation In innerSelection.Items
-                    If col.Column.ExistsInMetaData(Me.AdapterMetaData) Then
+                    If col.Column.IsValuesSortable(Me.AdapterMetaData) Then
                         If sortOrderWithResolvedColumns.GetColumn(col.Column) Is Nothing Then
                             Dim sbai As IdentifierAliasInfo = Nothing
                             If Not col.AliasInfo Is Nothing Then

@@ -1103,7 +1103,7 @@ Public Class StoredProceduresOracleAdapter
 
             If finalSortOrder Is Nothing OrElse finalSortOrder.Items.Length = 0 Then
                 For Each c As SqlBuilderColumnOperation In requestedSelection.Items
-                    If c.Column.IsDbOrderAllowed(Me.AdapterMetaData) Then
+                    If c.Column.IsValuesSortable(Me.AdapterMetaData) Then
                         finalSortOrder = New OrderBy(True, True)
                         finalSortOrder.AddColumn(c.Column, OrderByItem.OrderDir.Asc)
                         Exit For
