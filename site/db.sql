@@ -18,3 +18,14 @@ INSERT INTO Products (ProductName, Category, UnitPrice, InStock, ContactEmail, A
  ('Rye bread', 'Bakery', 3.10, 0, NULL, '2026-03-20 08:15:00'),
  ('Butter', 'Dairy', 2.75, 1, 'dairy@example.com', '2026-04-02 12:00:00'),
  ('Cheddar', 'Dairy', 7.90, 1, 'dairy@example.com', '2026-05-17 16:45:00');
+
+-- Part 2 (SQL adapters and connections): a stored procedure that StoredProcedure runs over the
+-- MySQL connection; it returns the products of one category and their number.
+DROP PROCEDURE IF EXISTS pProductsByCategory;
+DELIMITER //
+CREATE PROCEDURE pProductsByCategory(IN p_category VARCHAR(40), OUT p_count INT)
+BEGIN
+  SELECT ProductID, ProductName, UnitPrice FROM Products WHERE Category = p_category ORDER BY ProductID;
+  SELECT COUNT(*) INTO p_count FROM Products WHERE Category = p_category;
+END //
+DELIMITER ;

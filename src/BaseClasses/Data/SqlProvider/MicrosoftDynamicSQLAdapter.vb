@@ -284,7 +284,7 @@ Namespace BaseClasses.Data.SqlProvider
                 Dim key As KeyValue = Nothing
                 If table.IsHasPrimaryKey Then
                     For Each col As BaseColumn In table.PrimaryKey.Columns
-                        Dim value As Object = Nothing
+                        Dim value As ColumnValue = Nothing
                         If col.IsIdentity AndAlso Not IsNothing(identityValue) AndAlso Not IsDBNull(identityValue) Then
                             value = col.ParseDatabaseValue(identityValue)
                         ElseIf Not IsNothing(outputValue) AndAlso Not IsDBNull(outputValue) AndAlso col.ColumnType = BaseColumn.ColumnTypes.Unique_Identifier Then

@@ -1,0 +1,198 @@
+Imports BaseClasses.Configuration
+Imports BaseClasses.Data
+Imports BaseClasses.Data.SqlProvider
+
+' Part 2: the SQL adapters, the connections and stored procedures. The MySQL tests run on the
+' MariaDB of site/db.sql through the connection named in App.config (as in site/Web.config).
+Public Class SqlAdapterTests
+
+    Private Const ConnectionName As String = "DatabaseBackEnd"
+
+    ' The Products table of site/db.sql, declared the way a generated table class declares it.
+    Private Shared Function Products(ByVal adapterType As AdapterMetaData.SQLAdapterType) As TableDefinition
+        Dim t As New TableDefinition()
+        t.TableType = TableDefinition.TableTypes.Table
+        t.Name = "Products"
+        t.TableCodeName = "Products"
+        t.TableAliasName = "Products_"
+        t.ConnectionName = ConnectionName
+        Dim id As New NumberColumn(0, "ProductID", "ProductID", t, "10.0", "", "ProductID")
+        id.DbDataType = "int"
+        id.IsIdentity = True
+        id.IsValuesReadOnly = True
+        Dim name As New StringColumn(1, "ProductName", "ProductName", t, 80, "", Nothing, "ProductName")
+        name.DbDataType = "varchar"
+        Dim category As New StringColumn(2, "Category", "Category", t, 40, "", Nothing, "Category")
+        category.DbDataType = "varchar"
+        Dim price As New NumberColumn(3, "UnitPrice", "UnitPrice", t, "10.2", "", "UnitPrice")
+        price.DbDataType = "decimal"
+        t.Columns = New BaseColumn() {id, name, category, price}
+        Dim pk As New PrimaryKey("PK_Products", t)
+        pk.AddColumn(id)
+        t.PrimaryKey = pk
+        Dim sort As New OrderBy(False, False)
+        sort.AddColumn(id, OrderByItem.OrderDir.Asc)
+        t.DefaultSort = sort
+        t.AdapterMetaData = New AdapterMetaData() With {.AdapterType = adapterType}
+        Return t
+    End Function
+
+    Private Shared Function AllColumns(ByVal t As TableDefinition) As SqlBuilderColumnSelection
+        Dim s As New SqlBuilderColumnSelection(False, False)
+        For Each c As BaseColumn In t.ColumnList
+            s.AddColumn(c)
+        Next
+        Return s
+    End Function
+
+    Private Shared Function Dairy(ByVal t As TableDefinition) As BaseFilter
+        Return New ColumnValueFilter(t.ColumnList(2), "Dairy", BaseFilter.ComparisonOperator.EqualsTo, False)
+    End Function
+
+    Private Shared Function InTransaction(Of T)(ByVal work As Func(Of T)) As T
+        Dim tran As SqlTransaction = SqlTransaction.GetOrCreateTransaction()
+        Try
+            Return work()
+        Finally
+            SqlTransaction.ReturnTransaction(tran, True)
+        End Try
+    End Function
+
+    <Fact>
+    Public Sub MySqlAdapterReadsAFilteredSortedPageAndTheTotal()
+        Dim t As TableDefinition = Products(AdapterMetaData.SQLAdapterType.MySQL)
+        Dim adapter As New DynamicMySqlAdapter(ConnectionName)
+        Dim total As Integer = 0
+        Dim rows As ArrayList = InTransaction(Function() adapter.GetRecordValues(t, AllColumns(t), AllColumns(t), Nothing, Nothing, Nothing, Nothing, t.DefaultSort, 1, 2, total, False))
+        Assert.Equal(5, total)
+        Assert.Equal(2, rows.Count)
+        Assert.Equal("Black coffee", CType(rows(0), RecordValue).ColumnValues(1).ToString())
+        Assert.Equal(2L, InTransaction(Function() adapter.GetCount(t, Nothing, Nothing, Dairy(t))))
+    End Sub
+
+    <Fact>
+    Public Sub MySqlAdapterInsertsUpdatesAndDeletesARow()
+        Dim t As TableDefinition = Products(AdapterMetaData.SQLAdapterType.MySQL)
+        Dim adapter As New DynamicMySqlAdapter(ConnectionName)
+        Dim tran As SqlTransaction = SqlTransaction.GetOrCreateTransaction()
+        Try
+            Dim values As New RecordValue(4)
+            values.ColumnValues(1) = New ColumnValue("Oat milk")
+            values.ColumnValues(2) = New ColumnValue("Dairy")
+            Dim key As KeyValue = adapter.InsertRecord(t, values, New Boolean() {False, True, True, False})
+            Assert.NotNull(key)
+            Assert.True(CInt(key.GetColumnValue(t.ColumnList(0)).Value) > 5)
+
+            values.ColumnValues(1) = New ColumnValue("Soy milk")
+            adapter.UpdateRecord(t, key, values, New Boolean() {False, True, False, False})
+            Dim name As New SqlBuilderColumnSelection(False, False)
+            name.AddColumn(t.ColumnList(1))
+            Dim total As Integer = 0
+            Dim rows As ArrayList = adapter.GetRecordValues(t, name, name, Nothing, Nothing, New PrimaryKeyValueFilter(t.PrimaryKey, key), Nothing, Nothing, 0, 1, total, False)
+            Assert.Equal("Soy milk", CType(rows(0), RecordValue).ColumnValues(0).ToString())
+
+            Dim deleted As Integer = 0
+            adapter.DeleteRecords(t, New PrimaryKeyValueFilter(t.PrimaryKey, key), Nothing, 0, BaseTable.MAX_BATCH_SIZE, deleted)
+            Assert.Equal(1, deleted)
+        Finally
+            SqlTransaction.ReturnTransaction(tran, True)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub MySqlAdapterExportsTheFilteredRowsAsCsv()
+        Dim t As TableDefinition = Products(AdapterMetaData.SQLAdapterType.MySQL)
+        Dim adapter As New DynamicMySqlAdapter(ConnectionName)
+        Dim total As Integer = 0
+        Dim csv As String = InTransaction(Function() adapter.ExportRecordData(t, AllColumns(t), AllColumns(t), Nothing, Nothing, Dairy(t), Nothing, Nothing, 0, BaseTable.MAX_BATCH_SIZE, total, "CSV"))
+        Dim sep As String = Threading.Thread.CurrentThread.CurrentCulture.TextInfo.ListSeparator
+        Dim lines As String() = csv.Split(New String() {ControlChars.NewLine}, StringSplitOptions.RemoveEmptyEntries)
+        Assert.Equal(3, lines.Length)
+        Assert.Equal("4" & sep & """Butter""" & sep & """Dairy""" & sep & "2.75", lines(1))
+    End Sub
+
+    <Fact>
+    Public Sub ExportAndDeleteRefuseSortingAndPaging()
+        Dim t As TableDefinition = Products(AdapterMetaData.SQLAdapterType.MySQL)
+        Dim adapter As New DynamicMySqlAdapter(ConnectionName)
+        Dim total As Integer = 0
+        Assert.Throws(Of ArgumentException)(Sub() adapter.ExportRecordData(t, AllColumns(t), AllColumns(t), Nothing, Nothing, Nothing, Nothing, t.DefaultSort, 0, BaseTable.MAX_BATCH_SIZE, total, "CSV"))
+        Assert.Throws(Of InvalidOperationException)(Sub() adapter.DeleteRecords(t, Nothing, Nothing, 10, 5, total))
+    End Sub
+
+    <Fact>
+    Public Sub StoredProcedureReturnsRowsAndOutputParameterOnMariaDb()
+        Dim sp As New StoredProcedure(ConnectionName, "pProductsByCategory", New StoredProcedureParameter() {
+            New StoredProcedureParameter("p_category", "Dairy", MySql.Data.MySqlClient.MySqlDbType.VarChar, ParameterDirection.Input, True),
+            New StoredProcedureParameter("p_count", Nothing, MySql.Data.MySqlClient.MySqlDbType.Int32, ParameterDirection.Output, True)})
+        Assert.True(sp.RunQuery(), sp.ErrorMessage)
+        Assert.Equal(2, sp.DataSet.Tables(0).Rows.Count)
+        Assert.Equal(2, CInt(CType(sp.OutputParameters(0), IDataParameter).Value))
+    End Sub
+
+    <Fact>
+    Public Sub StoredProcedureReportsAnUnknownProcedureAsAnError()
+        Dim sp As New StoredProcedure(ConnectionName, "pNoSuchProcedure")
+        Assert.False(sp.RunNonQuery())
+        Assert.False(String.IsNullOrEmpty(sp.ErrorMessage))
+    End Sub
+
+    ' Exposes the SQL the SQL Server adapter builds, without a server.
+    Private Class SqlServerText
+        Inherits DynamicSQLServerAdapter
+        Public Function PageQuery(ByVal t As TableDefinition, ByVal filter As BaseFilter, ByVal startIndex As Integer, ByVal pageSize As Integer) As String
+            Return GetRecordValuesQuery(t, AllColumns(t), AllColumns(t), New SqlBuilderColumnSelection(False, False), Nothing, filter, Nothing, Nothing, startIndex, pageSize)
+        End Function
+    End Class
+
+    Private Class OracleText
+        Inherits Oracle9DynamicSQLAdapter
+        Public Function PageQuery(ByVal startIndex As Integer, ByVal count As Integer) As String
+            Return GeneratePagingQuery("""P"".""COL_1""", """P"".""ProductID"" ""COL_1""", False, """Products"" ""P""", """P"".""Category"" = 'Dairy'", """P"".""COL_1"" ASC", """P""", startIndex, count)
+        End Function
+    End Class
+
+    <Fact>
+    Public Sub SqlServerPagesAFilteredSelectWithRowNumber()
+        Dim t As TableDefinition = Products(AdapterMetaData.SQLAdapterType.SQLServer)
+        Dim sql As String = New SqlServerText().PageQuery(t, Dairy(t), 20, 10)
+        Assert.Contains("ROW_NUMBER() OVER (ORDER BY [Products_].[COL_1] ASC) AS [IS_ROWNUM_COL]", sql)
+        Assert.Contains("WHERE [IS_ROWNUM_COL] > 20 AND [IS_ROWNUM_COL] <= 30 ORDER BY [IS_ROWNUM_COL]", sql)
+        Assert.Contains("[Products_].[Category] = N'Dairy'", sql)
+    End Sub
+
+    <Fact>
+    Public Sub OraclePagesWithRownumOverTheSortedSelect()
+        Dim sql As String = New OracleText().PageQuery(21, 10)
+        Assert.Contains("ROWNUM ""ISD_UK_ROW_NUMBER""", sql)
+        Assert.Contains("WHERE ""ISD_UK_ROW_NUMBER"" >= 21 AND ""ISD_UK_ROW_NUMBER"" < 31 ORDER BY ""ISD_UK_ROW_NUMBER""", sql)
+        Assert.Contains("WHERE ""P"".""Category"" = 'Dairy' ORDER BY ""P"".""COL_1"" ASC", sql)
+    End Sub
+
+    <Fact>
+    Public Sub ParseReadsTheSiteConnectionStringAsMySql()
+        Dim c As DatabaseConnection = DatabaseConnection.Parse(ConnectionName, "Server=127.0.0.1;Port=3306;Database=backend;Uid=backend;Pwd=backend", "MySql.Data.MySqlClient")
+        Assert.Equal(DatabaseConnection.ServerType.MYSQL, c.TypeOfServer)
+        Assert.Equal(DatabaseConnection.ConnectionType.MYSQLCLIENT, c.TypeOfConnection)
+        Assert.Equal("backend", c.DatabaseName)
+        Assert.Equal(AdapterMetaData.SQLAdapterType.MySQL, AdapterMetaData.ToAdapterType(c.TypeOfServer))
+    End Sub
+
+    <Fact>
+    Public Sub ParseGuessesTheServerFromTheElementsWithoutAProvider()
+        Assert.Equal(DatabaseConnection.ServerType.MS_SQL_SERVER, DatabaseConnection.Parse("a", "Server=x;Database=d;Trusted_Connection=yes").TypeOfServer)
+        Assert.Equal(DatabaseConnection.ServerType.ORACLE, DatabaseConnection.Parse("b", "Data Source=orcl;User Id=u").TypeOfServer)
+        Assert.Equal(DatabaseConnection.ServerType.MS_SQL_SERVER_CE, DatabaseConnection.Parse("c", "Data Source=app.sdf").TypeOfServer)
+        Assert.Equal(AdapterMetaData.SQLAdapterType.SQLServer, AdapterMetaData.ToAdapterType(DatabaseConnection.ServerType.MICROSOFTSQLSERVER2008))
+        Assert.Null(DatabaseConnection.Parse("d", Nothing))
+    End Sub
+
+    <Fact>
+    Public Sub SqlProviderMakesTheConnectionOfEachClient()
+        Assert.IsType(Of MySql.Data.MySqlClient.MySqlConnection)(SqlProvider.GetConnection(DatabaseConnection.ConnectionType.MYSQLCLIENT, "Server=127.0.0.1"))
+        Assert.IsType(Of System.Data.SqlClient.SqlConnection)(SqlProvider.GetConnection(DatabaseConnection.ConnectionType.SQLCLIENT, "Server=x"))
+        Dim cn As IDbConnection = SqlProvider.GetConnectionByName(ConnectionName)
+        Assert.Equal(DatabaseConnection.ConnectionType.MYSQLCLIENT, SqlProvider.GetConnectionType(cn))
+        Assert.Equal("", SqlProvider.GetConnectionString("NoSuchConnection"))
+    End Sub
+End Class
