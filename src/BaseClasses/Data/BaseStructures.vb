@@ -320,7 +320,7 @@ Namespace BaseClasses.Data
 
         Public Overrides Function SerializeToXml(ByVal name As String) As XmlElement
             Dim myElement As XmlElement = XmlDataObjectDefinition.MakeXmlElementNode(name)
-            myElement.SetAttribute(BaseSort.IML_ATTRIBUTE_SELECT_TYPE, OrderBy.SELECT_TYPE_ORDER_BY_COLUMNS)
+            myElement.SetAttribute(BaseSqlBuilder.IML_ATTRIBUTE_SELECT_TYPE, OrderBy.SELECT_TYPE_ORDER_BY_COLUMNS)
             ' Child order is ExpFKCols, CaseSens, OrdCols. Equals compares the serialized text, so
             ' changing this order or format changes equality.
             Dim myForKeyNode As XmlElement = XmlDataObjectDefinition.MakeXmlElementNode(Data.OrderBy.IML_TAG_EXPAND_FOREIGN_KEY_COLUMNS, CType(Me.bExpandForeignKeyColums, String))

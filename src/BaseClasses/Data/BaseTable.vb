@@ -630,7 +630,7 @@ Public MustInherit Class BaseTable
 				Throw New ArgumentOutOfRangeException("id", id, Nothing)
 			End If
 
-			Return New ColumnValueFilter(column, value, BaseFilter.ComparisonOperator.Equals, False)
+			Return New ColumnValueFilter(column, value, BaseFilter.ComparisonOperator.EqualsTo, False)
 		Else ' MultiKeyValue special handling
 			' For a multi-column key every column must match, so the per-column equality filters
 			' are ANDed together.
@@ -644,7 +644,7 @@ Public MustInherit Class BaseTable
 					Throw New ArgumentOutOfRangeException("id", id, Nothing)
 				End If
 
-				compound.AddFilter(New ColumnValueFilter(column, value, BaseFilter.ComparisonOperator.Equals, False))
+				compound.AddFilter(New ColumnValueFilter(column, value, BaseFilter.ComparisonOperator.EqualsTo, False))
 			Next x
 
 			Return compound
@@ -671,11 +671,11 @@ Public MustInherit Class BaseTable
 		For Each col In Me.TableDefinition.ColumnList
 			selectCol.AddColumn(col, SqlBuilderColumnOperation.OperationType.None)
 
-			' Once one column is not updatable the flag stays False and the adapter is not asked
+			' Once one column is not sortable the flag stays False and the adapter is not asked
 			' again. The distinct selection is therefore DISTINCT only when every column is
-			' updatable.
+			' sortable.
 			If isWriteable Then
-				isWriteable = col.IsValuesUpdatable(DataAdapter.AdapterMetaData)
+				isWriteable = col.IsValuesSortable(DataAdapter.AdapterMetaData)
 			End If ' get the info from the adapter, if we haven't yet
 		Next col
 
@@ -838,7 +838,7 @@ Public MustInherit Class BaseTable
 								' is already held. The cached instance then wins, so every reader
 								' in the transaction shares one object, and the new one is emptied
 								' and marked invalid.
-								If Not cts.CacheRecord(record, False, True) Then
+								If Not cts.CacheRecord(record, False, True, Me) Then
 									' use the cached version and invalidate the one we just created
 									Dim discarded As ICacheableRecord = record
 									record = cts.GetCachedRecord(discarded.GetCacheHashKey)
@@ -913,7 +913,7 @@ Public MustInherit Class BaseTable
 				selectCol.AddColumn(col, SqlBuilderColumnOperation.OperationType.None)
 
 				If isWritable Then
-					isWritable = col.IsValuesUpdatable(DataAdapter.AdapterMetaData)
+					isWritable = col.IsValuesSortable(DataAdapter.AdapterMetaData)
 				End If ' get the info from the adapter, if we haven't yet
 			Next col
 
@@ -1057,7 +1057,7 @@ Public MustInherit Class BaseTable
 			End If
 			distinctSelectCol = CType(workingSelectCol.Clone, SqlBuilderColumnSelection)
 
-			' The distinct copy follows the caller's DISTINCT choice, not the updatability of the
+			' The distinct copy follows the caller's DISTINCT choice, not the sortability of the
 			' columns.
 			distinctSelectCol.IsDistinct = selectCol.IsDistinct
 
@@ -1138,13 +1138,13 @@ Public MustInherit Class BaseTable
 				selectStatCol.AddColumn(col, SqlBuilderColumnOperation.OperationType.None)
 
 				If isWritable Then
-					isWritable = col.IsValuesUpdatable(DataAdapter.AdapterMetaData)
+					isWritable = col.IsValuesSortable(DataAdapter.AdapterMetaData)
 				End If ' get the info from the adapter, if we haven't yet
 			Next col
 
 			' we finally know that we can set the distinct value
 			Dim distinctSelectCol As SqlBuilderColumnSelection = CType(selectStatCol, SqlBuilderColumnSelection)
-			' Only the distinct flag depends on updatability here; the statistic itself comes from
+			' Only the distinct flag depends on sortability here; the statistic itself comes from
 			' selectCol.
 			distinctSelectCol.IsDistinct = isWritable
 
@@ -1210,7 +1210,7 @@ Public MustInherit Class BaseTable
 					If col.IsValuesExportable(DataAdapter.AdapterMetaData) Then
 						requestedCol.AddColumn(col, SqlBuilderColumnOperation.OperationType.None)
 						If isWriteable Then
-							isWriteable = col.IsValuesUpdatable(DataAdapter.AdapterMetaData)
+							isWriteable = col.IsValuesSortable(DataAdapter.AdapterMetaData)
 						End If
 					End If
 				Next col
@@ -1352,7 +1352,7 @@ Public MustInherit Class BaseTable
 				End If
 				' If caching is refused, the Finally empties the new record only after the cached
 				' one has been fetched for return.
-				If Not trans.CacheRecord(cacheable, False, True) Then
+				If Not trans.CacheRecord(cacheable, False, True, Me) Then
 					Try
 						Dim cached As ICacheableRecord = trans.GetCachedRecord(cachekey)
 						Return cached
@@ -1422,7 +1422,7 @@ Public MustInherit Class BaseTable
 		For Each col As BaseColumn In Me.TableDefinition.ColumnList
 			selectCol.AddColumn(col, SqlBuilderColumnOperation.OperationType.None)
 			If isWriteable Then
-				isWriteable = col.IsValuesUpdatable(DataAdapter.AdapterMetaData)
+				isWriteable = col.IsValuesSortable(DataAdapter.AdapterMetaData)
 			End If
 		Next col
 		Dim workingSelectCol As SqlBuilderColumnSelection = CType(selectCol.Clone, SqlBuilderColumnSelection)

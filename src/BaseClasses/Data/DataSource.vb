@@ -3335,7 +3335,7 @@ Namespace BaseClasses.Data
             Else
                 result = ""
                 Select Case sItem.GetOperation
-                    Case SelectItem.Operation.AVERAGE, SelectItem.Operation.COUNT, SelectItem.Operation.FIRST, SelectItem.Operation.LAST, SelectItem.Operation.SUM
+                    Case SelectItem.Operation.AVG, SelectItem.Operation.COUNT, SelectItem.Operation.MIN, SelectItem.Operation.MAX, SelectItem.Operation.SUM
                         result = SelectItem.OperationDefinition.GetOperationString(sItem.GetOperation) & "(" & Me.GetColumnString(sItem.LeftItem) & ")"
                     Case Else
                         result = Me.GetColumnString(sItem.LeftItem) & " " & SelectItem.OperationDefinition.GetOperationString(sItem.GetOperation) & " " & Me.GetColumnString(sItem.RightItem)

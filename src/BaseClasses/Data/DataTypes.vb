@@ -39,10 +39,10 @@ Public Class DataTypes
   '* up the database specific data type and converts to System.TypeCode.
   '* It returns the System.TypeCode which could be boxed and used to retrieve value from data table.
   Public Shared Function DbTypeToSystemTypeCode(ByVal dbType As String, ByVal dbServerType As ServerType) As TypeCode
-    ' OLEDB and Access share the OLE DB name table. An unrecognised server type gives Object,
+    ' Access uses the OLE DB name table. An unrecognised server type gives Object,
     ' whereas an unrecognised name under a known server gives String.
     Select Case dbServerType
-      Case ServerType.OLEDB, ServerType.MS_ACCESS
+      Case ServerType.MS_ACCESS
         Return OleDbTypeToSystemTypeCode(dbType)
       Case ServerType.MS_SQL_SERVER
         Return SqlDbTypeToSystemTypeCode(dbType)
@@ -486,7 +486,7 @@ Public Class DataTypes
   Public Shared Function DbTypeToOleDbType(ByVal dbType As String, ByVal dbServerType As ServerType) As OleDbType
     Dim result As OleDbType
     Try
-      ' There is no Case Else. For ServerType.OLEDB or any unlisted value no conversion runs, and
+      ' There is no Case Else. For any unlisted value no conversion runs, and
       ' result stays at its default, OleDbType.Empty (zero).
       Select Case dbServerType
         Case ServerType.MS_ACCESS

@@ -78,6 +78,9 @@ Public Class SqlBuilderColumnOperation
         Negate
         EmptyStrToNull
         None
+        Condition
+        Maximum = Max
+        Minimum = Min
     End Enum
 #End Region
     ''' <Summary>
@@ -86,6 +89,9 @@ Public Class SqlBuilderColumnOperation
     ''' <param name="col"></param>
     ''' <param name="oper"></param>
     ''' <remarks></remarks>
+    Public Sub New()
+    End Sub
+
     Public Sub New(ByVal col As BaseColumn, ByVal oper As OperationType)
         ' AliasInfo stays Nothing when this overload is used.
         MyClass.New(col, CType(Nothing, IdentifierAliasInfo), oper)

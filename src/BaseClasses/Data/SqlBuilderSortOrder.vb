@@ -162,10 +162,10 @@ Namespace BaseClasses.Data
                     'get the column (in the parent/primary key table) under the FK
                     joinToBaseColumn = fk.GetParentColumn(curCol)
 
-                    newTableAlias = SqlBuilderColumnSelection.GetUniqueTableAlias(curCol)
+                    newTableAlias = BaseTable.GetUniqueTableAlias(curCol)
                     ident = New IdentifierAliasInfo()
                     ident.CurrentTableAlias = newTableAlias
-                    curJoin = New ColumnJoinFilter(curCol, Nothing, joinToBaseColumn, ident, BaseFilter.ComparisonOperator.EQUALS, True)
+                    curJoin = New ColumnJoinFilter(curCol, Nothing, joinToBaseColumn, ident, BaseFilter.ComparisonOperator.EqualsTo, True)
                     ' A left outer join keeps rows whose foreign key is null or has no parent row.
                     curJoin.JoinMode = BaseFilter.JoinType.LeftOuter
                     ' The returned text is not used; the call is made for its effect on joinList.
@@ -173,7 +173,7 @@ Namespace BaseClasses.Data
                     ' If no display column is allowed for this adapter, the FK column drops out of
                     ' the sort while its join stays.
                     For Each displayCol In fk.GetPrimaryKeyDisplayColumns()
-                        If displayCol.IsAllowed(generationArgs.Adapter.AdapterMetaData) Then
+                        If displayCol.IsValuesSortable(generationArgs.Adapter.AdapterMetaData) Then
                             ident = New IdentifierAliasInfo()
                             ident.CurrentTableAlias = newTableAlias
                             newOrderByClause.AddColumn(displayCol, ident, orderColumnDirection.OrderDirection)
@@ -237,13 +237,13 @@ Namespace BaseClasses.Data
             Dim EXPFKCOL As Boolean = CBool(XmlDataObjectDefinition.DeserializeElementNode(myElement, SqlBuilderSortOrder.IML_TAG_EXPAND_FOREIGN_KEY_COLUMNS))
             Dim bIsCaseInSensitive As Boolean = CBool(XmlDataObjectDefinition.DeserializeElementNode(myElement, SqlBuilderSortOrder.IML_TAG_IS_CASE_SENSITIVE))
             Dim orderClause As New SqlBuilderSortOrder(EXPFKCOL, bIsCaseInSensitive)
-            Dim columnsInOrderByList As SqlBuilderSortDirection() = XmlDataObjectDefinition.DeserializeOrderColumnsFromXmlElement(myElement.Item("OrdCols"))
-            Dim o As SqlBuilderSortDirection
+            Dim columnsInOrderByList As OrderByItem() = XmlDataObjectDefinition.DeserializeOrderColumnsFromXmlElement(myElement.Item("OrdCols"))
+            Dim o As OrderByItem
             ' Entries read as Nothing are skipped. Only column and direction are restored, so any
             ' alias info is lost.
             For Each o In columnsInOrderByList
                 If Not IsNothing(o) Then
-                    orderClause.AddColumn(o.Column, o.OrderDirection)
+                    orderClause.AddColumn(o.Column, CType(o.OrderDirection, SqlBuilderSortDirection.OrderDir))
                 End If
             Next
 

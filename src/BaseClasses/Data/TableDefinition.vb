@@ -1308,6 +1308,10 @@ Namespace BaseClasses.Data
 			''' Otherwise stored or serialized values would change meaning.
 			''' </summary>
 			UserView
+			''' <summary>
+			''' A virtual table that stores profile information for the signed in user.
+			''' </summary>
+			VirtualUser
 		End Enum
 
 	End Class

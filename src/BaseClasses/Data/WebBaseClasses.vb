@@ -242,6 +242,13 @@ Namespace BaseClasses.Data
             Return GetID()
         End Function
 
+        ''' <summary>
+        ''' Take the record's ID from the values of its primary key columns.
+        ''' </summary>
+        Protected Sub InitializeId()
+            PrimaryKeyValue = GetInternalValue(TableAccess.TableDefinition.PrimaryKey)
+        End Sub
+
         ''' <include file='..\..\doc\Comments.xml' path='CodeComments/ClassFunctions/Function[@name="GetID"]/*' />
         Public Function GetID() As KeyValue Implements IPrimaryKeyRecord.GetID
             ' A record that is not created has no ID and yields Nothing. Otherwise the ID is built

@@ -281,6 +281,22 @@ Namespace BaseClasses.Data
             Return columnArrList.ToArray(GetType(GroupByItem))
         End Function
 
+        'serializes the multiple order by columns.
+        Public Shared Function SerializeOrderColumnsToXmlElement(ByVal columnsArray As SqlBuilderSortDirection()) As XmlElement
+            Dim serializedColumn As XmlElement
+            Dim columnElement As XmlElement
+
+            serializedColumn = MakeXmlElementNode(IML_TAG_ORDER_COLUMNS)
+            For Each column As SqlBuilderSortDirection In columnsArray
+                If Not IsNothing(column) Then
+                    columnElement = column.SerializeToXml(IML_TAG_ORDER_COLUMN)
+                    serializedColumn.AppendChild(columnElement)
+                End If
+            Next column
+
+            Return serializedColumn
+        End Function
+
         Public Shared Function SerializeOrderColumnsToXmlElement(columnsArray() As OrderByItem) As XmlElement
             Dim outerEl As XmlElement = MakeXmlElementNode(IML_TAG_ORDER_COLUMNS)
 
