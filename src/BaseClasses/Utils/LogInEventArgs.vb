@@ -1,5 +1,17 @@
 Namespace BaseClasses.Utils
 ''' <summary>
+''' The sign-in and sign-out steps a security mode reports through LogInEventArgs.
+''' </summary>
+Public Enum Events
+	LoggingIn
+	LoggedIn
+	LoggingOut
+	LoggedOut
+	SettingIn
+	SetIn
+End Enum
+
+''' <summary>
 ''' Payload for the sign-in and sign-out events. RoleBasedSecurity reads Cancel back only after
 ''' SettingIn, after LoggingIn and after the LoggingOut raised by Logout.
 ''' </summary>

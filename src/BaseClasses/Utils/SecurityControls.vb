@@ -14,6 +14,10 @@ Namespace BaseClasses.Utils
 			Validated_inRole = 0
 			Validated_not_inRole = 1
 			NotValidated = 2
+			' The names BasePage.Authorize reads: a signed-in user without the role is sent to the
+			' forbidden page, a user not signed in to the sign-in page.
+			Validated_notInRole = Validated_not_inRole
+			notValidated_useRedirect = NotValidated
 		End Enum
 
 		''' <summary>

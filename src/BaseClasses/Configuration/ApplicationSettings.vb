@@ -1,0 +1,391 @@
+#If Not BASECLASSES_NO_SYSTEM_CONFIGURATION Then
+Namespace BaseClasses.Configuration
+#End If
+
+    ''' <summary>
+    ''' Summary of ApplicationSettings.
+    ''' </summary>
+    Partial Public Class ApplicationSettings
+
+        <Serializable()> _
+        Public Enum ConfigurationKey
+            EmailFrom
+            EmailServer
+            WebServer
+            FileCacheSize
+            PrecompilePageFiles
+            DefaultPageUrl
+            SignInPageUrl
+            SignedOutPageUrl
+            ForbiddenPageUrl
+            ErrorPageUrl
+            UserIdentityTable
+            LogEvents
+            LogCommitExceptions
+            LogDatabaseExceptions
+            LogDatabaseCommands
+            TraceDatabaseCommands
+            TraceTransactionCache
+            TraceDataAccessMethods
+            RegenerateAll
+            ApplicationName
+            ApplicationNamespace
+            ViewStateLocation
+            MobileDefaultPageUrl
+            MobileSignInPageUrl
+            MobileSignedOutPageUrl
+            MobileForbiddenPageUrl
+            MobileUserAgents
+            AuthenticationType
+            RoleManagement
+            SecurityDisabled
+            SearchNestedGroups
+            ADDomainControllers
+            UseSQLCE
+            RestfulEnabled
+            RestfulHost
+            DbCommandTimeout
+            EncryptionKey
+        End Enum
+
+        ''' <summary>
+        ''' Created once, on first use of the class. The page URLs, user table and LogEvents are
+        ''' read only at that point; GetAppSetting and the connection methods read appSettings on
+        ''' every call.
+        ''' </summary>
+        Private Shared _Current As ApplicationSettings = New ApplicationSettings
+
+        Public Shared ReadOnly Property Current() As ApplicationSettings
+            Get
+                Return _Current
+            End Get
+        End Property
+
+        Private Sub New()
+            ' AppRootPath is resolved while this first instance is built. Outside a request it is
+            ' Nothing, and relative URLs are then kept exactly as configured.
+            _DefaultPageUrl = AppendRootPathIfNecessary(Me.GetAppSetting(ConfigurationKey.DefaultPageUrl))
+            _SignInPageUrl = AppendRootPathIfNecessary(Me.GetAppSetting(ConfigurationKey.SignInPageUrl))
+            _SignedOutPageUrl = AppendRootPathIfNecessary(Me.GetAppSetting(ConfigurationKey.SignedOutPageUrl))
+            _ForbiddenPageUrl = AppendRootPathIfNecessary(Me.GetAppSetting(ConfigurationKey.ForbiddenPageUrl))
+            _ErrorPageUrl = AppendRootPathIfNecessary(Me.GetAppSetting(ConfigurationKey.ErrorPageUrl))
+            _MobileDefaultPageUrl = AppendRootPathIfNecessary(Me.GetAppSetting(ConfigurationKey.MobileDefaultPageUrl))
+            _MobileSignInPageUrl = AppendRootPathIfNecessary(Me.GetAppSetting(ConfigurationKey.MobileSignInPageUrl))
+            _MobileSignedOutPageUrl = AppendRootPathIfNecessary(Me.GetAppSetting(ConfigurationKey.MobileSignedOutPageUrl))
+            _MobileForbiddenPageUrl = AppendRootPathIfNecessary(Me.GetAppSetting(ConfigurationKey.MobileForbiddenPageUrl))
+            _UserIdentityTable = Me.GetAppSetting(ConfigurationKey.UserIdentityTable)
+            _LogEvents = Me.GetAppSetting(ConfigurationKey.LogEvents)
+            _RestfulEnabled = IsTrue(Me.GetAppSetting(ConfigurationKey.RestfulEnabled))
+            _RestfulHost = Me.GetAppSetting(ConfigurationKey.RestfulHost)
+        End Sub
+
+        ''' <summary>
+        ''' A switch is on when its setting reads "true" in any case; missing or other text is off.
+        ''' </summary>
+        Private Shared Function IsTrue(ByVal value As String) As Boolean
+            Return Not IsNothing(value) AndAlso value.Trim().Equals("true", StringComparison.InvariantCultureIgnoreCase)
+        End Function
+
+        Private Function AppendRootPathIfNecessary(ByVal url As String) As String
+            ' Only non-empty relative values get the prefix. With AppRootPath "/Shop/",
+            ' "Pages/Home.aspx" becomes "/Shop/Pages/Home.aspx". Values starting with "/" or
+            ' "http:" (in any case) are kept as they are.
+            If (Not IsNothing(url)) AndAlso _
+               (url.Length > 0) AndAlso _
+               (Not url.ToLowerInvariant().StartsWith("http:")) AndAlso _
+               (Not url.StartsWith("/")) Then
+                Return Me.AppRootPath & url
+            Else
+                Return url
+            End If
+        End Function
+
+        ''' <summary>
+        ''' The enum member name is the appSettings key, so renaming a member changes which key is
+        ''' read.
+        ''' </summary>
+        Public Function GetAppSetting(ByVal key As ConfigurationKey) As String
+            Return GetAppSetting(key.ToString)
+        End Function
+
+        Public Function GetAppSetting(ByVal key As String) As String
+            ' A missing key returns Nothing.
+            Return System.Configuration.ConfigurationManager.AppSettings(key)
+        End Function
+
+        Private _AppRootPath As String
+
+        Public Property AppRootPath() As String
+            Get
+                ' Caches the first resolved value. A failure, such as having no current request,
+                ' leaves it Nothing so the next read tries again. "/Shop" is stored as "/Shop/",
+                ' and "/" stays "/".
+                If IsNothing(_AppRootPath) Then
+                    Try
+                        Dim absoluteUrl As String = System.Web.HttpContext.Current.Request.ApplicationPath
+                        _AppRootPath = absoluteUrl
+                    Catch
+                        _AppRootPath = Nothing
+                    End Try
+                    If Not IsNothing(_AppRootPath) AndAlso Not _AppRootPath.EndsWith("/") Then _AppRootPath &= "/"
+                End If
+                Return _AppRootPath
+            End Get
+            Set(ByVal Value As String)
+                If Not IsNothing(Value) AndAlso Not Value.EndsWith("/") Then Value &= "/"
+                _AppRootPath = Value
+            End Set
+        End Property
+
+        Private _DefaultPageUrl As String
+        Public Property DefaultPageUrl() As String
+            Get
+                ' The default applies only when the setting is absent; an empty setting stays "".
+                ' The other page URLs follow the same rule.
+                If IsNothing(_DefaultPageUrl) Then _DefaultPageUrl = Me.AppRootPath & "Shared/Default.aspx"
+                Return _DefaultPageUrl
+            End Get
+            Set(ByVal Value As String)
+                ' The value is stored as given, with no root prefix.
+                _DefaultPageUrl = Value
+            End Set
+        End Property
+
+        Private _SignInPageUrl As String
+        Public Property SignInPageUrl() As String
+            Get
+                If IsNothing(_SignInPageUrl) Then _SignInPageUrl = Me.AppRootPath & "Shared/SignIn.aspx"
+                Return _SignInPageUrl
+            End Get
+            Set(ByVal Value As String)
+                _SignInPageUrl = Value
+            End Set
+        End Property
+
+        Private _SignedOutPageUrl As String
+        Public Property SignedOutPageUrl() As String
+            Get
+                If IsNothing(_SignedOutPageUrl) Then _SignedOutPageUrl = Me.AppRootPath & "Shared/SignOut.aspx"
+                Return _SignedOutPageUrl
+            End Get
+            Set(ByVal Value As String)
+                _SignedOutPageUrl = Value
+            End Set
+        End Property
+
+        Private _ForbiddenPageUrl As String
+        Public Property ForbiddenPageUrl() As String
+            Get
+                If IsNothing(_ForbiddenPageUrl) Then _ForbiddenPageUrl = Me.AppRootPath & "Shared/Forbidden.aspx"
+                Return _ForbiddenPageUrl
+            End Get
+            Set(ByVal Value As String)
+                _ForbiddenPageUrl = Value
+            End Set
+        End Property
+
+        Private _ErrorPageUrl As String
+        Public Property ErrorPageUrl() As String
+            Get
+                If IsNothing(_ErrorPageUrl) Then _ErrorPageUrl = Me.AppRootPath & "Shared/Show_Error.aspx"
+                Return _ErrorPageUrl
+            End Get
+            Set(ByVal Value As String)
+                _ErrorPageUrl = Value
+            End Set
+        End Property
+
+        Private _UserIdentityTable As String
+        ' no publically settable membership/Identity table.
+
+        Private _LogEvents As String
+        Public Property LogEvents() As String
+            Get
+                ' LogEvents is kept as text, and a missing setting reads as "true".
+                If IsNothing(_LogEvents) Then _LogEvents = "true"
+                Return _LogEvents
+            End Get
+            Set(ByVal Value As String)
+                _LogEvents = Value
+            End Set
+        End Property
+
+        Private _MobileDefaultPageUrl As String
+        ''' <summary>
+        ''' The mobile page URLs fall back to the page URLs when not set.
+        ''' </summary>
+        Public Property MobileDefaultPageUrl() As String
+            Get
+                If IsNothing(_MobileDefaultPageUrl) Then Return Me.DefaultPageUrl
+                Return _MobileDefaultPageUrl
+            End Get
+            Set(ByVal Value As String)
+                _MobileDefaultPageUrl = Value
+            End Set
+        End Property
+
+        Private _MobileSignInPageUrl As String
+        Public Property MobileSignInPageUrl() As String
+            Get
+                If IsNothing(_MobileSignInPageUrl) Then Return Me.SignInPageUrl
+                Return _MobileSignInPageUrl
+            End Get
+            Set(ByVal Value As String)
+                _MobileSignInPageUrl = Value
+            End Set
+        End Property
+
+        Private _MobileSignedOutPageUrl As String
+        Public Property MobileSignedOutPageUrl() As String
+            Get
+                If IsNothing(_MobileSignedOutPageUrl) Then Return Me.SignedOutPageUrl
+                Return _MobileSignedOutPageUrl
+            End Get
+            Set(ByVal Value As String)
+                _MobileSignedOutPageUrl = Value
+            End Set
+        End Property
+
+        Private _MobileForbiddenPageUrl As String
+        Public Property MobileForbiddenPageUrl() As String
+            Get
+                If IsNothing(_MobileForbiddenPageUrl) Then Return Me.ForbiddenPageUrl
+                Return _MobileForbiddenPageUrl
+            End Get
+            Set(ByVal Value As String)
+                _MobileForbiddenPageUrl = Value
+            End Set
+        End Property
+
+        ''' <summary>
+        ''' "|"-separated parts of user agents that get the mobile pages; "" when not set.
+        ''' </summary>
+        Public ReadOnly Property MobileUserAgents() As String
+            Get
+                Dim value As String = Me.GetAppSetting(ConfigurationKey.MobileUserAgents)
+                If IsNothing(value) Then Return ""
+                Return value
+            End Get
+        End Property
+
+        ''' <summary>
+        ''' The security mode BasePage uses: None, ProprietorySecurity, WindowsSecurity,
+        ''' ActiveDirectory or SharePoint. "None" when not set.
+        ''' </summary>
+        Public ReadOnly Property AuthenticationType() As String
+            Get
+                Dim value As String = Me.GetAppSetting(ConfigurationKey.AuthenticationType)
+                If IsNothing(value) OrElse value.Trim() = "" Then Return "None"
+                Return value.Trim()
+            End Get
+        End Property
+
+        ''' <summary>
+        ''' The role management (see CurrentRoleManagement): None, ProprietoryRoles,
+        ''' ActiveDirectory, SharePoint or AzMan. "None" when not set.
+        ''' </summary>
+        Public ReadOnly Property RoleManagement() As String
+            Get
+                Dim value As String = Me.GetAppSetting(ConfigurationKey.RoleManagement)
+                If IsNothing(value) OrElse value.Trim() = "" Then Return "None"
+                Return value.Trim()
+            End Get
+        End Property
+
+        ''' <summary>
+        ''' True makes BasePage use the None security mode whatever AuthenticationType says.
+        ''' </summary>
+        Public ReadOnly Property SecurityDisabled() As Boolean
+            Get
+                Return IsTrue(Me.GetAppSetting(ConfigurationKey.SecurityDisabled))
+            End Get
+        End Property
+
+        Public ReadOnly Property SearchNestedGroups() As Boolean
+            Get
+                Return IsTrue(Me.GetAppSetting(ConfigurationKey.SearchNestedGroups))
+            End Get
+        End Property
+
+        ''' <summary>
+        ''' The directory servers of Active Directory sign-in, ";"-separated; Nothing when not set.
+        ''' </summary>
+        Public ReadOnly Property ADDomainControllers() As String
+            Get
+                Return Me.GetAppSetting(ConfigurationKey.ADDomainControllers)
+            End Get
+        End Property
+
+        Public ReadOnly Property UseSQLCE() As Boolean
+            Get
+                Return IsTrue(Me.GetAppSetting(ConfigurationKey.UseSQLCE))
+            End Get
+        End Property
+
+        Private _RestfulEnabled As Boolean
+        ''' <summary>
+        ''' Read from the setting once; callers switch it off for a while and back.
+        ''' </summary>
+        Public Property RestfulEnabled() As Boolean
+            Get
+                Return _RestfulEnabled
+            End Get
+            Set(ByVal Value As Boolean)
+                _RestfulEnabled = Value
+            End Set
+        End Property
+
+        Private _RestfulHost As String
+        Public Property RestfulHost() As String
+            Get
+                Return _RestfulHost
+            End Get
+            Set(ByVal Value As String)
+                _RestfulHost = Value
+            End Set
+        End Property
+
+        Private _IsPermissionsEnoughForAzMan As Boolean = True
+        ''' <summary>
+        ''' Whether the role provider may be asked for any user's roles; AzManRoles turns it off
+        ''' after the first refusal.
+        ''' </summary>
+        Public Property IsPermissionsEnoughForAzMan() As Boolean
+            Get
+                Return _IsPermissionsEnoughForAzMan
+            End Get
+            Set(ByVal Value As Boolean)
+                _IsPermissionsEnoughForAzMan = Value
+            End Set
+        End Property
+
+        ''' <summary>
+        ''' The timeout in seconds of database commands; -1 (the provider's own) when not set or
+        ''' not a number.
+        ''' </summary>
+        Public ReadOnly Property DbCommandTimeout() As Integer
+            Get
+                Dim value As Integer
+                If Integer.TryParse(Me.GetAppSetting(ConfigurationKey.DbCommandTimeout), value) Then Return value
+                Return -1
+            End Get
+        End Property
+
+        Private _CurrentSharePointFunctions As BaseClasses.Utils.ISharePointFunctions
+        ''' <summary>
+        ''' The SharePoint site the application runs in; set by the application that SharePoint
+        ''' hosts, Nothing elsewhere.
+        ''' </summary>
+        Public Property CurrentSharePointFunctions() As BaseClasses.Utils.ISharePointFunctions
+            Get
+                Return _CurrentSharePointFunctions
+            End Get
+            Set(ByVal Value As BaseClasses.Utils.ISharePointFunctions)
+                _CurrentSharePointFunctions = Value
+            End Set
+        End Property
+
+    End Class
+#If Not BASECLASSES_NO_SYSTEM_CONFIGURATION Then
+End Namespace
+#End If
