@@ -933,7 +933,7 @@ Lset:
 
             Catch e As Exception
                 Dim eventMessage As String = String.Format("Error in {0}.GetDefaultID().", Me.GetType().ToString())
-                Utils.MiscUtils.LogApplicationEvent(eventMessage & ControlChars.NewLine & e.ToString())
+                Utils.MiscUtils.LogApplicationEvent(eventMessage & ControlChars.NewLine & e.ToString(), EventLogEntryType.Error)
             End Try
 
             Return Nothing

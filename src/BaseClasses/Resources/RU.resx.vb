@@ -65,10 +65,10 @@ Namespace BaseClasses.Resources
             Catch ex As System.Exception
                 rootFolder = ""
             End Try
-            ' Adds a trailing backslash so the folder name can be appended directly. An empty root
-            ' becomes "\" here.
-            If Not (IsNothing(rootFolder) OrElse rootFolder.EndsWith("\", StringComparison.InvariantCulture)) Then
-                rootFolder = rootFolder + "\"
+            ' Adds a trailing separator so the folder name can be appended directly. An empty root
+            ' becomes the separator alone here.
+            If Not (IsNothing(rootFolder) OrElse rootFolder.EndsWith(Path.DirectorySeparatorChar, StringComparison.InvariantCulture)) Then
+                rootFolder = rootFolder + Path.DirectorySeparatorChar
             End If
 
             Dim resourceFolder As String = rootFolder + "App_GlobalResources"
@@ -450,7 +450,7 @@ Namespace BaseClasses.Resources
                 Next
                 Dim formatStr As String = _
                     Utils.StringUtils.ReplaceNamedFormatSpecifiers(resourceValue, True, True, _
-                        paramNames.ToArray(GetType(String)))
+                        CType(paramNames.ToArray(GetType(String)), String()))
                 ' Values are formatted by position, so their order has to stay in step with
                 ' paramNames.
                 Return String.Format(formatStr, params.ToArray())

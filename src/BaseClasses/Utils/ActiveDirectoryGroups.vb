@@ -30,7 +30,7 @@ Namespace BaseClasses.Utils
 
 #End Region
 
-        Public Sub setProvider(ByVal connStr As String) Implements Utils.IRolesManagement.setProvider
+        Public Sub setProvider(ByVal connStr As String)
 
             currentProviderCS = connStr
         End Sub
@@ -537,7 +537,7 @@ Namespace BaseClasses.Utils
             Return Nothing
         End Function
 
-        Public Function GetMatchingRoles(ByVal requiredRoles As String) As String
+        Public Function GetMatchingRoles(ByVal requiredRoles As String) As String Implements Utils.IRolesManagement.GetMatchingRoles
 
             If (requiredRoles Is Nothing) Then
                 Return Nothing

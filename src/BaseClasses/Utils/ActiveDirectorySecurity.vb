@@ -13,7 +13,6 @@ Imports BaseClasses
 Imports BaseClasses.Utils
 Imports BaseClasses.Data
 Imports BaseClasses.Configuration
-Imports SecurityControls
 Imports BaseClasses.Web.UI
 
 Namespace BaseClasses.Utils
@@ -245,7 +244,7 @@ Namespace BaseClasses.Utils
 
         End Function
 
-        Function SetLoginInfo(ByVal userName As String, ByVal userPassword As String, ByRef errorMessage As String) As Boolean Implements SecurityControls.ISecurity.SetLoginInfo
+        Function SetLoginInfo(ByVal userName As String, ByVal userPassword As String, ByRef errorMessage As String) As Boolean Implements ISecurity.SetLoginInfo
 
 
             Dim loginInfo As LogInEventArgs

@@ -1939,7 +1939,7 @@ Namespace BaseClasses.Utils
             Return DeserializeObject(SerializeObject(obj))
         End Function
 
-        Public Function GetValueFromResourceFile(ByVal ResourceKey As String, ByVal appName As String) As String
+        Public Function GetValueFromResourceFile(ByVal ResourceKey As String, Optional ByVal appName As String = Nothing) As String
             Dim returnString As String = ""
 
             Try

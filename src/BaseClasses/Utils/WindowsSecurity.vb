@@ -35,7 +35,7 @@ Namespace BaseClasses.Utils
         ''' Must be called before SetLoginInfo, Logout or SetUser, because they invoke
         ''' _loggingInDelegate without checking it for Nothing.
         ''' </summary>
-        Public Sub InitializeDelegate(logDelegate As BasePage.RaiseLogEventDelegate)
+        Public Sub InitializeDelegate(logDelegate As BasePage.RaiseLogEventDelegate) Implements ISecurity.InitializeDelegate
             _loggingInDelegate = logDelegate
         End Sub
 
