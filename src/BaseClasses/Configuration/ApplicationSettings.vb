@@ -373,16 +373,16 @@ Namespace BaseClasses.Configuration
 
         Private _CurrentSharePointFunctions As BaseClasses.Utils.ISharePointFunctions
         ''' <summary>
-        ''' The SharePoint site the application runs in; set by the application that SharePoint
-        ''' hosts, Nothing elsewhere.
+        ''' The SharePoint site the application runs in, when the AuthenticationType or the
+        ''' RoleManagement setting is "SharePoint"; Nothing otherwise.
         ''' </summary>
-        Public Property CurrentSharePointFunctions() As BaseClasses.Utils.ISharePointFunctions
+        Public ReadOnly Property CurrentSharePointFunctions() As BaseClasses.Utils.ISharePointFunctions
             Get
+                If IsNothing(_CurrentSharePointFunctions) AndAlso (Me.AuthenticationType = "SharePoint" OrElse Me.RoleManagement = "SharePoint") Then
+                    _CurrentSharePointFunctions = New BaseClasses.Utils.SharePointFunctions()
+                End If
                 Return _CurrentSharePointFunctions
             End Get
-            Set(ByVal Value As BaseClasses.Utils.ISharePointFunctions)
-                _CurrentSharePointFunctions = Value
-            End Set
         End Property
 
     End Class
