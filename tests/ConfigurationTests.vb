@@ -1,10 +1,11 @@
 Imports BaseClasses.Configuration
 
-''' <summary>Part 3: the settings the library reads (tests/App.config stands for the site's Web.config).</summary>
+''' <summary>Part 3: the settings the library reads (the Web.config of a hosted test application, from tests/App.config).</summary>
 Public Class ConfigurationTests
 
     <Fact>
     Public Sub SettingsAreReadUnderTheNamesOfTheirKeysAndProperties()
+        If RunHosted(Me, NameOf(SettingsAreReadUnderTheNamesOfTheirKeysAndProperties)) Then Return
         Dim s As ApplicationSettings = ApplicationSettings.Current
         Assert.Equal("BackEndExample", s.GetAppSetting(ApplicationSettings.ConfigurationKey.ApplicationName))
         Assert.Equal("Session", s.GetAppSetting(ApplicationSettings.ConfigurationKey.ViewStateLocation))
@@ -17,16 +18,18 @@ Public Class ConfigurationTests
 
     <Fact>
     Public Sub PageUrlsKeepRootedOnesAndFallBackWhenNotSet()
+        If RunHosted(Me, NameOf(PageUrlsKeepRootedOnesAndFallBackWhenNotSet)) Then Return
         Dim s As ApplicationSettings = ApplicationSettings.Current
-        ' Outside a request there is no application root: a relative URL stays as configured.
-        Assert.Equal("Security/SignIn.aspx", s.SignInPageUrl)
+        ' A relative URL gets the application root ("/" here; none outside a request).
+        Assert.Equal(s.AppRootPath & "Security/SignIn.aspx", s.SignInPageUrl)
         Assert.Equal("/Shared/Error.aspx", s.ErrorPageUrl)
-        Assert.Equal("Shared/Forbidden.aspx", s.ForbiddenPageUrl)
+        Assert.Equal(s.AppRootPath & "Shared/Forbidden.aspx", s.ForbiddenPageUrl)
         Assert.Equal(s.SignInPageUrl, s.MobileSignInPageUrl)
     End Sub
 
     <Fact>
     Public Sub MissingSettingsGiveTheDocumentedDefaults()
+        If RunHosted(Me, NameOf(MissingSettingsGiveTheDocumentedDefaults)) Then Return
         Dim s As ApplicationSettings = ApplicationSettings.Current
         Assert.Null(s.GetAppSetting("NoSuchKey"))
         Assert.Equal("", s.MobileUserAgents)

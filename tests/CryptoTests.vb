@@ -5,6 +5,7 @@ Public Class CryptoTests
 
     <Fact>
     Public Sub AnEncryptedValueComesBackFromItsText()
+        If RunHosted(Me, NameOf(AnEncryptedValueComesBackFromItsText)) Then Return
         Dim c As New Crypto()
         Dim text As String = c.Encrypt("<rootnode><Column>ProductName</Column></rootnode>", False)
         Assert.DoesNotContain("ProductName", text)
@@ -13,6 +14,7 @@ Public Class CryptoTests
 
     <Fact>
     Public Sub TheSameValueEncryptsDifferentlyEachTimeAndACutTextIsRefused()
+        If RunHosted(Me, NameOf(TheSameValueEncryptsDifferentlyEachTimeAndACutTextIsRefused)) Then Return
         Dim c As New Crypto()
         Dim first As String = c.Encrypt("42", False)
         Assert.NotEqual(first, c.Encrypt("42", False))

@@ -1,0 +1,85 @@
+Imports System.IO
+Imports System.Web
+Imports System.Web.SessionState
+
+''' <summary>
+''' Part 3 test helpers. Under Mono, System.Web reads its settings from a hosted application's
+''' Web.config as soon as a request is current, so the tests that need a request run inside an
+''' ASP.NET application domain of their own (ApplicationHost), whose Web.config is tests/App.config
+''' with the given settings changed.
+''' </summary>
+Public Module Part3Context
+
+    Private ReadOnly _hosts As New Dictionary(Of String, Part3HostRunner)
+
+    ''' <summary>
+    ''' Outside the host: runs the named test method of the instance's class in the host with these
+    ''' settings and returns True (the caller returns). Inside the host: returns False, and the
+    ''' caller goes on with the test.
+    ''' </summary>
+    Public Function RunHosted(test As Object, method As String, ParamArray settings As String()) As Boolean
+        If System.Web.Hosting.HostingEnvironment.IsHosted Then Return False
+        Dim failure As String = GetHost(settings).Invoke(test.GetType().AssemblyQualifiedName, method)
+        If failure IsNot Nothing Then Throw New Xunit.Sdk.XunitException(failure)
+        Return True
+    End Function
+
+    Private Function GetHost(settings As String()) As Part3HostRunner
+        Dim key As String = String.Join("|", settings)
+        SyncLock _hosts
+            If Not _hosts.ContainsKey(key) Then
+                Dim dir As String = Path.Combine(Path.GetTempPath(), "backend-part3-tests", Math.Abs(key.GetHashCode()).ToString())
+                Directory.CreateDirectory(Path.Combine(dir, "bin"))
+                For Each f As String In Directory.GetFiles(AppDomain.CurrentDomain.BaseDirectory, "*.dll")
+                    File.Copy(f, Path.Combine(dir, "bin", Path.GetFileName(f)), True)
+                Next
+                Dim config As New System.Xml.XmlDocument()
+                config.Load(AppDomain.CurrentDomain.SetupInformation.ConfigurationFile)
+                For i As Integer = 0 To settings.Length - 1 Step 2
+                    Dim item As System.Xml.XmlElement = CType(config.SelectSingleNode("/configuration/appSettings/add[@key='" & settings(i) & "']"), System.Xml.XmlElement)
+                    If item Is Nothing Then
+                        item = config.CreateElement("add")
+                        item.SetAttribute("key", settings(i))
+                        config.SelectSingleNode("/configuration/appSettings").AppendChild(item)
+                    End If
+                    item.SetAttribute("value", settings(i + 1))
+                Next
+                config.Save(Path.Combine(dir, "Web.config"))
+                _hosts(key) = CType(System.Web.Hosting.ApplicationHost.CreateApplicationHost(GetType(Part3HostRunner), "/", dir), Part3HostRunner)
+            End If
+            Return _hosts(key)
+        End SyncLock
+    End Function
+
+    ''' <summary>A request with a session of its own as HttpContext.Current.</summary>
+    Public Function NewRequestWithSession(Optional user As System.Security.Principal.IPrincipal = Nothing) As HttpContext
+        Dim ctx As New HttpContext(New HttpRequest("", "http://localhost/Shop/Products.aspx", ""), New HttpResponse(New StringWriter()))
+        Dim session As New HttpSessionStateContainer(Guid.NewGuid().ToString("N"), New SessionStateItemCollection(), New HttpStaticObjectsCollection(), 20, True, HttpCookieMode.UseCookies, SessionStateMode.InProc, False)
+        SessionStateUtility.AddHttpSessionStateToContext(ctx, session)
+        If user IsNot Nothing Then ctx.User = user
+        HttpContext.Current = ctx
+        Return ctx
+    End Function
+
+End Module
+
+''' <summary>Runs a test method inside the hosted application domain; gives back the failure text.</summary>
+Public Class Part3HostRunner
+    Inherits MarshalByRefObject
+
+    Public Function Invoke(typeName As String, method As String) As String
+        Try
+            Dim t As Type = Type.GetType(typeName, True)
+            t.GetMethod(method).Invoke(Activator.CreateInstance(t), Nothing)
+            Return Nothing
+        Catch ex As System.Reflection.TargetInvocationException
+            Return ex.InnerException.ToString()
+        Catch ex As Exception
+            Return ex.ToString()
+        End Try
+    End Function
+
+    Public Overrides Function InitializeLifetimeService() As Object
+        Return Nothing
+    End Function
+End Class
