@@ -23,8 +23,13 @@ Friend NotInheritable Class HttpRuntimeUtils
 			End SyncLock
 		End If
 
-		' A Nothing culture means the current UI culture. An unknown key gives Nothing.
-		Return _resourceManager.GetString(key, Nothing)
+		' A Nothing culture means the current UI culture. An unknown key gives Nothing, and so does
+		' a runtime without that resource table (Mono's System.Web has none).
+		Try
+			Return _resourceManager.GetString(key, Nothing)
+		Catch ex As System.Resources.MissingManifestResourceException
+			Return Nothing
+		End Try
 
 	End Function
 	
