@@ -252,7 +252,7 @@ Public Module FileUtils
         DeleteDirectory(subdir, True, deleteNotEmptyToo)
       Next
       If files.Length = 0 AndAlso dirs.Length = 0 Then
-        SetDirectoryReadOnly(sourceDirectory, False)
+        SetFileReadOnly(sourceDirectory, False)
       End If
       ' Contents were removed above; the recursive delete also takes any entries that appear
       ' meanwhile.
@@ -316,10 +316,8 @@ Public Module FileUtils
 
             ' Hidden and system files are neither copied nor moved.
             If hidden = 0 AndAlso System = 0 Then
-                ' Names are cut at the last backslash, so paths are expected to use "\" as the
-                ' separator.
-                Dim filename As String = filepath.Substring(filepath.LastIndexOf("\", StringComparison.InvariantCulture) + 1)
-                Dim newFilePath As String = destinationDirectory & "\" & filename
+                Dim filename As String = Path.GetFileName(filepath)
+                Dim newFilePath As String = Path.Combine(destinationDirectory, filename)
                 Dim fileWasMovedAlready As Boolean = False
                 ' The target file already exists. With overwriteExistingFiles, its read-only flag
                 ' is cleared so File.Copy can overwrite it, and for a move it is deleted because
@@ -341,8 +339,8 @@ Public Module FileUtils
                 End If
                 Select Case operation
                     Case FileOperation.Copy
-                        ' Entries are matched as exact full target paths (destinationDirectory &
-                        ' "\" & filename), with a case-sensitive Contains. A listed file is copied
+                        ' Entries are matched as exact full target paths (destinationDirectory
+                        ' combined with filename), with a case-sensitive Contains. A listed file is copied
                         ' only when no target exists, whatever overwriteExistingFiles says.
                         If notOverwriteList IsNot Nothing AndAlso notOverwriteList.Contains(newFilePath) Then
                             If Not File.Exists(newFilePath) Then
@@ -357,7 +355,7 @@ Public Module FileUtils
                         If forceWritable Then
                             ' File.Copy carries the source attributes over, so a read-only source
                             ' gives a read-only copy unless this flag is cleared.
-                            SetFileReadOnly(destinationDirectory & "\" & filename, False)
+                            SetFileReadOnly(newFilePath, False)
                         End If
                     Case FileOperation.Move
                         If Not fileWasMovedAlready Then
@@ -369,14 +367,14 @@ Public Module FileUtils
     'Perform recursion on subdirectories
         Dim dirs As String() = Directory.GetDirectories(sourceDirectory)
         For Each subdir As String In dirs
-            Dim dirName As String = subdir.Substring(subdir.LastIndexOf("\", StringComparison.InvariantCulture) + 1)
+            Dim dirName As String = Path.GetFileName(subdir)
             ' The same notOverwriteList is passed down, so entries for nested files must also be
             ' full target paths.
-            DirectoryOperation(subdir, destinationDirectory & "\" & dirName, overwriteExistingFiles, forceWritable, operation, notOverwriteList)
+            DirectoryOperation(subdir, Path.Combine(destinationDirectory, dirName), overwriteExistingFiles, forceWritable, operation, notOverwriteList)
             If operation = FileOperation.Copy AndAlso forceWritable Then
                 ' SetFileReadOnly accepts directory paths as well, so this clears the flag on the
                 ' target folder.
-                SetFileReadOnly(destinationDirectory & "\" & dirName, False)
+                SetFileReadOnly(Path.Combine(destinationDirectory, dirName), False)
             End If
         Next
 
