@@ -161,13 +161,6 @@ Namespace GalvaVik.Base
   End Interface
 #End Region
 
-  Public Interface IValidatorComponent
-    Inherits IValidator
-
-    Function GetValueToValidate() As String
-    Function GetControlToValidate() As Control
-  End Interface
-
   Public Interface ILoadsData
     Event LoadingData(ByVal sender As Object, ByVal e As CancelEventArgs)
     Event LoadedData(ByVal sender As Object, ByVal e As EventArgs)

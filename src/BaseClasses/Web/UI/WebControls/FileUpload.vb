@@ -33,6 +33,40 @@ Namespace BaseClasses.Web.UI.WebControls
             End Set
         End Property
 
+        ''' <summary>
+        ''' Key under which the file is kept in the session; kept in view state.
+        ''' </summary>
+        Private _FileKey As String
+        Protected Overridable ReadOnly Property FileKey() As String
+            Get
+                Return _FileKey
+            End Get
+        End Property
+
+        ''' <summary>
+        ''' Gets the file set on the control, or Nothing.
+        ''' </summary>
+        Public Overridable ReadOnly Property File() As HttpPostedFileInfo
+            Get
+                If Len(FileKey) < 1 Then Return Nothing
+                Return GetCachedFile(FileKey)
+            End Get
+        End Property
+
+        ''' <summary>
+        ''' Gets or sets the file content; Nothing when no file is set.
+        ''' </summary>
+        Public Overridable Property FileContent() As String
+            Get
+                Dim f As HttpPostedFileInfo = [File]
+                If IsNothing(f) Then Return Nothing
+                Return f.Content
+            End Get
+            Set(ByVal value As String)
+                SetFile(New HttpPostedFileInfo(value, Nothing, "text/plain"))
+            End Set
+        End Property
+
 #End Region
 
 #Region "Methods"
@@ -95,7 +129,68 @@ Namespace BaseClasses.Web.UI.WebControls
             ' was posted for this control.
             Page.RegisterRequiresPostBack(Me)
         End Sub
+        ''' <summary>
+        ''' Sets the file; it is kept in the session under FileKey.
+        ''' </summary>
+        Protected Overridable Sub SetFile(ByVal f As HttpPostedFileInfo)
+            If Len(FileKey) < 1 Then
+                _FileKey = Guid.NewGuid().ToString()
+            End If
+
+            CacheFile(FileKey, f)
+        End Sub
+
+        Protected Overridable Sub CacheFile(ByVal key As String, ByVal f As HttpPostedFileInfo)
+            If IsNothing(key) Then Throw New ArgumentNullException("Key")
+
+            If IsNothing(f) Then
+                Page.Session.Remove(key)
+            Else
+                Page.Session(key) = f
+            End If
+        End Sub
+
+        Protected Overridable Function GetCachedFile(ByVal key As String) As HttpPostedFileInfo
+            Return CType(Page.Session(key), HttpPostedFileInfo)
+        End Function
+
+        ''' <summary>
+        ''' Shortens long file content for display.
+        ''' </summary>
+        Protected Overridable Function FormatFileContent(ByVal s As String) As String
+            If Len(s) > 100 Then Return s.Substring(0, 97) + ".."
+            Return s
+        End Function
+
+        Protected Overrides Sub LoadViewState(ByVal savedState As Object)
+            MyBase.LoadViewState(savedState)
+            _FileKey = CType(ViewState("_FileKey"), String)
+        End Sub
+
+        Protected Overrides Function SaveViewState() As Object
+            ViewState("_FileKey") = _FileKey
+            Return MyBase.SaveViewState()
+        End Function
 #End Region
+
+        ''' <summary>
+        ''' File name, type, size and content, kept in the session.
+        ''' </summary>
+        <Serializable()> _
+        Public Class HttpPostedFileInfo
+            Public Sub New(ByVal fileContent As String, ByVal name As String, ByVal mimeType As String)
+                ContentLength = Len(fileContent)
+                FileName = name
+                ContentType = mimeType
+                Content = fileContent
+            End Sub
+
+            Public Property ContentLength() As Integer
+            Public Property Content() As String
+            Public Property ContentType() As String
+            Public Property FileName() As String
+        End Class
+
 
     End Class 'Class FileUpload 
 
