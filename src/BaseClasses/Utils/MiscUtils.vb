@@ -9,6 +9,10 @@ Imports System.Runtime.InteropServices
 Imports System.Web.UI.WebControls
 Imports BaseClasses
 Imports BaseClasses.Web.UI.WebControls
+Imports DropDownList = System.Web.UI.WebControls.DropDownList
+Imports ListBox = System.Web.UI.WebControls.ListBox
+Imports RadioButtonList = System.Web.UI.WebControls.RadioButtonList
+Imports TextBox = System.Web.UI.WebControls.TextBox
 Imports BaseClasses.Data
 Imports BaseClasses.Data.SqlProvider
 Imports System.Text

@@ -148,7 +148,7 @@ Public Class Calendar
             MyBase.Render(writer)
         ElseIf (ShowTitle AndAlso ShowNextPrevYear) Then
             ' render standard calendar to a string
-            Dim stringOutput As New IO.StringWriter()
+            Dim stringOutput As New System.IO.StringWriter()
             ' The base calendar is rendered into a string so that the year cells can be spliced
             ' into its HTML afterwards.
             Dim htmlWriter As New System.Web.UI.HtmlTextWriter(stringOutput)
@@ -163,7 +163,7 @@ Public Class Calendar
             buttonStyle.CopyFrom(MyBase.NextPrevStyle)
 
             ' render an element with year navigation (previous)
-            stringOutput = New IO.StringWriter()
+            stringOutput = New System.IO.StringWriter()
             htmlWriter = New System.Web.UI.HtmlTextWriter(stringOutput)
             ' The previous button gets the negated increment. For example, an increment of 5 gives
             ' -5 years and the next button gives +5.
@@ -173,7 +173,7 @@ Public Class Calendar
             Dim prevYearHtml As String = stringOutput.ToString()
 
             ' render an element with year navigation (next)
-            stringOutput = New IO.StringWriter()
+            stringOutput = New System.IO.StringWriter()
             htmlWriter = New System.Web.UI.HtmlTextWriter(stringOutput)
             RenderYearChangeButton(htmlWriter, buttonStyle, 1 * NextPrevYearIncrement, _
                                    NextYearText)

@@ -50,7 +50,7 @@ Namespace BaseClasses.Web.UI.WebControls
 
         Private _HtmlAttributes As AttributeCollectionWrapper
 
-        Public ReadOnly Property HtmlAttributes() As AttributeCollectionWrapper
+        Public ReadOnly Property HtmlAttributes() As AttributeCollectionWrapper Implements IValidatorComponent.HtmlAttributes
             Get
                 If IsNothing(_HtmlAttributes) Then
                     _HtmlAttributes = New AttributeCollectionWrapper(MyBase.Attributes)

@@ -105,7 +105,7 @@ Namespace BaseClasses.Web.UI.WebControls
             If Me.TextMode = TextBoxMode.MultiLine AndAlso Me.MaxLength > 0 Then
                 ' Attributes added to the writer attach to the next tag it opens, so this has to
                 ' run before MyBase.Render writes the textarea.
-                writer.AddAttribute("MaxLength", Me.MaxLength)
+                writer.AddAttribute("MaxLength", CStr(Me.MaxLength))
             ElseIf Me.TextMode = TextBoxMode.Password AndAlso Me.RenderPasswordText Then
                 'Handle special case where the password should not be initialized
                 writer.AddAttribute(HtmlTextWriterAttribute.Value, Me.Text)
