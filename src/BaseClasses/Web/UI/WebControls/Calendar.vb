@@ -383,8 +383,8 @@ Public Class Calendar
     End Function
 
     ''' <summary>
-    ''' It is not assigned in this class, so it holds the default Date value.
+    ''' The date the base calendar counts its "V" postback arguments from.
     ''' </summary>
-    Shared _BaseDate As Date
+    Shared _BaseDate As Date = New Date(2000, 1, 1)
 End Class
 End Namespace
