@@ -125,3 +125,10 @@ function Fev_ImageValidatorEvaluateIsValid(val, value) { return true; }
 
 // The column's rule is checked on the server.
 function Fev_FieldValueValidatorEvaluateIsValid(val, value) { return true; }
+
+function Fev_TextBoxMaxLengthValidatorEvaluateIsValid(val, value) {
+    var c = document.getElementById(Fev_Attr(val, "controltovalidate"));
+    var max = c ? c.maxLength : 0;
+    if (!(max > 0) && c && c.getAttribute) max = parseInt(c.getAttribute("MaxLength"), 10);
+    return !(max > 0) || Fev_IsEmpty(value) || value.length <= max;
+}

@@ -4,14 +4,14 @@ Imports System.Web.UI
 Imports System.Web.UI.WebControls
 #End Region
 
-Namespace GalvaVik.Base.Web.UI.WebControls
+Namespace BaseClasses.Web.UI.WebControls
 
     ''' <summary>
     ''' Enforces a TextBox's MaxLength on the server, where the browser limit may not have applied.
     ''' </summary>
     <ToolboxData("<{0}:TextBoxMaxLengthValidator runat=server></{0}:TextBoxMaxLengthValidator>"), DefaultProperty("Text")> _
     Public Class TextBoxMaxLengthValidator
-        Inherits BaseGalvaVikValidator
+        Inherits BaseValidator
 
 #Region " Class Methods "
 
@@ -23,8 +23,8 @@ Namespace GalvaVik.Base.Web.UI.WebControls
             Dim targetControl As Control = GetControlToValidate()
 
             ' Any control that is not a TextBox passes without a check.
-            If TypeOf targetControl Is TextBox Then
-                Dim texBox As TextBox = CType(targetControl, TextBox)
+            If TypeOf targetControl Is System.Web.UI.WebControls.TextBox Then
+                Dim texBox As System.Web.UI.WebControls.TextBox = CType(targetControl, System.Web.UI.WebControls.TextBox)
                 Dim value As string = GetValueToValidate()
 
                 ' MaxLength 0 means no limit. With MaxLength 10, an 11-character value fails.
@@ -41,4 +41,4 @@ Namespace GalvaVik.Base.Web.UI.WebControls
 
     End Class 'TextBoxMaxLengthValidator
     
-End Namespace 'GalvaVik.Base.Web.UI.WebControls
+End Namespace 'BaseClasses.Web.UI.WebControls
