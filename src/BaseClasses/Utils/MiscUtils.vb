@@ -7,6 +7,10 @@ Imports System.ComponentModel
 Imports System.Threading
 Imports System.Runtime.InteropServices
 Imports System.Web.UI.WebControls
+Imports DropDownList = System.Web.UI.WebControls.DropDownList
+Imports ListBox = System.Web.UI.WebControls.ListBox
+Imports RadioButtonList = System.Web.UI.WebControls.RadioButtonList
+Imports TextBox = System.Web.UI.WebControls.TextBox
 Imports BaseClasses
 Imports BaseClasses.Web.UI.WebControls
 Imports BaseClasses.Data
@@ -284,6 +288,185 @@ Namespace BaseClasses.Utils
                     list.Add(oneControl)
                 End If
             Next oneControl
+        End Sub
+
+        ''' <summary>
+        ''' Returns the nearest IFieldValueComponentContainer: c itself or one of its control parents.
+        ''' </summary>
+        Public Function GetFieldValueComponentContainer(ByVal c As Control) As IFieldValueComponentContainer
+            While Not IsNothing(c)
+                If TypeOf c Is IFieldValueComponentContainer Then
+                    Return CType(c, IFieldValueComponentContainer)
+                End If
+                c = c.Parent
+            End While
+            Return Nothing
+        End Function
+
+        ''' <summary>
+        ''' The next control up: the binding parent of an IDataBoundComponent when
+        ''' bFollowBindingHierarchy is set, the control parent otherwise.
+        ''' </summary>
+        Private Function GetHierarchyParent(ByVal c As Control, ByVal bFollowBindingHierarchy As Boolean) As Control
+            If bFollowBindingHierarchy AndAlso TypeOf c Is IDataBoundComponent Then
+                Return CType(c, IDataBoundComponent).BindingHierarchyParent
+            End If
+            Return c.Parent
+        End Function
+
+        Public Function GetRecordComponentContainer(ByVal c As Control, ByVal bFollowBindingHierarchy As Boolean) As IRecordComponentContainer
+            While Not IsNothing(c)
+                If TypeOf c Is IRecordComponentContainer Then
+                    Return CType(c, IRecordComponentContainer)
+                End If
+                c = GetHierarchyParent(c, bFollowBindingHierarchy)
+            End While
+            Return Nothing
+        End Function
+
+        Public Function GetRecordComponent(ByVal c As Control, ByVal bFollowBindingHierarchy As Boolean) As IRecordComponent
+            While Not IsNothing(c)
+                If TypeOf c Is IRecordComponent Then
+                    Return CType(c, IRecordComponent)
+                End If
+                c = GetHierarchyParent(c, bFollowBindingHierarchy)
+            End While
+            Return Nothing
+        End Function
+
+        Public Function GetTableComponent(ByVal c As Control, ByVal bFollowBindingHierarchy As Boolean) As ITableComponent
+            While Not IsNothing(c)
+                If TypeOf c Is ITableComponent Then
+                    Return CType(c, ITableComponent)
+                End If
+                c = GetHierarchyParent(c, bFollowBindingHierarchy)
+            End While
+            Return Nothing
+        End Function
+
+        ''' <summary>
+        ''' Returns the nearest IRecordSource. A Nothing table accepts the nearest one; otherwise
+        ''' sources whose record belongs to another table are passed over.
+        ''' </summary>
+        Public Function GetRecordSource(ByVal c As Control, ByVal bFollowBindingHierarchy As Boolean, ByVal table As BaseTable) As IRecordSource
+            While Not IsNothing(c)
+                If TypeOf c Is IRecordSource Then
+                    Dim rs As IRecordSource = CType(c, IRecordSource)
+                    If IsNothing(table) Then
+                        Return rs
+                    End If
+                    Dim rec As IRecord = rs.GetRecordData(False)
+                    If Not IsNothing(rec) AndAlso BaseTable.Equals(table, rec.TableAccess) Then
+                        Return rs
+                    End If
+                End If
+                c = GetHierarchyParent(c, bFollowBindingHierarchy)
+            End While
+            Return Nothing
+        End Function
+
+        Public Function GetTableSource(ByVal c As Control, ByVal bFollowBindingHierarchy As Boolean) As ITableSource
+            While Not IsNothing(c)
+                If TypeOf c Is ITableSource Then
+                    Return CType(c, ITableSource)
+                End If
+                c = GetHierarchyParent(c, bFollowBindingHierarchy)
+            End While
+            Return Nothing
+        End Function
+
+        ''' <summary>
+        ''' Returns the record components inside c, the outermost ones only: the search does not
+        ''' descend into a record component.
+        ''' </summary>
+        Public Function GetChildRecordComponents(ByVal c As Control) As IRecordComponent()
+            Dim list As New ArrayList
+            AddChildRecordComponents(c, list)
+            Return CType(list.ToArray(GetType(IRecordComponent)), IRecordComponent())
+        End Function
+
+        Private Sub AddChildRecordComponents(ByVal c As Control, ByVal list As ArrayList)
+            For Each child As Control In c.Controls
+                If TypeOf child Is IRecordComponent Then
+                    list.Add(child)
+                Else
+                    AddChildRecordComponents(child, list)
+                End If
+            Next
+        End Sub
+
+        ''' <summary>
+        ''' Calls UpdateData on each IDataUpdater in the tree below c (c included). The children
+        ''' of an IDataUpdater are not visited: it updates them itself.
+        ''' </summary>
+        Public Sub UpdateDataHelper(ByVal c As Control)
+            If TypeOf c Is IDataUpdater Then
+                CType(c, IDataUpdater).UpdateData()
+            Else
+                For Each ctrl As Control In c.Controls
+                    UpdateDataHelper(ctrl)
+                Next
+            End If
+        End Sub
+
+        ''' <summary>
+        ''' Returns the nearest IEventConsumer: c itself or one of its control parents.
+        ''' </summary>
+        Public Function GetEventConsumerComponent(ByVal c As Control) As IEventConsumer
+            While Not IsNothing(c)
+                If TypeOf c Is IEventConsumer Then
+                    Return CType(c, IEventConsumer)
+                End If
+                c = c.Parent
+            End While
+            Return Nothing
+        End Function
+
+        ''' <summary>
+        ''' Returns the consumer with the given ID: the first control parent with that ID, else
+        ''' the control of that ID anywhere in the page.
+        ''' </summary>
+        Public Function GetEventConsumerComponent(ByVal producer As Control, ByVal consumerId As String) As IEventConsumer
+            If IsNothing(producer) Then Return Nothing
+            Dim c As Control = producer
+            Do
+                If c.ID = consumerId Then
+                    If TypeOf c Is IEventConsumer Then Return CType(c, IEventConsumer)
+                    Return Nothing
+                End If
+                c = c.Parent
+            Loop While Not IsNothing(c)
+            If IsNothing(producer.Page) Then Return Nothing
+            c = FindControlRecursively(producer.Page, consumerId)
+            If TypeOf c Is IEventConsumer Then Return CType(c, IEventConsumer)
+            Return Nothing
+        End Function
+
+        ''' <summary>
+        ''' Registers with the producer the consumers its list names: control IDs or the keywords
+        ''' page, parent, parent:record and parent:table, separated by commas or semicolons.
+        ''' </summary>
+        Public Sub RegisterEventConsumers(ByVal producer As Control, ByVal consumers As String, ByVal bAlsoRegisterProducerAsConsumer As Boolean)
+            If String.IsNullOrEmpty(consumers) OrElse Not TypeOf producer Is IEventProducer Then Return
+            For Each consumer As String In consumers.Split(New Char() {","c, ";"c})
+                Dim consumerControl As IEventConsumer = Nothing
+                Select Case consumer.Trim().ToLowerInvariant()
+                    Case ""
+                    Case CONSUMER_PAGE
+                        If TypeOf producer.Page Is IEventConsumer Then consumerControl = CType(producer.Page, IEventConsumer)
+                    Case CONSUMER_PARENT
+                        consumerControl = GetEventConsumerComponent(producer)
+                    Case CONSUMER_PARENT_RECORD
+                        consumerControl = GetRecordComponent(producer, True)
+                    Case CONSUMER_PARENT_TABLE
+                        consumerControl = GetTableComponent(producer, True)
+                    Case Else
+                        consumerControl = GetEventConsumerComponent(producer, consumer.Trim())
+                End Select
+                If Not IsNothing(consumerControl) Then
+                    ApplicationEventArgs.RegisterEventConsumer(consumerControl, CType(producer, IEventProducer), bAlsoRegisterProducerAsConsumer)
+                End If
+            Next
         End Sub
 
         ''' <summary>
@@ -2323,7 +2506,7 @@ Namespace BaseClasses.Utils
         ''' <remarks></remarks>
         Public Function GetFieldData(ByVal tableName As String, ByVal recordID As String, ByVal fieldName As String) As String
             Dim table As Data.PrimaryKeyTable = DirectCast(Data.BaseTable.CreateInstance(tableName), Data.PrimaryKeyTable)
-            Dim rec As Data.IRecord = table.GetRecordData(recordID, False)
+            Dim rec As IRecord = table.GetRecordData(recordID, False)
             Dim fld As Data.BaseColumn = table.TableDefinition.ColumnList.GetByAnyName(fieldName)
             Dim fldValue As Data.ColumnValue = rec.GetValue(fld)
 

@@ -373,6 +373,13 @@ Namespace BaseClasses.Utils
 		End Sub
 
 		''' <summary>
+		''' Rolls back the page's current database transaction, if there is one.
+		''' </summary>
+		Public Sub RollBackTransaction()
+			DbUtils.RollBackTransaction()
+		End Sub
+
+		''' <summary>
 		''' This method is called when an unhandled exception is encountered in the error handler.
 		''' It shows the transaction error message in an alert and ends the response.
 		''' </summary>

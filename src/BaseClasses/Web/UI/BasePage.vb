@@ -1677,6 +1677,180 @@ Namespace BaseClasses.Web.UI
         Return PageState
     End Function
 
+#Region "Events, redirects and rebinding"
+
+    ''' <summary>
+    ''' True once Validate has run on this request.
+    ''' </summary>
+    Public ReadOnly Property IsValidated() As Boolean
+        Get
+            Return _IsValidated
+        End Get
+    End Property
+    Private _IsValidated As Boolean = False
+
+    Public Overrides Sub Validate()
+        _IsValidated = True
+        MyBase.Validate()
+    End Sub
+
+    ''' <summary>
+    ''' Follows the redirect an event asks for: "back" and "backwithupdate" return to the previous
+    ''' page, "close" and "closewindow" close the window, any other URL is redirected to. A URL
+    ''' longer than 1800 characters is ignored.
+    ''' </summary>
+    Protected Friend Overridable Sub RedirectAfterEvent(ByVal args As ApplicationEventArgs)
+        Dim redirectUrl As String = args.RedirectUrl
+        If IsNothing(redirectUrl) Then Return
+        If redirectUrl.Length > 1800 Then Exit Sub
+        Dim lowercaseTrimmedUrl As String = StringUtils.InvariantLCase(Trim(redirectUrl))
+
+        If lowercaseTrimmedUrl = "back" Then
+            Dim bUpdateData As Boolean = StringUtils.InvariantLCase(args.RedirectArgument) = "updatedata"
+            RedirectBack(bUpdateData)
+        ElseIf lowercaseTrimmedUrl = "backwithupdate" Then
+            RedirectBack(True)
+        ElseIf lowercaseTrimmedUrl = "close" OrElse lowercaseTrimmedUrl = "closewindow" Then
+            Dim bCloseAfterPageLoads As Boolean = StringUtils.InvariantLCase(args.RedirectArgument) = "afterload"
+            CloseWindow(bCloseAfterPageLoads)
+        Else
+            Response.Redirect(redirectUrl)
+        End If
+    End Sub
+
+    Private _modifyRedirectUrlInProgress As Boolean = False
+
+    ''' <summary>
+    ''' Resolves the {...} tokens of a redirect URL: positional tokens take the values of
+    ''' RedirectArgument, then the record and table controls named in the tokens, and after them
+    ''' the others, replace the tokens they own.
+    ''' </summary>
+    Public Overridable Sub ModifyRedirectUrl(ByVal args As ApplicationEventArgs)
+        If _modifyRedirectUrlInProgress = True Then Exit Sub
+
+        _modifyRedirectUrlInProgress = True
+        Try
+            If Not IsNothing(args) AndAlso Not IsNothing(args.RedirectUrl) AndAlso args.RedirectUrl.IndexOf("{"c) >= 0 Then
+
+                If Len(args.RedirectArgument) > 0 Then
+                    Dim paramValues() As String = Split(args.RedirectArgument, ",")
+                    For parameterNumber As Integer = 0 To paramValues.Length - 1
+                        args.RedirectUrl = args.RedirectUrl.Replace(
+                            "{" & parameterNumber.ToString & "}", "{" & paramValues(parameterNumber) & "}")
+                    Next
+                    args.RedirectArgument = ""
+                End If
+
+                Dim namingContainerControls As New ArrayList
+                Dim namedRecordControls As New Hashtable
+                MiscUtils.FindContainedNamingContainers(Me, True, namingContainerControls)
+                For Each item As Control In namingContainerControls
+                    If TypeOf item Is RecordControl OrElse TypeOf item Is TableControl Then
+                        namedRecordControls(item.UniqueID) = item
+                    End If
+                Next
+
+                Dim named As New ArrayList
+                Dim s As String = args.RedirectUrl
+                While (s.IndexOf("{"c) > 0) AndAlso (s.IndexOf("}"c) > 0) AndAlso (s.IndexOf("{"c) < s.IndexOf("}"c))
+                    Dim nStart As Integer = s.IndexOf("{"c)
+                    Dim nEnd As Integer = s.IndexOf("}"c)
+                    Dim gotValue As String = s.Substring(nStart + 1, nEnd - nStart - 1)
+                    s = s.Substring(nEnd + 1)
+
+                    Dim sRecCntlName As String = Nothing
+                    If gotValue.IndexOf(":") > 0 Then
+                        sRecCntlName = gotValue.Substring(0, gotValue.IndexOf(":"))
+                    End If
+
+                    If Not IsNothing(sRecCntlName) _
+                      AndAlso sRecCntlName.Length > 0 _
+                      AndAlso StringUtils.InvariantLCase(sRecCntlName) <> StringUtils.InvariantLCase("NoUrlEncode") _
+                      AndAlso Not BaseClasses.Data.BaseRecord.IsKnownExpressionPrefix(sRecCntlName) Then
+                        If namedRecordControls.Contains(sRecCntlName) AndAlso Not named.Contains(sRecCntlName) Then
+                            named.Add(sRecCntlName)
+                        End If
+                    End If
+                End While
+
+                For Each key As String In named
+                    ModifyRedirectUrl(CType(namedRecordControls(key), Control), args)
+                Next
+
+                For Each item As Control In namingContainerControls
+                    If Not named.Contains(item.UniqueID) Then
+                        ModifyRedirectUrl(item, args)
+                    End If
+                Next
+            End If
+        Finally
+            _modifyRedirectUrlInProgress = False
+        End Try
+    End Sub
+
+    Private Sub ModifyRedirectUrl(ByVal item As Control, ByVal args As ApplicationEventArgs)
+        If TypeOf item Is RecordControl Then
+            CType(item, RecordControl).ModifyRedirectUrl(args)
+        ElseIf TypeOf item Is TableControl Then
+            CType(item, TableControl).ModifyRedirectUrl(args)
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' True for a GET that asks (rpv=y or rpv=p) to reuse the page state cached for this session
+    ''' and URL, when that state is still in the cache.
+    ''' </summary>
+    Protected Friend Overridable Function IsReRequest() As Boolean
+        If Request.RequestType = "GET" AndAlso IsSessionValid Then
+            Dim reuseViewState As String = Request.QueryString(ViewStateUtils.REUSE_VIEWSTATE_URL_PARAM)
+            If reuseViewState = ViewStateUtils.REUSE_VIEWSTATE_YES OrElse reuseViewState = ViewStateUtils.REUSE_VIEWSTATE_PARTIAL Then
+                Dim defaultKey As String = ViewStateUtils.GetDefaultKey(Session, Request.Url)
+                If Not IsNothing(Cache.Get(defaultKey)) Then
+                    Return True
+                End If
+            End If
+        End If
+        Return False
+    End Function
+
+    ''' <summary>
+    ''' Binds again every control of the page that reloads its own data (IRebindableControl).
+    ''' </summary>
+    Public Overridable Sub ReDataBind()
+        ReDataBind(Me)
+    End Sub
+
+    Protected Overridable Sub ReDataBind(ByVal c As Control)
+        If Not IsNothing(c) Then
+            If TypeOf c Is IRebindableControl Then
+                c.DataBind()
+            Else
+                For Each cc As Control In c.Controls
+                    ReDataBind(cc)
+                Next
+            End If
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Calls the protected Page.SavePageViewState through reflection, to save the page state
+    ''' before the page would.
+    ''' </summary>
+    Public Shared Sub Reflection_Invoke_SavePageViewState(ByVal p As System.Web.UI.Page)
+        Try
+            GetType(System.Web.UI.Page).InvokeMember("SavePageViewState",
+                    Reflection.BindingFlags.DeclaredOnly Or
+                    Reflection.BindingFlags.Instance Or
+                    Reflection.BindingFlags.NonPublic Or
+                    Reflection.BindingFlags.InvokeMethod,
+                    Nothing, p, New [Object]() {})
+        Catch ex As Exception
+            Throw New Exception("Failed to invoke Page.SavePageViewState using reflection.", ex)
+        End Try
+    End Sub
+
+#End Region
+
     Public ReadOnly Property IsPageRefresh As Boolean
         Get
             Return _isPageRefresh

@@ -27,7 +27,7 @@ Public Class BaseUserControl
 	End Sub
 
 	Public Overridable Sub RollBackTransaction(ByVal sender As Object)
-		DbUtils.StartTransaction()
+		DbUtils.RollBackTransaction()
 	End Sub
 
 #End Region

@@ -1282,6 +1282,22 @@ Public NotInheritable Class ViewStateUtils
 	End Sub
 
 	''' <summary>
+	''' Save a DataReader to the statebag, as the XML string of its table, filter and sort
+	''' orders. A Nothing value, or one equal to the default, is removed from the bag.
+	''' </summary>
+	Public Shared Sub SaveItem(ByVal bag As StateBag, ByVal itemName As String,
+	   ByVal value As BaseClasses.Data.DataReader,
+	   ByVal defaultValue As BaseClasses.Data.DataReader)
+
+		If IsNothing(value) OrElse Object.ReferenceEquals(value, defaultValue) Then
+			bag.Remove(itemName)
+		Else
+			SaveItem(bag, itemName, value.SerializeToXml(itemName).OuterXml, Nothing)
+		End If
+
+	End Sub
+
+	''' <summary>
 	''' Get a String from the statebag.
 	''' </summary>
 	''' <param name="bag">ViewState bag.</param>
@@ -1386,6 +1402,22 @@ Public NotInheritable Class ViewStateUtils
 			Return defaultValue
 		Else
 			Return BaseClasses.Data.BaseTable.DeserializeFromXml(valueString)
+		End If
+
+	End Function
+
+	''' <summary>
+	''' Get a DataReader from the statebag: the one written by the DataReader SaveItem.
+	''' </summary>
+	Public Shared Function GetDataReader(ByVal bag As StateBag, ByVal itemName As _
+			String, ByVal defaultValue As BaseClasses.Data.DataReader) _
+			As BaseClasses.Data.DataReader
+
+		Dim valueString As String = GetString(bag, itemName, Nothing)
+		If IsNothing(valueString) Then
+			Return defaultValue
+		Else
+			Return BaseClasses.Data.DataReader.DeSerializeFromXml(valueString)
 		End If
 
 	End Function

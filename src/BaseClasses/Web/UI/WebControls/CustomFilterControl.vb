@@ -40,14 +40,14 @@ Namespace BaseClasses.Web.UI.WebControls
     Protected Overrides Sub LoadViewState(ByVal savedState as Object)
       MyBase.LoadViewState(savedState)
       ' Restore control level ViewState variables here 
-      Me._Field = ViewState.GetString("Field", Nothing)
-      Me._Operator = ViewState.GetString("Operator", Nothing)
+      Me._Field = ViewStateUtils.GetString(ViewState, "Field", Nothing)
+      Me._Operator = ViewStateUtils.GetString(ViewState, "Operator", Nothing)
     End Sub
 
     Protected Overrides Function SaveViewState() as Object
       ' Save control level ViewState variables here
-      ViewState.SaveItem("Field", Me._Field, Nothing)
-      ViewState.SaveItem("Operator", Me._Operator, Nothing)
+      ViewStateUtils.SaveItem(ViewState, "Field", Me._Field, CType(Nothing, String))
+      ViewStateUtils.SaveItem(ViewState, "Operator", Me._Operator, CType(Nothing, String))
       Return MyBase.SaveViewState()
     End Function
 

@@ -311,7 +311,7 @@ Namespace BaseClasses.Web.UI.WebControls
         ''' <remarks>Since the DataReader is stored in view state, it
         ''' does not need to be recreated in postback processing.
         ''' </remarks>
-        Public Overridable Function GetDataReader() As DataReader
+        Public Overridable Function GetDataReader() As DataReader Implements IFilterable.GetDataReader
             EnsureDataReader()
             Return Me._DataReader
         End Function
@@ -483,7 +483,7 @@ Namespace BaseClasses.Web.UI.WebControls
         ''' Changes no filter itself; filtering happens only through the Search application event
         ''' raised to the page.
         ''' </summary>
-        Public Sub ActivateAllFilters() Implements IFilterable.ActivateAllFilters
+        Public Sub ActivateAllFilters() Implements ITableStatisticsComponent.ActivateAllFilters
             Me.RaiseApplicationEvent(New ApplicationEventArgs(Me, _
                 ApplicationEventArgs.EventTypes.Search, Nothing, EventArgs.Empty))
         End Sub
@@ -896,7 +896,7 @@ Namespace BaseClasses.Web.UI.WebControls
             Me.LoadDataFromDataReader()
         End Sub
 
-        Public Overridable Function GetTable() As BaseTable Implements IFilterable.GetTable
+        Public Overridable Function GetTable() As BaseTable Implements ITableStatisticsComponent.GetTable
             Return BaseTable.CreateInstance(Me.TableName)
         End Function
 
