@@ -1680,6 +1680,23 @@ Namespace BaseClasses.Web.UI
 #Region "Events, redirects and rebinding"
 
     ''' <summary>
+    ''' Registers each event producer of the page with the consumers its Consumers property
+    ''' names, before the postback events are raised.
+    ''' </summary>
+    Protected Overridable Sub Page_Load_RegisterEventConsumers(ByVal sender As Object, ByVal e As EventArgs) Handles MyBase.Load
+        RegisterEventConsumers(Me)
+    End Sub
+
+    Private Sub RegisterEventConsumers(ByVal c As Control)
+        For Each child As Control In c.Controls
+            If TypeOf child Is IEventProducer Then
+                CType(child, IEventProducer).RegisterEventConsumers()
+            End If
+            RegisterEventConsumers(child)
+        Next
+    End Sub
+
+    ''' <summary>
     ''' True once Validate has run on this request.
     ''' </summary>
     Public ReadOnly Property IsValidated() As Boolean

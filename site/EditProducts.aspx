@@ -1,0 +1,31 @@
+<%@ Page Language="C#" Inherits="BackEndExample.UI.EditProductsPage, App.Site" %>
+<%@ Register TagPrefix="bc" Namespace="BaseClasses.Web.UI.WebControls" Assembly="BaseClasses" %>
+<!DOCTYPE html>
+<html>
+<head><title>Product</title></head>
+<body>
+<form id="Form1" runat="server">
+<h1>Product</h1>
+<bc:RecordControl ID="ProductRecord" runat="server" TableName="BackEndExample.Business.ProductsTable, App.Site" UrlParam="ProductID">
+  <table>
+    <tr><td>Product</td><td><bc:FieldValueLabel ID="ProductID" runat="server" Field="ProductID" /></td></tr>
+    <tr><td>Product name</td><td>
+      <bc:FieldValueTextBox ID="ProductName" runat="server" Field="ProductName" />
+      <bc:RequiredFieldValidator ID="ProductNameRequired" runat="server" ControlToValidate="ProductName" ErrorMessage="Product name is required." Display="Dynamic" />
+    </td></tr>
+    <tr><td>Category</td><td><bc:FieldValueTextBox ID="Category" runat="server" Field="Category" /></td></tr>
+    <tr><td>Unit price</td><td><bc:FieldValueTextBox ID="UnitPrice" runat="server" Field="UnitPrice" /></td></tr>
+    <tr><td>In stock</td><td><bc:FieldValueCheckBox ID="InStock" runat="server" Field="InStock" CheckedValue="True" UncheckedValue="False" /></td></tr>
+    <tr><td>Contact email</td><td>
+      <bc:FieldValueTextBox ID="ContactEmail" runat="server" Field="ContactEmail" />
+      <bc:EmailValidator ID="ContactEmailValid" runat="server" ControlToValidate="ContactEmail" ErrorMessage="Contact email is not a valid email address." Display="Dynamic" />
+    </td></tr>
+    <tr><td>Added on</td><td><bc:FieldValueTextBox ID="AddedOn" runat="server" Field="AddedOn" /></td></tr>
+  </table>
+  <bc:Button ID="SaveButton" runat="server" Text="Save" CommandName="UpdateData" Consumers="parent:record" RedirectUrl="ShowProductsTable.aspx" />
+  <bc:Button ID="DeleteButton" runat="server" Text="Delete" CommandName="DeleteRecord" Consumers="parent:record" RedirectUrl="ShowProductsTable.aspx" CausesValidation="False" />
+  <a href="ShowProductsTable.aspx">Back to the list</a>
+</bc:RecordControl>
+</form>
+</body>
+</html>
