@@ -7,10 +7,6 @@ Imports System.ComponentModel
 Imports System.Threading
 Imports System.Runtime.InteropServices
 Imports System.Web.UI.WebControls
-Imports DropDownList = System.Web.UI.WebControls.DropDownList
-Imports ListBox = System.Web.UI.WebControls.ListBox
-Imports RadioButtonList = System.Web.UI.WebControls.RadioButtonList
-Imports TextBox = System.Web.UI.WebControls.TextBox
 Imports BaseClasses
 Imports BaseClasses.Web.UI.WebControls
 Imports BaseClasses.Data

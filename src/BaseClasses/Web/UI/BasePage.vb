@@ -1601,7 +1601,7 @@ Namespace BaseClasses.Web.UI
                 Dim pkeycolname = fkey.GetPrimaryKeyColumnName(col)
                 Dim FilterArrayList As New ArrayList(50)
                 Dim pfkey_table = fkey.PrimaryKeyTableDefinition.CreateBaseTable
-                For Each val In vals
+                For Each val As String In vals
                     If Len(val) > 0 Then
                         Dim KV As New Data.KeyValue
                         KV.AddElement(pkeycolname, val)

@@ -84,12 +84,12 @@ Namespace BaseClasses.Web.UI.WebControls
     Protected Overrides Sub LoadViewState(ByVal savedState as Object)
       MyBase.LoadViewState(savedState)
       ' Restore control level ViewState variables here 
-      Me._TimeString = ViewState.GetString("TimeString", Nothing)
+      Me._TimeString = ViewStateUtils.GetString(ViewState, "TimeString", Nothing)
     End Sub
 
     Protected Overrides Function SaveViewState() as Object
       ' Save control level ViewState variables here
-      ViewState.SaveItem("TimeString", Me._TimeString, Nothing)
+      ViewStateUtils.SaveItem(ViewState, "TimeString", Me._TimeString, CType(Nothing, String))
 
       Return MyBase.SaveViewState()
     End Function

@@ -266,12 +266,12 @@ Namespace BaseClasses.Web.UI.WebControls
       ' request.
       MyBase.LoadViewState(savedState)
       ' Restore control level ViewState variables here 
-      Me._Consumers = ViewState.GetString("Consumers", Nothing)
+      Me._Consumers = ViewStateUtils.GetString(ViewState, "Consumers", Nothing)
     End Sub
 
     Protected Overrides Function SaveViewState() as Object
       ' Save control level ViewState variables here
-      ViewState.SaveItem("Consumers", Me._Consumers, Nothing)
+      ViewStateUtils.SaveItem(ViewState, "Consumers", Me._Consumers, CType(Nothing, String))
       Return MyBase.SaveViewState()
     End Function
 

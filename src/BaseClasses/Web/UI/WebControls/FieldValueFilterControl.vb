@@ -186,7 +186,7 @@ Namespace BaseClasses.Web.UI.WebControls
 					Try
 						newFilter.FilterOperator = BaseClasses.Data.BaseFilter.ToComparisonOperator(FilterOperator)
 					Catch ex As Exception
-						newFilter.FilterOperator = BaseClasses.Data.BaseFilter.ComparisonOperator.Equals
+						newFilter.FilterOperator = BaseClasses.Data.BaseFilter.ComparisonOperator.EqualsTo
 					End Try
 
 					CurrentFilterable.GetDataReader().GetFilter().AddFilter(CreateFilterKey(), newFilter)
@@ -447,11 +447,11 @@ Namespace BaseClasses.Web.UI.WebControls
 						' distinct and uses inline SQL generation. Otherwise the parent values are
 						' read without a join.
 						If currentParentTable.TableDefinition.CanApplyDistinct() AndAlso _
-								currentParentTable.TableDefinition.AdapterMetaData.SQLGeneration = SqlProvider.AdapterMetaData.SQLGenerationType.Inline Then
+								currentParentTable.TableDefinition.AdapterMetaData.SQLGeneration = BaseClasses.Data.SqlProvider.AdapterMetaData.SQLGenerationType.Inline Then
 
 							Dim recordFilter As BaseClasses.Data.BaseFilter = Nothing
 							If bFromCurrentResultSet 
-								Dim joinFilter As BaseClasses.Data.ColumnJoinFilter = new BaseClasses.Data.ColumnJoinFilter(currentParentDisplayColumn, Nothing, col, new BaseClasses.Data.IdentifierAliasInfo("childAlias", Nothing), BaseClasses.Data.BaseFilter.ComparisonOperator.Equals, False)
+								Dim joinFilter As BaseClasses.Data.ColumnJoinFilter = new BaseClasses.Data.ColumnJoinFilter(currentParentDisplayColumn, Nothing, col, new BaseClasses.Data.IdentifierAliasInfo("childAlias", Nothing), BaseClasses.Data.BaseFilter.ComparisonOperator.EqualsTo, False)
 								joinFilter.JoinMode = BaseClasses.Data.BaseFilter.JoinType.Inner
 
 								If Not (IsNothing(filterWithoutExistingFilter)) Then

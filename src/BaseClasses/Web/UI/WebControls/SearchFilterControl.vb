@@ -190,7 +190,7 @@ Namespace BaseClasses.Web.UI.WebControls
                         ' An operator that cannot be converted falls back to Equals.
                         f.FilterOperator = BaseFilter.ToComparisonOperator(Me.FilterOperator)
                     Catch ex As Exception
-                        f.FilterOperator = BaseFilter.ComparisonOperator.Equals   ' this is a default
+                        f.FilterOperator = BaseFilter.ComparisonOperator.EqualsTo   ' this is a default
                     End Try
 
                     Me.CurrentFilterable.GetDataReader.GetFilter.AddFilter(Me.CreateFilterKey, f)
