@@ -21,6 +21,7 @@
   </p>
   <table id="ProductsGrid">
     <tr>
+      <th>Product</th>
       <th><asp:LinkButton ID="SortByNameLink" runat="server" Text="Product name" /><bc:FieldSortControl ID="SortByName" runat="server" FieldSortControlName="SortByNameLink" Field="ProductName" SortOrder="Ascending" Consumers="Products" /></th>
       <th>Category</th>
       <th><asp:LinkButton ID="SortByPriceLink" runat="server" Text="Unit price" /><bc:FieldSortControl ID="SortByPrice" runat="server" FieldSortControlName="SortByPriceLink" Field="UnitPrice" SortOrder="Descending" Consumers="Products" /></th>
@@ -31,6 +32,7 @@
       <ItemTemplate>
         <bc:RecordControl ID="ProductRow" runat="server">
           <tr class="product">
+            <td class="id"><bc:FieldValueLabel ID="ProductID" runat="server" Field="ProductID" /></td>
             <td class="name"><bc:FieldValueLabel ID="ProductName" runat="server" Field="ProductName" /></td>
             <td class="category"><bc:FieldValueLabel ID="Category" runat="server" Field="Category" /></td>
             <td class="price"><bc:FieldValueLabel ID="UnitPrice" runat="server" Field="UnitPrice" /></td>

@@ -1,0 +1,196 @@
+Imports System.Web.UI
+Imports System.Web.UI.WebControls
+Imports BaseClasses
+Imports BaseClasses.Utils
+Imports BaseClasses.Web.UI
+Imports WC = BaseClasses.Web.UI.WebControls
+
+' Part 4a: the page base, the control-hierarchy helpers, event registration and the view state of
+' the table controls, through the library's own classes.
+Public Class WebPageTests
+
+    ' A control that rebinds itself (a table or record component in the library) and counts its binds.
+    Private Class Rebindable
+        Inherits Panel
+        Implements IRebindableControl
+        Public Binds As Integer
+        Protected Overrides Sub OnDataBinding(e As EventArgs)
+            Binds += 1
+            MyBase.OnDataBinding(e)
+        End Sub
+    End Class
+
+    ' A record control that notes the application events it receives.
+    Private Class NotingRecordControl
+        Inherits WC.RecordControl
+        Public Received As New List(Of ApplicationEventArgs.EventTypes)
+        Public Overrides Sub OnApplicationEvent(args As ApplicationEventArgs)
+            Received.Add(args.EventType)
+        End Sub
+    End Class
+
+    ' A part of the page that saves its own data and counts the calls.
+    Private Class Updater
+        Inherits Panel
+        Implements IDataUpdater
+        Public Updates As Integer
+        Public Sub UpdateData() Implements IDataUpdater.UpdateData
+            Updates += 1
+        End Sub
+    End Class
+
+    <Fact>
+    Public Sub FindersClimbToTheNearestRecordAndTableComponents()
+        Dim table As New WC.TableControl With {.ID = "Products"}
+        Dim row As New WC.RecordControl With {.ID = "Row"}
+        Dim cell As New Panel()
+        Dim label As New Label()
+        table.Controls.Add(row)
+        row.Controls.Add(cell)
+        cell.Controls.Add(label)
+
+        Assert.Same(row, MiscUtils.GetRecordComponent(label, False))
+        Assert.Same(row, MiscUtils.GetRecordComponentContainer(label, False))
+        Assert.Same(table, MiscUtils.GetTableComponent(label, False))
+        Assert.Same(row, MiscUtils.GetTableSource(label, False))
+        ' The search starts at the control itself and ends at the top of the tree.
+        Assert.Same(table, MiscUtils.GetTableComponent(table, False))
+        Assert.Null(MiscUtils.GetRecordComponent(table, False))
+        Assert.Null(MiscUtils.GetFieldValueComponentContainer(New Label()))
+    End Sub
+
+    <Fact>
+    Public Sub ChildRecordComponentsAreTheOutermostOnes()
+        Dim table As New WC.TableControl()
+        Dim first As New WC.RecordControl()
+        Dim nested As New WC.RecordControl()
+        Dim second As New WC.RecordControl()
+        Dim wrapper As New Panel()
+        table.Controls.Add(first)
+        first.Controls.Add(nested)
+        table.Controls.Add(wrapper)
+        wrapper.Controls.Add(second)
+
+        Assert.Equal(New IRecordComponent() {first, second}, MiscUtils.GetChildRecordComponents(table))
+    End Sub
+
+    <Fact>
+    Public Sub UpdateDataHelperLeavesTheChildrenOfAnUpdaterToIt()
+        Dim root As New Panel()
+        Dim outer As New Updater()
+        Dim inner As New Updater()
+        Dim sibling As New Updater()
+        root.Controls.Add(outer)
+        outer.Controls.Add(inner)
+        root.Controls.Add(New Panel())
+        root.Controls(1).Controls.Add(sibling)
+
+        MiscUtils.UpdateDataHelper(root)
+
+        Assert.Equal(1, outer.Updates)
+        Assert.Equal(0, inner.Updates)
+        Assert.Equal(1, sibling.Updates)
+    End Sub
+
+    <Fact>
+    Public Sub ButtonDeliversItsEventToTheRecordControlItNames()
+        Dim page As New BasePage()
+        Dim record As New NotingRecordControl With {.ID = "Record"}
+        Dim other As New NotingRecordControl With {.ID = "Other"}
+        Dim button As New WC.Button With {.ID = "Save", .CommandName = "UpdateData", .CausesValidation = False,
+                                          .Consumers = "parent:record; Other"}
+        page.Controls.Add(record)
+        page.Controls.Add(other)
+        record.Controls.Add(button)
+
+        MiscUtils.RegisterEventConsumers(button, button.Consumers, False)
+        CType(button, IPostBackEventHandler).RaisePostBackEvent("")
+
+        Assert.Equal({ApplicationEventArgs.EventTypes.UpdateData}, record.Received)
+        Assert.Equal({ApplicationEventArgs.EventTypes.UpdateData}, other.Received)
+    End Sub
+
+    <Fact>
+    Public Sub ConsumersThatNameNoConsumerRegisterNothing()
+        Dim page As New BasePage()
+        Dim record As New NotingRecordControl With {.ID = "Record"}
+        Dim label As New Label With {.ID = "Plain"}
+        Dim button As New WC.Button With {.ID = "Go", .CommandName = "ResetData", .CausesValidation = False}
+        page.Controls.Add(record)
+        page.Controls.Add(label)
+        page.Controls.Add(button)
+
+        ' "page" is not a consumer here, "Plain" is not one, and no record control contains the button.
+        MiscUtils.RegisterEventConsumers(button, "page,Plain,parent:record,Missing", False)
+        CType(button, IPostBackEventHandler).RaisePostBackEvent("")
+
+        Assert.Empty(record.Received)
+    End Sub
+
+    <Fact>
+    Public Sub ReDataBindStopsAtTheControlsThatRebindThemselves()
+        Dim page As New BasePage()
+        Dim holder As New Panel()
+        Dim outer As New Rebindable()
+        Dim inner As New Rebindable()
+        Dim plainBinds As Integer
+        Dim plain As New Label()
+        AddHandler plain.DataBinding, Sub(s, e) plainBinds += 1
+        page.Controls.Add(holder)
+        holder.Controls.Add(outer)
+        outer.Controls.Add(inner)
+        page.Controls.Add(plain)
+
+        page.ReDataBind()
+
+        Assert.Equal(1, outer.Binds)
+        Assert.Equal(1, inner.Binds)
+        Assert.Equal(0, plainBinds)
+    End Sub
+
+    <Fact>
+    Public Sub ModifyRedirectUrlPutsTheRedirectArgumentIntoPositionalTokens()
+        Dim page As New BasePage()
+        Dim args As New ApplicationEventArgs(page, ApplicationEventArgs.EventTypes.Redirect, Nothing, Nothing) With {
+            .RedirectUrl = "EditProducts.aspx?ProductID={0}&Category={1}", .RedirectArgument = "5,Dairy"}
+
+        page.ModifyRedirectUrl(args)
+
+        Assert.Equal("EditProducts.aspx?ProductID={5}&Category={Dairy}", args.RedirectUrl)
+        Assert.Equal("", args.RedirectArgument)
+    End Sub
+
+    <Fact>
+    Public Sub IsValidatedTurnsTrueOnceThePageValidates()
+        Dim page As New BasePage()
+        Assert.False(page.IsValidated)
+        page.Validate()
+        Assert.True(page.IsValidated)
+    End Sub
+
+    <Fact>
+    Public Sub FilterAndSortControlsKeepTheirSettingsInViewState()
+        Dim custom As New WC.CustomFilterControl With {.Field = "Category", .FilterOperator = "Contains"}
+        Dim sort As New WC.FieldSortControl With {.Consumers = "Products"}
+        Dim dateFilter As New WC.DateFieldValueFilterControl With {.TimeString = "23:59"}
+
+        Dim customAgain As New WC.CustomFilterControl()
+        Dim sortAgain As New WC.FieldSortControl()
+        Dim dateAgain As New WC.DateFieldValueFilterControl()
+        RoundTrip(custom, customAgain)
+        RoundTrip(sort, sortAgain)
+        RoundTrip(dateFilter, dateAgain)
+
+        Assert.Equal("Category", customAgain.Field)
+        Assert.Equal("Contains", customAgain.FilterOperator)
+        Assert.Equal("Products", sortAgain.Consumers)
+        Assert.Equal("23:59", dateAgain.TimeString)
+    End Sub
+
+    Private Shared Sub RoundTrip(source As Control, target As Control)
+        CType(source, IStateManager).TrackViewState()
+        Dim state As Object = CType(source, IStateManager).SaveViewState()
+        CType(target, IStateManager).LoadViewState(state)
+    End Sub
+
+End Class

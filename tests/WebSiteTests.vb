@@ -1,0 +1,214 @@
+Imports System.IO
+Imports System.Net
+Imports System.Text
+Imports System.Linq
+Imports System.Text.RegularExpressions
+
+' Part 4a: the example site's table page (ShowProductsTable.aspx) and record page
+' (EditProducts.aspx) on the Products table of site/db.sql, through the running site (SITE_URL).
+Public Class WebSiteTests
+
+    ' A browser session on one page: the last response, its form fields, and postbacks of them.
+    Private Class FormSession
+        Private ReadOnly Cookies As New CookieContainer()
+        Public Url As String
+        Public Html As String
+        Public Status As Integer
+        Public ContentType As String
+        Public Location As String
+        Public Fields As New Dictionary(Of String, String)
+
+        Public Sub New(path As String)
+            Open(path)
+        End Sub
+
+        Public Sub Open(path As String)
+            Url = SiteClient.BaseUrl & path
+            Send(CType(WebRequest.Create(Url), HttpWebRequest))
+        End Sub
+
+        ' Posts the form back: as a click of the named submit button, or as __doPostBack(target).
+        Public Sub Post(Optional button As String = Nothing, Optional target As String = Nothing)
+            Dim values As New Dictionary(Of String, String)(Fields)
+            If button IsNot Nothing Then values(button) = "x"
+            values("__EVENTTARGET") = If(target, "")
+            values("__EVENTARGUMENT") = ""
+            Dim body As String = String.Join("&", values.Select(Function(kv) Uri.EscapeDataString(kv.Key) & "=" & Uri.EscapeDataString(kv.Value)))
+            Dim req As HttpWebRequest = CType(WebRequest.Create(Url), HttpWebRequest)
+            req.Method = "POST"
+            req.ContentType = "application/x-www-form-urlencoded"
+            Dim bytes As Byte() = Encoding.UTF8.GetBytes(body)
+            Using s As Stream = req.GetRequestStream()
+                s.Write(bytes, 0, bytes.Length)
+            End Using
+            Send(req)
+        End Sub
+
+        ' The name attribute of the input whose id ends with the given id.
+        Public Function NameOf(id As String) As String
+            Dim m As Match = Regex.Match(Html, "<(?:input|select|textarea)[^>]*\bname=""([^""]*" & Regex.Escape(id) & ")""", RegexOptions.IgnoreCase)
+            Assert.True(m.Success, "no field " & id & " in " & Url)
+            Return m.Groups(1).Value
+        End Function
+
+        Public Sub SetField(id As String, value As String)
+            Fields(NameOf(id)) = value
+        End Sub
+
+        Private Sub Send(req As HttpWebRequest)
+            req.CookieContainer = Cookies
+            req.AllowAutoRedirect = False
+            Dim resp As HttpWebResponse
+            Try
+                resp = CType(req.GetResponse(), HttpWebResponse)
+            Catch ex As WebException When ex.Response IsNot Nothing
+                resp = CType(ex.Response, HttpWebResponse)
+            End Try
+            Using resp
+                Status = CInt(resp.StatusCode)
+                ContentType = resp.ContentType
+                Location = resp.Headers("Location")
+                Using r As New StreamReader(resp.GetResponseStream())
+                    Html = r.ReadToEnd()
+                End Using
+            End Using
+            Fields.Clear()
+            For Each m As Match In Regex.Matches(Html, "<input\b[^>]*>", RegexOptions.IgnoreCase)
+                Dim name As String = Attr(m.Value, "name")
+                Dim type As String = If(Attr(m.Value, "type"), "text").ToLowerInvariant()
+                If name Is Nothing OrElse type = "submit" OrElse type = "button" OrElse type = "image" Then Continue For
+                If (type = "checkbox" OrElse type = "radio") AndAlso Not Regex.IsMatch(m.Value, "\bchecked\b", RegexOptions.IgnoreCase) Then Continue For
+                Fields(name) = WebUtility.HtmlDecode(If(Attr(m.Value, "value"), If(type = "checkbox", "on", "")))
+            Next
+            For Each m As Match In Regex.Matches(Html, "<select\b[^>]*\bname=""([^""]*)""[^>]*>(.*?)</select>", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
+                Dim sel As Match = Regex.Match(m.Groups(2).Value, "<option\b[^>]*\bselected[^>]*\bvalue=""([^""]*)""|<option\b[^>]*\bvalue=""([^""]*)""[^>]*\bselected", RegexOptions.IgnoreCase)
+                Dim first As Match = Regex.Match(m.Groups(2).Value, "<option\b[^>]*\bvalue=""([^""]*)""", RegexOptions.IgnoreCase)
+                Fields(m.Groups(1).Value) = WebUtility.HtmlDecode(If(sel.Success, sel.Groups(1).Value & sel.Groups(2).Value, If(first.Success, first.Groups(1).Value, "")))
+            Next
+        End Sub
+
+        Private Shared Function Attr(tag As String, name As String) As String
+            Dim m As Match = Regex.Match(tag, "\b" & name & "=""([^""]*)""", RegexOptions.IgnoreCase)
+            Return If(m.Success, m.Groups(1).Value, Nothing)
+        End Function
+
+        ' The product names of the table page's rows, in order.
+        Public Function Names() As List(Of String)
+            Return Regex.Matches(Html, "<td class=""name""><span[^>]*>([^<]*)</span>").Cast(Of Match)().Select(Function(m) WebUtility.HtmlDecode(m.Groups(1).Value)).ToList()
+        End Function
+
+        Public Function Label(id As String) As String
+            Dim m As Match = Regex.Match(Html, "<span id=""[^""]*" & Regex.Escape(id) & """[^>]*>([^<]*)</span>")
+            Return If(m.Success, WebUtility.HtmlDecode(m.Groups(1).Value), Nothing)
+        End Function
+    End Class
+
+    ' The link buttons post back through __doPostBack with their UniqueID.
+    Private Shared Function LinkTarget(s As FormSession, id As String) As String
+        Dim m As Match = Regex.Match(s.Html, "__doPostBack\(&#39;([^&]*" & Regex.Escape(id) & ")&#39;|__doPostBack\('([^']*" & Regex.Escape(id) & ")'")
+        Assert.True(m.Success, "no link " & id)
+        Return m.Groups(1).Value & m.Groups(2).Value
+    End Function
+
+    <Fact>
+    Public Sub TablePageShowsTheFirstPageAndPagesOn()
+        Dim s As New FormSession("/ShowProductsTable.aspx")
+        Assert.Equal(200, s.Status)
+        Assert.Equal(3, s.Names().Count)
+        Assert.Equal("1", s.Label("CurrentPage"))
+        Assert.Equal("2", s.Label("TotalPages"))
+
+        s.Post(target:=LinkTarget(s, "NextLink"))
+        Assert.Equal(200, s.Status)
+        Assert.Equal(2, s.Names().Count)
+        Assert.Equal("2", s.Label("CurrentPage"))
+
+        ' Next on the last page stays there.
+        s.Post(target:=LinkTarget(s, "NextLink"))
+        Assert.Equal("2", s.Label("CurrentPage"))
+        s.Post(target:=LinkTarget(s, "FirstLink"))
+        Assert.Equal("1", s.Label("CurrentPage"))
+    End Sub
+
+    <Fact>
+    Public Sub TablePageSortsByTheChosenField()
+        Dim s As New FormSession("/ShowProductsTable.aspx")
+        s.Post(target:=LinkTarget(s, "SortByNameLink"))
+        Assert.Equal({"Black coffee", "Butter", "Cheddar"}, s.Names())
+        s.Post(target:=LinkTarget(s, "SortByPriceLink"))
+        Assert.Equal({"Cheddar", "Black coffee", "Green tea"}, s.Names())
+    End Sub
+
+    <Fact>
+    Public Sub TablePageSearchesAndFilters()
+        Dim s As New FormSession("/ShowProductsTable.aspx")
+        s.SetField("SearchText", "tea")
+        s.Post(button:="Products$SearchButton")
+        Assert.Equal({"Green tea"}, s.Names())
+
+        s.SetField("SearchText", "")
+        s.SetField("CategoryList", "Dairy")
+        s.Post(button:="Products$SearchButton")
+        Assert.Equal({"Butter", "Cheddar"}, s.Names().OrderBy(Function(n) n).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub TablePageExportsTheFilteredRowsAsCsv()
+        Dim s As New FormSession("/ShowProductsTable.aspx")
+        s.Post(button:="Products$ExportButton")
+        Assert.Equal(200, s.Status)
+        Assert.Contains("Green tea", s.Html)
+        Assert.Contains("Cheddar", s.Html)
+        Assert.DoesNotContain("<html", s.Html)
+    End Sub
+
+    <Fact>
+    Public Sub RecordPageInsertsEditsAndDeletesARow()
+        ' Insert.
+        Dim s As New FormSession("/EditProducts.aspx")
+        Assert.Equal(200, s.Status)
+        s.SetField("ProductName", "Test oats")
+        s.SetField("Category", "Cereal")
+        s.SetField("UnitPrice", "1.25")
+        s.Post(button:="ProductRecord$SaveButton")
+        Assert.Equal(302, s.Status)
+
+        Dim list As New FormSession("/ShowProductsTable.aspx")
+        list.SetField("SearchText", "Test oats")
+        list.Post(button:="Products$SearchButton")
+        Assert.Equal({"Test oats"}, list.Names())
+        Dim id As String = Regex.Match(list.Html, "<td class=""id""><span[^>]*>(\d+)</span>").Groups(1).Value
+
+        ' Show and edit.
+        Dim r As New FormSession("/EditProducts.aspx?ProductID=" & id)
+        Assert.Equal("Test oats", r.Fields(r.NameOf("ProductName")))
+        r.SetField("ProductName", "Test rolled oats")
+        r.Post(button:="ProductRecord$SaveButton")
+        Assert.Equal(302, r.Status)
+        r.Open("/EditProducts.aspx?ProductID=" & id)
+        Assert.Equal("Test rolled oats", r.Fields(r.NameOf("ProductName")))
+
+        ' Delete.
+        r.Post(button:="ProductRecord$DeleteButton")
+        Assert.Equal(302, r.Status)
+        list.Open("/ShowProductsTable.aspx")
+        list.SetField("SearchText", "Test rolled oats")
+        list.Post(button:="Products$SearchButton")
+        Assert.Empty(list.Names())
+    End Sub
+
+    <Fact>
+    Public Sub RecordPageRefusesAnEmptyNameAndAMalformedEmail()
+        Dim r As New FormSession("/EditProducts.aspx?ProductID=1")
+        r.SetField("ProductName", "")
+        r.SetField("ContactEmail", "not-an-address")
+        r.Post(button:="ProductRecord$SaveButton")
+        Assert.Equal(200, r.Status)
+        Assert.Contains("Product name is required.", r.Html)
+        Assert.Contains("Contact email is not a valid email address.", r.Html)
+
+        Dim again As New FormSession("/EditProducts.aspx?ProductID=1")
+        Assert.Equal("Green tea", again.Fields(again.NameOf("ProductName")))
+    End Sub
+
+End Class
