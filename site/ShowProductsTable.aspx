@@ -7,14 +7,14 @@
 <form id="Form1" runat="server">
 <h1>Products</h1>
 <bc:TableControl ID="Products" runat="server" TableName="BackEndExample.Business.ProductsTable, App.Site"
-    AllowPaging="True" PageSize="3" AllowSorting="True" AllowFiltering="True"
+    AllowPaging="True" PageSize="3" AllowSorting="True" AllowFiltering="True" SuppressErrors="False"
     Consumers="SearchFilter,CategoryFilter,AddedFilter,SortByName,SortByPrice,FirstPager,PrevPager,NextPager,LastPager,ProductCount">
   <p>
-    Search <asp:TextBox ID="SearchText" runat="server" />
+    Search <bc:TextBox ID="SearchText" runat="server" />
     <bc:SearchFilterControl ID="SearchFilter" runat="server" DisplayControl="SearchText" Fields="ProductName,Category" FilterOperator="Contains" Consumers="Products" />
-    Category <asp:DropDownList ID="CategoryList" runat="server" />
+    Category <bc:DropDownList ID="CategoryList" runat="server" />
     <bc:FieldValueFilterControl ID="CategoryFilter" runat="server" DisplayControl="CategoryList" Field="Category" Consumers="Products" />
-    Added from <asp:TextBox ID="AddedFrom" runat="server" />
+    Added from <bc:TextBox ID="AddedFrom" runat="server" />
     <bc:DateFieldValueFilterControl ID="AddedFilter" runat="server" DisplayControl="AddedFrom" Field="AddedOn" FilterOperator="Greater Than Or Equal" Consumers="Products" />
     <bc:Button ID="SearchButton" runat="server" Text="Search" CommandName="Search" Consumers="SearchFilter,CategoryFilter,AddedFilter" />
     <bc:Button ID="ExportButton" runat="server" Text="Export CSV" CommandName="ExportData" Consumers="Products" CausesValidation="False" />
@@ -22,9 +22,9 @@
   <table id="ProductsGrid">
     <tr>
       <th>Product</th>
-      <th><asp:LinkButton ID="SortByNameLink" runat="server" Text="Product name" /><bc:FieldSortControl ID="SortByName" runat="server" FieldSortControlName="SortByNameLink" Field="ProductName" SortOrder="Ascending" Consumers="Products" /></th>
+      <th><bc:LinkButton ID="SortByNameLink" runat="server" Text="Product name" /><bc:FieldSortControl ID="SortByName" runat="server" FieldSortControlName="SortByNameLink" Field="ProductName" SortOrder="Ascending" Consumers="Products" /></th>
       <th>Category</th>
-      <th><asp:LinkButton ID="SortByPriceLink" runat="server" Text="Unit price" /><bc:FieldSortControl ID="SortByPrice" runat="server" FieldSortControlName="SortByPriceLink" Field="UnitPrice" SortOrder="Descending" Consumers="Products" /></th>
+      <th><bc:LinkButton ID="SortByPriceLink" runat="server" Text="Unit price" /><bc:FieldSortControl ID="SortByPrice" runat="server" FieldSortControlName="SortByPriceLink" Field="UnitPrice" SortOrder="Descending" Consumers="Products" /></th>
       <th>In stock</th>
       <th></th>
     </tr>
@@ -37,19 +37,19 @@
             <td class="category"><bc:FieldValueLabel ID="Category" runat="server" Field="Category" /></td>
             <td class="price"><bc:FieldValueLabel ID="UnitPrice" runat="server" Field="UnitPrice" /></td>
             <td class="stock"><bc:FieldValueLabel ID="InStock" runat="server" Field="InStock" /></td>
-            <td><bc:TableControlRadioButton ID="SelectedRecord" runat="server" /></td>
+            <td><bc:TableControlRadioButton ID="SelectedRecord" runat="server" GroupName="SelectedRecord" /></td>
           </tr>
         </bc:RecordControl>
       </ItemTemplate>
     </bc:RecordRepeater>
   </table>
   <p>
-    <asp:LinkButton ID="FirstLink" runat="server" Text="First" /><bc:PagingControl ID="FirstPager" runat="server" FirstPageControlName="FirstLink" Consumers="Products" />
-    <asp:LinkButton ID="PrevLink" runat="server" Text="Previous" /><bc:PagingControl ID="PrevPager" runat="server" PrevPageControlName="PrevLink" CurrentPageControlName="CurrentPage" TotalPagesControlName="TotalPages" Consumers="Products" />
-    Page <asp:Label ID="CurrentPage" runat="server" /> of <asp:Label ID="TotalPages" runat="server" />
-    <asp:LinkButton ID="NextLink" runat="server" Text="Next" /><bc:PagingControl ID="NextPager" runat="server" NextPageControlName="NextLink" Consumers="Products" />
-    <asp:LinkButton ID="LastLink" runat="server" Text="Last" /><bc:PagingControl ID="LastPager" runat="server" LastPageControlName="LastLink" FirstRecordControlName="FirstRecord" LastRecordControlName="LastRecord" TotalRecordsControlName="TotalRecords" Consumers="Products" />
-    Rows <asp:Label ID="FirstRecord" runat="server" /> to <asp:Label ID="LastRecord" runat="server" /> of <asp:Label ID="TotalRecords" runat="server" />
+    <bc:LinkButton ID="FirstLink" runat="server" Text="First" /><bc:PagingControl ID="FirstPager" runat="server" FirstPageControlName="FirstLink" Consumers="Products" />
+    <bc:LinkButton ID="PrevLink" runat="server" Text="Previous" /><bc:PagingControl ID="PrevPager" runat="server" PrevPageControlName="PrevLink" CurrentPageControlName="CurrentPage" TotalPagesControlName="TotalPages" Consumers="Products" />
+    Page <bc:Label ID="CurrentPage" runat="server" /> of <bc:Label ID="TotalPages" runat="server" />
+    <bc:LinkButton ID="NextLink" runat="server" Text="Next" /><bc:PagingControl ID="NextPager" runat="server" NextPageControlName="NextLink" Consumers="Products" />
+    <bc:LinkButton ID="LastLink" runat="server" Text="Last" /><bc:PagingControl ID="LastPager" runat="server" LastPageControlName="LastLink" FirstRecordControlName="FirstRecord" LastRecordControlName="LastRecord" TotalRecordsControlName="TotalRecords" Consumers="Products" />
+    Rows <bc:Label ID="FirstRecord" runat="server" /> to <bc:Label ID="LastRecord" runat="server" /> of <bc:Label ID="TotalRecords" runat="server" />
   </p>
   <p>
     Products: <bc:TableStatisticsLabel ID="ProductCount" runat="server" TableName="BackEndExample.Business.ProductsTable, App.Site" QueryFunction="Count" AllowPaging="False" />

@@ -45,14 +45,14 @@ Public Class WebSiteTests
         End Sub
 
         ' The name attribute of the input whose id ends with the given id.
-        Public Function NameOf(id As String) As String
+        Public Function FieldName(id As String) As String
             Dim m As Match = Regex.Match(Html, "<(?:input|select|textarea)[^>]*\bname=""([^""]*" & Regex.Escape(id) & ")""", RegexOptions.IgnoreCase)
             Assert.True(m.Success, "no field " & id & " in " & Url)
             Return m.Groups(1).Value
         End Function
 
         Public Sub SetField(id As String, value As String)
-            Fields(NameOf(id)) = value
+            Fields(FieldName(id)) = value
         End Sub
 
         Private Sub Send(req As HttpWebRequest)
@@ -181,12 +181,12 @@ Public Class WebSiteTests
 
         ' Show and edit.
         Dim r As New FormSession("/EditProducts.aspx?ProductID=" & id)
-        Assert.Equal("Test oats", r.Fields(r.NameOf("ProductName")))
+        Assert.Equal("Test oats", r.Fields(r.FieldName("ProductName")))
         r.SetField("ProductName", "Test rolled oats")
         r.Post(button:="ProductRecord$SaveButton")
         Assert.Equal(302, r.Status)
         r.Open("/EditProducts.aspx?ProductID=" & id)
-        Assert.Equal("Test rolled oats", r.Fields(r.NameOf("ProductName")))
+        Assert.Equal("Test rolled oats", r.Fields(r.FieldName("ProductName")))
 
         ' Delete.
         r.Post(button:="ProductRecord$DeleteButton")
@@ -208,7 +208,7 @@ Public Class WebSiteTests
         Assert.Contains("Contact email is not a valid email address.", r.Html)
 
         Dim again As New FormSession("/EditProducts.aspx?ProductID=1")
-        Assert.Equal("Green tea", again.Fields(again.NameOf("ProductName")))
+        Assert.Equal("Green tea", again.Fields(again.FieldName("ProductName")))
     End Sub
 
 End Class

@@ -18,7 +18,10 @@ Namespace BackEndExample.Business
 
         Public Sub New()
             MyBase.New()
+            Me.DataAdapter = New DynamicMySqlAdapter(Schema.ConnectionName)
+            ' The columns read the database types through the adapter's metadata.
             Dim def As New TableDefinition()
+            def.AdapterMetaData = Me.DataAdapter.AdapterMetaData
             def.TableType = TableDefinition.TableTypes.Generic
             def.Name = "Products"
             def.TableCodeName = "Products"
@@ -42,9 +45,9 @@ Namespace BackEndExample.Business
             Dim pk As New PrimaryKey("PK_Products", def)
             pk.AddColumn(id)
             def.PrimaryKey = pk
+            def.DefaultKey = pk
 
             Me.TableDefinition = def
-            Me.DataAdapter = New DynamicMySqlAdapter(Schema.ConnectionName)
             Me.ConnectionName = Schema.ConnectionName
             Me.RecordClassName = ProductsRecord.TypeName
         End Sub

@@ -14,6 +14,11 @@ Namespace BaseClasses.Web.UI
 ''' </summary>
     Public Class BasePage
         Inherits System.Web.UI.Page
+        Implements IPostBackRedirectEventProducer
+
+        ' The field value controls subscribe to these when they initialize (as on the older page base).
+        Public Event PrePostBackRedirectEvent(ByVal source As BasePage, ByRef bCancelRedirect As Boolean) Implements IPostBackRedirectEventProducer.PrePostBackRedirectEvent
+        Public Event PostBackRedirectEvent(ByVal source As BasePage, ByRef url As String) Implements IPostBackRedirectEventProducer.PostBackRedirectEvent
 
         Public Overridable Sub CommitTransaction(sender As Object)
 
