@@ -6,6 +6,7 @@
 <body>
 <form id="Form1" runat="server">
 <h1>Product</h1>
+<asp:ValidationSummary ID="Errors" runat="server" />
 <bc:RecordControl ID="ProductRecord" runat="server" TableName="BackEndExample.Business.ProductsTable, App.Site" UrlParam="ProductID">
   <table>
     <tr><td>Product</td><td><bc:FieldValueLabel ID="ProductID" runat="server" Field="ProductID" /></td></tr>
@@ -15,7 +16,7 @@
     </td></tr>
     <tr><td>Category</td><td><bc:FieldValueTextBox ID="Category" runat="server" Field="Category" /></td></tr>
     <tr><td>Unit price</td><td><bc:FieldValueTextBox ID="UnitPrice" runat="server" Field="UnitPrice" /></td></tr>
-    <tr><td>In stock</td><td><bc:FieldValueCheckBox ID="InStock" runat="server" Field="InStock" CheckedValue="True" UncheckedValue="False" /></td></tr>
+    <tr><td>In stock</td><td><bc:FieldValueCheckBox ID="InStock" runat="server" Field="InStock" /></td></tr>
     <tr><td>Contact email</td><td>
       <bc:FieldValueTextBox ID="ContactEmail" runat="server" Field="ContactEmail" />
       <bc:EmailValidator ID="ContactEmailValid" runat="server" ControlToValidate="ContactEmail" ErrorMessage="Contact email is not a valid email address." Display="Dynamic" />

@@ -22,9 +22,9 @@
   <table id="ProductsGrid">
     <tr>
       <th>Product</th>
-      <th><bc:LinkButton ID="SortByNameLink" runat="server" Text="Product name" /><bc:FieldSortControl ID="SortByName" runat="server" FieldSortControlName="SortByNameLink" Field="ProductName" SortOrder="Ascending" Consumers="Products" /></th>
+      <th><bc:LinkButton ID="SortByNameLink" runat="server" Text="Product name" /><bc:FieldSortControl ID="SortByName" runat="server" FieldSortControlName="SortByNameLink" Field="ProductName" Consumers="Products" /></th>
       <th>Category</th>
-      <th><bc:LinkButton ID="SortByPriceLink" runat="server" Text="Unit price" /><bc:FieldSortControl ID="SortByPrice" runat="server" FieldSortControlName="SortByPriceLink" Field="UnitPrice" SortOrder="Descending" Consumers="Products" /></th>
+      <th><bc:LinkButton ID="SortByPriceLink" runat="server" Text="Unit price" /><bc:FieldSortControl ID="SortByPrice" runat="server" FieldSortControlName="SortByPriceLink" Field="UnitPrice" Consumers="Products" /></th>
       <th>In stock</th>
       <th></th>
     </tr>
@@ -44,11 +44,11 @@
     </bc:RecordRepeater>
   </table>
   <p>
-    <bc:LinkButton ID="FirstLink" runat="server" Text="First" /><bc:PagingControl ID="FirstPager" runat="server" FirstPageControlName="FirstLink" Consumers="Products" />
-    <bc:LinkButton ID="PrevLink" runat="server" Text="Previous" /><bc:PagingControl ID="PrevPager" runat="server" PrevPageControlName="PrevLink" CurrentPageControlName="CurrentPage" TotalPagesControlName="TotalPages" Consumers="Products" />
+    <bc:LinkButton ID="FirstLink" runat="server" Text="First" CommandName="Search" Consumers="FirstPager" CausesValidation="False" /><bc:PagingControl ID="FirstPager" runat="server" FirstPageControlName="FirstLink" Consumers="Products" />
+    <bc:LinkButton ID="PrevLink" runat="server" Text="Previous" CommandName="Search" Consumers="PrevPager" CausesValidation="False" /><bc:PagingControl ID="PrevPager" runat="server" PrevPageControlName="PrevLink" CurrentPageControlName="CurrentPage" TotalPagesControlName="TotalPages" Consumers="Products" />
     Page <bc:Label ID="CurrentPage" runat="server" /> of <bc:Label ID="TotalPages" runat="server" />
-    <bc:LinkButton ID="NextLink" runat="server" Text="Next" /><bc:PagingControl ID="NextPager" runat="server" NextPageControlName="NextLink" Consumers="Products" />
-    <bc:LinkButton ID="LastLink" runat="server" Text="Last" /><bc:PagingControl ID="LastPager" runat="server" LastPageControlName="LastLink" FirstRecordControlName="FirstRecord" LastRecordControlName="LastRecord" TotalRecordsControlName="TotalRecords" Consumers="Products" />
+    <bc:LinkButton ID="NextLink" runat="server" Text="Next" CommandName="Search" Consumers="NextPager" CausesValidation="False" /><bc:PagingControl ID="NextPager" runat="server" NextPageControlName="NextLink" Consumers="Products" />
+    <bc:LinkButton ID="LastLink" runat="server" Text="Last" CommandName="Search" Consumers="LastPager" CausesValidation="False" /><bc:PagingControl ID="LastPager" runat="server" LastPageControlName="LastLink" FirstRecordControlName="FirstRecord" LastRecordControlName="LastRecord" TotalRecordsControlName="TotalRecords" Consumers="Products" />
     Rows <bc:Label ID="FirstRecord" runat="server" /> to <bc:Label ID="LastRecord" runat="server" /> of <bc:Label ID="TotalRecords" runat="server" />
   </p>
   <p>

@@ -106,8 +106,9 @@ Public Class WebPageTests
         MiscUtils.RegisterEventConsumers(button, button.Consumers, False)
         CType(button, IPostBackEventHandler).RaisePostBackEvent("")
 
-        Assert.Equal({ApplicationEventArgs.EventTypes.UpdateData}, record.Received)
-        Assert.Equal({ApplicationEventArgs.EventTypes.UpdateData}, other.Received)
+        Dim once As ApplicationEventArgs.EventTypes() = {ApplicationEventArgs.EventTypes.UpdateData}
+        Assert.Equal(once, record.Received.ToArray())
+        Assert.Equal(once, other.Received.ToArray())
     End Sub
 
     <Fact>
@@ -187,10 +188,12 @@ Public Class WebPageTests
         Assert.Equal("23:59", dateAgain.TimeString)
     End Sub
 
+    ' Saves the view state of one control and loads it into another, as a postback does.
     Private Shared Sub RoundTrip(source As Control, target As Control)
-        CType(source, IStateManager).TrackViewState()
-        Dim state As Object = CType(source, IStateManager).SaveViewState()
-        CType(target, IStateManager).LoadViewState(state)
+        Dim flags As Reflection.BindingFlags = Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic
+        GetType(Control).GetMethod("TrackViewState", flags).Invoke(source, Nothing)
+        Dim state As Object = GetType(Control).GetMethod("SaveViewState", flags).Invoke(source, Nothing)
+        GetType(Control).GetMethod("LoadViewState", flags).Invoke(target, New Object() {state})
     End Sub
 
 End Class

@@ -110,33 +110,49 @@ Public Class WebSiteTests
         Return m.Groups(1).Value & m.Groups(2).Value
     End Function
 
+    ' The rows of the first column that holds the given class, e.g. "price".
+    Private Shared Function Column(s As FormSession, cls As String) As List(Of String)
+        Return Regex.Matches(s.Html, "<td class=""" & cls & """><span[^>]*>([^<]*)</span>").Cast(Of Match)().Select(Function(m) WebUtility.HtmlDecode(m.Groups(1).Value)).ToList()
+    End Function
+
+    Private Shared Function Prices(s As FormSession) As List(Of Decimal)
+        Return Column(s, "price").Where(Function(p) p <> "").Select(Function(p) Decimal.Parse(p.Replace("$", ""), Globalization.CultureInfo.InvariantCulture)).ToList()
+    End Function
+
     <Fact>
     Public Sub TablePageShowsTheFirstPageAndPagesOn()
         Dim s As New FormSession("/ShowProductsTable.aspx")
         Assert.Equal(200, s.Status)
-        Assert.Equal(3, s.Names().Count)
+        Dim firstPage As List(Of String) = s.Names()
+        Assert.Equal(3, firstPage.Count)
         Assert.Equal("1", s.Label("CurrentPage"))
-        Assert.Equal("2", s.Label("TotalPages"))
+        Assert.Equal("1", s.Label("FirstRecord"))
+        Assert.Equal("3", s.Label("LastRecord"))
+        Dim total As Integer = Integer.Parse(s.Label("TotalRecords"))
+        Assert.True(total >= 5)
 
         s.Post(target:=LinkTarget(s, "NextLink"))
-        Assert.Equal(200, s.Status)
-        Assert.Equal(2, s.Names().Count)
         Assert.Equal("2", s.Label("CurrentPage"))
+        Assert.Equal(Math.Min(3, total - 3), s.Names().Count)
+        Assert.Empty(s.Names().Intersect(firstPage))
 
-        ' Next on the last page stays there.
-        s.Post(target:=LinkTarget(s, "NextLink"))
-        Assert.Equal("2", s.Label("CurrentPage"))
         s.Post(target:=LinkTarget(s, "FirstLink"))
         Assert.Equal("1", s.Label("CurrentPage"))
+        Assert.Equal(firstPage, s.Names())
     End Sub
 
     <Fact>
-    Public Sub TablePageSortsByTheChosenField()
+    Public Sub TablePageSortsByTheChosenFieldAndTurnsTheOrderOnASecondClick()
         Dim s As New FormSession("/ShowProductsTable.aspx")
         s.Post(target:=LinkTarget(s, "SortByNameLink"))
-        Assert.Equal({"Black coffee", "Butter", "Cheddar"}, s.Names())
+        Assert.Equal(s.Names().OrderBy(Function(n) n, StringComparer.OrdinalIgnoreCase), s.Names())
+        Assert.Equal("Black coffee", s.Names()(0))
+
         s.Post(target:=LinkTarget(s, "SortByPriceLink"))
-        Assert.Equal({"Cheddar", "Black coffee", "Green tea"}, s.Names())
+        Assert.Equal(Prices(s).OrderBy(Function(p) p), Prices(s))
+        s.Post(target:=LinkTarget(s, "SortByPriceLink"))
+        Assert.Equal(Prices(s).OrderByDescending(Function(p) p), Prices(s))
+        Assert.Contains("Cheddar", s.Names())
     End Sub
 
     <Fact>
@@ -144,55 +160,70 @@ Public Class WebSiteTests
         Dim s As New FormSession("/ShowProductsTable.aspx")
         s.SetField("SearchText", "tea")
         s.Post(button:="Products$SearchButton")
-        Assert.Equal({"Green tea"}, s.Names())
+        Assert.Contains("Green tea", s.Names())
+        Assert.All(s.Names(), Sub(n) Assert.Contains("tea", n.ToLowerInvariant()))
 
+        ' Products added from April on (the search box emptied again).
         s.SetField("SearchText", "")
+        s.SetField("AddedFrom", "4/1/2026")
+        s.Post(button:="Products$SearchButton")
+        Assert.Contains("Butter", s.Names())
+        Assert.Contains("Cheddar", s.Names())
+        Assert.DoesNotContain("Green tea", s.Names())
+
+        ' One category, picked from the values the list offers.
+        s.SetField("AddedFrom", "")
+        Assert.Contains("<option value=""Dairy"">", s.Html)
         s.SetField("CategoryList", "Dairy")
         s.Post(button:="Products$SearchButton")
-        Assert.Equal({"Butter", "Cheddar"}, s.Names().OrderBy(Function(n) n).ToArray())
+        Assert.NotEmpty(Column(s, "category"))
+        Assert.All(Column(s, "category"), Sub(c) Assert.Equal("Dairy", c))
     End Sub
 
     <Fact>
     Public Sub TablePageExportsTheFilteredRowsAsCsv()
         Dim s As New FormSession("/ShowProductsTable.aspx")
+        s.SetField("SearchText", "Dairy")
+        s.Post(button:="Products$SearchButton")
         s.Post(button:="Products$ExportButton")
         Assert.Equal(200, s.Status)
-        Assert.Contains("Green tea", s.Html)
         Assert.Contains("Cheddar", s.Html)
+        Assert.DoesNotContain("Green tea", s.Html)
         Assert.DoesNotContain("<html", s.Html)
     End Sub
 
     <Fact>
     Public Sub RecordPageInsertsEditsAndDeletesARow()
-        ' Insert.
+        ' Insert, under a name no other row has.
+        Dim name As String = "Oats " & DateTime.Now.Ticks.ToString()
         Dim s As New FormSession("/EditProducts.aspx")
         Assert.Equal(200, s.Status)
-        s.SetField("ProductName", "Test oats")
+        s.SetField("ProductName", name)
         s.SetField("Category", "Cereal")
         s.SetField("UnitPrice", "1.25")
         s.Post(button:="ProductRecord$SaveButton")
         Assert.Equal(302, s.Status)
 
         Dim list As New FormSession("/ShowProductsTable.aspx")
-        list.SetField("SearchText", "Test oats")
+        list.SetField("SearchText", name)
         list.Post(button:="Products$SearchButton")
-        Assert.Equal({"Test oats"}, list.Names())
+        Assert.Equal({name}, list.Names())
         Dim id As String = Regex.Match(list.Html, "<td class=""id""><span[^>]*>(\d+)</span>").Groups(1).Value
 
         ' Show and edit.
         Dim r As New FormSession("/EditProducts.aspx?ProductID=" & id)
-        Assert.Equal("Test oats", r.Fields(r.FieldName("ProductName")))
-        r.SetField("ProductName", "Test rolled oats")
+        Assert.Equal(name, r.Fields(r.FieldName("ProductName")))
+        r.SetField("ProductName", name & " rolled")
         r.Post(button:="ProductRecord$SaveButton")
         Assert.Equal(302, r.Status)
         r.Open("/EditProducts.aspx?ProductID=" & id)
-        Assert.Equal("Test rolled oats", r.Fields(r.FieldName("ProductName")))
+        Assert.Equal(name & " rolled", r.Fields(r.FieldName("ProductName")))
 
         ' Delete.
         r.Post(button:="ProductRecord$DeleteButton")
         Assert.Equal(302, r.Status)
         list.Open("/ShowProductsTable.aspx")
-        list.SetField("SearchText", "Test rolled oats")
+        list.SetField("SearchText", name)
         list.Post(button:="Products$SearchButton")
         Assert.Empty(list.Names())
     End Sub

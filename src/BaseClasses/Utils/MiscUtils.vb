@@ -90,7 +90,15 @@ Namespace BaseClasses.Utils
 
             s = BaseClasses.Web.AspxTextWriter.CreateJScriptAlertScript(messageString, Not bDoNotEncodeMessage)
 
-            If bEmitAtTopOfForm Then
+            If IsNothing(ScriptManager.GetCurrent(sourceControl.Page)) Then
+                ' Without a ScriptManager on the page the alert goes through the page's own client
+                ' script manager (Mono's ScriptManager then writes nothing).
+                If bEmitAtTopOfForm Then
+                    sourceControl.Page.ClientScript.RegisterClientScriptBlock(sourceControl.Page.GetType(), scriptKey, s, False)
+                Else
+                    sourceControl.Page.ClientScript.RegisterStartupScript(sourceControl.Page.GetType(), scriptKey, s, False)
+                End If
+            ElseIf bEmitAtTopOfForm Then
 
                 ScriptManager.RegisterClientScriptBlock(sourceControl.Page, sourceControl.Page.GetType(), scriptKey, s, False)
             Else
