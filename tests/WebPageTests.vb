@@ -2,7 +2,10 @@ Imports System.Web.UI
 Imports System.Web.UI.WebControls
 Imports BaseClasses
 Imports BaseClasses.Utils
+Imports BaseClasses.Data
 Imports BaseClasses.Web.UI
+Imports BaseClasses.Web.UI.ViewState
+Imports BackEndExample.Business
 Imports WC = BaseClasses.Web.UI.WebControls
 
 ' Part 4a: the page base, the control-hierarchy helpers, event registration and the view state of
@@ -186,6 +189,24 @@ Public Class WebPageTests
         Assert.Equal("Contains", customAgain.FilterOperator)
         Assert.Equal("Products", sortAgain.Consumers)
         Assert.Equal("23:59", dateAgain.TimeString)
+    End Sub
+
+    <Fact>
+    Public Sub DataReaderTravelsThroughViewStateWithItsTableAndSort()
+        Dim bag As New StateBag()
+        Dim reader As New DataReader(ProductsTable.Instance)
+        Dim sort As New SqlBuilderSortOrder(True, False)
+        sort.AddColumn(ProductsTable.ProductNameColumn, SqlBuilderSortDirection.OrderDir.Desc)
+        reader.SetSortBy(sort)
+
+        ViewStateUtils.SaveItem(bag, "DataReader", reader, CType(Nothing, DataReader))
+        Dim back As DataReader = ViewStateUtils.GetDataReader(bag, "DataReader", Nothing)
+
+        Assert.IsType(Of ProductsTable)(back.GetTable())
+        Assert.Equal(SqlBuilderSortDirection.OrderDir.Desc, back.GetSortBy().GetColumn(ProductsTable.ProductNameColumn).OrderDirection)
+        ' Saving Nothing clears the item, and a missing item reads as the default.
+        ViewStateUtils.SaveItem(bag, "DataReader", CType(Nothing, DataReader), CType(Nothing, DataReader))
+        Assert.Same(reader, ViewStateUtils.GetDataReader(bag, "DataReader", reader))
     End Sub
 
     ' Saves the view state of one control and loads it into another, as a postback does.
