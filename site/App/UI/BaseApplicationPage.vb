@@ -5,19 +5,18 @@ Imports BaseClasses.Utils
 Namespace BackEndExample.UI
 
     ''' <summary>
-    ''' The base of the example pages. The first request binds the controls to their data. A postback runs in one database transaction: it is
+    ''' The base of the example pages; GenericPage binds the controls to their data on the first
+    ''' request. A postback runs in one database transaction: it is
     ''' committed when an event (a button, a pager, a sort) has run and a transactional control
     ''' of the page asks for it, before the page follows the event's redirect; whatever is left
     ''' uncommitted is rolled back when the request ends.
     ''' </summary>
     Public Class BaseApplicationPage
-        Inherits BaseClasses.Web.UI.BasePage
+        Inherits BaseClasses.Web.UI.GenericPage
 
         Protected Overrides Sub OnLoad(ByVal e As EventArgs)
             If IsPostBack Then DbUtils.StartTransaction()
             MyBase.OnLoad(e)
-            ' The first request binds the page's controls to their data; a postback keeps its state.
-            If Not IsPostBack Then Me.DataBind()
         End Sub
 
         Protected Overrides Sub RedirectAfterEvent(ByVal args As ApplicationEventArgs)
