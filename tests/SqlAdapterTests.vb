@@ -11,7 +11,7 @@ Public Class SqlAdapterTests
     ' The Products table of site/db.sql, declared the way a generated table class declares it.
     Private Shared Function Products(ByVal adapterType As AdapterMetaData.SQLAdapterType) As TableDefinition
         Dim t As New TableDefinition()
-        t.TableType = TableDefinition.TableTypes.Table
+        t.TableType = TableDefinition.TableTypes.Generic
         t.Name = "Products"
         t.TableCodeName = "Products"
         t.TableAliasName = "Products_"
