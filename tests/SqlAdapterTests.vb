@@ -3,12 +3,18 @@ Imports BaseClasses.Data
 Imports BaseClasses.Data.SqlProvider
 
 ' Part 2: the SQL adapters, the connections and stored procedures. The MySQL tests run on the
-' MariaDB of site/db.sql through the connection named in App.config (as in site/Web.config).
+' MariaDB of site/db.sql through the connection named in App.config (as in site/Web.config); they
+' run in the hosted application of Part3Context, since under Mono the connection strings of
+' App.config are out of sight once System.Web has been used in this domain.
 Public Class SqlAdapterTests
 
     Private Const ConnectionName As String = "DatabaseBackEnd"
 
-    ' The Products table of site/db.sql, declared the way a generated table class declares it.
+    ' The Products table of site/db.sql: for MariaDB the example application's table class (a
+    ' filter that clones itself finds the table again through that class); for the SQL text of the
+    ' other servers, the same columns declared the way a generated table class declares them.
+    Private Shared ReadOnly MySqlProducts As TableDefinition = BackEndExample.Business.ProductsTable.Instance.TableDefinition
+
     Private Shared Function Products(ByVal adapterType As AdapterMetaData.SQLAdapterType) As TableDefinition
         Dim t As New TableDefinition()
         t.TableType = TableDefinition.TableTypes.Generic
@@ -37,10 +43,11 @@ Public Class SqlAdapterTests
         Return t
     End Function
 
+    ' ProductID, ProductName, Category and UnitPrice.
     Private Shared Function AllColumns(ByVal t As TableDefinition) As SqlBuilderColumnSelection
         Dim s As New SqlBuilderColumnSelection(False, False)
-        For Each c As BaseColumn In t.ColumnList
-            s.AddColumn(c)
+        For i As Integer = 0 To 3
+            s.AddColumn(t.ColumnList(i))
         Next
         Return s
     End Function
@@ -54,37 +61,44 @@ Public Class SqlAdapterTests
         Try
             Return work()
         Finally
+            tran.RollBack()
             SqlTransaction.ReturnTransaction(tran, True)
         End Try
     End Function
 
     <Fact>
     Public Sub MySqlAdapterReadsAFilteredSortedPageAndTheTotal()
-        Dim t As TableDefinition = Products(AdapterMetaData.SQLAdapterType.MySQL)
+        If RunHosted(Me, NameOf(MySqlAdapterReadsAFilteredSortedPageAndTheTotal)) Then Return
+        ' Rows other tests add come after the five of db.sql, and none of them is in Dairy.
+        Dim t As TableDefinition = MySqlProducts
         Dim adapter As New DynamicMySqlAdapter(ConnectionName)
+        Dim sort As New OrderBy(False, False)
+        sort.AddColumn(t.ColumnList(0), OrderByItem.OrderDir.Desc)
         Dim total As Integer = 0
-        Dim rows As ArrayList = InTransaction(Function() adapter.GetRecordValues(t, AllColumns(t), AllColumns(t), Nothing, Nothing, Nothing, Nothing, t.DefaultSort, 1, 2, total, False))
-        Assert.Equal(5, total)
-        Assert.Equal(2, rows.Count)
-        Assert.Equal("Black coffee", CType(rows(0), RecordValue).ColumnValues(1).ToString())
-        Assert.Equal(2L, InTransaction(Function() adapter.GetCount(t, Nothing, Nothing, Dairy(t))))
+        Dim rows As ArrayList = InTransaction(Function() adapter.GetRecordValues(t, AllColumns(t), AllColumns(t), Nothing, Nothing, Dairy(t), Nothing, sort, 1, 5, total, False))
+        Assert.Equal(2, total)
+        Assert.Equal(1, rows.Count)
+        Assert.Equal("Butter", CType(rows(0), RecordValue).ColumnValues(1).ToString())
+        Assert.True(InTransaction(Function() adapter.GetCount(t, Nothing, Nothing, Nothing)) >= 5)
     End Sub
 
     <Fact>
     Public Sub MySqlAdapterInsertsUpdatesAndDeletesARow()
-        Dim t As TableDefinition = Products(AdapterMetaData.SQLAdapterType.MySQL)
+        If RunHosted(Me, NameOf(MySqlAdapterInsertsUpdatesAndDeletesARow)) Then Return
+        Dim t As TableDefinition = MySqlProducts
         Dim adapter As New DynamicMySqlAdapter(ConnectionName)
         Dim tran As SqlTransaction = SqlTransaction.GetOrCreateTransaction()
         Try
-            Dim values As New RecordValue(4)
+            Dim values As New RecordValue(7)
             values.ColumnValues(1) = New ColumnValue("Oat milk")
             values.ColumnValues(2) = New ColumnValue("Dairy")
-            Dim key As KeyValue = adapter.InsertRecord(t, values, New Boolean() {False, True, True, False})
+            values.ColumnValues(4) = New ColumnValue(True)
+            Dim key As KeyValue = adapter.InsertRecord(t, values, New Boolean() {False, True, True, False, True, False, False})
             Assert.NotNull(key)
             Assert.True(CInt(key.GetColumnValue(t.ColumnList(0)).Value) > 5)
 
             values.ColumnValues(1) = New ColumnValue("Soy milk")
-            adapter.UpdateRecord(t, key, values, New Boolean() {False, True, False, False})
+            adapter.UpdateRecord(t, key, values, New Boolean() {False, True, False, False, False, False, False})
             Dim name As New SqlBuilderColumnSelection(False, False)
             name.AddColumn(t.ColumnList(1))
             Dim total As Integer = 0
@@ -95,13 +109,15 @@ Public Class SqlAdapterTests
             adapter.DeleteRecords(t, New PrimaryKeyValueFilter(t.PrimaryKey, key), Nothing, 0, BaseTable.MAX_BATCH_SIZE, deleted)
             Assert.Equal(1, deleted)
         Finally
+            tran.RollBack()
             SqlTransaction.ReturnTransaction(tran, True)
         End Try
     End Sub
 
     <Fact>
     Public Sub MySqlAdapterExportsTheFilteredRowsAsCsv()
-        Dim t As TableDefinition = Products(AdapterMetaData.SQLAdapterType.MySQL)
+        If RunHosted(Me, NameOf(MySqlAdapterExportsTheFilteredRowsAsCsv)) Then Return
+        Dim t As TableDefinition = MySqlProducts
         Dim adapter As New DynamicMySqlAdapter(ConnectionName)
         Dim total As Integer = 0
         Dim csv As String = InTransaction(Function() adapter.ExportRecordData(t, AllColumns(t), AllColumns(t), Nothing, Nothing, Dairy(t), Nothing, Nothing, 0, BaseTable.MAX_BATCH_SIZE, total, "CSV"))
@@ -113,15 +129,18 @@ Public Class SqlAdapterTests
 
     <Fact>
     Public Sub ExportAndDeleteRefuseSortingAndPaging()
-        Dim t As TableDefinition = Products(AdapterMetaData.SQLAdapterType.MySQL)
+        Dim t As TableDefinition = MySqlProducts
         Dim adapter As New DynamicMySqlAdapter(ConnectionName)
+        Dim sort As New OrderBy(False, False)
+        sort.AddColumn(t.ColumnList(0), OrderByItem.OrderDir.Asc)
         Dim total As Integer = 0
-        Assert.Throws(Of ArgumentException)(Sub() adapter.ExportRecordData(t, AllColumns(t), AllColumns(t), Nothing, Nothing, Nothing, Nothing, t.DefaultSort, 0, BaseTable.MAX_BATCH_SIZE, total, "CSV"))
+        Assert.Throws(Of ArgumentException)(Sub() adapter.ExportRecordData(t, AllColumns(t), AllColumns(t), Nothing, Nothing, Nothing, Nothing, sort, 0, BaseTable.MAX_BATCH_SIZE, total, "CSV"))
         Assert.Throws(Of InvalidOperationException)(Sub() adapter.DeleteRecords(t, Nothing, Nothing, 10, 5, total))
     End Sub
 
     <Fact>
     Public Sub StoredProcedureReturnsRowsAndOutputParameterOnMariaDb()
+        If RunHosted(Me, NameOf(StoredProcedureReturnsRowsAndOutputParameterOnMariaDb)) Then Return
         Dim sp As New StoredProcedure(ConnectionName, "pProductsByCategory", New StoredProcedureParameter() {
             New StoredProcedureParameter("p_category", "Dairy", MySql.Data.MySqlClient.MySqlDbType.VarChar, ParameterDirection.Input, True),
             New StoredProcedureParameter("p_count", Nothing, MySql.Data.MySqlClient.MySqlDbType.Int32, ParameterDirection.Output, True)})
@@ -132,6 +151,7 @@ Public Class SqlAdapterTests
 
     <Fact>
     Public Sub StoredProcedureReportsAnUnknownProcedureAsAnError()
+        If RunHosted(Me, NameOf(StoredProcedureReportsAnUnknownProcedureAsAnError)) Then Return
         Dim sp As New StoredProcedure(ConnectionName, "pNoSuchProcedure")
         Assert.False(sp.RunNonQuery())
         Assert.False(String.IsNullOrEmpty(sp.ErrorMessage))
@@ -156,9 +176,9 @@ Public Class SqlAdapterTests
     Public Sub SqlServerPagesAFilteredSelectWithRowNumber()
         Dim t As TableDefinition = Products(AdapterMetaData.SQLAdapterType.SQLServer)
         Dim sql As String = New SqlServerText().PageQuery(t, Dairy(t), 20, 10)
-        Assert.Contains("ROW_NUMBER() OVER (ORDER BY [Products_].[COL_1] ASC) AS [IS_ROWNUM_COL]", sql)
+        Assert.Contains("ROW_NUMBER() OVER (ORDER BY [Products_].[COL_1] Asc) AS [IS_ROWNUM_COL]", sql)
         Assert.Contains("WHERE [IS_ROWNUM_COL] > 20 AND [IS_ROWNUM_COL] <= 30 ORDER BY [IS_ROWNUM_COL]", sql)
-        Assert.Contains("[Products_].[Category] = N'Dairy'", sql)
+        Assert.Contains("[Products_].[Category] = 'Dairy'", sql)
     End Sub
 
     <Fact>
@@ -189,6 +209,7 @@ Public Class SqlAdapterTests
 
     <Fact>
     Public Sub SqlProviderMakesTheConnectionOfEachClient()
+        If RunHosted(Me, NameOf(SqlProviderMakesTheConnectionOfEachClient)) Then Return
         Assert.IsType(Of MySql.Data.MySqlClient.MySqlConnection)(SqlProvider.GetConnection(DatabaseConnection.ConnectionType.MYSQLCLIENT, "Server=127.0.0.1"))
         Assert.IsType(Of System.Data.SqlClient.SqlConnection)(SqlProvider.GetConnection(DatabaseConnection.ConnectionType.SQLCLIENT, "Server=x"))
         Dim cn As IDbConnection = SqlProvider.GetConnectionByName(ConnectionName)

@@ -466,8 +466,7 @@ Public Class DatabaseConnection
 
     Public Property UserName As String
         Get
-            ' Only the "User Id" key is read. A Uid entry is not seen here; it is written out
-            ' unchanged by the catch-all loop in ToConnectionString.
+            If Not Me.Elements.ContainsKey(_elementUserId.ToLower(CultureInfo.InvariantCulture)) Then Return Me.GetProperty(_elementUid)
             Return Me.GetProperty(_elementUserId)
         End Get
         Set(value As String)
@@ -972,6 +971,7 @@ Public Class DatabaseConnection
             result &= "User Id=" & UserName & ";"
         End If
         remaining.Remove(_elementUserId.ToLower(CultureInfo.InvariantCulture))
+        remaining.Remove(_elementUid.ToLower(CultureInfo.InvariantCulture))
 
         If Not IsNothing(Password) Then
             If Me.Elements.ContainsKey(_elementPwd.ToLower(CultureInfo.InvariantCulture)) Then
