@@ -83,6 +83,32 @@ Public Class SqlAdapterTests
     End Sub
 
     <Fact>
+    Public Sub MySqlTableListsTheDistinctValuesOfAColumnInOrder()
+        If RunHosted(Me, NameOf(MySqlTableListsTheDistinctValuesOfAColumnInOrder)) Then Return
+        Dim table As BaseTable = BackEndExample.Business.ProductsTable.Instance
+        Dim category As BaseColumn = MySqlProducts.ColumnList(2)
+        Dim distinct As New SqlBuilderColumnSelection(False, True)
+        distinct.AddColumn(category)
+        Dim sort As New SqlBuilderSortOrder(True, False)
+        sort.AddColumn(category, SqlBuilderSortDirection.OrderDir.Asc)
+        Dim values As New List(Of String)(InTransaction(Function() table.GetColumnValues(distinct, Nothing, sort, 0, 100)))
+        Assert.Equal(values.Distinct().Count(), values.Count)
+        Assert.True(values.IndexOf("Bakery") >= 0 AndAlso values.IndexOf("Bakery") < values.IndexOf("Dairy") AndAlso values.IndexOf("Dairy") < values.IndexOf("Drinks"))
+    End Sub
+
+    <Fact>
+    Public Sub MySqlAdapterReadsAStatisticOfTheFilteredRows()
+        If RunHosted(Me, NameOf(MySqlAdapterReadsAStatisticOfTheFilteredRows)) Then Return
+        Dim t As TableDefinition = MySqlProducts
+        Dim adapter As New DynamicMySqlAdapter(ConnectionName)
+        Dim highest As New SqlBuilderColumnSelection(False, False)
+        highest.AddColumn(t.ColumnList(3), SqlBuilderColumnOperation.OperationType.Max)
+        Dim total As Integer = 0
+        Dim value As RecordValue = InTransaction(Function() adapter.GetStatistic(t, highest, highest, Nothing, Nothing, Dairy(t), Nothing, Nothing, 0, 1, total))
+        Assert.Equal(7.9D, CDec(value.ColumnValues(0).Value))
+    End Sub
+
+    <Fact>
     Public Sub MySqlAdapterInsertsUpdatesAndDeletesARow()
         If RunHosted(Me, NameOf(MySqlAdapterInsertsUpdatesAndDeletesARow)) Then Return
         Dim t As TableDefinition = MySqlProducts

@@ -426,24 +426,34 @@ Namespace BaseClasses.Data.SqlProvider
                 End If
             Next
 
-            ' The sort: the caller's, then the table's default sort columns as tie-breakers.
+            ' The sort: the caller's, then the table's default sort columns as tie-breakers. A
+            ' DISTINCT select takes no tie-breakers, which would be selected too; it is sorted by
+            ' its own columns when the caller gives no sort.
             Dim finalSort As New OrderBy(True, False)
             If Not sortOrder Is Nothing Then
                 For Each item As OrderByItem In sortOrder.Items
                     finalSort.AddColumn(item.Column, item.AliasInfo, item.OrderDirection)
                 Next
             End If
-            If Not table.DefaultSort Is Nothing Then
-                For Each item As OrderByItem In table.DefaultSort.Items
-                    If finalSort.GetColumn(item.Column) Is Nothing Then
-                        finalSort.AddColumn(item.Column, Nothing, item.OrderDirection)
-                    End If
-                Next
-            End If
-            If finalSort.Items.Length = 0 AndAlso table.IsHasPrimaryKey Then
-                For Each col As BaseColumn In table.PrimaryKey.Columns
-                    finalSort.AddColumn(col, OrderByItem.OrderDir.Asc)
-                Next
+            If distinctClause Then
+                If finalSort.Items.Length = 0 Then
+                    For Each col As SqlBuilderColumnOperation In outerSelection.Items
+                        finalSort.AddColumn(col.Column, col.AliasInfo, OrderByItem.OrderDir.Asc)
+                    Next
+                End If
+            Else
+                If Not table.DefaultSort Is Nothing Then
+                    For Each item As OrderByItem In table.DefaultSort.Items
+                        If finalSort.GetColumn(item.Column) Is Nothing Then
+                            finalSort.AddColumn(item.Column, Nothing, item.OrderDirection)
+                        End If
+                    Next
+                End If
+                If finalSort.Items.Length = 0 AndAlso table.IsHasPrimaryKey Then
+                    For Each col As BaseColumn In table.PrimaryKey.Columns
+                        finalSort.AddColumn(col, OrderByItem.OrderDir.Asc)
+                    Next
+                End If
             End If
             For Each item As OrderByItem In finalSort.Items
                 If innerSelection.GetColumn(item.Column) Is Nothing Then

@@ -210,7 +210,7 @@ Namespace BaseClasses.Data.SqlProvider
 				Case SqlBuilderColumnOperation.OperationType.Negate
 					sqlOperator = "-1 * "
 
-				Case SqlBuilderColumnOperation.OperationType.Condition
+				Case SqlBuilderColumnOperation.OperationType.Condition, SqlBuilderColumnOperation.OperationType.EmptyStrToNull
 					sqlOperator = If(adapterType = AdapterMetaData.SQLAdapterType.Access, "IIF", "CASE")
 
 				Case Else
