@@ -221,6 +221,8 @@ Public Class SqlAdapterTests
         Assert.Equal(DatabaseConnection.ServerType.MYSQL, c.TypeOfServer)
         Assert.Equal(DatabaseConnection.ConnectionType.MYSQLCLIENT, c.TypeOfConnection)
         Assert.Equal("backend", c.DatabaseName)
+        Assert.Equal("backend", c.UserName)
+        Assert.Equal("Server=127.0.0.1;Port=3306;Database=backend;User Id=backend;Pwd=backend", c.ToConnectionString())
         Assert.Equal(AdapterMetaData.SQLAdapterType.MySQL, AdapterMetaData.ToAdapterType(c.TypeOfServer))
     End Sub
 
