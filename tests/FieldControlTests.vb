@@ -98,4 +98,57 @@ Public Class FieldControlTests
         Assert.True(html.IndexOf(">Apple<") < html.IndexOf(">pear (p1)<"))
         Assert.True(html.IndexOf(">pear (p1)<") < html.IndexOf(">pear (p2)<"))
     End Sub
+
+    ' A record control whose fields are the columns of an in-memory table definition, as a
+    ' generated record control overrides GetField.
+    Private Class ProductRecordControl
+        Inherits BaseClasses.Web.UI.WebControls.RecordControl
+        Public ReadOnly Definition As New BaseClasses.Data.TableDefinition()
+        Public Sub New()
+            Dim email As New BaseClasses.Data.EmailColumn(0, "ContactEmail", "ContactEmail", Definition, 120, "", Nothing, "ContactEmail")
+            Dim name As New BaseClasses.Data.StringColumn(1, "ProductName", "ProductName", Definition, 200, "", Nothing, "ProductName")
+            Definition.Columns = New BaseClasses.Data.BaseColumn() {email, name}
+        End Sub
+        Protected Overrides Function GetField(ByVal fieldName As String) As BaseClasses.Data.BaseColumn
+            Return Definition.ColumnList.GetByAnyName(fieldName)
+        End Function
+    End Class
+
+    <Fact>
+    Public Sub FieldValueValidatorChecksTheTextAgainstTheColumnOfItsField()
+        Dim p As New Page()
+        Dim rc As New ProductRecordControl()
+        rc.ID = "Product"
+        p.Controls.Add(rc)
+        Dim tb As New BaseClasses.Web.UI.WebControls.FieldValueTextBox()
+        tb.ID = "Email"
+        tb.Field = "ContactEmail"
+        Dim v As New BaseClasses.Web.UI.WebControls.FieldValueValidator()
+        v.ControlToValidate = "Email"
+        rc.Controls.Add(tb)
+        rc.Controls.Add(v)
+        v.DataBind()
+
+        tb.Text = "not-an-address"
+        v.Validate()
+        Assert.False(v.IsValid)
+        tb.Text = "ann@example.com"
+        v.Validate()
+        Assert.True(v.IsValid)
+    End Sub
+
+    <Fact>
+    Public Sub FieldValueTextBoxShowsAndReadsBackTheValueOfItsColumn()
+        Dim p As New Page()
+        p.EnableEventValidation = False
+        Dim rc As New ProductRecordControl()
+        p.Controls.Add(rc)
+        Dim tb As New BaseClasses.Web.UI.WebControls.FieldValueTextBox()
+        tb.Field = "ProductName"
+        rc.Controls.Add(tb)
+        tb.SetFieldValue(New BaseClasses.Data.ColumnValue("Green tea"))
+        Dim html As String = Render(tb)
+        Assert.Contains("value=""Green tea""", html)
+        Assert.Equal("Green tea", tb.GetFieldValue().ToString())
+    End Sub
 End Class
