@@ -99,6 +99,38 @@ Public Class FieldControlTests
         Assert.True(html.IndexOf(">pear (p1)<") < html.IndexOf(">pear (p2)<"))
     End Sub
 
+    <Fact>
+    Public Sub GroupedRadioButtonsInDifferentRowsSelectOneAcrossTheRows()
+        Dim p As New Page()
+        p.EnableEventValidation = False
+        Dim group As New System.Web.UI.WebControls.Panel()
+        group.ID = "Grid"
+        p.Controls.Add(group)
+        Dim buttons As New List(Of BaseClasses.Web.UI.WebControls.RadioButton)
+        For i As Integer = 0 To 1
+            Dim row As New UserControl()
+            row.ID = "Row" & i
+            group.Controls.Add(row)
+            Dim rb As New BaseClasses.Web.UI.WebControls.RadioButton()
+            rb.ID = "Pick"
+            rb.GroupName = "Pick"
+            rb.GroupNamingContainer = group
+            row.Controls.Add(rb)
+            buttons.Add(rb)
+        Next
+        buttons(0).Checked = True
+
+        Dim html As String = Render(buttons(1))
+        Assert.Contains("name=""Grid$Pick""", html)
+        Assert.Contains("value=""" & buttons(1).UniqueID & """", html)
+
+        Dim post As New NameValueCollection()
+        post.Add("Grid$Pick", buttons(1).UniqueID)
+        Assert.True(CType(buttons(1), IPostBackDataHandler).LoadPostData(buttons(1).UniqueID, post))
+        Assert.True(buttons(1).Checked)
+        Assert.False(buttons(0).Checked)
+    End Sub
+
     ' A record control whose fields are the columns of an in-memory table definition, as a
     ' generated record control overrides GetField.
     Private Class ProductRecordControl
