@@ -77,9 +77,9 @@ Namespace BaseClasses.Web.UI.WebControls
 
 
         Friend Shared Sub RegisterClientValidationScript(ByVal p As Page)
-            ' The key equals the file name and is shared by every validator type here, so one page
+            ' The key equals the file name and the page's type, as BasePage registers it, so one page
             ' emits the script reference once however many validators it holds.
-            If Not p.IsClientScriptBlockRegistered("ApplicationWebUIValidation.js") Then
+            If Not p.ClientScript.IsClientScriptBlockRegistered(p.GetType(), "ApplicationWebUIValidation.js") Then
                 Dim jsScript As String
                 ' AppRootPath is joined to the file name with no separator, so it must end with
                 ' one.
@@ -87,7 +87,7 @@ Namespace BaseClasses.Web.UI.WebControls
                     ApplicationSettings.Current.AppRootPath + _
                     "ApplicationWebUIValidation.js"
                 jsScript = BaseClasses.Web.AspxTextWriter.CreateJScriptExternalScriptReferenceBlock(jsPath)
-                p.RegisterClientScriptBlock("ApplicationWebUIValidation.js", jsScript)
+                p.ClientScript.RegisterClientScriptBlock(p.GetType(), "ApplicationWebUIValidation.js", jsScript)
             End If
         End Sub
 
