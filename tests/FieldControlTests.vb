@@ -139,7 +139,8 @@ Public Class FieldControlTests
         Public Sub New()
             Dim email As New BaseClasses.Data.EmailColumn(0, "ContactEmail", "ContactEmail", Definition, 120, "", Nothing, "ContactEmail")
             Dim name As New BaseClasses.Data.StringColumn(1, "ProductName", "ProductName", Definition, 200, "", Nothing, "ProductName")
-            Definition.Columns = New BaseClasses.Data.BaseColumn() {email, name}
+            Dim inStock As New BaseClasses.Data.BooleanColumn(2, "InStock", "InStock", Definition, 10, "", Nothing, "InStock")
+            Definition.Columns = New BaseClasses.Data.BaseColumn() {email, name, inStock}
         End Sub
         Protected Overrides Function GetField(ByVal fieldName As String) As BaseClasses.Data.BaseColumn
             Return Definition.ColumnList.GetByAnyName(fieldName)
@@ -182,5 +183,22 @@ Public Class FieldControlTests
         Dim html As String = Render(tb)
         Assert.Contains("value=""Green tea""", html)
         Assert.Equal("Green tea", tb.GetFieldValue().ToString())
+    End Sub
+
+    <Fact>
+    Public Sub FieldValueCheckBoxMapsTheColumnValueToItsCheckedState()
+        Dim p As New Page()
+        p.EnableEventValidation = False
+        Dim rc As New ProductRecordControl()
+        p.Controls.Add(rc)
+        Dim cb As New BaseClasses.Web.UI.WebControls.FieldValueCheckBox()
+        cb.Field = "InStock"
+        rc.Controls.Add(cb)
+        cb.SetFieldValue(New BaseClasses.Data.ColumnValue(True))
+        Assert.True(cb.Checked)
+        Assert.Contains("checked=""checked""", Render(cb))
+        Assert.Equal(True, cb.GetFieldValue().ToBoolean())
+        cb.SetFieldValue(New BaseClasses.Data.ColumnValue(False))
+        Assert.False(cb.Checked)
     End Sub
 End Class
