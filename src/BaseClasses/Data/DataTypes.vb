@@ -60,7 +60,8 @@ Public Class DataTypes
     Select Case adapterType
       Case SQLAdapterType.Access
         Return OleDbTypeToSystemTypeCode(dbType)
-      Case SQLAdapterType.SQLServer
+      Case SQLAdapterType.SQLServer, SQLAdapterType.MySQL
+        ' MySQL's type names (int, varchar, decimal, datetime, ...) are those of this table.
         Return SqlDbTypeToSystemTypeCode(dbType)
       Case SQLAdapterType.Oracle
         Return OracleDbTypeToSystemTypeCode(dbType)

@@ -78,7 +78,10 @@ Public Class SqlBuilderColumnOperation
         Negate
         EmptyStrToNull
         None
-        Condition
+        ''' <summary>
+        ''' The names the SQL adapters read for EmptyStrToNull, Max and Min.
+        ''' </summary>
+        Condition = EmptyStrToNull
         Maximum = Max
         Minimum = Min
     End Enum
