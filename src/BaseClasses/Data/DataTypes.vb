@@ -4,13 +4,12 @@ Option Explicit On
 Imports System.Diagnostics
 Imports System.Data.OleDb
 Imports System.Data.OracleClient
-Imports GalvaVik.Base.Configuration.DatabaseConnection
-Imports GalvaVik.Base.Data.DB
-Imports GalvaVik.Base.Data.SqlProvider.AdapterMetaData
-Imports GalvaVik.Base.Resources
-Imports GalvaVik.Base.Utils.StringUtils
+Imports BaseClasses.Configuration.DatabaseConnection
+Imports BaseClasses.Data.SqlProvider.AdapterMetaData
+Imports BaseClasses.Resources
+Imports BaseClasses.Utils.StringUtils
 
-Namespace GalvaVik.Base.Data
+Namespace BaseClasses.Data
 Public Class DataTypes
 
   '******************************************************************************************************
@@ -40,10 +39,10 @@ Public Class DataTypes
   '* up the database specific data type and converts to System.TypeCode.
   '* It returns the System.TypeCode which could be boxed and used to retrieve value from data table.
   Public Shared Function DbTypeToSystemTypeCode(ByVal dbType As String, ByVal dbServerType As ServerType) As TypeCode
-    ' OLEDB and Access share the OLE DB name table. An unrecognised server type gives Object,
+    ' Access uses the OLE DB name table. An unrecognised server type gives Object,
     ' whereas an unrecognised name under a known server gives String.
     Select Case dbServerType
-      Case ServerType.OLEDB, ServerType.MS_ACCESS
+      Case ServerType.MS_ACCESS
         Return OleDbTypeToSystemTypeCode(dbType)
       Case ServerType.MS_SQL_SERVER
         Return SqlDbTypeToSystemTypeCode(dbType)
@@ -208,6 +207,22 @@ Public Class DataTypes
       Return True
     End If
     Return False
+  End Function
+
+  '* Given the database specific string type name, this method tells whether its values are
+  '* Unicode text (national character types).
+  Public Shared Function IsDbTypeUnicodeString(ByVal dbType As String) As Boolean
+    Select Case InvariantLCase(dbType)
+      Case "nchar", "nvarchar", "ntext", "nclob", "nvarchar2", "wchar", "varwchar", "longvarwchar", "bstr"
+        Return True
+    End Select
+    Return False
+  End Function
+
+  '* Given the database specific string type name, this method tells whether it holds a time of
+  '* day only.
+  Public Shared Function IsDbTypeTime(ByVal dbType As String) As Boolean
+    Return InvariantLCase(dbType) = "time"
   End Function
 
 #End Region
@@ -471,7 +486,7 @@ Public Class DataTypes
   Public Shared Function DbTypeToOleDbType(ByVal dbType As String, ByVal dbServerType As ServerType) As OleDbType
     Dim result As OleDbType
     Try
-      ' There is no Case Else. For ServerType.OLEDB or any unlisted value no conversion runs, and
+      ' There is no Case Else. For any unlisted value no conversion runs, and
       ' result stays at its default, OleDbType.Empty (zero).
       Select Case dbServerType
         Case ServerType.MS_ACCESS
