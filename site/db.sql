@@ -29,3 +29,26 @@ BEGIN
   SELECT COUNT(*) INTO p_count FROM Products WHERE Category = p_category;
 END //
 DELIMITER ;
+
+-- Part 3 (configuration, messages and security): the user and role tables of the database sign-in
+-- (AuthenticationType ProprietorySecurity, RoleManagement ProprietoryRoles).
+DROP TABLE IF EXISTS UserRoles;
+DROP TABLE IF EXISTS Users;
+CREATE TABLE Users (
+  UserID INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  UserName VARCHAR(40) NOT NULL UNIQUE,
+  UserPassword VARCHAR(40) NOT NULL,
+  Email VARCHAR(120) NULL
+);
+CREATE TABLE UserRoles (
+  UserID INT NOT NULL,
+  RoleName VARCHAR(40) NOT NULL,
+  PRIMARY KEY (UserID, RoleName),
+  FOREIGN KEY (UserID) REFERENCES Users (UserID)
+);
+INSERT INTO Users (UserName, UserPassword, Email) VALUES
+ ('admin', 'admin-pass', 'admin@example.com'),
+ ('clerk', 'clerk-pass', 'clerk@example.com');
+INSERT INTO UserRoles (UserID, RoleName) VALUES
+ (1, 'Managers'), (1, 'Sales'),
+ (2, 'Sales');
