@@ -70,6 +70,7 @@ Public Class BasePageSettings
 		IsInitialized = True
 
 		Me.UpdateCacheability()
+		Me.CheckAccessRequirements()
 		Me.CheckProtocol()
 
 	End Sub
