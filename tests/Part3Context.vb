@@ -11,6 +11,7 @@ Imports System.Web.SessionState
 Public Module Part3Context
 
     Private ReadOnly _hosts As New Dictionary(Of String, Part3HostRunner)
+    Private _factory As Part3HostFactory
 
     ''' <summary>
     ''' Outside the host: runs the named test method of the instance's class in the host with these
@@ -18,10 +19,23 @@ Public Module Part3Context
     ''' caller goes on with the test.
     ''' </summary>
     Public Function RunHosted(test As Object, method As String, ParamArray settings As String()) As Boolean
-        If System.Web.Hosting.HostingEnvironment.IsHosted Then Return False
+        If Part3HostRunner.InHost Then Return False
         Dim failure As String = GetHost(settings).Invoke(test.GetType().AssemblyQualifiedName, method)
         If failure IsNot Nothing Then Throw New Xunit.Sdk.XunitException(failure)
         Return True
+    End Function
+
+    ''' <summary>
+    ''' The hosts are made from an application domain of their own: making one switches the
+    ''' configuration of the domain that makes it to the hosted kind, which the other tests of
+    ''' this domain must not see.
+    ''' </summary>
+    Private Function HostFactory() As Part3HostFactory
+        If _factory Is Nothing Then
+            Dim domain As AppDomain = AppDomain.CreateDomain("Part 3 hosts", Nothing, AppDomain.CurrentDomain.SetupInformation)
+            _factory = CType(domain.CreateInstanceAndUnwrap(GetType(Part3HostFactory).Assembly.FullName, GetType(Part3HostFactory).FullName), Part3HostFactory)
+        End If
+        Return _factory
     End Function
 
     Private Function GetHost(settings As String()) As Part3HostRunner
@@ -45,7 +59,7 @@ Public Module Part3Context
                     item.SetAttribute("value", settings(i + 1))
                 Next
                 config.Save(Path.Combine(dir, "Web.config"))
-                _hosts(key) = CType(System.Web.Hosting.ApplicationHost.CreateApplicationHost(GetType(Part3HostRunner), "/", dir), Part3HostRunner)
+                _hosts(key) = HostFactory().Create(dir)
             End If
             Return _hosts(key)
         End SyncLock
@@ -63,11 +77,28 @@ Public Module Part3Context
 
 End Module
 
+''' <summary>Makes the hosted application domains (see Part3Context).</summary>
+Public Class Part3HostFactory
+    Inherits MarshalByRefObject
+
+    Public Function Create(dir As String) As Part3HostRunner
+        Return CType(System.Web.Hosting.ApplicationHost.CreateApplicationHost(GetType(Part3HostRunner), "/", dir), Part3HostRunner)
+    End Function
+
+    Public Overrides Function InitializeLifetimeService() As Object
+        Return Nothing
+    End Function
+End Class
+
 ''' <summary>Runs a test method inside the hosted application domain; gives back the failure text.</summary>
 Public Class Part3HostRunner
     Inherits MarshalByRefObject
 
+    ''' <summary>True in a hosted application domain once it runs a test.</summary>
+    Public Shared InHost As Boolean
+
     Public Function Invoke(typeName As String, method As String) As String
+        InHost = True
         Try
             Dim t As Type = Type.GetType(typeName, True)
             t.GetMethod(method).Invoke(Activator.CreateInstance(t), Nothing)
