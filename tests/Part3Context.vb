@@ -114,3 +114,44 @@ Public Class Part3HostRunner
         Return Nothing
     End Function
 End Class
+
+''' <summary>The role provider of the hosted test applications: CORP\jdoe is in Buyers.</summary>
+Public Class Part3RoleProvider
+    Inherits System.Web.Security.RoleProvider
+
+    Public Overrides Function GetRolesForUser(username As String) As String()
+        If username.ToLowerInvariant() = "corp\jdoe" Then Return {"Buyers"}
+        Return New String() {}
+    End Function
+
+    Public Overrides Function IsUserInRole(username As String, roleName As String) As Boolean
+        Return Array.IndexOf(GetRolesForUser(username), roleName) >= 0
+    End Function
+
+    Public Overrides Property ApplicationName As String
+
+    Public Overrides Sub AddUsersToRoles(usernames() As String, roleNames() As String)
+        Throw New NotSupportedException()
+    End Sub
+    Public Overrides Sub CreateRole(roleName As String)
+        Throw New NotSupportedException()
+    End Sub
+    Public Overrides Function DeleteRole(roleName As String, throwOnPopulatedRole As Boolean) As Boolean
+        Throw New NotSupportedException()
+    End Function
+    Public Overrides Function FindUsersInRole(roleName As String, usernameToMatch As String) As String()
+        Throw New NotSupportedException()
+    End Function
+    Public Overrides Function GetAllRoles() As String()
+        Return {"Buyers"}
+    End Function
+    Public Overrides Function GetUsersInRole(roleName As String) As String()
+        Throw New NotSupportedException()
+    End Function
+    Public Overrides Sub RemoveUsersFromRoles(usernames() As String, roleNames() As String)
+        Throw New NotSupportedException()
+    End Sub
+    Public Overrides Function RoleExists(roleName As String) As Boolean
+        Return roleName = "Buyers"
+    End Function
+End Class

@@ -75,6 +75,17 @@ Public Class SecurityTests
     End Sub
 
     <Fact>
+    Public Sub WindowsSecurityWithAzManTakesTheRolesOfTheRoleProvider()
+        If RunHosted(Me, NameOf(WindowsSecurityWithAzManTakesTheRolesOfTheRoleProvider), "AuthenticationType", "WindowsSecurity", "RoleManagement", "AzMan") Then Return
+        NewRequestWithSession(New GenericPrincipal(New GenericIdentity("CORP\jdoe", "Negotiate"), Nothing))
+        Dim security As New WindowsSecurity()
+        security.InitializeDelegate(Delegated())
+        Assert.Equal(R.Validated_inRole, security.ValidateCurrentUser("Buyers"))
+        Assert.Equal("corp\NOT_ANONYMOUS;corp\Buyers;", SecurityControls.GetCurrentUserRoles())
+        Assert.Equal(R.Validated_notInRole, security.ValidateCurrentUser("Managers"))
+    End Sub
+
+    <Fact>
     Public Sub SharePointSecurityTakesTheUserAndGroupsOfTheSite()
         If RunHosted(Me, NameOf(SharePointSecurityTakesTheUserAndGroupsOfTheSite), "AuthenticationType", "SharePoint", "RoleManagement", "SharePoint") Then Return
         Dim web As New Microsoft.SharePoint.SPWeb() With {.ID = Guid.NewGuid(), .Title = "Shop"}
