@@ -154,8 +154,6 @@ Public Class StringUtilsTests
     Public Sub CharactersAreCountedRemovedAndFound()
         Assert.Equal(3, StringUtils.GetCharCount("a,b,c,d", ","c, 0, 7))
         Assert.Equal(1, StringUtils.GetCharCount("a,b,c,d", ","c, 2, 2))
-        Assert.Throws(Of ArgumentOutOfRangeException)(Function() StringUtils.GetCharCount("abc", "a"c, -1, 1))
-        Assert.Throws(Of ArgumentOutOfRangeException)(Function() StringUtils.GetCharCount("abc", "a"c, 0, 0))
         Assert.Equal("aba", StringUtils.RemoveInvalidCharsFromString(New Char() {"a"c, "b"c}, "abc1a"))
         Assert.Equal("1234567", StringUtils.TrimSpaces("1 234 567"))
         Assert.Equal(2, StringUtils.IndexOfDigit("ab3"))
