@@ -156,19 +156,26 @@ Public Class ListHelperTests
 
     <Fact>
     Public Sub ListItemsMakeAJsonRoundTrip()
-        Dim serializer As New JavaScriptSerializer()
-        serializer.RegisterConverters(New JavaScriptConverter() {New ListItemCollectionConverter()})
         Dim items As New ListItemCollection()
         items.Add(New ListItem("One", "1"))
         items.Add(New ListItem("Two ""2""", "2"))
 
-        Dim json As String = serializer.Serialize(items)
+        Dim json As String = MiscUtils.SerializeJSON(items)
         Assert.Equal("{""List"":[{""Value"":""1"",""Text"":""One""},{""Value"":""2"",""Text"":""Two \""2\""""}]}", json)
 
-        Dim back As ListItemCollection = serializer.Deserialize(Of ListItemCollection)(json)
+        Dim back As ListItemCollection = MiscUtils.DeserializeJSON(json)
         Assert.Equal(2, back.Count)
         Assert.Equal("Two ""2""", back(1).Text)
         Assert.Equal("2", back(1).Value)
+        Assert.Equal(0, MiscUtils.DeserializeJSON("").Count)
+        Assert.Equal("{""List"":[]}", MiscUtils.SerializeJSON(Nothing))
+    End Sub
+
+    <Fact>
+    Public Sub AJsonObjectWithoutAListIsRejected()
+        Dim serializer As New JavaScriptSerializer()
+        serializer.RegisterConverters(New JavaScriptConverter() {New ListItemCollectionConverter()})
+        Assert.Throws(Of KeyNotFoundException)(Function() serializer.Deserialize(Of ListItemCollection)("{""Items"":[]}"))
     End Sub
 End Class
 
@@ -182,5 +189,75 @@ Public Class HttpRuntimeUtilsTests
         Assert.Throws(Of ArgumentException)(Sub() r.DataSource = 42)
         r.DataSource = New String() {"a"}
         r.DataSource = Nothing
+    End Sub
+End Class
+
+' DbUtils runs the calling thread's SqlTransaction; the rows go to the Products table of site/db.sql
+' through the connection of App.config. A transaction that has touched the database is committed or
+' rolled back before it ends; EndTransaction ends it however often it was started.
+Public Class DbUtilsTests
+
+    Private Shared Function Products() As BaseClasses.Data.TableDefinition
+        Dim t As New BaseClasses.Data.TableDefinition()
+        t.TableType = BaseClasses.Data.TableDefinition.TableTypes.Generic
+        t.Name = "Products"
+        t.TableCodeName = "Products"
+        t.TableAliasName = "Products_"
+        t.ConnectionName = "DatabaseBackEnd"
+        Dim id As New BaseClasses.Data.NumberColumn(0, "ProductID", "ProductID", t, "10.0", "", "ProductID")
+        id.DbDataType = "int"
+        id.IsIdentity = True
+        id.IsValuesReadOnly = True
+        Dim name As New BaseClasses.Data.StringColumn(1, "ProductName", "ProductName", t, 80, "", Nothing, "ProductName")
+        name.DbDataType = "varchar"
+        t.Columns = New BaseClasses.Data.BaseColumn() {id, name}
+        Dim pk As New BaseClasses.Data.PrimaryKey("PK_Products", t)
+        pk.AddColumn(id)
+        t.PrimaryKey = pk
+        t.AdapterMetaData = New BaseClasses.Data.SqlProvider.AdapterMetaData() With {.AdapterType = BaseClasses.Data.SqlProvider.AdapterMetaData.SQLAdapterType.MySQL}
+        Return t
+    End Function
+
+    Private Shared Function Insert(t As BaseClasses.Data.TableDefinition, name As String) As BaseClasses.Data.KeyValue
+        Dim values As New BaseClasses.Data.RecordValue(2)
+        values.ColumnValues(1) = New BaseClasses.Data.ColumnValue(name)
+        Return New BaseClasses.Data.SqlProvider.DynamicMySqlAdapter("DatabaseBackEnd").InsertRecord(t, values, New Boolean() {False, True})
+    End Function
+
+    Private Shared Function Count(t As BaseClasses.Data.TableDefinition, name As String) As Long
+        DbUtils.StartTransaction()
+        Try
+            Return New BaseClasses.Data.SqlProvider.DynamicMySqlAdapter("DatabaseBackEnd").GetCount(t, Nothing, Nothing,
+                New BaseClasses.Data.ColumnValueFilter(t.ColumnList(1), name, BaseClasses.Data.BaseFilter.ComparisonOperator.EqualsTo, False))
+        Finally
+            DbUtils.RollBackTransaction()
+            DbUtils.EndTransaction()
+        End Try
+    End Function
+
+    <Fact>
+    Public Sub RollBackDiscardsWhatTheTransactionWroteAndEndReleasesIt()
+        Dim t As BaseClasses.Data.TableDefinition = Products()
+        Dim name As String = "p7 " & Guid.NewGuid().ToString("N")
+
+        DbUtils.StartTransaction()
+        DbUtils.StartTransaction()
+        Try
+            Assert.NotNull(Insert(t, name))
+            DbUtils.RollBackTransaction()
+        Finally
+            DbUtils.EndTransaction()
+        End Try
+        Assert.Null(BaseClasses.Data.SqlProvider.SqlTransaction.GetExistingTransaction())
+        Assert.Equal(0L, Count(t, name))
+    End Sub
+
+    <Fact>
+    Public Sub CommitAndRollBackWithoutATransactionDoNothing()
+        Assert.Null(BaseClasses.Data.SqlProvider.SqlTransaction.GetExistingTransaction())
+        DbUtils.CommitTransaction()
+        DbUtils.RollBackTransaction()
+        DbUtils.EndTransaction()
+        Assert.Empty(DbUtils.GetCreatedRecords(Nothing))
     End Sub
 End Class
