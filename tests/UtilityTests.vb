@@ -237,6 +237,8 @@ Public Class DbUtilsTests
 
     <Fact>
     Public Sub RollBackDiscardsWhatTheTransactionWroteAndEndReleasesIt()
+        ' Run in an application domain of its own, whose Web.config gives the connection string.
+        If RunHosted(Me, NameOf(RollBackDiscardsWhatTheTransactionWroteAndEndReleasesIt)) Then Return
         Dim t As BaseClasses.Data.TableDefinition = Products()
         Dim name As String = "p7 " & Guid.NewGuid().ToString("N")
 
