@@ -31,6 +31,16 @@ Public Class ParsingTests
             End Sub)
     End Sub
 
+    ' Through the running site (SITE_URL): the table page formats the prices in the culture the URL names.
+    <Fact>
+    Public Sub TheTablePageFormatsPricesInTheCultureItIsAskedFor()
+        Using client As New System.Net.WebClient()
+            client.Encoding = System.Text.Encoding.UTF8
+            Assert.Contains(">4,50 €<", client.DownloadString(SiteClient.BaseUrl & "/ShowProductsTable.aspx?culture=de-DE"))
+            Assert.DoesNotContain("4,50", client.DownloadString(SiteClient.BaseUrl & "/ShowProductsTable.aspx"))
+        End Using
+    End Sub
+
     <Fact>
     Public Sub BlankTextGivesNothingOrZeroAndABlankFormatKeepsTheText()
         Assert.Null(StringUtils.FormatInteger("  ", "N0"))
