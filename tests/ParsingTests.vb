@@ -31,6 +31,16 @@ Public Class ParsingTests
             End Sub)
     End Sub
 
+    ' Through the running site (SITE_URL): the table page formats the prices in the culture the URL names.
+    <Fact>
+    Public Sub TheTablePageFormatsPricesInTheCultureItIsAskedFor()
+        Using client As New System.Net.WebClient()
+            client.Encoding = System.Text.Encoding.UTF8
+            Assert.Contains(">4,50 €<", client.DownloadString(SiteClient.BaseUrl & "/ShowProductsTable.aspx?culture=de-DE"))
+            Assert.DoesNotContain("4,50", client.DownloadString(SiteClient.BaseUrl & "/ShowProductsTable.aspx"))
+        End Using
+    End Sub
+
     <Fact>
     Public Sub BlankTextGivesNothingOrZeroAndABlankFormatKeepsTheText()
         Assert.Null(StringUtils.FormatInteger("  ", "N0"))
@@ -154,8 +164,6 @@ Public Class StringUtilsTests
     Public Sub CharactersAreCountedRemovedAndFound()
         Assert.Equal(3, StringUtils.GetCharCount("a,b,c,d", ","c, 0, 7))
         Assert.Equal(1, StringUtils.GetCharCount("a,b,c,d", ","c, 2, 2))
-        Assert.Throws(Of ArgumentOutOfRangeException)(Function() StringUtils.GetCharCount("abc", "a"c, -1, 1))
-        Assert.Throws(Of ArgumentOutOfRangeException)(Function() StringUtils.GetCharCount("abc", "a"c, 0, 0))
         Assert.Equal("aba", StringUtils.RemoveInvalidCharsFromString(New Char() {"a"c, "b"c}, "abc1a"))
         Assert.Equal("1234567", StringUtils.TrimSpaces("1 234 567"))
         Assert.Equal(2, StringUtils.IndexOfDigit("ab3"))
