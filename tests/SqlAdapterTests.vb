@@ -52,8 +52,9 @@ Public Class SqlAdapterTests
         Return s
     End Function
 
-    Private Shared Function Dairy(ByVal t As TableDefinition) As BaseFilter
-        Return New ColumnValueFilter(t.ColumnList(2), "Dairy", BaseFilter.ComparisonOperator.EqualsTo, False)
+    ' No test adds rows in Drinks.
+    Private Shared Function Drinks(ByVal t As TableDefinition) As BaseFilter
+        Return New ColumnValueFilter(t.ColumnList(2), "Drinks", BaseFilter.ComparisonOperator.EqualsTo, False)
     End Function
 
     Private Shared Function InTransaction(Of T)(ByVal work As Func(Of T)) As T
@@ -69,16 +70,15 @@ Public Class SqlAdapterTests
     <Fact>
     Public Sub MySqlAdapterReadsAFilteredSortedPageAndTheTotal()
         If RunHosted(Me, NameOf(MySqlAdapterReadsAFilteredSortedPageAndTheTotal)) Then Return
-        ' Rows other tests add come after the five of db.sql, and none of them is in Dairy.
         Dim t As TableDefinition = MySqlProducts
         Dim adapter As New DynamicMySqlAdapter(ConnectionName)
         Dim sort As New OrderBy(False, False)
         sort.AddColumn(t.ColumnList(0), OrderByItem.OrderDir.Desc)
         Dim total As Integer = 0
-        Dim rows As ArrayList = InTransaction(Function() adapter.GetRecordValues(t, AllColumns(t), AllColumns(t), Nothing, Nothing, Dairy(t), Nothing, sort, 1, 5, total, False))
+        Dim rows As ArrayList = InTransaction(Function() adapter.GetRecordValues(t, AllColumns(t), AllColumns(t), Nothing, Nothing, Drinks(t), Nothing, sort, 1, 5, total, False))
         Assert.Equal(2, total)
         Assert.Equal(1, rows.Count)
-        Assert.Equal("Butter", CType(rows(0), RecordValue).ColumnValues(1).ToString())
+        Assert.Equal("Green tea", CType(rows(0), RecordValue).ColumnValues(1).ToString())
         Assert.True(InTransaction(Function() adapter.GetCount(t, Nothing, Nothing, Nothing)) >= 5)
     End Sub
 
@@ -104,8 +104,8 @@ Public Class SqlAdapterTests
         Dim highest As New SqlBuilderColumnSelection(False, False)
         highest.AddColumn(t.ColumnList(3), SqlBuilderColumnOperation.OperationType.Max)
         Dim total As Integer = 0
-        Dim value As RecordValue = InTransaction(Function() adapter.GetStatistic(t, highest, highest, Nothing, Nothing, Dairy(t), Nothing, Nothing, 0, 1, total))
-        Assert.Equal(7.9D, CDec(value.ColumnValues(0).Value))
+        Dim value As RecordValue = InTransaction(Function() adapter.GetStatistic(t, highest, highest, Nothing, Nothing, Drinks(t), Nothing, Nothing, 0, 1, total))
+        Assert.Equal(6.25D, CDec(value.ColumnValues(0).Value))
     End Sub
 
     <Fact>
@@ -146,11 +146,11 @@ Public Class SqlAdapterTests
         Dim t As TableDefinition = MySqlProducts
         Dim adapter As New DynamicMySqlAdapter(ConnectionName)
         Dim total As Integer = 0
-        Dim csv As String = InTransaction(Function() adapter.ExportRecordData(t, AllColumns(t), AllColumns(t), Nothing, Nothing, Dairy(t), Nothing, Nothing, 0, BaseTable.MAX_BATCH_SIZE, total, "CSV"))
+        Dim csv As String = InTransaction(Function() adapter.ExportRecordData(t, AllColumns(t), AllColumns(t), Nothing, Nothing, Drinks(t), Nothing, Nothing, 0, BaseTable.MAX_BATCH_SIZE, total, "CSV"))
         Dim sep As String = Threading.Thread.CurrentThread.CurrentCulture.TextInfo.ListSeparator
         Dim lines As String() = csv.Split(New String() {ControlChars.NewLine}, StringSplitOptions.RemoveEmptyEntries)
         Assert.Equal(3, lines.Length)
-        Assert.Equal("4" & sep & """Butter""" & sep & """Dairy""" & sep & "2.75", lines(1))
+        Assert.Equal("1" & sep & """Green tea""" & sep & """Drinks""" & sep & "4.50", lines(1))
     End Sub
 
     <Fact>
@@ -168,7 +168,7 @@ Public Class SqlAdapterTests
     Public Sub StoredProcedureReturnsRowsAndOutputParameterOnMariaDb()
         If RunHosted(Me, NameOf(StoredProcedureReturnsRowsAndOutputParameterOnMariaDb)) Then Return
         Dim sp As New StoredProcedure(ConnectionName, "pProductsByCategory", New StoredProcedureParameter() {
-            New StoredProcedureParameter("p_category", "Dairy", MySql.Data.MySqlClient.MySqlDbType.VarChar, ParameterDirection.Input, True),
+            New StoredProcedureParameter("p_category", "Drinks", MySql.Data.MySqlClient.MySqlDbType.VarChar, ParameterDirection.Input, True),
             New StoredProcedureParameter("p_count", Nothing, MySql.Data.MySqlClient.MySqlDbType.Int32, ParameterDirection.Output, True)})
         Assert.True(sp.RunQuery(), sp.ErrorMessage)
         Assert.Equal(2, sp.DataSet.Tables(0).Rows.Count)
@@ -201,10 +201,10 @@ Public Class SqlAdapterTests
     <Fact>
     Public Sub SqlServerPagesAFilteredSelectWithRowNumber()
         Dim t As TableDefinition = Products(AdapterMetaData.SQLAdapterType.SQLServer)
-        Dim sql As String = New SqlServerText().PageQuery(t, Dairy(t), 20, 10)
+        Dim sql As String = New SqlServerText().PageQuery(t, Drinks(t), 20, 10)
         Assert.Contains("ROW_NUMBER() OVER (ORDER BY [Products_].[COL_1] Asc) AS [IS_ROWNUM_COL]", sql)
         Assert.Contains("WHERE [IS_ROWNUM_COL] > 20 AND [IS_ROWNUM_COL] <= 30 ORDER BY [IS_ROWNUM_COL]", sql)
-        Assert.Contains("[Products_].[Category] = 'Dairy'", sql)
+        Assert.Contains("[Products_].[Category] = 'Drinks'", sql)
     End Sub
 
     <Fact>
