@@ -83,6 +83,22 @@ Public Class SqlAdapterTests
     End Sub
 
     <Fact>
+    Public Sub MySqlAdapterReadsTheRowsOfAJoinFilteredOnTheJoinedTable()
+        If RunHosted(Me, NameOf(MySqlAdapterReadsTheRowsOfAJoinFilteredOnTheJoinedTable)) Then Return
+        Dim roles As TableDefinition = BackEndExample.Business.UserRolesTable.Instance.TableDefinition
+        Dim users As TableDefinition = BackEndExample.Business.UsersTable.Instance.TableDefinition
+        Dim join As New ColumnJoinFilter(roles.ColumnList.GetByAnyName("UserID"), users.ColumnList.GetByAnyName("UserID"), BaseFilter.ComparisonOperator.EqualsTo, False, BaseFilter.JoinType.Inner)
+        Dim clerk As New ColumnValueFilter(users.ColumnList.GetByAnyName("UserName"), "clerk", BaseFilter.ComparisonOperator.EqualsTo, False)
+        Dim role As New SqlBuilderColumnSelection(False, False)
+        role.AddColumn(roles.ColumnList.GetByAnyName("RoleName"))
+        Dim adapter As New DynamicMySqlAdapter(ConnectionName)
+        Dim total As Integer = 0
+        Dim rows As ArrayList = InTransaction(Function() adapter.GetRecordValues(roles, role, role, Nothing, join, clerk, Nothing, Nothing, 0, 10, total, False))
+        Assert.Equal(1, total)
+        Assert.Equal("Sales", CType(rows(0), RecordValue).ColumnValues(0).ToString())
+    End Sub
+
+    <Fact>
     Public Sub MySqlTableListsTheDistinctValuesOfAColumnInOrder()
         If RunHosted(Me, NameOf(MySqlTableListsTheDistinctValuesOfAColumnInOrder)) Then Return
         Dim table As BaseTable = BackEndExample.Business.ProductsTable.Instance
