@@ -157,6 +157,18 @@ Public Class SqlAdapterTests
     End Sub
 
     <Fact>
+    Public Sub MySqlAdapterReportsARefusedInsertWithTheServerMessage()
+        If RunHosted(Me, NameOf(MySqlAdapterReportsARefusedInsertWithTheServerMessage)) Then Return
+        Dim t As TableDefinition = MySqlProducts
+        Dim adapter As New DynamicMySqlAdapter(ConnectionName)
+        Dim values As New RecordValue(7)
+        values.ColumnValues(4) = New ColumnValue(True)
+        Dim ex As Exception = Assert.Throws(Of Exception)(Sub() InTransaction(Function() adapter.InsertRecord(t, values, New Boolean() {False, True, False, False, True, False, False})))
+        Assert.StartsWith("Unable to create record. ", ex.Message)
+        Assert.Contains("'ProductName' cannot be null", ex.Message)
+    End Sub
+
+    <Fact>
     Public Sub MySqlAdapterExportsTheFilteredRowsAsCsv()
         If RunHosted(Me, NameOf(MySqlAdapterExportsTheFilteredRowsAsCsv)) Then Return
         Dim t As TableDefinition = MySqlProducts
