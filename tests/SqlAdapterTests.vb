@@ -10,10 +10,12 @@ Public Class SqlAdapterTests
 
     Private Const ConnectionName As String = "DatabaseBackEnd"
 
-    ' The Products table of site/db.sql: for MariaDB the example application's table class (a
-    ' filter that clones itself finds the table again through that class); for the SQL text of the
-    ' other servers, the same columns declared the way a generated table class declares them.
-    Private Shared ReadOnly MySqlProducts As TableDefinition = BackEndExample.Business.ProductsTable.Instance.TableDefinition
+    ' The Products table of site/db.sql: on MariaDB the example application's table class (a
+    ' filter that clones itself finds the table again through that class); elsewhere the same
+    ' columns declared the way a generated table class declares them.
+    Private Shared Function MySqlProducts() As TableDefinition
+        Return BackEndExample.Business.ProductsTable.Instance.TableDefinition
+    End Function
 
     Private Shared Function Products(ByVal adapterType As AdapterMetaData.SQLAdapterType) As TableDefinition
         Dim t As New TableDefinition()
@@ -183,7 +185,7 @@ Public Class SqlAdapterTests
 
     <Fact>
     Public Sub ExportAndDeleteRefuseSortingAndPaging()
-        Dim t As TableDefinition = MySqlProducts
+        Dim t As TableDefinition = Products(AdapterMetaData.SQLAdapterType.MySQL)
         Dim adapter As New DynamicMySqlAdapter(ConnectionName)
         Dim sort As New OrderBy(False, False)
         sort.AddColumn(t.ColumnList(0), OrderByItem.OrderDir.Asc)
