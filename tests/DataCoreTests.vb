@@ -56,12 +56,15 @@ Public Class DataCoreTests
 
     Private Shared ReadOnly Connection As BaseClasses.Configuration.DatabaseConnection
 
-    ' Under Mono, the first use of System.Web (HtmlDecode while the table definition is read)
-    ' swaps the configuration for the web one, which in the test host has none of App.config's
-    ' connection strings; the connection is therefore read first and handed to each transaction.
+    ' Under Mono, the first use of System.Web in the test run (here HtmlDecode while the table
+    ' definition is read) swaps the configuration for the web one, which in the test host has none
+    ' of App.config's connection strings; the connection is therefore read from the test
+    ' assembly's own config file and handed to each transaction.
     Shared Sub New()
-        Dim setting As System.Configuration.ConnectionStringSettings = System.Configuration.ConfigurationManager.ConnectionStrings("DatabaseBackEnd")
-        Connection = BaseClasses.Configuration.DatabaseConnection.Parse(setting.Name, setting.ConnectionString, setting.ProviderName)
+        Dim doc As New System.Xml.XmlDocument()
+        doc.Load(GetType(DataCoreTests).Assembly.Location & ".config")
+        Dim add As System.Xml.XmlElement = CType(doc.SelectSingleNode("/configuration/connectionStrings/add[@name='DatabaseBackEnd']"), System.Xml.XmlElement)
+        Connection = BaseClasses.Configuration.DatabaseConnection.Parse(add.GetAttribute("name"), add.GetAttribute("connectionString"), add.GetAttribute("providerName"))
     End Sub
 
     Private Shared Function T() As DataCoreProductsTable
