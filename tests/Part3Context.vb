@@ -38,11 +38,22 @@ Public Module Part3Context
         Return _factory
     End Function
 
+    Private _hostsFolder As String
+
+    ''' <summary>A folder of this test run's own (removed when it ends) for the hosted applications.</summary>
+    Private Function HostsFolder() As String
+        If _hostsFolder Is Nothing Then
+            _hostsFolder = Path.Combine(Path.GetTempPath(), "backend-part3-tests-" & Guid.NewGuid().ToString("N"))
+            AddHandler AppDomain.CurrentDomain.DomainUnload, Sub() Directory.Delete(_hostsFolder, True)
+        End If
+        Return _hostsFolder
+    End Function
+
     Private Function GetHost(settings As String()) As Part3HostRunner
         Dim key As String = String.Join("|", settings)
         SyncLock _hosts
             If Not _hosts.ContainsKey(key) Then
-                Dim dir As String = Path.Combine(Path.GetTempPath(), "backend-part3-tests", Math.Abs(key.GetHashCode()).ToString())
+                Dim dir As String = Path.Combine(HostsFolder(), _hosts.Count.ToString())
                 Directory.CreateDirectory(Path.Combine(dir, "bin"))
                 For Each f As String In Directory.GetFiles(AppDomain.CurrentDomain.BaseDirectory, "*.dll")
                     File.Copy(f, Path.Combine(dir, "bin", Path.GetFileName(f)), True)
@@ -59,10 +70,25 @@ Public Module Part3Context
                     item.SetAttribute("value", settings(i + 1))
                 Next
                 config.Save(Path.Combine(dir, "Web.config"))
+                ' The site's message resources, which ASP.NET compiles when the application starts.
+                Dim resources As String = Path.Combine(dir, "App_GlobalResources")
+                Directory.CreateDirectory(resources)
+                For Each f As String In Directory.GetFiles(SiteResources(), "*.resx")
+                    File.Copy(f, Path.Combine(resources, Path.GetFileName(f)), True)
+                Next
                 _hosts(key) = HostFactory().Create(dir)
             End If
             Return _hosts(key)
         End SyncLock
+    End Function
+
+    ''' <summary>site/App_GlobalResources of this checkout, found upwards from the test output.</summary>
+    Private Function SiteResources() As String
+        Dim d As DirectoryInfo = New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
+        While Not Directory.Exists(Path.Combine(d.FullName, "site", "App_GlobalResources"))
+            d = d.Parent
+        End While
+        Return Path.Combine(d.FullName, "site", "App_GlobalResources")
     End Function
 
     ''' <summary>A request with a session of its own as HttpContext.Current.</summary>
@@ -98,6 +124,10 @@ Public Class Part3HostRunner
     Public Shared InHost As Boolean
 
     Public Function Invoke(typeName As String, method As String) As String
+        If Not InHost Then
+            ' One request through the pipeline starts the application (and builds its resources).
+            System.Web.HttpRuntime.ProcessRequest(New System.Web.Hosting.SimpleWorkerRequest("NoSuchPage.aspx", "", New StringWriter()))
+        End If
         InHost = True
         Try
             Dim t As Type = Type.GetType(typeName, True)
