@@ -28,4 +28,20 @@ Public Class TraceTests
             HttpContext.Current = Nothing
         End Try
     End Sub
+
+    ' Run in an application domain of its own, whose Web.config holds these settings.
+    <Fact>
+    Public Sub SwitchesAreOnOnlyForASettingThatParsesAsTrue()
+        If RunHosted(Me, NameOf(SwitchesAreOnOnlyForASettingThatParsesAsTrue), "TraceDataAccessMethods", "True", "TraceDatabaseCommands", "yes", "LogDatabaseCommands", "true") Then Return
+        Assert.True(TraceUtils.IsLogDbCommandEnabled())
+        Try
+            NewRequestWithSession().Trace.IsEnabled = True
+            Assert.True(TraceUtils.IsTraceDataAccessMethodsEnabled())
+            Assert.False(TraceUtils.IsTraceDbCommandEnabled())
+            Assert.False(TraceUtils.IsTraceTransactionCacheEnabled())
+            TraceUtils.Trace_DataAccess(True, "GetRecords()")
+        Finally
+            HttpContext.Current = Nothing
+        End Try
+    End Sub
 End Class
