@@ -1,5 +1,8 @@
 Imports System.Net
 
+' The tests share one database and one site: they run one at a time.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 ''' <summary>Requests pages of the example site that the README's start command runs (SITE_URL, default http://127.0.0.1:8080).</summary>
 Public Module SiteClient
     Public ReadOnly Property BaseUrl As String
