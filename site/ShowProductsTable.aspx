@@ -8,7 +8,7 @@
 <h1>Products</h1>
 <bc:TableControl ID="Products" runat="server" TableName="BackEndExample.Business.ProductsTable, App.Site"
     AllowPaging="True" PageSize="3" AllowSorting="True" AllowFiltering="True" SuppressErrors="False"
-    Consumers="SearchFilter,CategoryFilter,AddedFilter,SortByName,SortByPrice,FirstPager,PrevPager,NextPager,LastPager,ProductCount">
+    Consumers="SearchFilter,CategoryFilter,AddedFilter,CategoryDrill,SortByName,SortByPrice,FirstPager,PrevPager,NextPager,LastPager,ProductCount">
   <p>
     Search <bc:TextBox ID="SearchText" runat="server" />
     <bc:SearchFilterControl ID="SearchFilter" runat="server" DisplayControl="SearchText" Fields="ProductName,Category" FilterOperator="Contains" Consumers="Products" />
@@ -18,6 +18,10 @@
     <bc:DateFieldValueFilterControl ID="AddedFilter" runat="server" DisplayControl="AddedFrom" Field="AddedOn" FilterOperator="Greater Than Or Equal" Consumers="Products" />
     <bc:Button ID="SearchButton" runat="server" Text="Search" CommandName="Search" Consumers="SearchFilter,CategoryFilter,AddedFilter" />
     <bc:Button ID="ExportButton" runat="server" Text="Export CSV" CommandName="ExportData" Consumers="Products" CausesValidation="False" />
+  </p>
+  <p>
+    Browse: <asp:PlaceHolder ID="CategoryPath" runat="server" /> <asp:PlaceHolder ID="CategorySubcategories" runat="server" />
+    <bc:CategoryFilterControl ID="CategoryDrill" runat="server" Fields="Category" PathContainerName="CategoryPath" SubcategoryContainerName="CategorySubcategories" FirstPathValueText="All categories" FirstSubcategoryValueText="Any category" Consumers="Products" />
   </p>
   <table id="ProductsGrid">
     <tr>

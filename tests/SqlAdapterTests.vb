@@ -179,8 +179,8 @@ Public Class SqlAdapterTests
         Dim csv As String = InTransaction(Function() adapter.ExportRecordData(t, AllColumns(t), AllColumns(t), Nothing, Nothing, Drinks(t), Nothing, Nothing, 0, BaseTable.MAX_BATCH_SIZE, total, "CSV"))
         Dim sep As String = Threading.Thread.CurrentThread.CurrentCulture.TextInfo.ListSeparator
         Dim lines As String() = csv.Split(New String() {ControlChars.NewLine}, StringSplitOptions.RemoveEmptyEntries)
-        Assert.Equal(3, lines.Length)
-        Assert.Equal("1" & sep & """Green tea""" & sep & """Drinks""" & sep & "4.50", lines(1))
+        Assert.Equal(2, lines.Length)
+        Assert.Equal("1" & sep & """Green tea""" & sep & """Drinks""" & sep & "4.50", lines(0))
     End Sub
 
     <Fact>

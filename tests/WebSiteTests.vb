@@ -190,6 +190,9 @@ Public Class WebSiteTests
         Assert.Contains("Cheddar", s.Html)
         Assert.DoesNotContain("Green tea", s.Html)
         Assert.DoesNotContain("<html", s.Html)
+        ' One title line, then the rows.
+        Assert.Equal(1, Regex.Matches(s.Html, "ProductName").Count)
+        Assert.StartsWith("""ProductID""", s.Html)
     End Sub
 
     <Fact>
@@ -240,6 +243,64 @@ Public Class WebSiteTests
 
         Dim again As New FormSession("/EditProducts.aspx?ProductID=1")
         Assert.Equal("Green tea", again.Fields(again.FieldName("ProductName")))
+    End Sub
+
+    <Fact>
+    Public Sub TablePageDrillsIntoACategoryAndBackToAll()
+        Dim s As New FormSession("/ShowProductsTable.aspx")
+        Dim list As String = s.FieldName("CategoryDrillSubcategoryDropDownList")
+        s.Fields(list) = "Dairy"
+        s.Post(target:=list)
+        Assert.NotEmpty(Column(s, "category"))
+        Assert.All(Column(s, "category"), Sub(c) Assert.Equal("Dairy", c))
+        ' The path now reads "All categories > Dairy", the first part a link back.
+        Assert.Equal("Dairy", s.Label("CategoryDrillCategoryPathLabel1"))
+        s.Post(target:=LinkTarget(s, "CategoryDrillCategoryPathButton0"))
+        Assert.Equal("All categories", s.Label("CategoryDrillCategoryPathLabel0"))
+        Assert.Contains("Drinks", Column(s, "category"))
+    End Sub
+
+    ' Adds a product through the record page.
+    Private Shared Sub AddProduct(name As String, price As String)
+        Dim r As New FormSession("/EditProducts.aspx")
+        r.SetField("ProductName", name)
+        r.SetField("UnitPrice", price)
+        r.Post(button:="ProductRecord$SaveButton")
+        Assert.Equal(302, r.Status)
+    End Sub
+
+    ' Checks the radio button of the row at the given position and posts the delete button.
+    Private Shared Sub DeleteRow(s As FormSession, row As Integer)
+        Dim radios As MatchCollection = Regex.Matches(s.Html, "<input name=""([^""]*SelectedRecord)"" value=""([^""]*)""")
+        s.Fields(radios(row).Groups(1).Value) = WebUtility.HtmlDecode(radios(row).Groups(2).Value)
+        s.Post(button:="Products$DeleteButton")
+    End Sub
+
+    <Fact>
+    Public Sub TablePageSumsAndCountsTheFoundRowsAndDeletesTheSelectedOne()
+        Dim prefix As String = "Sum" & DateTime.Now.Ticks.ToString()
+        For i As Integer = 1 To 4
+            AddProduct(prefix & " " & i, i & ".00")
+        Next
+        ' The statistics label counts the rows of its own table; the sum label sums the found rows.
+        Dim s As New FormSession("/ShowProductsTable.aspx")
+        Assert.Equal(s.Label("TotalRecords"), s.Label("ProductCount"))
+        s.SetField("SearchText", prefix)
+        s.Post(button:="Products$SearchButton")
+        Assert.Equal("$10.00", s.Label("PriceSum"))
+
+        ' The only row of the last page: once it is gone, the table steps back to the page before.
+        s.Post(target:=LinkTarget(s, "NextLink"))
+        Assert.Equal({prefix & " 4"}, s.Names())
+        DeleteRow(s, 0)
+        Assert.Equal("1", s.Label("CurrentPage"))
+        Assert.Equal(3, s.Names().Count)
+        Assert.Equal("$6.00", s.Label("PriceSum"))
+
+        For i As Integer = 1 To 3
+            DeleteRow(s, 0)
+        Next
+        Assert.Empty(s.Names())
     End Sub
 
 End Class

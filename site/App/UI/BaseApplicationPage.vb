@@ -37,6 +37,8 @@ Namespace BackEndExample.UI
 
         Protected Overrides Sub OnUnload(ByVal e As EventArgs)
             Try
+                ' Release refuses a transaction whose database work is still open: roll it back first.
+                DbUtils.RollBackTransaction()
                 DbUtils.EndTransaction()
             Finally
                 MyBase.OnUnload(e)

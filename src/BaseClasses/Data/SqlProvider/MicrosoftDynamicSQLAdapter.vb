@@ -198,8 +198,8 @@ Namespace BaseClasses.Data.SqlProvider
         End Function
 
         ''' <summary>
-        ''' Writes each matching row as one text line of list-separated values (the first line holds
-        ''' the column titles). Sorting and paging are not supported.
+        ''' Writes each matching row as one text line of list-separated values (the caller,
+        ''' BaseTable.ExportRecordData, puts the title line before them). Sorting and paging are not supported.
         ''' </summary>
         Public Overridable Function ExportRecordData(ByVal table As TableDefinition, ByVal requestedSelection As SqlBuilderColumnSelection, ByVal workingSelection As SqlBuilderColumnSelection, ByVal distinctSelection As SqlBuilderColumnSelection, ByVal join As BaseFilter, ByVal filter As BaseFilter, ByVal groupBy As GroupBy, ByVal sortOrder As OrderBy, ByVal startIndex As Integer, ByVal count As Integer, ByRef totalCount As Integer, ByVal format As String) As String Implements IRelationalDataAdapter.ExportRecordData
             If table Is Nothing Then
@@ -217,7 +217,6 @@ Namespace BaseClasses.Data.SqlProvider
 
             Dim tableJoins As New TableJoinList()
             Dim whereClause As String = GetWhereClause(join, filter, tableJoins)
-            Dim titles As String = RDbAdapterUtils.GenerateExportTitle(requestedSelection, tableJoins, GenArgs)
             Dim selectList As String = GetExportSelect(requestedSelection, tableJoins)
             Dim fromClause As String = RDbAdapterUtils.EncodeFromClause(GenArgs, table)
             fromClause = RDbAdapterUtils.GenerateJoinedFromClause(fromClause, tableJoins, Me.AdapterMetaData.AdapterType)
@@ -231,8 +230,6 @@ Namespace BaseClasses.Data.SqlProvider
                 reader = SqlTransaction.ExecuteReader(command, CommandBehavior.SingleResult Or CommandBehavior.SequentialAccess)
 
                 Dim exportBuilder As New StringBuilder()
-                exportBuilder.Append(titles)
-                exportBuilder.Append(ControlChars.NewLine)
                 totalCount = 0
                 While reader.Read()
                     exportBuilder.Append(reader(0))

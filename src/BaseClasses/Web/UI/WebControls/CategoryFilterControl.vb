@@ -642,7 +642,10 @@ Implements BaseClasses.IEventConsumer, BaseClasses.IEventProducer, BaseClasses.I
         ' "previousCategoryDepth" should be zero-based.  It is used only to make the html id of the control unique;
         ' it can also be used for the purpose of "custom formatting".
 
-        Dim control As System.Web.UI.Control = Page.ParseControl(PathValueSeparatorTemplate)
+        ' Text without markup parses to a literal, built here at once: Mono's ParseControl cannot
+        ' compile a template (CS1576).
+        Dim control As System.Web.UI.Control = New System.Web.UI.LiteralControl(PathValueSeparatorTemplate)
+        If PathValueSeparatorTemplate.IndexOf("<"c) >= 0 Then control = Page.ParseControl(PathValueSeparatorTemplate)
         control.ID = Me.ID & "CategoryPathSeparatorLabel" & previousCategoryDepth
 
         Return control

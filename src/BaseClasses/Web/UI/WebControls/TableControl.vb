@@ -702,7 +702,7 @@ Public class TableControl
                                     ' ForceCommit asks the transaction logic to commit even though
                                     ' no child record control reports a change.
                                     Me.ForceCommit = True
-                                    If Me.GetRecords().Count = 1 AndAlso Me.CurrentPageIndex > BaseTable.MIN_BATCH_SIZE Then
+                                    If Me.GetRecords().Count = 1 AndAlso Me.CurrentPageIndex > BaseTable.MIN_PAGE_NUMBER Then
                                       Me.CurrentPageIndex -= 1
                                     End If
                                   End If
@@ -2261,6 +2261,7 @@ Public class TableControl
             ''' RecordControl, or the cast throws.
             ''' </summary>
             Public Function ShouldCommit() As Boolean Implements ITransactionalComponent.ShouldCommit
+                If Me.ForceCommit Then Return True
                 Dim rc As IRecordComponent
                 For Each rc In MiscUtils.GetChildRecordComponents(Me)
                     If (CType(rc, RecordControl).ShouldCommit()) Then
