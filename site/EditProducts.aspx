@@ -5,6 +5,7 @@
 <head><title>Product</title></head>
 <body>
 <form id="Form1" runat="server">
+<bc:BasePageSettings ID="PageSettings" runat="server" Cache="never" />
 <h1>Product</h1>
 <asp:ValidationSummary ID="Errors" runat="server" />
 <bc:RecordControl ID="ProductRecord" runat="server" TableName="BackEndExample.Business.ProductsTable, App.Site" UrlParam="ProductID">
@@ -25,6 +26,7 @@
   </table>
   <bc:Button ID="SaveButton" runat="server" Text="Save" CommandName="UpdateData" Consumers="parent:record" RedirectUrl="ShowProductsTable.aspx" />
   <bc:Button ID="DeleteButton" runat="server" Text="Delete" CommandName="DeleteRecord" Consumers="parent:record" RedirectUrl="ShowProductsTable.aspx" CausesValidation="False" />
+  <bc:Button ID="BackButton" runat="server" Text="Back" CommandName="ResetData" Consumers="parent:record" RedirectUrl="Back" CausesValidation="False" />
   <a href="ShowProductsTable.aspx">Back to the list</a>
 </bc:RecordControl>
 </form>

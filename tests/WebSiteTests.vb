@@ -16,6 +16,7 @@ Public Class WebSiteTests
         Public Status As Integer
         Public ContentType As String
         Public Location As String
+        Public CacheControl As String
         Public Fields As New Dictionary(Of String, String)
 
         Public Sub New(path As String)
@@ -58,6 +59,7 @@ Public Class WebSiteTests
         Private Sub Send(req As HttpWebRequest)
             req.CookieContainer = Cookies
             req.AllowAutoRedirect = False
+            req.UserAgent = "Mozilla/5.0 (X11; Linux x86_64)"
             Dim resp As HttpWebResponse
             Try
                 resp = CType(req.GetResponse(), HttpWebResponse)
@@ -68,6 +70,7 @@ Public Class WebSiteTests
                 Status = CInt(resp.StatusCode)
                 ContentType = resp.ContentType
                 Location = resp.Headers("Location")
+                CacheControl = resp.Headers("Cache-Control")
                 Using r As New StreamReader(resp.GetResponseStream())
                     Html = r.ReadToEnd()
                 End Using
@@ -301,6 +304,42 @@ Public Class WebSiteTests
             DeleteRow(s, 0)
         Next
         Assert.Empty(s.Names())
+    End Sub
+
+    <Fact>
+    Public Sub PagesShowTheCultureTheQueryStringNamesForTheRestOfTheSession()
+        Dim s As New FormSession("/ShowProductsTable.aspx?culture=de-DE")
+        Assert.Contains("4,50 €", Column(s, "price"))
+        s.Open("/ShowProductsTable.aspx")
+        Assert.Contains("4,50 €", Column(s, "price"))
+        ' An empty value returns to the site's culture.
+        s.Open("/ShowProductsTable.aspx?culture=")
+        Assert.Contains("$4.50", Column(s, "price"))
+    End Sub
+
+    <Fact>
+    Public Sub RecordPageIsNotCachedAndLoadsTheClientScripts()
+        Dim r As New FormSession("/EditProducts.aspx?ProductID=1")
+        Assert.Equal("no-cache", r.CacheControl)
+        For Each script As String In {"ApplicationWebForm.js", "SetFocus.js", "ApplicationWebUIValidation.js", "JQuery.js"}
+            Assert.Contains("src=""/" & script & """", r.Html)
+            Assert.Equal(200, SiteClient.Status("/" & script))
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub BackReturnsToThePageBeforeOrElseToTheDefaultPage()
+        Dim s As New FormSession("/ShowProductsTable.aspx")
+        s.Open("/EditProducts.aspx?ProductID=1")
+        s.Post(button:="ProductRecord$BackButton")
+        Assert.Equal(302, s.Status)
+        Assert.EndsWith("/ShowProductsTable.aspx", s.Location)
+
+        ' A session whose first page is the record page has nothing to go back to.
+        Dim r As New FormSession("/EditProducts.aspx?ProductID=1")
+        r.Post(button:="ProductRecord$BackButton")
+        Assert.Equal(302, r.Status)
+        Assert.EndsWith("/Default.aspx?ProductID=1", r.Location)
     End Sub
 
 End Class
