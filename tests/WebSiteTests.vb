@@ -342,4 +342,18 @@ Public Class WebSiteTests
         Assert.EndsWith("/Default.aspx?ProductID=1", r.Location)
     End Sub
 
+    <Fact>
+    Public Sub PageStateStaysInTheSessionWhereTheFolderSettingSaysSo()
+        Dim s As New FormSession("/StateInSession/Products.aspx")
+        Dim firstPage As List(Of String) = s.Names()
+        Assert.Equal(2, firstPage.Count)
+        ' The form carries only the key of the state kept in the session.
+        Assert.Equal("", s.Fields("__VIEWSTATE"))
+        Assert.StartsWith("CachedPageState:", s.Fields("__VIEWSTATEKEY"))
+
+        s.Post(target:=LinkTarget(s, "NextLink"))
+        Assert.Equal("2", s.Label("CurrentPage"))
+        Assert.Empty(s.Names().Intersect(firstPage))
+    End Sub
+
 End Class
