@@ -52,3 +52,20 @@ INSERT INTO Users (UserName, UserPassword, Email) VALUES
 INSERT INTO UserRoles (UserID, RoleName) VALUES
  (1, 'Managers'), (1, 'Sales'),
  (2, 'Sales');
+
+-- Part 1 (data core): reviews of products by users, for foreign keys, joins, drill-down and the
+-- signed-in user's rows (the key to Products is declared in the table definitions only, so that
+-- the Products table above can still be dropped and reloaded).
+DROP TABLE IF EXISTS ProductReviews;
+CREATE TABLE ProductReviews (
+  ReviewID INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  ProductID INT NOT NULL,
+  UserID INT NOT NULL,
+  Rating INT NOT NULL,
+  Comment VARCHAR(200) NULL
+);
+INSERT INTO ProductReviews (ProductID, UserID, Rating, Comment) VALUES
+ (1, 1, 5, 'Fresh and grassy'),
+ (1, 2, 3, 'Too mild'),
+ (4, 2, 4, 'Good salted butter'),
+ (5, 1, 5, 'Sharp and aged');

@@ -2,6 +2,7 @@ Imports BaseClasses
 Imports BaseClasses.Data
 Imports BaseClasses.Data.SqlProvider
 Imports BaseClasses.Utils
+Imports System.Linq
 
 ' Part 1: the data core. The Products table of site/db.sql, as a generated application declares
 ' it: an XML table definition read by XmlTableDefinition, a PrimaryKeyTable with a
@@ -49,6 +50,90 @@ Public Class DataCoreProductsRecord
 
     Public Sub New()
         MyBase.New(DataCoreProductsTable.Instance)
+    End Sub
+End Class
+
+' The ProductReviews table of site/db.sql, with a foreign key to the Products table class (named
+' by its class, as a generated definition names it).
+Public Class DataCoreReviewsTable
+    Inherits PrimaryKeyTable
+
+    Private Shared ReadOnly Definition As String =
+        "<XMLDefinition Type=""Generic""><Owner/><TableName>ProductReviews</TableName><TableCodeName>ProductReviews</TableCodeName>" &
+        "<TableAliasName>ProductReviews_</TableAliasName><ConnectionName>DatabaseBackEnd</ConnectionName><AppShortName>App</AppShortName>" &
+        "<canCreateRecords>Y</canCreateRecords><canEditRecords>Y</canEditRecords><canDeleteRecords>Y</canDeleteRecords><canViewRecords>Y</canViewRecords>" &
+        "<ConcurrencyMethod/><ColumnDefinition>" &
+        "<Column ColumnNum=""0""><columnName>ReviewID</columnName><columnUIName>Review</columnUIName><columnType>Number</columnType><columnDBType>int</columnDBType><columnLengthSet>10.0</columnLengthSet><columnPK>Y</columnPK><columnIdentity>Y</columnIdentity><columnReadOnly>Y</columnReadOnly></Column>" &
+        "<Column ColumnNum=""1""><columnName>ProductID</columnName><columnUIName>Product</columnUIName><columnType>Number</columnType><columnDBType>int</columnDBType><columnLengthSet>10.0</columnLengthSet><columnRequired>Y</columnRequired>" &
+        "<columnFKName>FK_Reviews_Products</columnFKName><columnFKTable>" & GetType(DataCoreProductsTable).AssemblyQualifiedName & "</columnFKTable><columnFKColumn>ProductID</columnFKColumn><columnFKColumnDisplay>ProductName</columnFKColumnDisplay></Column>" &
+        "<Column ColumnNum=""2""><columnName>UserID</columnName><columnUIName>User</columnUIName><columnType>Number</columnType><columnDBType>int</columnDBType><columnLengthSet>10.0</columnLengthSet><columnRequired>Y</columnRequired></Column>" &
+        "<Column ColumnNum=""3""><columnName>Rating</columnName><columnUIName>Rating</columnUIName><columnType>Number</columnType><columnDBType>int</columnDBType><columnLengthSet>10.0</columnLengthSet><columnRequired>Y</columnRequired></Column>" &
+        "<Column ColumnNum=""4""><columnName>Comment</columnName><columnUIName>Comment</columnUIName><columnType>String</columnType><columnDBType>varchar</columnDBType><columnLengthSet>200</columnLengthSet></Column>" &
+        "</ColumnDefinition></XMLDefinition>"
+
+    Public Shared ReadOnly Instance As DataCoreReviewsTable
+
+    Shared Sub New()
+        Instance = New DataCoreReviewsTable()
+    End Sub
+
+    Protected Sub New()
+        MyBase.New()
+        Dim def As New XmlTableDefinition(Definition)
+        Me.TableDefinition = New TableDefinition()
+        Me.TableDefinition.TableClassName = GetType(DataCoreReviewsTable).AssemblyQualifiedName
+        def.InitializeTableDefinition(Me.TableDefinition)
+        Me.ConnectionName = def.GetConnectionName()
+        Me.RecordClassName = GetType(DataCoreReviewsRecord).AssemblyQualifiedName
+        Me.DataAdapter = New DynamicMySqlAdapter(Me.ConnectionName)
+        Me.TableDefinition.AdapterMetaData = Me.DataAdapter.AdapterMetaData
+    End Sub
+
+    Public Function Column(ByVal name As String) As BaseColumn
+        Return Me.TableDefinition.ColumnList.GetByAnyName(name)
+    End Function
+End Class
+
+Public Class DataCoreReviewsRecord
+    Inherits PrimaryKeyRecord
+
+    Public Sub New()
+        MyBase.New(DataCoreReviewsTable.Instance)
+    End Sub
+End Class
+
+' The Products table read as a table without a key (as a view is declared).
+Public Class DataCoreKeylessProducts
+    Inherits KeylessTable
+
+    Private Const Definition As String =
+        "<XMLDefinition Type=""View""><Owner/><TableName>Products</TableName><TableCodeName>Products</TableCodeName>" &
+        "<TableAliasName>Products_</TableAliasName><ConnectionName>DatabaseBackEnd</ConnectionName><AppShortName>App</AppShortName>" &
+        "<canCreateRecords>N</canCreateRecords><canEditRecords>N</canEditRecords><canDeleteRecords>N</canDeleteRecords><canViewRecords>Y</canViewRecords><ColumnDefinition>" &
+        "<Column ColumnNum=""0""><columnName>ProductName</columnName><columnUIName>Name</columnUIName><columnType>String</columnType><columnDBType>varchar</columnDBType><columnLengthSet>80</columnLengthSet></Column>" &
+        "<Column ColumnNum=""1""><columnName>InStock</columnName><columnUIName>In stock</columnUIName><columnType>Boolean</columnType><columnDBType>tinyint</columnDBType><columnLengthSet>1</columnLengthSet></Column>" &
+        "</ColumnDefinition></XMLDefinition>"
+
+    Public Shared ReadOnly Instance As New DataCoreKeylessProducts()
+
+    Protected Sub New()
+        MyBase.New()
+        Dim def As New XmlTableDefinition(Definition)
+        Me.TableDefinition = New TableDefinition()
+        Me.TableDefinition.TableClassName = GetType(DataCoreKeylessProducts).AssemblyQualifiedName
+        def.InitializeTableDefinition(Me.TableDefinition)
+        Me.ConnectionName = def.GetConnectionName()
+        Me.RecordClassName = GetType(DataCoreKeylessProduct).AssemblyQualifiedName
+        Me.DataAdapter = New DynamicMySqlAdapter(Me.ConnectionName)
+        Me.TableDefinition.AdapterMetaData = Me.DataAdapter.AdapterMetaData
+    End Sub
+End Class
+
+Public Class DataCoreKeylessProduct
+    Inherits KeylessRecord
+
+    Public Sub New()
+        MyBase.New(DataCoreKeylessProducts.Instance)
     End Sub
 End Class
 
@@ -144,5 +229,97 @@ Public Class DataCoreTests
                           Return 0
                       End Function)
         Assert.Equal(0L, InTransaction(Function() T.GetRecordListCount(New ColumnValueFilter(T.Column("ProductName"), "Oat milk", BaseFilter.ComparisonOperator.EqualsTo, False), Nothing)))
+    End Sub
+
+    Private Shared Function R() As DataCoreReviewsTable
+        Return DataCoreReviewsTable.Instance
+    End Function
+
+    ' The rows site/db.sql loads; other tests may add rows after them.
+    Private Shared Function Seeded(ByVal t As BaseTable, ByVal key As String, ByVal last As Integer) As BaseFilter
+        Return New ColumnValueFilter(t.TableDefinition.ColumnList.GetByAnyName(key), CStr(last), BaseFilter.ComparisonOperator.Less_Than_Or_Equal, False)
+    End Function
+
+    <Fact>
+    Public Sub ReadsThroughCompoundNotAndSqlFilters()
+        Dim dairyOrBakery As New CompoundFilter(CompoundFilter.CompoundingOperators.Or_Operator)
+        dairyOrBakery.AddFilter(Category("Dairy"))
+        dairyOrBakery.AddFilter(Category("Bakery"))
+        Dim all As New CompoundFilter(CompoundFilter.CompoundingOperators.And_Operator)
+        all.AddFilter(dairyOrBakery)
+        all.AddFilter(New NotFilter(New ColumnValueFilter(T.Column("ProductName"), "Butter", BaseFilter.ComparisonOperator.EqualsTo, False)))
+        all.AddFilter(New SqlFilter("UnitPrice > 3"))
+        all.AddFilter(Seeded(T, "ProductID", 5))
+        Dim total As Integer = 0
+        Assert.Equal("Cheddar", InTransaction(Function() Names(T.GetRecordList(all, ByName(SqlBuilderSortDirection.OrderDir.Desc), 1, 1, total))))
+        Assert.Equal(2, total)
+    End Sub
+
+    <Fact>
+    Public Sub ReadsTheRowsOfAForeignKeyAndARecordByItsPrimaryKey()
+        Dim fk As ForeignKey = R.TableDefinition.GetForeignKeyByKeyName("FK_Reviews_Products")
+        Dim tea As New KeyValue()
+        tea.AddElement("ProductID", "1")
+        Dim reviews As ArrayList = InTransaction(Function() R.GetRecordList(New ForeignKeyValueFilter(fk, tea), Nothing, 0, 10))
+        Assert.Equal(2, reviews.Count)
+        Assert.Equal("Green tea", InTransaction(Function() Names(T.GetRecordList(New PrimaryKeyValueFilter(T.TableDefinition.PrimaryKey, tea), Nothing, 0, 1))))
+    End Sub
+
+    <Fact>
+    Public Sub ReadsTheRowsOfAJoinFilteredOnTheJoinedTable()
+        Dim join As New ColumnJoinFilter(R.Column("ProductID"), T.Column("ProductID"), BaseFilter.ComparisonOperator.EqualsTo, False, BaseFilter.JoinType.Inner)
+        Dim order As New OrderBy(False, False)
+        order.AddColumn(R.Column("Rating"), OrderByItem.OrderDir.Desc)
+        Dim total As Integer = 0
+        Dim first As String = InTransaction(Function() CType(R.GetRecordList(join, Category("Dairy"), Nothing, order, 0, 10, total)(0), IRecord).GetString(R.Column("Comment")))
+        Assert.Equal(2, total)
+        Assert.Equal("Sharp and aged", first)
+    End Sub
+
+    <Fact>
+    Public Sub DrillsDownAndSearches()
+        Dim drill As New DrillDownFilter(New BaseColumn() {T.Column("Category")}, New String() {"Drinks"})
+        Assert.Equal(2L, InTransaction(Function() T.GetRecordListCount(drill, Nothing)))
+        Dim search As New SearchFilter(False, False, False, New BaseColumn() {T.Column("ProductName"), T.Column("Category")}, New String() {"BREAD"})
+        Assert.Equal("Rye bread", InTransaction(Function() Names(T.GetRecordList(New CompoundFilter(CompoundFilter.CompoundingOperators.And_Operator, search, Seeded(T, "ProductID", 5)), Nothing, 0, 10))))
+    End Sub
+
+    <Fact>
+    Public Sub ReadsTheRowsOfTheSignedInUser()
+        DataAccessSettings.Current.SignedInUserId = "2"
+        Try
+            Dim mine As New SignedInUserFilter(R.Column("UserID"), CType(Nothing, IdentifierAliasInfo), BaseFilter.ComparisonOperator.EqualsTo, False)
+            Assert.Equal(2L, InTransaction(Function() R.GetRecordListCount(New CompoundFilter(CompoundFilter.CompoundingOperators.And_Operator, mine, Seeded(R, "ReviewID", 4)), Nothing)))
+        Finally
+            DataAccessSettings.Current.SignedInUserId = Nothing
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ReadsAKeylessTable()
+        Dim outOfStock As New ColumnValueFilter(DataCoreKeylessProducts.Instance.TableDefinition.ColumnList.GetByAnyName("InStock"), "0", BaseFilter.ComparisonOperator.EqualsTo, False)
+        Dim names As String() = InTransaction(Function() DataCoreKeylessProducts.Instance.GetRecordList(outOfStock, Nothing, 0, 10).Cast(Of IRecord)().Select(Function(x) x.GetString(DataCoreKeylessProducts.Instance.TableDefinition.ColumnList(0))).ToArray())
+        Assert.Contains("Rye bread", names)
+    End Sub
+
+    <Fact>
+    Public Sub DataReaderPagesCountsAndSums()
+        Dim reader As New DataReader(T)
+        reader.GetFilter().AddFilter(Category("Dairy"))
+        reader.GetFilter().AddFilter(Seeded(T, "ProductID", 5))
+        reader.SetSortBy(ByName(SqlBuilderSortDirection.OrderDir.Asc))
+        Dim total As Integer = 0
+        Assert.Equal("Cheddar", InTransaction(Function() Names(reader.GetRecordList(1, 1, total))))
+        Assert.Equal(2, total)
+        Assert.Equal(1, InTransaction(Function() reader.GetCount(1, 1)))
+        Assert.Equal(10.65D, InTransaction(Function() reader.GetSum(T.Column("UnitPrice"), 0, 10)))
+    End Sub
+
+    <Fact>
+    Public Sub ListsTheDistinctValuesOfAColumnOnceEach()
+        Dim sel As New SqlBuilderColumnSelection(False, True)
+        sel.AddColumn(T.Column("Category"))
+        Dim values As String() = InTransaction(Function() T.GetColumnValues(sel, Seeded(T, "ProductID", 5), Nothing, 0, 10))
+        Assert.Equal(New String() {"Bakery", "Dairy", "Drinks"}, values)
     End Sub
 End Class
