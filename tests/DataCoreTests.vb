@@ -322,4 +322,86 @@ Public Class DataCoreTests
         Dim values As String() = InTransaction(Function() T.GetColumnValues(sel, Seeded(T, "ProductID", 5), Nothing, 0, 10))
         Assert.Equal(New String() {"Bakery", "Dairy", "Drinks"}, values)
     End Sub
+
+    ' Work that is rolled back, so that no row stays behind.
+    Private Shared Function RolledBack(Of TResult)(ByVal work As Func(Of TResult)) As TResult
+        DbUtils.StartTransaction()
+        SqlTransaction.GetExistingTransaction().NameStringTable(Connection.ConnectionName) = Connection
+        Try
+            Return work()
+        Finally
+            DbUtils.RollBackTransaction()
+            DbUtils.EndTransaction()
+        End Try
+    End Function
+
+    Private Shared Function Named(ByVal name As String) As BaseFilter
+        Return New ColumnValueFilter(T.Column("ProductName"), name, BaseFilter.ComparisonOperator.EqualsTo, False)
+    End Function
+
+    <Fact>
+    Public Sub RollsBackWhatATransactionWrote()
+        Dim inside As Long = RolledBack(Function()
+                                            Dim rec As New DataCoreProductsRecord()
+                                            rec.SetString("Rolled back milk", T.Column("ProductName"))
+                                            rec.Save()
+                                            Return T.GetRecordListCount(Named("Rolled back milk"), Nothing)
+                                        End Function)
+        Assert.Equal(1L, inside)
+        Assert.Equal(0L, InTransaction(Function() T.GetRecordListCount(Named("Rolled back milk"), Nothing)))
+    End Sub
+
+    <Fact>
+    Public Sub RaisesTheTriggerEventsOfARecordAndHonoursACancel()
+        Dim seen As New List(Of String)
+        Dim left As Long = RolledBack(Function()
+                                          Dim rec As New DataCoreProductsRecord()
+                                          rec.SetString("Event milk", T.Column("ProductName"))
+                                          AddHandler rec.InsertingRecord, Sub(sender As Object, e As System.ComponentModel.CancelEventArgs)
+                                                                              seen.Add("Inserting")
+                                                                              e.Cancel = (seen.Count = 1)
+                                                                          End Sub
+                                          AddHandler rec.InsertedRecord, Sub(sender As Object, e As EventArgs) seen.Add("Inserted")
+                                          rec.Save()
+                                          Assert.Equal(0L, T.GetRecordListCount(Named("Event milk"), Nothing))
+                                          rec.Save()
+                                          Dim writable As PrimaryKeyRecord = CType(T.GetRecordData(rec.GetID(), True), PrimaryKeyRecord)
+                                          AddHandler writable.UpdatingRecord, Sub(sender As Object, e As System.ComponentModel.CancelEventArgs) seen.Add("Updating")
+                                          AddHandler writable.UpdatedRecord, Sub(sender As Object, e As EventArgs) seen.Add("Updated")
+                                          AddHandler writable.DeletingRecord, Sub(sender As Object, e As System.ComponentModel.CancelEventArgs) seen.Add("Deleting")
+                                          AddHandler writable.DeletedRecord, Sub(sender As Object, e As EventArgs) seen.Add("Deleted")
+                                          writable.SetString("Dairy", T.Column("Category"))
+                                          writable.Save()
+                                          writable.DeleteRecord()
+                                          Return T.GetRecordListCount(Named("Event milk"), Nothing)
+                                      End Function)
+        Assert.Equal(0L, left)
+        Assert.Equal("Inserting,Inserting,Inserted,Updating,Updated,Deleting,Deleted", String.Join(",", seen))
+    End Sub
+
+    <Fact>
+    Public Sub SavesTheParentFirstAndFillsTheChildKeyThroughTheDependencyManager()
+        Dim rating As String = RolledBack(Function()
+                                              Dim product As New DataCoreProductsRecord()
+                                              product.SetString("Dependent tea", T.Column("ProductName"))
+                                              Dim review As New DataCoreReviewsRecord()
+                                              review.SetString("2", R.Column("UserID"))
+                                              review.SetString("4", R.Column("Rating"))
+                                              Dim manager As RecordDependencyManager = SqlTransaction.GetExistingTransaction().GetRecordDependencyManager()
+                                              manager.CreateSaveOtherRecordFirstDependency(product, review, True)
+                                              manager.CreateUpdateForeignKeyValueDependency(review, R.TableDefinition.GetForeignKeyByKeyName("FK_Reviews_Products"), product, False)
+                                              review.Save()
+                                              Dim fk As ForeignKey = R.TableDefinition.GetForeignKeyByKeyName("FK_Reviews_Products")
+                                              Dim reviews As ArrayList = R.GetRecordList(New ForeignKeyValueFilter(fk, product.GetID()), Nothing, 0, 10)
+                                              Return String.Join(",", reviews.Cast(Of IRecord)().Select(Function(x) x.GetString(R.Column("Rating"))))
+                                          End Function)
+        Assert.Equal("4", rating)
+    End Sub
+
+    <Fact>
+    Public Sub FullTextSearchTextBecomesAFullTextExpression()
+        Assert.Equal("", New FullTextExpression().ToFullTextExpression(""))
+        Dim expr As String = New FullTextExpression().ToFullTextExpression("green -coffee ""black tea""")
+        Assert.Equal("((FORMSOF(INFLECTIONAL, green) AND NOT FORMSOF(INFLECTIONAL, coffee)) AND ""black tea"")", expr)
+    End Sub
 End Class
