@@ -137,6 +137,61 @@ Public Class DataCoreKeylessProduct
     End Sub
 End Class
 
+' A virtual table (as a named query is declared) over the ProductReviews table class: each
+' column names its inner table class and alias, and the key column holds the key to the inner
+' table's primary key.
+Public Class DataCoreReviewsView
+    Inherits VirtualTable
+
+    Private Shared Function Column(ByVal num As Integer, ByVal name As String, ByVal type As String, ByVal extra As String) As String
+        Return "<Column ColumnNum=""" & num & """><columnName>" & name & "</columnName><columnUIName>" & name & "</columnUIName><columnType>" & type & "</columnType>" &
+            "<columnDBType>" & If(type = "String", "varchar", "int") & "</columnDBType><columnLengthSet>" & If(type = "String", "200", "10.0") & "</columnLengthSet>" &
+            "<columnTableAliasName>ProductReviews_</columnTableAliasName><columnTableClassName>" & GetType(DataCoreReviewsTable).AssemblyQualifiedName & "</columnTableClassName>" & extra & "</Column>"
+    End Function
+
+    Private Shared ReadOnly Definition As String =
+        "<XMLDefinition Type=""Virtual""><Owner/><TableName>ReviewsView</TableName><TableCodeName>ReviewsView</TableCodeName>" &
+        "<TableAliasName>ReviewsView_</TableAliasName><ConnectionName>DatabaseBackEnd</ConnectionName><AppShortName>App</AppShortName>" &
+        "<canCreateRecords>Y</canCreateRecords><canEditRecords>Y</canEditRecords><canDeleteRecords>Y</canDeleteRecords><canViewRecords>Y</canViewRecords><ColumnDefinition>" &
+        Column(0, "ReviewID", "Number", "<columnPK>Y</columnPK><columnIdentity>Y</columnIdentity><columnReadOnly>Y</columnReadOnly><foreignKey><columnFKName>FK_View_Reviews</columnFKName>" &
+               "<columnFKTable>" & GetType(DataCoreReviewsTable).AssemblyQualifiedName & "</columnFKTable><columnFKColumn>ReviewID</columnFKColumn></foreignKey>") &
+        Column(1, "Rating", "Number", "") &
+        Column(2, "Comment", "String", "") &
+        "</ColumnDefinition></XMLDefinition>"
+
+    Public Shared ReadOnly Instance As DataCoreReviewsView
+
+    Shared Sub New()
+        Instance = New DataCoreReviewsView()
+    End Sub
+
+    Protected Sub New()
+        MyBase.New()
+        Dim def As New XmlTableDefinition(Definition)
+        Me.TableDefinition = New TableDefinition()
+        Me.TableDefinition.TableClassName = GetType(DataCoreReviewsView).AssemblyQualifiedName
+        def.InitializeTableDefinition(Me.TableDefinition)
+        Me.TableDefinition.VirtualFromClauseTable = DataCoreReviewsTable.Instance.TableDefinition
+        Me.TableDefinition.VirtualFromClauseTableAlias = "ProductReviews_"
+        Me.ConnectionName = def.GetConnectionName()
+        Me.RecordClassName = GetType(DataCoreReviewsViewRecord).AssemblyQualifiedName
+        Me.DataAdapter = New DynamicMySqlAdapter(Me.ConnectionName)
+        Me.TableDefinition.AdapterMetaData = Me.DataAdapter.AdapterMetaData
+    End Sub
+
+    Public Function Column(ByVal name As String) As BaseColumn
+        Return Me.TableDefinition.ColumnList.GetByAnyName(name)
+    End Function
+End Class
+
+Public Class DataCoreReviewsViewRecord
+    Inherits VirtualRecord
+
+    Public Sub New()
+        MyBase.New(DataCoreReviewsView.Instance)
+    End Sub
+End Class
+
 Public Class DataCoreTests
 
     Private Shared ReadOnly Connection As BaseClasses.Configuration.DatabaseConnection
@@ -403,5 +458,18 @@ Public Class DataCoreTests
         Assert.Equal("", New FullTextExpression().ToFullTextExpression(""))
         Dim expr As String = New FullTextExpression().ToFullTextExpression("green -coffee ""black tea""")
         Assert.Equal("((FORMSOF(INFLECTIONAL, green) AND NOT FORMSOF(INFLECTIONAL, coffee)) AND ""black tea"")", expr)
+    End Sub
+
+    <Fact>
+    Public Sub ReadsAndUpdatesARowThroughAVirtualTable()
+        Dim v As DataCoreReviewsView = DataCoreReviewsView.Instance
+        Dim comments As String = RolledBack(Function()
+                                                Dim rec As IRecord = v.GetRecordData("2", True)
+                                                Dim before As String = rec.GetString(v.Column("Comment"))
+                                                rec.SetString("Milder than expected", v.Column("Comment"))
+                                                rec.Save()
+                                                Return before & "|" & R.GetRecordData("2", False).GetString(R.Column("Comment"))
+                                            End Function)
+        Assert.Equal("Too mild|Milder than expected", comments)
     End Sub
 End Class
