@@ -472,4 +472,23 @@ Public Class DataCoreTests
                                             End Function)
         Assert.Equal("Too mild|Milder than expected", comments)
     End Sub
+
+    <Fact>
+    Public Sub DataSourceSumsTheJoinedRowsByGroupWithATotal()
+        Dim ds As New DataSource("Stars", T, 0, 0, True)
+        ds.AddSelectItem(New SelectItem(T.Column("Category"), T, False, "Category"))
+        ds.AddSelectItem(New SelectItem(SelectItem.Operation.SUM, New SelectItem(R.Column("Rating"), R, False), "Stars"))
+        ds.AddJoin(T.Column("ProductID"), T, R.Column("ProductID"), R)
+        ds.WhereClause.iAND(R.Column("ReviewID"), BaseFilter.ComparisonOperator.Less_Than_Or_Equal, "4")
+        ds.AddAggregateOrderBy("Category", OrderByItem.OrderDir.Asc)
+        Dim result As String = InTransaction(Function()
+                                                 ds.LoadData(True)
+                                                 If ds.ErrorMessage <> "" Then Return ds.ErrorMessage
+                                                 Dim categories As String() = ds.GetStringColumn("Category")
+                                                 Dim stars As Decimal() = ds.GetDecimalColumn("Stars")
+                                                 Dim total As BaseRecord = CType(ds.TotalRecordArray(0), BaseRecord)
+                                                 Return String.Join(",", categories) & "|" & String.Join(",", stars) & "|" & total.GetString(total.TableAccess.TableDefinition.ColumnList(0))
+                                             End Function)
+        Assert.Equal("Dairy,Drinks|9,8|17", result)
+    End Sub
 End Class

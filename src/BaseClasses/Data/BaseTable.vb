@@ -782,6 +782,9 @@ Public MustInherit Class BaseTable
 				' Create the transaction after we check cache
 				transaction = SqlTransaction.GetOrCreateTransaction("BaseTable.GetList")
 
+				' A data source asks for all rows (no paging) with a page size of 0.
+				If fromDataSource AndAlso pageSize = 0 Then pageSize = BaseTable.MAX_BATCH_SIZE
+
 				' Obtain the raw record values
 				Dim recordValues As ArrayList = Me.DataAdapter.GetRecordValues(Me.TableDefinition, requestedCols, workingSelCols, distinctSelCols, _
 				 join, combinedFilter, groupBy, orderBy, pageIndex * pageSize, pageSize, totalRows, fromDataSource)

@@ -2129,7 +2129,7 @@ Namespace BaseClasses.Data
                 col.IsValuesReadOnly = False
             Next
 
-            CType(miscRecord.TableAccess, VirtualTable).TableDefinition = newTableDefn
+            CType(miscRecord.TableAccess, KeylessVirtualTable).TableDefinition = newTableDefn
 
             Dim TotalRecord As BaseRecord = CType(TotalRecordArray(0), BaseRecord)
             Try

@@ -19,6 +19,15 @@ Namespace BaseClasses.Data
             Me.DataAdapter = adapter
         End Sub
 
+        ''' <summary>
+        ''' A table built without a record class (the tables DataSource queries through) gives
+        ''' KeylessVirtualRecords.
+        ''' </summary>
+        Public Overrides Function CreateRecord() As IRecord
+            If IsNothing(Me.RecordClassName) Then Return New KeylessVirtualRecord(Me)
+            Return MyBase.CreateRecord()
+        End Function
+
     End Class
 
 End Namespace

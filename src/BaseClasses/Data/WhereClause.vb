@@ -2,12 +2,13 @@ Namespace BaseClasses.Data
 
     ''' <summary>
     ''' The WHERE part of a data source query: the filters added to it, joined by their compounding
-    ''' operators in the order they were added.
+    ''' operators in the order they were added. Its filter is always a compound filter (empty at
+    ''' first): DataSource clones it and casts the clone to CompoundFilter.
     ''' </summary>
     <Serializable()> _
     Public Class WhereClause
 
-        Private _Filter As BaseFilter
+        Private _Filter As CompoundFilter = New CompoundFilter()
 
         Public Sub New()
         End Sub
@@ -18,13 +19,11 @@ Namespace BaseClasses.Data
 
         Public Sub AddFilter(ByVal filter As BaseFilter, ByVal op As CompoundFilter.CompoundingOperators)
             If filter Is Nothing Then Return
-            If _Filter Is Nothing Then
-                _Filter = filter
+            If _Filter.GetFilters().Length > 1 AndAlso _Filter.CompoundingOperator <> op Then
+                _Filter = New CompoundFilter(op, _Filter, filter)
             Else
-                Dim cf As New CompoundFilter(op)
-                cf.AddFilter(_Filter)
-                cf.AddFilter(filter)
-                _Filter = cf
+                _Filter.CompoundingOperator = op
+                _Filter.AddFilter(filter)
             End If
         End Sub
 
