@@ -491,4 +491,49 @@ Public Class DataCoreTests
                                              End Function)
         Assert.Equal("Dairy,Drinks|9,8|17", result)
     End Sub
+
+    ' One column of each type, as a table definition declares it: type, database type, length.
+    ' One column of each type as a table definition declares it (type, database type, length), a
+    ' value as entered and the value formatted back.
+    Private Shared ReadOnly TypedColumns As String()() = {
+        New String() {"Number", "int", "10.0", "1,234", "1234"},
+        New String() {"Currency", "decimal", "10.2", "$1,234.5", "1234.5"},
+        New String() {"Percentage", "decimal", "5.2", "12.5%", "12.5%"},
+        New String() {"Date", "datetime", "", "2026-03-20 08:15", "2026-03-20T08:15:00.0000000"},
+        New String() {"Boolean", "tinyint", "1", "yes", "Yes"},
+        New String() {"Email", "varchar", "120", " Tea@Example.com ", "Tea@Example.com"},
+        New String() {"Web Url", "varchar", "200", "www.example.com/shop", "http://www.example.com/shop"},
+        New String() {"USA Phone Number", "varchar", "20", "212.555.0199", "(212) 555-0199"},
+        New String() {"USA Zip Code", "varchar", "10", "100011234", "10001-1234"},
+        New String() {"USA State", "varchar", "20", "new york", "New York"},
+        New String() {"Country", "varchar", "40", "france", "France"},
+        New String() {"Credit Card Number", "varchar", "20", "4111 1111 1111 1111", "XXXX-XXXX-XXXX-1111"},
+        New String() {"Credit Card Date", "varchar", "10", "07/2029", "7/1/2029"},
+        New String() {"Password", "varchar", "40", "secret", "secret"},
+        New String() {"Unique Identifier", "char", "36", "{6F9619FF-8B86-D011-B42D-00C04FC964FF}", "6f9619ff-8b86-d011-b42d-00c04fc964ff"},
+        New String() {"Image", "varchar", "200", "tea.png", "0x7465612E706E67"},
+        New String() {"File", "varchar", "200", "menu.pdf", "menu.pdf"}}
+
+    <Fact>
+    Public Sub TypedColumnsParseAndFormatTheirValues()
+        Dim xml As New System.Text.StringBuilder("<XMLDefinition Type=""Generic""><Owner/><TableName>Typed</TableName><TableCodeName>Typed</TableCodeName><TableAliasName>Typed_</TableAliasName><ConnectionName>DatabaseBackEnd</ConnectionName><AppShortName>App</AppShortName>" &
+            "<canCreateRecords>Y</canCreateRecords><canEditRecords>Y</canEditRecords><canDeleteRecords>Y</canDeleteRecords><canViewRecords>Y</canViewRecords><ColumnDefinition>")
+        For i As Integer = 0 To TypedColumns.Length - 1
+            xml.AppendFormat("<Column ColumnNum=""{0}""><columnName>C{0}</columnName><columnUIName>C{0}</columnUIName><columnType>{1}</columnType><columnDBType>{2}</columnDBType><columnLengthSet>{3}</columnLengthSet></Column>", i, TypedColumns(i)(0), TypedColumns(i)(1), TypedColumns(i)(2))
+        Next
+        xml.Append("</ColumnDefinition></XMLDefinition>")
+        Dim def As New TableDefinition()
+        Call New XmlTableDefinition(xml.ToString()).InitializeTableDefinition(def)
+        Dim culture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-US")
+        Try
+            For i As Integer = 0 To TypedColumns.Length - 1
+                Dim col As BaseColumn = def.ColumnList(i)
+                Assert.Equal(TypedColumns(i)(0).Replace(" ", "_"), col.ColumnType.ToString())
+                Assert.Equal(TypedColumns(i)(4), col.FormatValue(col.ParseValue(TypedColumns(i)(3))))
+            Next
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
+    End Sub
 End Class
