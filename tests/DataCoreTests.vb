@@ -536,4 +536,21 @@ Public Class DataCoreTests
             Threading.Thread.CurrentThread.CurrentCulture = culture
         End Try
     End Sub
+
+    <Fact>
+    Public Sub XmlDefinitionsGiveKeysAndConcurrencyAndAReaderSurvivesItsXmlForm()
+        Dim fk As ForeignKey = R.TableDefinition.GetForeignKeyByKeyName("FK_Reviews_Products")
+        Assert.Same(T.TableDefinition, fk.PrimaryKeyTableDefinition)
+        Assert.Same(T.Column("ProductID"), fk.GetParentColumn(R.Column("ProductID")))
+        Assert.Equal("ReviewID", R.TableDefinition.PrimaryKey.Columns(0).InternalName)
+        Assert.Equal(CheckSum.CheckSumMethods.Checksum, T.TableDefinition.CheckSum.CheckSumMethod)
+        Assert.Null(R.TableDefinition.CheckSum)
+
+        Dim reader As New DataReader(T)
+        reader.GetFilter().AddFilter(Category("Dairy"))
+        reader.GetFilter().AddFilter(Seeded(T, "ProductID", 5))
+        reader.SetSortBy(ByName(SqlBuilderSortDirection.OrderDir.Desc))
+        Dim copy As DataReader = CType(reader.Clone(), DataReader)
+        Assert.Equal("Cheddar,Butter", InTransaction(Function() Names(copy.GetRecordList(0, 10))))
+    End Sub
 End Class
