@@ -41,7 +41,7 @@ Namespace BaseClasses.Data
         Public Sub New(ByVal bExpandForeignKeyColums As Boolean, ByVal bIsCaseInSensitive As Boolean)
             Me.orderColumns = New ArrayList
             Me.ExpandForeignKeyColums = bExpandForeignKeyColums
-            Me.IsCaseInSensitive = False
+            Me.IsCaseInSensitive = bIsCaseInSensitive
         End Sub
 
         Public Property ExpandForeignKeyColums() As Boolean

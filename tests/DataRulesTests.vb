@@ -1,0 +1,129 @@
+Imports BaseClasses
+Imports BaseClasses.Data
+Imports BaseClasses.Data.SqlProvider
+Imports BaseClasses.Utils
+
+' Part 1: the rules, branches and error paths the data core jobs rest on, on the table classes of
+' DataCoreTests.vb.
+Public Class DataRulesTests
+
+    Private Shared ReadOnly Connection As BaseClasses.Configuration.DatabaseConnection
+
+    ' In the test domain the connection is read from the test assembly's config file (see
+    ' DataCoreTests); a hosted application (Part3Context) reads it from its Web.config.
+    Shared Sub New()
+        Dim file As String = GetType(DataRulesTests).Assembly.Location & ".config"
+        If Not System.IO.File.Exists(file) Then Return
+        Dim doc As New System.Xml.XmlDocument()
+        doc.Load(file)
+        Dim add As System.Xml.XmlElement = CType(doc.SelectSingleNode("/configuration/connectionStrings/add[@name='DatabaseBackEnd']"), System.Xml.XmlElement)
+        Connection = BaseClasses.Configuration.DatabaseConnection.Parse(add.GetAttribute("name"), add.GetAttribute("connectionString"), add.GetAttribute("providerName"))
+    End Sub
+
+    Private Shared Function T() As DataCoreProductsTable
+        Return DataCoreProductsTable.Instance
+    End Function
+
+    Private Shared Function RolledBack(Of TResult)(ByVal work As Func(Of TResult)) As TResult
+        DbUtils.StartTransaction()
+        If Connection IsNot Nothing Then SqlTransaction.GetExistingTransaction().NameStringTable(Connection.ConnectionName) = Connection
+        Try
+            Return work()
+        Finally
+            DbUtils.RollBackTransaction()
+            DbUtils.EndTransaction()
+        End Try
+    End Function
+
+    Private Shared Function Key(ByVal id As Integer) As KeyValue
+        Dim k As New KeyValue()
+        k.AddElement("ProductID", CStr(id))
+        Return k
+    End Function
+
+    <Fact>
+    Public Sub AMissingRowIsReportedWithItsKey()
+        If RunHosted(Me, NameOf(AMissingRowIsReportedWithItsKey)) Then Return
+        Dim ex As Exception = Assert.ThrowsAny(Of Exception)(Function() RolledBack(Function() T.GetRecordData(Key(987654), False).GetString(T.Column("ProductName"))))
+        Assert.Contains("987654", ex.Message)
+    End Sub
+
+    <Fact>
+    Public Sub WritesNeedATransactionAndATableThatAllowsThem()
+        If RunHosted(Me, NameOf(WritesNeedATransactionAndATableThatAllowsThem)) Then Return
+        Dim rec As New DataCoreProductsRecord()
+        rec.SetString("Outside", T.Column("ProductName"))
+        Assert.Throws(Of InvalidOperationException)(Sub() rec.Save())
+        Assert.Throws(Of InvalidOperationException)(Sub() T.DeleteRecords(Nothing))
+        Assert.Throws(Of InvalidOperationException)(Function() RolledBack(Function()
+                                                                             DataCoreKeylessProducts.Instance.DeleteRecords(Nothing)
+                                                                             Return 0
+                                                                         End Function))
+    End Sub
+
+    <Fact>
+    Public Sub ListsRefuseBadPagesKeysAndDistinctSorts()
+        Assert.Throws(Of ArgumentOutOfRangeException)(Function() RolledBack(Function() T.GetRecordList(Nothing, Nothing, -1, 10)))
+        Assert.Throws(Of ArgumentOutOfRangeException)(Function() RolledBack(Function() T.GetRecordList(Nothing, Nothing, 0, BaseTable.MAX_BATCH_SIZE + 1)))
+        Assert.Throws(Of ArgumentException)(Function() RolledBack(Function() T.GetRecordList(New KeyValue() {Key(1), Nothing}, Nothing, Nothing, 0, 10, 0)))
+        Dim sel As New SqlBuilderColumnSelection(False, True)
+        sel.AddColumn(T.Column("Category"))
+        Dim byName As New SqlBuilderSortOrder(False, False)
+        byName.AddColumn(T.Column("ProductName"), SqlBuilderSortDirection.OrderDir.Asc)
+        Assert.Throws(Of ArgumentException)(Function() RolledBack(Function() T.GetColumnValues(sel, Nothing, byName, 0, 10)))
+    End Sub
+
+    <Fact>
+    Public Sub KeysReadManyRowsOrOneFromTheTransactionCache()
+        Dim names As String = RolledBack(Function()
+                                             Dim two As ArrayList = T.GetRecordList(New KeyValue() {Key(4), Key(1)}, Nothing, Nothing, 0, 10, 0)
+                                             Dim once As IRecord = T.GetRecordData(Key(5), False)
+                                             Dim again As ArrayList = T.GetRecordList(Key(5), Nothing, Nothing, 0, 1, 0)
+                                             Assert.Same(once, again(0))
+                                             Return String.Join(",", two.Cast(Of IRecord)().Select(Function(r) r.GetString(T.Column("ProductName"))))
+                                         End Function)
+        Assert.Equal("Green tea,Butter", names)
+    End Sub
+
+    <Fact>
+    Public Sub KeysRoundTripThroughTheirStringForms()
+        Dim pk As PrimaryKey = T.TableDefinition.PrimaryKey
+        Dim k As KeyValue = PrimaryKey.ToPrimaryKey("3", T.TableDefinition)
+        Assert.Equal("3", k.ColumnValueByName("ProductID"))
+        Assert.Equal(k, KeyValue.XmlToKey(k.ToXmlString()))
+        Assert.Equal(k, pk.ParseValue(pk.FormatValue(k)))
+    End Sub
+
+    <Fact>
+    Public Sub ACheckSumValueIsCheckedAgainstTheTableMethod()
+        Dim cs As CheckSum = T.TableDefinition.CheckSum
+        Dim v As New CheckSumValue("12345")
+        Assert.True(cs.IsValidValue(v))
+        Assert.False(cs.IsValidValue(New CheckSumValue("12.5")))
+        Assert.Equal(v, cs.ParseValue(cs.FormatValue(v)))
+        Dim kept As CheckSumValue = RolledBack(Function()
+                                                   Dim rec As PrimaryKeyRecord = CType(T.GetRecordData(Key(1), True), PrimaryKeyRecord)
+                                                   Assert.Throws(Of ArgumentOutOfRangeException)(Sub() rec.SetCheckSumValue(New CheckSumValue("12.5")))
+                                                   rec.SetCheckSumValue(v)
+                                                   Return rec.GetCheckSumValue()
+                                               End Function)
+        Assert.Equal(v, kept)
+    End Sub
+
+    <Fact>
+    Public Sub ACaseInsensitiveSortStaysSoThroughItsCloneAndXml()
+        Dim order As New OrderBy(False, True)
+        order.AddColumn(T.Column("ProductName"), OrderByItem.OrderDir.Asc)
+        Assert.True(CType(order.Clone(), OrderBy).IsCaseInSensitive)
+        Assert.True(OrderBy.FromXmlString(order.ToXmlString()).IsCaseInSensitive)
+    End Sub
+
+    <Fact>
+    Public Sub AWhereClauseJoinsItsFiltersByTheirOperators()
+        Dim where As New WhereClause()
+        where.iAND(T.Column("Category"), BaseFilter.ComparisonOperator.EqualsTo, "Dairy")
+        where.AddFilter(New ColumnValueFilter(T.Column("Category"), "Bakery", BaseFilter.ComparisonOperator.EqualsTo, False), CompoundFilter.CompoundingOperators.Or_Operator)
+        where.iAND(T.Column("ProductID"), BaseFilter.ComparisonOperator.Less_Than_Or_Equal, "5")
+        Assert.Equal(3L, RolledBack(Function() T.GetRecordListCount(where.GetFilter(), Nothing)))
+    End Sub
+End Class
