@@ -514,8 +514,8 @@ Public Class DataCoreTests
         New String() {"Image", "varchar", "200", "tea.png", "0x7465612E706E67"},
         New String() {"File", "varchar", "200", "menu.pdf", "menu.pdf"}}
 
-    <Fact>
-    Public Sub TypedColumnsParseAndFormatTheirValues()
+    ' A table definition with the columns of TypedColumns.
+    Friend Shared Function TypedDefinition() As TableDefinition
         Dim xml As New System.Text.StringBuilder("<XMLDefinition Type=""Generic""><Owner/><TableName>Typed</TableName><TableCodeName>Typed</TableCodeName><TableAliasName>Typed_</TableAliasName><ConnectionName>DatabaseBackEnd</ConnectionName><AppShortName>App</AppShortName>" &
             "<canCreateRecords>Y</canCreateRecords><canEditRecords>Y</canEditRecords><canDeleteRecords>Y</canDeleteRecords><canViewRecords>Y</canViewRecords><ColumnDefinition>")
         For i As Integer = 0 To TypedColumns.Length - 1
@@ -523,7 +523,14 @@ Public Class DataCoreTests
         Next
         xml.Append("</ColumnDefinition></XMLDefinition>")
         Dim def As New TableDefinition()
+        def.AdapterMetaData = T.DataAdapter.AdapterMetaData
         Call New XmlTableDefinition(xml.ToString()).InitializeTableDefinition(def)
+        Return def
+    End Function
+
+    <Fact>
+    Public Sub TypedColumnsParseAndFormatTheirValues()
+        Dim def As TableDefinition = TypedDefinition()
         Dim culture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
         Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-US")
         Try

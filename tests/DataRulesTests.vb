@@ -126,4 +126,33 @@ Public Class DataRulesTests
         where.iAND(T.Column("ProductID"), BaseFilter.ComparisonOperator.Less_Than_Or_Equal, "5")
         Assert.Equal(3L, RolledBack(Function() T.GetRecordListCount(where.GetFilter(), Nothing)))
     End Sub
+
+    <Fact>
+    Public Sub TypedColumnsTellValidValuesFromInvalidOnes()
+        Dim def As TableDefinition = DataCoreTests.TypedDefinition()
+        Dim culture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-US")
+        Try
+            ' Column number, then a valid and an invalid value as entered.
+            Dim cases As String()() = {
+                New String() {"0", "-5", "99999999999"},
+                New String() {"5", "a@b.co", "tea@"},
+                New String() {"6", "ftp://x.y", "not a url"},
+                New String() {"8", "10001-1234", "12345-678"},
+                New String() {"9", "NY", "Atlantis"},
+                New String() {"10", "usa", "Atlantis"},
+                New String() {"11", "5500 0000 0000 0004", "4111 1111 1111 1112"},
+                New String() {"14", "6F9619FF-8B86-D011-B42D-00C04FC964FF", "not-a-guid"}}
+            For Each c As String() In cases
+                Dim col As BaseColumn = def.ColumnList(CInt(c(0)))
+                Assert.True(col.IsValidValue(col.ParseValue(c(1))), col.GetType().Name & " " & c(1))
+                Assert.False(col.IsValidValue(col.ParseValue(c(2))), col.GetType().Name & " " & c(2))
+            Next
+            ' A ZIP+4 code read back in the form it was formatted to stays the same code.
+            Dim zip As BaseColumn = def.ColumnList(8)
+            Assert.Equal("10001-1234", zip.FormatValue(zip.ParseValue(zip.FormatValue(zip.ParseValue("100011234")))))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
+    End Sub
 End Class

@@ -36,8 +36,9 @@ Namespace BaseClasses.Data
 				' null values are always valid
 				Return New ColumnValue(Nothing)
 			End If
-			' Stores Value
-			Return value
+			' Stores the digits only, so "12345-6789" becomes "123456789".
+			If value.IsNull Then Return value
+			Return New ColumnValue(StringUtils.RemoveInvalidCharsFromString("0123456789".ToCharArray(), value.ToString()))
 		End Function
 
 		Public Overrides Function IsColumnValueNativeFormat(ByVal value As ColumnValue) As Boolean
