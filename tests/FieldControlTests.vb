@@ -98,4 +98,107 @@ Public Class FieldControlTests
         Assert.True(html.IndexOf(">Apple<") < html.IndexOf(">pear (p1)<"))
         Assert.True(html.IndexOf(">pear (p1)<") < html.IndexOf(">pear (p2)<"))
     End Sub
+
+    <Fact>
+    Public Sub GroupedRadioButtonsInDifferentRowsSelectOneAcrossTheRows()
+        Dim p As New Page()
+        p.EnableEventValidation = False
+        Dim group As New System.Web.UI.WebControls.Panel()
+        group.ID = "Grid"
+        p.Controls.Add(group)
+        Dim buttons As New List(Of BaseClasses.Web.UI.WebControls.RadioButton)
+        For i As Integer = 0 To 1
+            Dim row As New UserControl()
+            row.ID = "Row" & i
+            group.Controls.Add(row)
+            Dim rb As New BaseClasses.Web.UI.WebControls.RadioButton()
+            rb.ID = "Pick"
+            rb.GroupName = "Pick"
+            rb.GroupNamingContainer = group
+            row.Controls.Add(rb)
+            buttons.Add(rb)
+        Next
+        buttons(0).Checked = True
+
+        Dim html As String = Render(buttons(1))
+        Assert.Contains("name=""Grid$Pick""", html)
+        Assert.Contains("value=""" & buttons(1).UniqueID & """", html)
+
+        Dim post As New NameValueCollection()
+        post.Add("Grid$Pick", buttons(1).UniqueID)
+        Assert.True(CType(buttons(1), IPostBackDataHandler).LoadPostData(buttons(1).UniqueID, post))
+        Assert.True(buttons(1).Checked)
+        Assert.False(buttons(0).Checked)
+    End Sub
+
+    ' A record control whose fields are the columns of an in-memory table definition, as a
+    ' generated record control overrides GetField.
+    Private Class ProductRecordControl
+        Inherits BaseClasses.Web.UI.WebControls.RecordControl
+        Public ReadOnly Definition As New BaseClasses.Data.TableDefinition()
+        Public Sub New()
+            Dim email As New BaseClasses.Data.EmailColumn(0, "ContactEmail", "ContactEmail", Definition, 120, "", Nothing, "ContactEmail")
+            Dim name As New BaseClasses.Data.StringColumn(1, "ProductName", "ProductName", Definition, 200, "", Nothing, "ProductName")
+            Dim inStock As New BaseClasses.Data.BooleanColumn(2, "InStock", "InStock", Definition, 10, "", Nothing, "InStock")
+            Definition.Columns = New BaseClasses.Data.BaseColumn() {email, name, inStock}
+        End Sub
+        Protected Overrides Function GetField(ByVal fieldName As String) As BaseClasses.Data.BaseColumn
+            Return Definition.ColumnList.GetByAnyName(fieldName)
+        End Function
+    End Class
+
+    <Fact>
+    Public Sub FieldValueValidatorChecksTheTextAgainstTheColumnOfItsField()
+        Dim p As New Page()
+        Dim rc As New ProductRecordControl()
+        rc.ID = "Product"
+        p.Controls.Add(rc)
+        Dim tb As New BaseClasses.Web.UI.WebControls.FieldValueTextBox()
+        tb.ID = "Email"
+        tb.Field = "ContactEmail"
+        Dim v As New BaseClasses.Web.UI.WebControls.FieldValueValidator()
+        v.ControlToValidate = "Email"
+        rc.Controls.Add(tb)
+        rc.Controls.Add(v)
+        v.DataBind()
+
+        tb.Text = "not-an-address"
+        v.Validate()
+        Assert.False(v.IsValid)
+        tb.Text = "ann@example.com"
+        v.Validate()
+        Assert.True(v.IsValid)
+    End Sub
+
+    <Fact>
+    Public Sub FieldValueTextBoxShowsAndReadsBackTheValueOfItsColumn()
+        Dim p As New Page()
+        p.EnableEventValidation = False
+        Dim rc As New ProductRecordControl()
+        p.Controls.Add(rc)
+        Dim tb As New BaseClasses.Web.UI.WebControls.FieldValueTextBox()
+        tb.Field = "ProductName"
+        rc.Controls.Add(tb)
+        tb.SetFieldValue(New BaseClasses.Data.ColumnValue("Green tea"))
+        Dim html As String = Render(tb)
+        Assert.Contains("value=""Green tea""", html)
+        Assert.Equal("Green tea", tb.GetFieldValue().ToString())
+    End Sub
+
+    <Fact>
+    Public Sub FieldValueCheckBoxMapsTheColumnValueToItsCheckedState()
+        Dim p As New Page()
+        p.EnableEventValidation = False
+        Dim rc As New ProductRecordControl()
+        p.Controls.Add(rc)
+        Dim cb As New BaseClasses.Web.UI.WebControls.FieldValueCheckBox()
+        cb.Field = "InStock"
+        rc.Controls.Add(cb)
+        cb.SetFieldValue(New BaseClasses.Data.ColumnValue(True))
+        Assert.True(cb.Checked)
+        Assert.Contains("checked=""checked""", Render(cb))
+        Assert.Equal(True, cb.GetFieldValue().ToBoolean())
+        cb.SetFieldValue(New BaseClasses.Data.ColumnValue(False))
+        Assert.False(cb.Checked)
+    End Sub
 End Class

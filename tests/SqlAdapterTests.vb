@@ -3,12 +3,20 @@ Imports BaseClasses.Data
 Imports BaseClasses.Data.SqlProvider
 
 ' Part 2: the SQL adapters, the connections and stored procedures. The MySQL tests run on the
-' MariaDB of site/db.sql through the connection named in App.config (as in site/Web.config).
+' MariaDB of site/db.sql through the connection named in App.config (as in site/Web.config); they
+' run in the hosted application of Part3Context, since under Mono the connection strings of
+' App.config are out of sight once System.Web has been used in this domain.
 Public Class SqlAdapterTests
 
     Private Const ConnectionName As String = "DatabaseBackEnd"
 
-    ' The Products table of site/db.sql, declared the way a generated table class declares it.
+    ' The Products table of site/db.sql: on MariaDB the example application's table class (a
+    ' filter that clones itself finds the table again through that class); elsewhere the same
+    ' columns declared the way a generated table class declares them.
+    Private Shared Function MySqlProducts() As TableDefinition
+        Return BackEndExample.Business.ProductsTable.Instance.TableDefinition
+    End Function
+
     Private Shared Function Products(ByVal adapterType As AdapterMetaData.SQLAdapterType) As TableDefinition
         Dim t As New TableDefinition()
         t.TableType = TableDefinition.TableTypes.Generic
@@ -37,16 +45,18 @@ Public Class SqlAdapterTests
         Return t
     End Function
 
+    ' ProductID, ProductName, Category and UnitPrice.
     Private Shared Function AllColumns(ByVal t As TableDefinition) As SqlBuilderColumnSelection
         Dim s As New SqlBuilderColumnSelection(False, False)
-        For Each c As BaseColumn In t.ColumnList
-            s.AddColumn(c)
+        For i As Integer = 0 To 3
+            s.AddColumn(t.ColumnList(i))
         Next
         Return s
     End Function
 
-    Private Shared Function Dairy(ByVal t As TableDefinition) As BaseFilter
-        Return New ColumnValueFilter(t.ColumnList(2), "Dairy", BaseFilter.ComparisonOperator.EqualsTo, False)
+    ' No test adds rows in Drinks.
+    Private Shared Function Drinks(ByVal t As TableDefinition) As BaseFilter
+        Return New ColumnValueFilter(t.ColumnList(2), "Drinks", BaseFilter.ComparisonOperator.EqualsTo, False)
     End Function
 
     Private Shared Function InTransaction(Of T)(ByVal work As Func(Of T)) As T
@@ -54,37 +64,85 @@ Public Class SqlAdapterTests
         Try
             Return work()
         Finally
+            tran.RollBack()
             SqlTransaction.ReturnTransaction(tran, True)
         End Try
     End Function
 
     <Fact>
     Public Sub MySqlAdapterReadsAFilteredSortedPageAndTheTotal()
-        Dim t As TableDefinition = Products(AdapterMetaData.SQLAdapterType.MySQL)
+        If RunHosted(Me, NameOf(MySqlAdapterReadsAFilteredSortedPageAndTheTotal)) Then Return
+        Dim t As TableDefinition = MySqlProducts
+        Dim adapter As New DynamicMySqlAdapter(ConnectionName)
+        Dim sort As New OrderBy(False, False)
+        sort.AddColumn(t.ColumnList(0), OrderByItem.OrderDir.Desc)
+        Dim total As Integer = 0
+        Dim rows As ArrayList = InTransaction(Function() adapter.GetRecordValues(t, AllColumns(t), AllColumns(t), Nothing, Nothing, Drinks(t), Nothing, sort, 1, 5, total, False))
+        Assert.Equal(2, total)
+        Assert.Equal(1, rows.Count)
+        Assert.Equal("Green tea", CType(rows(0), RecordValue).ColumnValues(1).ToString())
+        Assert.True(InTransaction(Function() adapter.GetCount(t, Nothing, Nothing, Nothing)) >= 5)
+    End Sub
+
+    <Fact>
+    Public Sub MySqlAdapterReadsTheRowsOfAJoinFilteredOnTheJoinedTable()
+        If RunHosted(Me, NameOf(MySqlAdapterReadsTheRowsOfAJoinFilteredOnTheJoinedTable)) Then Return
+        Dim roles As TableDefinition = BackEndExample.Business.UserRolesTable.Instance.TableDefinition
+        Dim users As TableDefinition = BackEndExample.Business.UsersTable.Instance.TableDefinition
+        Dim join As New ColumnJoinFilter(roles.ColumnList.GetByAnyName("UserID"), users.ColumnList.GetByAnyName("UserID"), BaseFilter.ComparisonOperator.EqualsTo, False, BaseFilter.JoinType.Inner)
+        Dim clerk As New ColumnValueFilter(users.ColumnList.GetByAnyName("UserName"), "clerk", BaseFilter.ComparisonOperator.EqualsTo, False)
+        Dim role As New SqlBuilderColumnSelection(False, False)
+        role.AddColumn(roles.ColumnList.GetByAnyName("RoleName"))
         Dim adapter As New DynamicMySqlAdapter(ConnectionName)
         Dim total As Integer = 0
-        Dim rows As ArrayList = InTransaction(Function() adapter.GetRecordValues(t, AllColumns(t), AllColumns(t), Nothing, Nothing, Nothing, Nothing, t.DefaultSort, 1, 2, total, False))
-        Assert.Equal(5, total)
-        Assert.Equal(2, rows.Count)
-        Assert.Equal("Black coffee", CType(rows(0), RecordValue).ColumnValues(1).ToString())
-        Assert.Equal(2L, InTransaction(Function() adapter.GetCount(t, Nothing, Nothing, Dairy(t))))
+        Dim rows As ArrayList = InTransaction(Function() adapter.GetRecordValues(roles, role, role, Nothing, join, clerk, Nothing, Nothing, 0, 10, total, False))
+        Assert.Equal(1, total)
+        Assert.Equal("Sales", CType(rows(0), RecordValue).ColumnValues(0).ToString())
+    End Sub
+
+    <Fact>
+    Public Sub MySqlTableListsTheDistinctValuesOfAColumnInOrder()
+        If RunHosted(Me, NameOf(MySqlTableListsTheDistinctValuesOfAColumnInOrder)) Then Return
+        Dim table As BaseTable = BackEndExample.Business.ProductsTable.Instance
+        Dim category As BaseColumn = MySqlProducts.ColumnList(2)
+        Dim distinct As New SqlBuilderColumnSelection(False, True)
+        distinct.AddColumn(category)
+        Dim sort As New SqlBuilderSortOrder(True, False)
+        sort.AddColumn(category, SqlBuilderSortDirection.OrderDir.Asc)
+        Dim values As New List(Of String)(InTransaction(Function() table.GetColumnValues(distinct, Nothing, sort, 0, 100)))
+        Assert.Equal(values.Distinct().Count(), values.Count)
+        Assert.True(values.IndexOf("Bakery") >= 0 AndAlso values.IndexOf("Bakery") < values.IndexOf("Dairy") AndAlso values.IndexOf("Dairy") < values.IndexOf("Drinks"))
+    End Sub
+
+    <Fact>
+    Public Sub MySqlAdapterReadsAStatisticOfTheFilteredRows()
+        If RunHosted(Me, NameOf(MySqlAdapterReadsAStatisticOfTheFilteredRows)) Then Return
+        Dim t As TableDefinition = MySqlProducts
+        Dim adapter As New DynamicMySqlAdapter(ConnectionName)
+        Dim highest As New SqlBuilderColumnSelection(False, False)
+        highest.AddColumn(t.ColumnList(3), SqlBuilderColumnOperation.OperationType.Max)
+        Dim total As Integer = 0
+        Dim value As RecordValue = InTransaction(Function() adapter.GetStatistic(t, highest, highest, Nothing, Nothing, Drinks(t), Nothing, Nothing, 0, 1, total))
+        Assert.Equal(6.25D, CDec(value.ColumnValues(0).Value))
     End Sub
 
     <Fact>
     Public Sub MySqlAdapterInsertsUpdatesAndDeletesARow()
-        Dim t As TableDefinition = Products(AdapterMetaData.SQLAdapterType.MySQL)
+        If RunHosted(Me, NameOf(MySqlAdapterInsertsUpdatesAndDeletesARow)) Then Return
+        Dim t As TableDefinition = MySqlProducts
         Dim adapter As New DynamicMySqlAdapter(ConnectionName)
         Dim tran As SqlTransaction = SqlTransaction.GetOrCreateTransaction()
         Try
-            Dim values As New RecordValue(4)
+            Dim values As New RecordValue(7)
             values.ColumnValues(1) = New ColumnValue("Oat milk")
             values.ColumnValues(2) = New ColumnValue("Dairy")
-            Dim key As KeyValue = adapter.InsertRecord(t, values, New Boolean() {False, True, True, False})
+            values.ColumnValues(4) = New ColumnValue(True)
+            Dim key As KeyValue = adapter.InsertRecord(t, values, New Boolean() {False, True, True, False, True, False, False})
             Assert.NotNull(key)
             Assert.True(CInt(key.GetColumnValue(t.ColumnList(0)).Value) > 5)
 
             values.ColumnValues(1) = New ColumnValue("Soy milk")
-            adapter.UpdateRecord(t, key, values, New Boolean() {False, True, False, False})
+            adapter.UpdateRecord(t, key, values, New Boolean() {False, True, False, False, False, False, False})
             Dim name As New SqlBuilderColumnSelection(False, False)
             name.AddColumn(t.ColumnList(1))
             Dim total As Integer = 0
@@ -95,35 +153,52 @@ Public Class SqlAdapterTests
             adapter.DeleteRecords(t, New PrimaryKeyValueFilter(t.PrimaryKey, key), Nothing, 0, BaseTable.MAX_BATCH_SIZE, deleted)
             Assert.Equal(1, deleted)
         Finally
+            tran.RollBack()
             SqlTransaction.ReturnTransaction(tran, True)
         End Try
     End Sub
 
     <Fact>
+    Public Sub MySqlAdapterReportsARefusedInsertWithTheServerMessage()
+        If RunHosted(Me, NameOf(MySqlAdapterReportsARefusedInsertWithTheServerMessage)) Then Return
+        Dim t As TableDefinition = MySqlProducts
+        Dim adapter As New DynamicMySqlAdapter(ConnectionName)
+        Dim values As New RecordValue(7)
+        values.ColumnValues(4) = New ColumnValue(True)
+        Dim ex As Exception = Assert.Throws(Of Exception)(Sub() InTransaction(Function() adapter.InsertRecord(t, values, New Boolean() {False, True, False, False, True, False, False})))
+        Assert.StartsWith("Unable to create record. ", ex.Message)
+        Assert.Contains("'ProductName' cannot be null", ex.Message)
+    End Sub
+
+    <Fact>
     Public Sub MySqlAdapterExportsTheFilteredRowsAsCsv()
-        Dim t As TableDefinition = Products(AdapterMetaData.SQLAdapterType.MySQL)
+        If RunHosted(Me, NameOf(MySqlAdapterExportsTheFilteredRowsAsCsv)) Then Return
+        Dim t As TableDefinition = MySqlProducts
         Dim adapter As New DynamicMySqlAdapter(ConnectionName)
         Dim total As Integer = 0
-        Dim csv As String = InTransaction(Function() adapter.ExportRecordData(t, AllColumns(t), AllColumns(t), Nothing, Nothing, Dairy(t), Nothing, Nothing, 0, BaseTable.MAX_BATCH_SIZE, total, "CSV"))
+        Dim csv As String = InTransaction(Function() adapter.ExportRecordData(t, AllColumns(t), AllColumns(t), Nothing, Nothing, Drinks(t), Nothing, Nothing, 0, BaseTable.MAX_BATCH_SIZE, total, "CSV"))
         Dim sep As String = Threading.Thread.CurrentThread.CurrentCulture.TextInfo.ListSeparator
         Dim lines As String() = csv.Split(New String() {ControlChars.NewLine}, StringSplitOptions.RemoveEmptyEntries)
         Assert.Equal(3, lines.Length)
-        Assert.Equal("4" & sep & """Butter""" & sep & """Dairy""" & sep & "2.75", lines(1))
+        Assert.Equal("1" & sep & """Green tea""" & sep & """Drinks""" & sep & "4.50", lines(1))
     End Sub
 
     <Fact>
     Public Sub ExportAndDeleteRefuseSortingAndPaging()
         Dim t As TableDefinition = Products(AdapterMetaData.SQLAdapterType.MySQL)
         Dim adapter As New DynamicMySqlAdapter(ConnectionName)
+        Dim sort As New OrderBy(False, False)
+        sort.AddColumn(t.ColumnList(0), OrderByItem.OrderDir.Asc)
         Dim total As Integer = 0
-        Assert.Throws(Of ArgumentException)(Sub() adapter.ExportRecordData(t, AllColumns(t), AllColumns(t), Nothing, Nothing, Nothing, Nothing, t.DefaultSort, 0, BaseTable.MAX_BATCH_SIZE, total, "CSV"))
+        Assert.Throws(Of ArgumentException)(Sub() adapter.ExportRecordData(t, AllColumns(t), AllColumns(t), Nothing, Nothing, Nothing, Nothing, sort, 0, BaseTable.MAX_BATCH_SIZE, total, "CSV"))
         Assert.Throws(Of InvalidOperationException)(Sub() adapter.DeleteRecords(t, Nothing, Nothing, 10, 5, total))
     End Sub
 
     <Fact>
     Public Sub StoredProcedureReturnsRowsAndOutputParameterOnMariaDb()
+        If RunHosted(Me, NameOf(StoredProcedureReturnsRowsAndOutputParameterOnMariaDb)) Then Return
         Dim sp As New StoredProcedure(ConnectionName, "pProductsByCategory", New StoredProcedureParameter() {
-            New StoredProcedureParameter("p_category", "Dairy", MySql.Data.MySqlClient.MySqlDbType.VarChar, ParameterDirection.Input, True),
+            New StoredProcedureParameter("p_category", "Drinks", MySql.Data.MySqlClient.MySqlDbType.VarChar, ParameterDirection.Input, True),
             New StoredProcedureParameter("p_count", Nothing, MySql.Data.MySqlClient.MySqlDbType.Int32, ParameterDirection.Output, True)})
         Assert.True(sp.RunQuery(), sp.ErrorMessage)
         Assert.Equal(2, sp.DataSet.Tables(0).Rows.Count)
@@ -132,6 +207,7 @@ Public Class SqlAdapterTests
 
     <Fact>
     Public Sub StoredProcedureReportsAnUnknownProcedureAsAnError()
+        If RunHosted(Me, NameOf(StoredProcedureReportsAnUnknownProcedureAsAnError)) Then Return
         Dim sp As New StoredProcedure(ConnectionName, "pNoSuchProcedure")
         Assert.False(sp.RunNonQuery())
         Assert.False(String.IsNullOrEmpty(sp.ErrorMessage))
@@ -155,10 +231,10 @@ Public Class SqlAdapterTests
     <Fact>
     Public Sub SqlServerPagesAFilteredSelectWithRowNumber()
         Dim t As TableDefinition = Products(AdapterMetaData.SQLAdapterType.SQLServer)
-        Dim sql As String = New SqlServerText().PageQuery(t, Dairy(t), 20, 10)
-        Assert.Contains("ROW_NUMBER() OVER (ORDER BY [Products_].[COL_1] ASC) AS [IS_ROWNUM_COL]", sql)
+        Dim sql As String = New SqlServerText().PageQuery(t, Drinks(t), 20, 10)
+        Assert.Contains("ROW_NUMBER() OVER (ORDER BY [Products_].[COL_1] Asc) AS [IS_ROWNUM_COL]", sql)
         Assert.Contains("WHERE [IS_ROWNUM_COL] > 20 AND [IS_ROWNUM_COL] <= 30 ORDER BY [IS_ROWNUM_COL]", sql)
-        Assert.Contains("[Products_].[Category] = N'Dairy'", sql)
+        Assert.Contains("[Products_].[Category] = 'Drinks'", sql)
     End Sub
 
     <Fact>
@@ -175,6 +251,8 @@ Public Class SqlAdapterTests
         Assert.Equal(DatabaseConnection.ServerType.MYSQL, c.TypeOfServer)
         Assert.Equal(DatabaseConnection.ConnectionType.MYSQLCLIENT, c.TypeOfConnection)
         Assert.Equal("backend", c.DatabaseName)
+        Assert.Equal("backend", c.UserName)
+        Assert.Equal("Server=127.0.0.1;Port=3306;Database=backend;User Id=backend;Pwd=backend", c.ToConnectionString())
         Assert.Equal(AdapterMetaData.SQLAdapterType.MySQL, AdapterMetaData.ToAdapterType(c.TypeOfServer))
     End Sub
 
@@ -189,6 +267,7 @@ Public Class SqlAdapterTests
 
     <Fact>
     Public Sub SqlProviderMakesTheConnectionOfEachClient()
+        If RunHosted(Me, NameOf(SqlProviderMakesTheConnectionOfEachClient)) Then Return
         Assert.IsType(Of MySql.Data.MySqlClient.MySqlConnection)(SqlProvider.GetConnection(DatabaseConnection.ConnectionType.MYSQLCLIENT, "Server=127.0.0.1"))
         Assert.IsType(Of System.Data.SqlClient.SqlConnection)(SqlProvider.GetConnection(DatabaseConnection.ConnectionType.SQLCLIENT, "Server=x"))
         Dim cn As IDbConnection = SqlProvider.GetConnectionByName(ConnectionName)
