@@ -38,4 +38,13 @@ Public Class ConfigurationTests
         Assert.Null(s.ADDomainControllers)
     End Sub
 
+    <Fact>
+    Public Sub ConnectionsComeFromTheConnectionStringsSection()
+        If RunHosted(Me, NameOf(ConnectionsComeFromTheConnectionStringsSection)) Then Return
+        Dim s As ApplicationSettings = ApplicationSettings.Current
+        Assert.Equal(DatabaseConnection.ServerType.MYSQL, s.GetServerType("DatabaseBackEnd"))
+        Assert.Equal(DatabaseConnection.ServerType.UNKNOWN, s.GetServerType("NoSuchConnection"))
+        Assert.Contains("DatabaseBackEnd", s.GetConnections().Cast(Of DatabaseConnection)().Select(Function(c) c.ConnectionName))
+    End Sub
+
 End Class
