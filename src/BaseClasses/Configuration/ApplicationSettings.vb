@@ -92,7 +92,7 @@ Namespace BaseClasses.Configuration
             ' "http:" (in any case) are kept as they are.
             If (Not IsNothing(url)) AndAlso _
                (url.Length > 0) AndAlso _
-               (Not url.ToLowerInvariant().StartsWith("http:")) AndAlso _
+               (Not BaseClasses.Utils.StringUtils.InvariantLCase(url).StartsWith("http:")) AndAlso _
                (Not url.StartsWith("/")) Then
                 Return Me.AppRootPath & url
             Else
