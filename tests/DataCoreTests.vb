@@ -157,6 +157,8 @@ Public Class DataCoreReviewsView
                "<columnFKTable>" & GetType(DataCoreReviewsTable).AssemblyQualifiedName & "</columnFKTable><columnFKColumn>ReviewID</columnFKColumn></foreignKey>") &
         Column(1, "Rating", "Number", "") &
         Column(2, "Comment", "String", "") &
+        Column(3, "ProductID", "Number", "") &
+        Column(4, "UserID", "Number", "") &
         "</ColumnDefinition></XMLDefinition>"
 
     Public Shared ReadOnly Instance As DataCoreReviewsView
@@ -395,7 +397,7 @@ Public Class DataCoreTests
     End Function
 
     <Fact>
-    Public Sub RollsBackWhatATransactionWrote()
+    Public Sub CommitWritesTheRecordsToSaveAndRollbackDropsWrites()
         Dim inside As Long = RolledBack(Function()
                                             Dim rec As New DataCoreProductsRecord()
                                             rec.SetString("Rolled back milk", T.Column("ProductName"))
@@ -404,6 +406,19 @@ Public Class DataCoreTests
                                         End Function)
         Assert.Equal(1L, inside)
         Assert.Equal(0L, InTransaction(Function() T.GetRecordListCount(Named("Rolled back milk"), Nothing)))
+
+        ' A new record of the transaction marked to save itself is written by the commit.
+        InTransaction(Function()
+                          Dim rec As IRecord = T.CreateRecord(CType(Nothing, String))
+                          rec.SetString("Committed milk", T.Column("ProductName"))
+                          CType(rec, ICacheableRecord).IsAutoSaveEnabled = True
+                          Return 0
+                      End Function)
+        Assert.Equal(1L, InTransaction(Function() T.GetRecordListCount(Named("Committed milk"), Nothing)))
+        InTransaction(Function()
+                          T.DeleteRecords(Named("Committed milk"))
+                          Return 0
+                      End Function)
     End Sub
 
     <Fact>
@@ -559,5 +574,24 @@ Public Class DataCoreTests
         reader.SetSortBy(ByName(SqlBuilderSortDirection.OrderDir.Desc))
         Dim copy As DataReader = CType(reader.Clone(), DataReader)
         Assert.Equal("Cheddar,Butter", InTransaction(Function() Names(copy.GetRecordList(0, 10))))
+    End Sub
+
+    <Fact>
+    Public Sub AVirtualRecordInsertsAndDeletesItsInnerRow()
+        Dim v As DataCoreReviewsView = DataCoreReviewsView.Instance
+        Dim counts As String = RolledBack(Function()
+                                              Dim rec As IRecord = v.CreateRecord(CType(Nothing, String))
+                                              rec.SetString("1", v.Column("ProductID"))
+                                              rec.SetString("1", v.Column("UserID"))
+                                              rec.SetString("2", v.Column("Rating"))
+                                              rec.SetString("Virtual review", v.Column("Comment"))
+                                              rec.Save()
+                                              Dim comment As New ColumnValueFilter(R.Column("Comment"), "Virtual review", BaseFilter.ComparisonOperator.EqualsTo, False)
+                                              Dim added As Long = R.GetRecordListCount(comment, Nothing)
+                                              Dim id As KeyValue = CType(rec, IPrimaryKeyRecord).GetID()
+                                              v.DeleteRecordData(id)
+                                              Return added & "," & R.GetRecordListCount(comment, Nothing)
+                                          End Function)
+        Assert.Equal("1,0", counts)
     End Sub
 End Class
