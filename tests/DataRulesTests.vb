@@ -155,4 +155,18 @@ Public Class DataRulesTests
             Threading.Thread.CurrentThread.CurrentCulture = culture
         End Try
     End Sub
+
+    <Fact>
+    Public Sub AForeignKeyIsFilteredAndListedThroughItsDisplayColumn()
+        Dim r As DataCoreReviewsTable = DataCoreReviewsTable.Instance
+        Dim seeded As New ColumnValueFilter(r.Column("ReviewID"), "4", BaseFilter.ComparisonOperator.Less_Than_Or_Equal, False)
+        Dim byName As New ColumnValueFilter(r.Column("ProductID"), "Butter", BaseFilter.ComparisonOperator.EqualsTo, True)
+        Dim expanded As New SqlBuilderColumnSelection(True, True)
+        expanded.AddColumn(r.Column("ProductID"))
+        Dim found As String = RolledBack(Function()
+                                             Dim comments As IEnumerable(Of String) = r.GetRecordList(New CompoundFilter(CompoundFilter.CompoundingOperators.And_Operator, byName, seeded), Nothing, 0, 10).Cast(Of IRecord)().Select(Function(x) x.GetString(r.Column("Comment")))
+                                             Return String.Join(",", comments) & "|" & String.Join(",", r.GetColumnValues(expanded, seeded, Nothing, 0, 10))
+                                         End Function)
+        Assert.Equal("Good salted butter|1,4,5", found)
+    End Sub
 End Class

@@ -996,7 +996,7 @@ Public MustInherit Class BaseTable
 			End If
 			' A foreign key column whose display uses more than one column can still be sorted
 			' expanded, but it cannot be selected expanded.
-			If Not IsNothing(expandableFk) AndAlso selectCol.ExpandForeignKeyColums AndAlso expandableFk.PrimaryKeyDisplayColumns.Length <> 1 Then
+			If Not IsNothing(expandableFk) AndAlso selectCol.ExpandForeignKeyColums AndAlso expandableFk.GetPrimaryKeyDisplayColumns().Length <> 1 Then
 				' can't return expanded values for a column with multiple 'display as' columns.
 				Throw New ArgumentException("Can't return expanded values for a column with multiple 'display as' columns.", "selectCol")
 			End If
