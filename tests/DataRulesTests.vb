@@ -169,4 +169,27 @@ Public Class DataRulesTests
                                          End Function)
         Assert.Equal("Good salted butter|1,4,5", found)
     End Sub
+
+    <Fact>
+    Public Sub ATransactionBelongsToItsThreadAndEndsOnlyCommittedOrRolledBack()
+        DbUtils.StartTransaction()
+        Try
+            If Connection IsNot Nothing Then SqlTransaction.GetExistingTransaction().NameStringTable(Connection.ConnectionName) = Connection
+            Dim other As SqlTransaction = SqlTransaction.GetExistingTransaction()
+            Dim worker As New Threading.Thread(Sub() other = SqlTransaction.GetExistingTransaction())
+            worker.Start()
+            worker.Join()
+            Assert.Null(other)
+            Dim rec As New DataCoreProductsRecord()
+            rec.SetString("Unended milk", T.Column("ProductName"))
+            rec.Save()
+            Dim ex As Exception = Assert.ThrowsAny(Of Exception)(Sub() DbUtils.EndTransaction())
+            Assert.Contains("must be committed or rolled back", ex.Message)
+        Finally
+            DbUtils.RollBackTransaction()
+            DbUtils.EndTransaction()
+        End Try
+        Assert.Null(SqlTransaction.GetExistingTransaction())
+        Assert.Equal(0L, RolledBack(Function() T.GetRecordListCount(New ColumnValueFilter(T.Column("ProductName"), "Unended milk", BaseFilter.ComparisonOperator.EqualsTo, False), Nothing)))
+    End Sub
 End Class
