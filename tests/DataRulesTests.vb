@@ -42,9 +42,14 @@ Public Class DataRulesTests
     End Function
 
     <Fact>
-    Public Sub AMissingRowIsReportedWithItsKey()
-        If RunHosted(Me, NameOf(AMissingRowIsReportedWithItsKey)) Then Return
+    Public Sub AMissingRowIsReportedWithItsKeyWhenReadOrDeleted()
+        If RunHosted(Me, NameOf(AMissingRowIsReportedWithItsKeyWhenReadOrDeleted)) Then Return
         Dim ex As Exception = Assert.ThrowsAny(Of Exception)(Function() RolledBack(Function() T.GetRecordData(Key(987654), False).GetString(T.Column("ProductName"))))
+        Assert.Contains("987654", ex.Message)
+        ex = Assert.ThrowsAny(Of Exception)(Function() RolledBack(Function()
+                                                                      T.DeleteRecordData(Key(987654))
+                                                                      Return 0
+                                                                  End Function))
         Assert.Contains("987654", ex.Message)
     End Sub
 
@@ -54,6 +59,7 @@ Public Class DataRulesTests
         Dim rec As New DataCoreProductsRecord()
         rec.SetString("Outside", T.Column("ProductName"))
         Assert.Throws(Of InvalidOperationException)(Sub() rec.Save())
+        Assert.Throws(Of InvalidOperationException)(Function() T.GetRecordData(Key(1), True))
         Assert.Throws(Of InvalidOperationException)(Sub() T.DeleteRecords(Nothing))
         Assert.Throws(Of InvalidOperationException)(Function() RolledBack(Function()
                                                                              DataCoreKeylessProducts.Instance.DeleteRecords(Nothing)
