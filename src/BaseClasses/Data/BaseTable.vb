@@ -782,6 +782,9 @@ Public MustInherit Class BaseTable
 				' Create the transaction after we check cache
 				transaction = SqlTransaction.GetOrCreateTransaction("BaseTable.GetList")
 
+				' A data source asks for all rows (no paging) with a page size of 0.
+				If fromDataSource AndAlso pageSize = 0 Then pageSize = BaseTable.MAX_BATCH_SIZE
+
 				' Obtain the raw record values
 				Dim recordValues As ArrayList = Me.DataAdapter.GetRecordValues(Me.TableDefinition, requestedCols, workingSelCols, distinctSelCols, _
 				 join, combinedFilter, groupBy, orderBy, pageIndex * pageSize, pageSize, totalRows, fromDataSource)
@@ -993,7 +996,7 @@ Public MustInherit Class BaseTable
 			End If
 			' A foreign key column whose display uses more than one column can still be sorted
 			' expanded, but it cannot be selected expanded.
-			If Not IsNothing(expandableFk) AndAlso selectCol.ExpandForeignKeyColums AndAlso expandableFk.PrimaryKeyDisplayColumns.Length <> 1 Then
+			If Not IsNothing(expandableFk) AndAlso selectCol.ExpandForeignKeyColums AndAlso expandableFk.GetPrimaryKeyDisplayColumns().Length <> 1 Then
 				' can't return expanded values for a column with multiple 'display as' columns.
 				Throw New ArgumentException("Can't return expanded values for a column with multiple 'display as' columns.", "selectCol")
 			End If
