@@ -356,4 +356,41 @@ Public Class WebSiteTests
         Assert.Empty(s.Names().Intersect(firstPage))
     End Sub
 
+    ' The ID of the one product of this name, found through the table page's search.
+    Private Shared Function ProductId(name As String) As String
+        Dim list As New FormSession("/ShowProductsTable.aspx")
+        list.SetField("SearchText", name)
+        list.Post(button:="Products$SearchButton")
+        Assert.Equal({name}, list.Names())
+        Return Regex.Match(list.Html, "<td class=""id""><span[^>]*>(\d+)</span>").Groups(1).Value
+    End Function
+
+    <Fact>
+    Public Sub ListControlsOfARecordShowItsValueAmongTheColumnsValuesAndSaveTheChosenOne()
+        Dim name As String = "Muesli " & DateTime.Now.Ticks.ToString()
+        Dim r As New FormSession("/EditProducts.aspx")
+        r.SetField("ProductName", name)
+        r.SetField("Category", "Cereal")
+        r.Post(button:="ProductRecord$SaveButton")
+        Dim id As String = ProductId(name)
+
+        Dim c As New FormSession("/ProductChoices.aspx?ProductID=" & id)
+        Assert.Contains("<h1>" & name & "</h1>", c.Html)
+        Dim drinks As String = "<option value=""Drinks"">Drinks</option>"
+        Assert.Equal(2, Regex.Matches(c.Html, Regex.Escape(drinks)).Count)
+        Assert.Equal(2, Regex.Matches(c.Html, "<option selected=""selected"" value=""Cereal"">").Count)
+        Assert.Contains("value=""Cereal"" checked=""checked""", c.Html)
+
+        c.SetField("Category", "Dairy")
+        c.Post(button:="ProductRecord$SaveButton")
+        Assert.Equal(302, c.Status)
+        c.Open("/ProductChoices.aspx?ProductID=" & id)
+        Assert.Equal(2, Regex.Matches(c.Html, "<option selected=""selected"" value=""Dairy"">").Count)
+        Assert.Contains("value=""Dairy"" checked=""checked""", c.Html)
+
+        r.Open("/EditProducts.aspx?ProductID=" & id)
+        r.Post(button:="ProductRecord$DeleteButton")
+        Assert.Equal(302, r.Status)
+    End Sub
+
 End Class
