@@ -393,4 +393,26 @@ Public Class WebSiteTests
         Assert.Equal(302, r.Status)
     End Sub
 
+    <Fact>
+    Public Sub RecordPageSavesTheCheckBoxBothWays()
+        Dim name As String = "Rice " & DateTime.Now.Ticks.ToString()
+        Dim r As New FormSession("/EditProducts.aspx")
+        r.SetField("ProductName", name)
+        r.Fields(r.FieldName("InStock")) = "on"
+        r.Post(button:="ProductRecord$SaveButton")
+        Dim id As String = ProductId(name)
+
+        r.Open("/EditProducts.aspx?ProductID=" & id)
+        Dim box As String = r.FieldName("InStock")
+        Assert.True(r.Fields.ContainsKey(box))
+        ' An unchecked box posts nothing.
+        r.Fields.Remove(box)
+        r.Post(button:="ProductRecord$SaveButton")
+        r.Open("/EditProducts.aspx?ProductID=" & id)
+        Assert.False(r.Fields.ContainsKey(box))
+
+        r.Post(button:="ProductRecord$DeleteButton")
+        Assert.Equal(302, r.Status)
+    End Sub
+
 End Class
