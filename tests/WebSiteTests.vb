@@ -415,4 +415,12 @@ Public Class WebSiteTests
         Assert.Equal(302, r.Status)
     End Sub
 
+    <Fact>
+    Public Sub ImageAndButtonsOfARecordShowItsFieldValues()
+        Dim c As New FormSession("/ProductChoices.aspx?ProductID=1")
+        Assert.Contains("src=""images/product1.png""", c.Html)
+        Assert.Contains("name=""ProductRecord$PriceButton"" value=""$4.50""", c.Html)
+        Assert.Matches("<a id=""ProductRecord_EmailLink""[^>]*>tea@example.com</a>", c.Html)
+    End Sub
+
 End Class
