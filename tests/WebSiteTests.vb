@@ -45,6 +45,27 @@ Public Class WebSiteTests
             Send(req)
         End Sub
 
+        ' Posts the form back as multipart data with a text file in the named file field.
+        Public Sub PostFile(button As String, fileField As String, fileName As String, content As String)
+            Dim boundary As String = "----part" & Guid.NewGuid().ToString("N")
+            Dim body As New StringBuilder()
+            Dim values As New Dictionary(Of String, String)(Fields)
+            values(button) = "x"
+            For Each kv As KeyValuePair(Of String, String) In values
+                body.Append("--" & boundary & vbCrLf & "Content-Disposition: form-data; name=""" & kv.Key & """" & vbCrLf & vbCrLf & kv.Value & vbCrLf)
+            Next
+            body.Append("--" & boundary & vbCrLf & "Content-Disposition: form-data; name=""" & fileField & """; filename=""" & fileName & """" & vbCrLf)
+            body.Append("Content-Type: text/plain" & vbCrLf & vbCrLf & content & vbCrLf & "--" & boundary & "--" & vbCrLf)
+            Dim req As HttpWebRequest = CType(WebRequest.Create(Url), HttpWebRequest)
+            req.Method = "POST"
+            req.ContentType = "multipart/form-data; boundary=" & boundary
+            Dim bytes As Byte() = Encoding.UTF8.GetBytes(body.ToString())
+            Using st As Stream = req.GetRequestStream()
+                st.Write(bytes, 0, bytes.Length)
+            End Using
+            Send(req)
+        End Sub
+
         ' The name attribute of the input whose id ends with the given id.
         Public Function FieldName(id As String) As String
             Dim m As Match = Regex.Match(Html, "<(?:input|select|textarea)[^>]*\bname=""([^""]*" & Regex.Escape(id) & ")""", RegexOptions.IgnoreCase)
@@ -421,6 +442,24 @@ Public Class WebSiteTests
         Assert.Contains("src=""images/product1.png""", c.Html)
         Assert.Contains("name=""ProductRecord$PriceButton"" value=""$4.50""", c.Html)
         Assert.Matches("<a id=""ProductRecord_EmailLink""[^>]*>tea@example.com</a>", c.Html)
+    End Sub
+
+    <Fact>
+    Public Sub RecordPageSavesTheContentOfAnUploadedFile()
+        Dim name As String = "Honey " & DateTime.Now.Ticks.ToString()
+        Dim r As New FormSession("/EditProducts.aspx")
+        r.SetField("ProductName", name)
+        r.Post(button:="ProductRecord$SaveButton")
+        Dim id As String = ProductId(name)
+
+        Dim c As New FormSession("/ProductContact.aspx?ProductID=" & id)
+        c.PostFile("ProductRecord$SaveButton", c.FieldName("ContactFile"), "contact.txt", "bees@example.com")
+        Assert.Equal(302, c.Status)
+        c.Open("/ProductContact.aspx?ProductID=" & id)
+        Assert.Equal("bees@example.com", c.Label("ContactEmail"))
+
+        r.Open("/EditProducts.aspx?ProductID=" & id)
+        r.Post(button:="ProductRecord$DeleteButton")
     End Sub
 
 End Class

@@ -86,25 +86,22 @@ Namespace BaseClasses.Web.UI.WebControls
         End Sub
 
         ''' <summary>
-        ''' Loads the posted value of the control. The first value posted under
-        ''' the control's key, if any, becomes the Value of the control.
+        ''' Loads the posted file of the control: a file that is not empty becomes the control's
+        ''' file, with its name and type (its content as text for a text type, else as hex). It is
+        ''' read from the request's files: PostedFile is filled by the base LoadPostData on Mono.
         ''' </summary>
         ''' <param name="postDataKey"></param>
         ''' <param name="postCollection"></param>
         Protected Overrides Function LoadPostData(ByVal postDataKey As String, _
             ByVal postCollection As System.Collections.Specialized.NameValueCollection) As Boolean
-
-            ' GetValues returns Nothing when nothing was posted under the key. Only the first
-            ' value is used.
-            Dim fileData As String() = postCollection.GetValues(postDataKey)
-
-            If Not (IsNothing(fileData)) AndAlso fileData.Length > 0 AndAlso _
-                    Not IsNothing(fileData(0)) Then
-                Me.Value = fileData(0)
-            End If
-
-            ' This always returns False, so no data-changed event is raised.
-            Return False
+            Dim f As System.Web.HttpPostedFile = Page.Request.Files(postDataKey)
+            If IsNothing(f) OrElse f.ContentLength < 1 Then Return False
+            Dim bytes(f.ContentLength - 1) As Byte
+            f.InputStream.Read(bytes, 0, bytes.Length)
+            Dim content As String = BaseClasses.Data.BinaryColumn.ToHexString(bytes)
+            If f.ContentType.StartsWith("text/") Then content = System.Text.Encoding.UTF8.GetString(bytes)
+            SetFile(New HttpPostedFileInfo(content, f.FileName, f.ContentType))
+            Return True
         End Function
 
         ''' <summary>
