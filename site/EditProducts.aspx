@@ -1,5 +1,7 @@
 <%@ Page Language="C#" Inherits="BackEndExample.UI.EditProductsPage, App.Site" %>
 <%@ Register TagPrefix="bc" Namespace="BaseClasses.Web.UI.WebControls" Assembly="BaseClasses" %>
+<%@ Register TagPrefix="app" TagName="ProductLinks" Src="ProductLinks.ascx" %>
+<%@ Register TagPrefix="app" TagName="ManagerLinks" Src="ManagerLinks.ascx" %>
 <!DOCTYPE html>
 <html>
 <head><title>Product</title></head>
@@ -29,6 +31,7 @@
   <bc:Button ID="BackButton" runat="server" Text="Back" CommandName="ResetData" Consumers="parent:record" RedirectUrl="Back" CausesValidation="False" />
   <a href="ShowProductsTable.aspx">Back to the list</a>
 </bc:RecordControl>
+<p><app:ProductLinks ID="Links" runat="server" CssClass="links" /> <app:ManagerLinks ID="ManagerLinks" runat="server" RequiredRoles="Managers" /></p>
 </form>
 </body>
 </html>

@@ -462,4 +462,18 @@ Public Class WebSiteTests
         r.Post(button:="ProductRecord$DeleteButton")
     End Sub
 
+    <Fact>
+    Public Sub UserControlsWrapTheirClassAndShowOnlyToTheirRoles()
+        Dim s As New FormSession("/EditProducts.aspx?ProductID=1")
+        Assert.Contains("<span class=""links""><a href=""EditProducts.aspx"">Add a product</a>", s.Html)
+        Assert.DoesNotContain("href=""Managers.aspx""", s.Html)
+
+        s.Open("/SignIn.aspx")
+        s.Fields("UserName") = "admin"
+        s.Fields("Password") = "admin-pass"
+        s.Post(button:="SignIn")
+        s.Open("/EditProducts.aspx?ProductID=1")
+        Assert.Contains("<a href=""Managers.aspx"">Managers</a>", s.Html)
+    End Sub
+
 End Class
