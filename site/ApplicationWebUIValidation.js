@@ -132,3 +132,13 @@ function Fev_TextBoxMaxLengthValidatorEvaluateIsValid(val, value) {
     if (!(max > 0) && c && c.getAttribute) max = parseInt(c.getAttribute("MaxLength"), 10);
     return !(max > 0) || Fev_IsEmpty(value) || value.length <= max;
 }
+
+// Named by the library's ValidationSummary (its message box) on a page the server refused:
+// shows the messages of the page's summary in a message box.
+function ValidationSummaryOnSubmit() {
+    var boxes = document.getElementsByClassName("validation_summary");
+    for (var i = 0; i < boxes.length; i++) {
+        var text = boxes[i].innerText || boxes[i].textContent;
+        if (text && text.replace(/\s+/g, "") !== "") { alert(text); return; }
+    }
+}

@@ -9,7 +9,7 @@
 <form id="Form1" runat="server">
 <bc:BasePageSettings ID="PageSettings" runat="server" Cache="never" />
 <h1>Product</h1>
-<asp:ValidationSummary ID="Errors" runat="server" />
+<bc:ValidationSummary ID="Errors" runat="server" ShowSummary="True" />
 <bc:RecordControl ID="ProductRecord" runat="server" TableName="BackEndExample.Business.ProductsTable, App.Site" UrlParam="ProductID">
   <table>
     <tr><td>Product</td><td><bc:FieldValueLabel ID="ProductID" runat="server" Field="ProductID" /></td></tr>

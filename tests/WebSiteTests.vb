@@ -264,6 +264,9 @@ Public Class WebSiteTests
         Assert.Equal(200, r.Status)
         Assert.Contains("Product name is required.", r.Html)
         Assert.Contains("Contact email is not a valid email address.", r.Html)
+        ' The summary heads its list with the library's message and opens it in a message box.
+        Assert.Contains("Please correct the following errors:", r.Html)
+        Assert.Contains("ValidationSummaryOnSubmit();", r.Html)
 
         Dim again As New FormSession("/EditProducts.aspx?ProductID=1")
         Assert.Equal("Green tea", again.Fields(again.FieldName("ProductName")))

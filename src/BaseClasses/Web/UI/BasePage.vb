@@ -1716,6 +1716,12 @@ Namespace BaseClasses.Web.UI
         MyBase.Validate()
     End Sub
 
+    ' Buttons validate through this overload, which on Mono does not go through Validate().
+    Public Overrides Sub Validate(ByVal validationGroup As String)
+        _IsValidated = True
+        MyBase.Validate(validationGroup)
+    End Sub
+
     ''' <summary>
     ''' Follows the redirect an event asks for: "back" and "backwithupdate" return to the previous
     ''' page, "close" and "closewindow" close the window, any other URL is redirected to. A URL
