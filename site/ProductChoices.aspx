@@ -14,6 +14,7 @@
   <p>Also shown as a list <bc:FieldValueListBox ID="CategoryList" runat="server" Field="Category" SaveData="False" /></p>
   <p>and as choices <bc:FieldValueRadioButtonList ID="CategoryChoices" runat="server" Field="Category" SaveData="False" RepeatLayout="Flow" /></p>
   <bc:Button ID="SaveButton" runat="server" Text="Save" CommandName="UpdateData" Consumers="parent:record" RedirectUrl="ShowProductsTable.aspx" />
+  <bc:ImageButton ID="ListButton" runat="server" ImageUrl="images/list.png" AlternateText="Back to the list" CommandName="ResetData" Consumers="parent:record" RedirectUrl="ShowProductsTable.aspx" CausesValidation="False" />
 </bc:RecordControl>
 </form>
 </body>

@@ -445,6 +445,12 @@ Public Class WebSiteTests
         Assert.Contains("src=""images/product1.png""", c.Html)
         Assert.Contains("name=""ProductRecord$PriceButton"" value=""$4.50""", c.Html)
         Assert.Matches("<a id=""ProductRecord_EmailLink""[^>]*>tea@example.com</a>", c.Html)
+        ' The image button raises its event and follows its redirect.
+        c.Fields("ProductRecord$ListButton.x") = "3"
+        c.Fields("ProductRecord$ListButton.y") = "4"
+        c.Post()
+        Assert.Equal(302, c.Status)
+        Assert.EndsWith("/ShowProductsTable.aspx", c.Location)
     End Sub
 
     <Fact>
