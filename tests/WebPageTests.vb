@@ -217,4 +217,67 @@ Public Class WebPageTests
         GetType(Control).GetMethod("LoadViewState", flags).Invoke(target, New Object() {state})
     End Sub
 
+    ' A request in the hosted test application that keeps the status and headers of its response.
+    Private Class RecordingRequest
+        Inherits System.Web.Hosting.SimpleWorkerRequest
+        Public Status As Integer
+        Public ReadOnly Headers As New Dictionary(Of String, String)
+        Public Sub New(page As String, output As System.IO.TextWriter)
+            MyBase.New(page, "", output)
+        End Sub
+        Public Overrides Function GetLocalPort() As Integer
+            Return 80
+        End Function
+        Public Overrides Sub SendStatus(statusCode As Integer, statusDescription As String)
+            Status = statusCode
+        End Sub
+        Public Overrides Sub SendKnownResponseHeader(index As Integer, value As String)
+            Headers(System.Web.HttpWorkerRequest.GetKnownResponseHeaderName(index)) = value
+        End Sub
+    End Class
+
+    <Fact>
+    Public Sub APageThatNeedsASignInMovesToHttpsWhenTheSiteIsServedThere()
+        If RunHosted(Me, NameOf(APageThatNeedsASignInMovesToHttpsWhenTheSiteIsServedThere),
+                     "SecurityDisabled", "True", "RoleManagement", "None", "WebServer", "https://shop.example") Then Return
+        Dim page As String = "<%@ Page Language=""C#"" Inherits=""BaseClasses.Web.UI.BasePage"" %>" &
+            "<%@ Register TagPrefix=""bc"" Namespace=""BaseClasses.Web.UI.WebControls"" Assembly=""BaseClasses"" %>" &
+            "<form runat=""server""><bc:BasePageSettings ID=""PageSettings"" runat=""server"" LoginRequired=""{0}"" />plain</form>"
+        System.IO.File.WriteAllText(System.IO.Path.Combine(System.Web.HttpRuntime.AppDomainAppPath, "Orders.aspx"), String.Format(page, "Managers"))
+        System.IO.File.WriteAllText(System.IO.Path.Combine(System.Web.HttpRuntime.AppDomainAppPath, "Open.aspx"), String.Format(page, ""))
+
+        Dim req As New RecordingRequest("Orders.aspx", New System.IO.StringWriter())
+        System.Web.HttpRuntime.ProcessRequest(req)
+        Assert.Equal(302, req.Status)
+        Assert.StartsWith("https://", req.Headers("Location"))
+        Assert.EndsWith("/Orders.aspx", req.Headers("Location"))
+
+        Dim body As New System.IO.StringWriter()
+        Dim open As New RecordingRequest("Open.aspx", body)
+        System.Web.HttpRuntime.ProcessRequest(open)
+        Assert.Equal(200, open.Status)
+        Assert.Contains("plain", body.ToString())
+    End Sub
+
+    ''' <summary>A page that fails on load and sends the user to the error page.</summary>
+    Public Class FailingPage
+        Inherits BasePage
+        Protected Overrides Sub OnLoad(e As EventArgs)
+            MyBase.OnLoad(e)
+            RedirectToErrorPage("The order cannot be shown.", New InvalidOperationException())
+        End Sub
+    End Class
+
+    <Fact>
+    Public Sub AFailingPageSendsTheUserToTheErrorPage()
+        If RunHosted(Me, NameOf(AFailingPageSendsTheUserToTheErrorPage),
+                     "SecurityDisabled", "True", "RoleManagement", "None", "WebServer", "https://shop.example") Then Return
+        System.IO.File.WriteAllText(System.IO.Path.Combine(System.Web.HttpRuntime.AppDomainAppPath, "Failing.aspx"),
+            "<%@ Page Language=""C#"" Inherits=""WebPageTests+FailingPage"" %><%@ Assembly Name=""App.Tests"" %>")
+        Dim req As New RecordingRequest("Failing.aspx", New System.IO.StringWriter())
+        System.Web.HttpRuntime.ProcessRequest(req)
+        Assert.Equal(302, req.Status)
+        Assert.EndsWith("/Shared/Error.aspx", req.Headers("Location"))
+    End Sub
+
 End Class
