@@ -57,7 +57,7 @@
   </p>
   <p>
     Products: <bc:TableStatisticsLabel ID="ProductCount" runat="server" TableName="BackEndExample.Business.ProductsTable, App.Site" QueryFunction="Count" AllowPaging="False" />
-    Total of the prices shown: <bc:TableControlFieldSumLabel ID="PriceSum" runat="server" Field="UnitPrice" />
+    Total of the prices found: <bc:TableControlFieldSumLabel ID="PriceSum" runat="server" Field="UnitPrice" />
     <bc:Button ID="DeleteButton" runat="server" Text="Delete selected" CommandName="DeleteRecord" Consumers="Products" CausesValidation="False" />
     <a href="EditProducts.aspx">Add a product</a>
   </p>
