@@ -411,7 +411,7 @@ Namespace BaseClasses.Configuration
             Return result
         End Function
 
-        Private Function GetConnection(ByVal connectionName As String) As DatabaseConnection
+        Friend Function GetConnection(ByVal connectionName As String) As DatabaseConnection
             Dim settings As System.Configuration.ConnectionStringSettings = System.Configuration.ConfigurationManager.ConnectionStrings(connectionName)
             If IsNothing(settings) Then Return Nothing
             Return DatabaseConnection.Parse(settings.Name, settings.ConnectionString, settings.ProviderName)

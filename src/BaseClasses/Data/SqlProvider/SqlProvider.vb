@@ -34,9 +34,7 @@ Namespace BaseClasses.Data.SqlProvider
     ''' </summary>
     Private Shared Function GetDatabaseConnection(ByVal connectionName As String) As DatabaseConnection
       If String.IsNullOrEmpty(connectionName) Then Return Nothing
-      Dim setting As System.Configuration.ConnectionStringSettings = System.Configuration.ConfigurationManager.ConnectionStrings(connectionName)
-      If setting Is Nothing Then Return Nothing
-      Return DatabaseConnection.Parse(connectionName, setting.ConnectionString, setting.ProviderName)
+      Return ApplicationSettings.Current.GetConnection(connectionName)
     End Function
 
     ''' <summary>
