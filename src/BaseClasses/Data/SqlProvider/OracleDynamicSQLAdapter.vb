@@ -9,7 +9,7 @@ Namespace BaseClasses.Data.SqlProvider
     ''' runs it on the current transaction's connection for ConnectionName. Failures are logged as
     ''' warnings and rethrown as converted database exceptions.
     ''' </summary>
-    Public Class OracleDynamicSQLAdapter
+    Public MustInherit Class OracleDynamicSQLAdapter
         Implements IRelationalDataAdapter
 
 
