@@ -28,9 +28,7 @@ Namespace BaseClasses.Data.SqlProvider
 		''' <remarks>Distinct selection logic must be overwritten by sub-classes. Some adapters do not have way to do distinct selection</remarks>
 		Public Overrides Function ExportRecordData(ByVal table As TableDefinition, ByVal requestedSelection As SqlBuilderColumnSelection, ByVal workingSelection As SqlBuilderColumnSelection, ByVal distinctSelection As SqlBuilderColumnSelection, _
 		ByVal join As BaseFilter, ByVal filter As BaseFilter, ByVal groupBy As GroupBy, ByVal sortOrder As OrderBy, ByVal startIndex As Integer, ByVal count As Integer, ByRef totalCount As Integer, ByVal format As String) As String
-			If Not join Is Nothing Then
-				filter = If(filter Is Nothing, join, New CompoundFilter(CompoundFilter.CompoundingOperators.And_Operator, join, filter))
-			End If
+			filter = BaseFilter.CombineFilters(CompoundFilter.CompoundingOperators.And_Operator, join, filter)
 			If table Is Nothing Then Throw New ArgumentNullException("table")
 			If requestedSelection Is Nothing Then Throw New ArgumentNullException("selection")
 

@@ -81,20 +81,11 @@ Namespace BaseClasses.Data.SqlProvider
 #Region " Select methods "
 
         ''' <summary>
-        ''' This adapter renders one filter: a join filter is ANDed to the filter.
-        ''' </summary>
-        Protected Shared Function JoinFilter(ByVal join As BaseFilter, ByVal filter As BaseFilter) As BaseFilter
-            If join Is Nothing Then Return filter
-            If filter Is Nothing Then Return join
-            Return New CompoundFilter(CompoundFilter.CompoundingOperators.And_Operator, join, filter)
-        End Function
-
-        ''' <summary>
         ''' Counts matching rows in the current transaction. The filter and selection are turned
         ''' into SQL first, since both can add joins to tableJoins.
         ''' </summary>
         Public Overridable Function GetCount(ByVal table As TableDefinition, ByVal selection As SqlBuilderColumnSelection, ByVal join As BaseFilter, ByVal filter As BaseFilter) As Long Implements IRelationalDataAdapter.GetCount
-            filter = JoinFilter(join, filter)
+            filter = BaseFilter.CombineFilters(CompoundFilter.CompoundingOperators.And_Operator, join, filter)
             Dim connection As IDbConnection
             Dim countQuery As String
             Dim fromClause As String
@@ -246,7 +237,7 @@ Namespace BaseClasses.Data.SqlProvider
                                                     ByVal join As BaseFilter, ByVal filter As BaseFilter, ByVal groupBy As GroupBy, ByVal sortOrder As OrderBy, _
                                                     ByVal startIndex As Integer, ByVal count As Integer, _
                                                     ByRef totalCount As Integer, ByVal fromDataSource As Boolean) As ArrayList Implements IRelationalDataAdapter.GetRecordValues
-            filter = JoinFilter(join, filter)
+            filter = BaseFilter.CombineFilters(CompoundFilter.CompoundingOperators.And_Operator, join, filter)
             ' The count uses distinctSelection, so totalCount reflects distinct rows when DISTINCT
             ' applies. A zero count or a count below 1 returns an empty list before the page query
             ' runs, so the range checks in GetRecordValuesEx never see count < 1 from here.
@@ -626,7 +617,7 @@ Namespace BaseClasses.Data.SqlProvider
         ''' Returns the same result as GetRecordValues with the same arguments.
         ''' </summary>
         Public Overridable Function GetColumnValues(ByVal table As TableDefinition, ByVal requestedSelection As SqlBuilderColumnSelection, ByVal workingSelection As SqlBuilderColumnSelection, ByVal distinctSelection As SqlBuilderColumnSelection, ByVal join As BaseFilter, ByVal filter As BaseFilter, ByVal groupBy As GroupBy, ByVal sortOrder As OrderBy, ByVal startIndex As Integer, ByVal count As Integer, ByRef totalCount As Integer) As ArrayList Implements IRelationalDataAdapter.GetColumnValues
-            filter = JoinFilter(join, filter)
+            filter = BaseFilter.CombineFilters(CompoundFilter.CompoundingOperators.And_Operator, join, filter)
             Dim records As ArrayList = GetRecordValues(table, requestedSelection, workingSelection, distinctSelection, Nothing, filter, groupBy, sortOrder, startIndex, count, totalCount, False)
             Return records
         End Function
@@ -636,7 +627,7 @@ Namespace BaseClasses.Data.SqlProvider
         ''' makes records(0) raise ArgumentOutOfRangeException from ArrayList.
         ''' </summary>
         Public Overridable Function GetStatistic(ByVal table As TableDefinition, ByVal requestedSelection As SqlBuilderColumnSelection, ByVal workingSelection As SqlBuilderColumnSelection, ByVal distinctSelection As SqlBuilderColumnSelection, ByVal join As BaseFilter, ByVal filter As BaseFilter, ByVal groupBy As GroupBy, ByVal sortOrder As OrderBy, ByVal startIndex As Integer, ByVal count As Integer, ByRef totalCount As Integer) As RecordValue Implements IRelationalDataAdapter.GetStatistic
-            filter = JoinFilter(join, filter)
+            filter = BaseFilter.CombineFilters(CompoundFilter.CompoundingOperators.And_Operator, join, filter)
             Dim records As ArrayList = GetRecordValues(table, requestedSelection, workingSelection, distinctSelection, Nothing, filter, groupBy, sortOrder, startIndex, count, totalCount, False)
             If (records.Count > 1) Then
                 Throw New ArgumentOutOfRangeException("The statistics function should not returm more than one record.")
@@ -650,7 +641,7 @@ Namespace BaseClasses.Data.SqlProvider
         ''' itself has no row limit.
         ''' </summary>
         Public Overridable Function ExportRecordData(ByVal table As TableDefinition, ByVal requestedSelection As SqlBuilderColumnSelection, ByVal workingSelection As SqlBuilderColumnSelection, ByVal distinctSelection As SqlBuilderColumnSelection, ByVal join As BaseFilter, ByVal filter As BaseFilter, ByVal groupBy As GroupBy, ByVal sortOrder As OrderBy, ByVal startIndex As Integer, ByVal count As Integer, ByRef totalCount As Integer, ByVal format As String) As String Implements IRelationalDataAdapter.ExportRecordData
-            filter = JoinFilter(join, filter)
+            filter = BaseFilter.CombineFilters(CompoundFilter.CompoundingOperators.And_Operator, join, filter)
             Dim connection As IDbConnection
 
             If table Is Nothing Then

@@ -95,20 +95,11 @@ Public Class StoredProceduresOracleAdapter
 #Region "SELECT Methods"
 
     ''' <summary>
-    ''' The procedures take one WHERE text: a join filter is ANDed to the filter.
-    ''' </summary>
-    Protected Shared Function JoinFilter(ByVal join As BaseFilter, ByVal filter As BaseFilter) As BaseFilter
-        If join Is Nothing Then Return filter
-        If filter Is Nothing Then Return join
-        Return New CompoundFilter(CompoundFilter.CompoundingOperators.And_Operator, join, filter)
-    End Function
-
-    ''' <summary>
     ''' The count comes back through the ByRef total of GetRecordValues as an Integer and is widened
     ''' to Long.
     ''' </summary>
     Public Overridable Function GetCount(ByVal table As TableDefinition, ByVal distinctSelection As SqlBuilderColumnSelection, ByVal join As BaseFilter, ByVal filter As BaseFilter) As Long Implements IRelationalDataAdapter.GetCount
-            filter = JoinFilter(join, filter)
+            filter = BaseFilter.CombineFilters(CompoundFilter.CompoundingOperators.And_Operator, join, filter)
  		Dim count As Integer = 0
 		' startIndex 1 keeps this call off the primary-key shortcut above, which fires only at
 		' index 0. GetParameters then sends page 2 and batch size 0. Only the p_total_size output
@@ -119,7 +110,7 @@ Public Class StoredProceduresOracleAdapter
     End Function
 
     Public Overridable Function GetRecordValues(ByVal table As TableDefinition, ByVal requestedSelection As SqlBuilderColumnSelection, ByVal workingSelection As SqlBuilderColumnSelection, ByVal distinctSelection As SqlBuilderColumnSelection, ByVal join As BaseFilter, ByVal filter As BaseFilter, ByVal groupBy As GroupBy, ByVal sortOrder As OrderBy, ByVal startIndex As Integer, ByVal count As Integer, ByRef totalCount As Integer, ByVal fromDataSource As Boolean) As ArrayList Implements IRelationalDataAdapter.GetRecordValues
-            filter = JoinFilter(join, filter)
+            filter = BaseFilter.CombineFilters(CompoundFilter.CompoundingOperators.And_Operator, join, filter)
 
         ' A primary-key filter at index 0 skips GetList and reads the single row through
         ' GetRecord. If Nothing comes back, the list is empty and totalCount keeps the caller's
@@ -243,7 +234,7 @@ Public Class StoredProceduresOracleAdapter
 
 
 	Public Overridable Function GetColumnValues(ByVal table As TableDefinition, ByVal requestedSelection As SqlBuilderColumnSelection, ByVal workingSelection As SqlBuilderColumnSelection, ByVal distinctSelection As SqlBuilderColumnSelection, ByVal join As BaseFilter, ByVal filter As BaseFilter, ByVal groupBy As GroupBy, ByVal sortOrder As OrderBy, ByVal startIndex As Integer, ByVal count As Integer, ByRef totalCount As Integer) As ArrayList Implements IRelationalDataAdapter.GetColumnValues
-            filter = JoinFilter(join, filter)
+            filter = BaseFilter.CombineFilters(CompoundFilter.CompoundingOperators.And_Operator, join, filter)
 
 		If table Is Nothing Then Throw New ArgumentNullException("table")
 		If requestedSelection Is Nothing Then Throw New ArgumentNullException("requestedSelection")
@@ -395,7 +386,7 @@ Public Class StoredProceduresOracleAdapter
 
 
 	Public Overridable Function GetStatistic(ByVal table As TableDefinition, ByVal requestedSelection As SqlBuilderColumnSelection, ByVal workingSelection As SqlBuilderColumnSelection, ByVal distinctSelection As SqlBuilderColumnSelection, ByVal join As BaseFilter, ByVal filter As BaseFilter, ByVal groupBy As GroupBy, ByVal sortOrder As OrderBy, ByVal startIndex As Integer, ByVal count As Integer, ByRef totalCount As Integer) As RecordValue Implements IRelationalDataAdapter.GetStatistic
-            filter = JoinFilter(join, filter)
+            filter = BaseFilter.CombineFilters(CompoundFilter.CompoundingOperators.And_Operator, join, filter)
 
         Dim selectionStr As String = Nothing
         Dim whereStr As String = Nothing
@@ -485,7 +476,7 @@ Public Class StoredProceduresOracleAdapter
     End Function
 
     Public Overridable Function ExportRecordData(ByVal table As TableDefinition, ByVal requestedSelection As SqlBuilderColumnSelection, ByVal workingSelection As SqlBuilderColumnSelection, ByVal distinctSelection As SqlBuilderColumnSelection, ByVal join As BaseFilter, ByVal filter As BaseFilter, ByVal groupBy As GroupBy, ByVal sortOrder As OrderBy, ByVal startIndex As Integer, ByVal count As Integer, ByRef totalCount As Integer, ByVal format As String) As String Implements IRelationalDataAdapter.ExportRecordData
-            filter = JoinFilter(join, filter)
+            filter = BaseFilter.CombineFilters(CompoundFilter.CompoundingOperators.And_Operator, join, filter)
         If table Is Nothing Then Throw New ArgumentNullException("table")
         If requestedSelection Is Nothing Then Throw New ArgumentNullException("requestedSelection")
 
