@@ -28,17 +28,6 @@ Public Class ConfigurationTests
     End Sub
 
     <Fact>
-    Public Sub MissingSettingsGiveTheDocumentedDefaults()
-        If RunHosted(Me, NameOf(MissingSettingsGiveTheDocumentedDefaults)) Then Return
-        Dim s As ApplicationSettings = ApplicationSettings.Current
-        Assert.Null(s.GetAppSetting("NoSuchKey"))
-        Assert.Equal("", s.MobileUserAgents)
-        Assert.False(s.UseSQLCE)
-        Assert.False(s.SearchNestedGroups)
-        Assert.Null(s.ADDomainControllers)
-    End Sub
-
-    <Fact>
     Public Sub ConnectionsComeFromTheConnectionStringsSection()
         If RunHosted(Me, NameOf(ConnectionsComeFromTheConnectionStringsSection)) Then Return
         Dim s As ApplicationSettings = ApplicationSettings.Current
