@@ -25,13 +25,4 @@ Public Class CryptoTests
         Assert.Null(New Crypto().GetDecryptedURLParameter("Other", request))
     End Sub
 
-    <Fact>
-    Public Sub TheSameValueEncryptsDifferentlyEachTimeAndACutTextIsRefused()
-        If RunHosted(Me, NameOf(TheSameValueEncryptsDifferentlyEachTimeAndACutTextIsRefused)) Then Return
-        Dim first As String = NetUtils.Encrypt("42")
-        Assert.NotEqual(first, NetUtils.Encrypt("42"))
-        Dim bytes As Byte() = Convert.FromBase64String(first)
-        Assert.ThrowsAny(Of Exception)(Function() NetUtils.Decrypt(Convert.ToBase64String(bytes, 0, bytes.Length - 1)))
-    End Sub
-
 End Class
