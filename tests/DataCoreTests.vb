@@ -507,7 +507,6 @@ Public Class DataCoreTests
         Assert.Equal("Dairy,Drinks|9,8|17", result)
     End Sub
 
-    ' One column of each type, as a table definition declares it: type, database type, length.
     ' One column of each type as a table definition declares it (type, database type, length), a
     ' value as entered and the value formatted back.
     Private Shared ReadOnly TypedColumns As String()() = {
