@@ -21,13 +21,10 @@ Namespace BaseClasses.Data
             End Get
         End Property
 
-        Public Property Position() As Integer
+        Public ReadOnly Property Position() As Integer
             Get
                 Return _Position
             End Get
-            Set(ByVal value As Integer)
-                _Position = Math.Max(0, Math.Min(value, _Text.Length))
-            End Set
         End Property
 
         ''' <summary>The character at the current position, or Nothing at the end of the text.</summary>
