@@ -517,18 +517,11 @@ Namespace BaseClasses.Data.SqlProvider
         ''' The WHERE text of the join and the filter, joined with AND; "" when neither gives any.
         ''' </summary>
         Protected Function GetWhereClause(ByVal join As BaseFilter, ByVal filter As BaseFilter, ByVal tableJoins As TableJoinList) As String
-            Dim parts As New List(Of String)
-            For Each f As BaseFilter In New BaseFilter() {join, filter}
-                If Not f Is Nothing Then
-                    Dim expr As FilterExpression = f.ToSql(GenArgs, tableJoins)
-                    If Not expr Is Nothing AndAlso Not expr.Expression Is Nothing AndAlso expr.Expression.Trim() <> "" Then
-                        parts.Add(expr.Expression)
-                    End If
-                End If
-            Next
-            If parts.Count = 1 Then Return parts(0)
-            If parts.Count = 0 Then Return ""
-            Return "(" & parts(0) & ") AND (" & parts(1) & ")"
+            Dim combined As BaseFilter = BaseFilter.CombineFilters(CompoundFilter.CompoundingOperators.And_Operator, join, filter)
+            If combined Is Nothing Then Return ""
+            Dim expr As FilterExpression = combined.ToSql(GenArgs, tableJoins)
+            If expr Is Nothing OrElse expr.Expression Is Nothing Then Return ""
+            Return expr.Expression
         End Function
 
         Protected Shared Function WhereKeyword(ByVal whereClause As String) As String
