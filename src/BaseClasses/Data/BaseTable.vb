@@ -43,7 +43,6 @@ Public MustInherit Class BaseTable
 	Private Shared Function ToOrderBy(ByVal sortOrder As SqlBuilderSortOrder) As OrderBy
 		If IsNothing(sortOrder) Then Return Nothing
 		Dim result As New OrderBy(sortOrder.ExpandForeignKeyColums, sortOrder.IsCaseInSensitive)
-		result.IsCaseInSensitive = sortOrder.IsCaseInSensitive
 		For Each item As SqlBuilderSortDirection In sortOrder.Items
 			result.AddColumn(item.Column, item.AliasInfo, CType(item.OrderDirection, OrderByItem.OrderDir))
 		Next
