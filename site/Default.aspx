@@ -4,6 +4,5 @@
 <head><title>Back end example</title></head>
 <body>
   <h1>Back end example</h1>
-  <p>Application class: <%= Context.ApplicationInstance.GetType().BaseType.FullName %></p>
 </body>
 </html>
