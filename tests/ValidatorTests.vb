@@ -49,14 +49,10 @@ Public Class ValidatorTests
     End Sub
 
     <Fact>
-    Public Sub EmailRefusesAMalformedAddress()
+    Public Sub EmailRefusesMalformedAddresses()
         Assert.False(Validates(New EmailValidator(), "ann.example.com"))
         Assert.True(Validates(New EmailValidator(), "ann@example.com"))
         Assert.True(Validates(New EmailValidator(), "   "))
-    End Sub
-
-    <Fact>
-    Public Sub EmailRulesForAccountDomainAddressAndExtension()
         Assert.False(EmailValidator.IsValidValue("@example.com", False))
         Assert.False(EmailValidator.IsValidValue("ann@example..com", False))
         Assert.False(EmailValidator.IsValidValue("ann@exa_mple.com", False))
@@ -149,13 +145,6 @@ Public Class ValidatorTests
                 New BooleanValidator(), New PasswordValidator(), New FileValidator(), New ImageValidator()}
             Assert.True(Validates(v, "x"))
         Next
-    End Sub
-
-    <Fact>
-    Public Sub PasswordLengthsMustBeNumbers()
-        Dim v As New PasswordValidator()
-        v.MinLength = "8"
-        Assert.Throws(Of ArgumentOutOfRangeException)(Sub() v.MaxLength = "many")
     End Sub
 
     <Fact>

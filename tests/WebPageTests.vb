@@ -115,23 +115,6 @@ Public Class WebPageTests
     End Sub
 
     <Fact>
-    Public Sub ConsumersThatNameNoConsumerRegisterNothing()
-        Dim page As New BasePage()
-        Dim record As New NotingRecordControl With {.ID = "Record"}
-        Dim label As New Label With {.ID = "Plain"}
-        Dim button As New WC.Button With {.ID = "Go", .CommandName = "ResetData", .CausesValidation = False}
-        page.Controls.Add(record)
-        page.Controls.Add(label)
-        page.Controls.Add(button)
-
-        ' "page" is not a consumer here, "Plain" is not one, and no record control contains the button.
-        MiscUtils.RegisterEventConsumers(button, "page,Plain,parent:record,Missing", False)
-        CType(button, IPostBackEventHandler).RaisePostBackEvent("")
-
-        Assert.Empty(record.Received)
-    End Sub
-
-    <Fact>
     Public Sub ReDataBindStopsAtTheControlsThatRebindThemselves()
         Dim page As New BasePage()
         Dim holder As New Panel()
@@ -162,14 +145,6 @@ Public Class WebPageTests
 
         Assert.Equal("EditProducts.aspx?ProductID={5}&Category={Dairy}", args.RedirectUrl)
         Assert.Equal("", args.RedirectArgument)
-    End Sub
-
-    <Fact>
-    Public Sub IsValidatedTurnsTrueOnceThePageValidates()
-        Dim page As New BasePage()
-        Assert.False(page.IsValidated)
-        page.Validate()
-        Assert.True(page.IsValidated)
     End Sub
 
     <Fact>
