@@ -3,7 +3,6 @@
 Imports System
 Imports System.Web
 Imports System.Web.UI.WebControls
-Imports System.Web.UI
 
 #End Region
 
@@ -31,10 +30,5 @@ Namespace BaseClasses.Web.UI.WebControls
 
 
 	End Class	'RepeaterItemEventArgs
-
-  ''' <summary>
-  ''' Handler signature for item events raised by the repeater.
-  ''' </summary>
-  Public Delegate Sub RepeaterItemEventHandler(ByVal sender As System.Object, ByVal e As RepeaterItemEventArgs)
 
 End Namespace
