@@ -19,7 +19,7 @@ INSERT INTO Products (ProductName, Category, UnitPrice, InStock, ContactEmail, A
  ('Butter', 'Dairy', 2.75, 1, 'dairy@example.com', '2026-04-02 12:00:00'),
  ('Cheddar', 'Dairy', 7.90, 1, 'dairy@example.com', '2026-05-17 16:45:00');
 
--- Part 2 (SQL adapters and connections): a stored procedure that StoredProcedure runs over the
+-- SQL adapters and connections: a stored procedure that StoredProcedure runs over the
 -- MySQL connection; it returns the products of one category and their number.
 DROP PROCEDURE IF EXISTS pProductsByCategory;
 DELIMITER //
@@ -30,7 +30,7 @@ BEGIN
 END //
 DELIMITER ;
 
--- Part 3 (configuration, messages and security): the user and role tables of the database sign-in
+-- Configuration, messages and security: the user and role tables of the database sign-in
 -- (AuthenticationType ProprietorySecurity, RoleManagement ProprietoryRoles).
 DROP TABLE IF EXISTS UserRoles;
 DROP TABLE IF EXISTS Users;
@@ -53,7 +53,7 @@ INSERT INTO UserRoles (UserID, RoleName) VALUES
  (1, 'Managers'), (1, 'Sales'),
  (2, 'Sales');
 
--- Part 1 (data core): reviews of products by users, for foreign keys, joins, drill-down and the
+-- Data core: reviews of products by users, for foreign keys, joins, drill-down and the
 -- signed-in user's rows (the key to Products is declared in the table definitions only, so that
 -- the Products table above can still be dropped and reloaded).
 DROP TABLE IF EXISTS ProductReviews;

@@ -3,7 +3,7 @@ Imports System.Web
 Imports System.Web.SessionState
 
 ''' <summary>
-''' Part 3 test helpers. Under Mono, System.Web reads its settings from a hosted application's
+''' Test helpers. Under Mono, System.Web reads its settings from a hosted application's
 ''' Web.config as soon as a request is current, so the tests that need a request run inside an
 ''' ASP.NET application domain of their own (ApplicationHost), whose Web.config is tests/App.config
 ''' with the given settings changed.

@@ -2,7 +2,7 @@ Imports System.Net
 Imports System.Text.RegularExpressions
 
 ''' <summary>
-''' Part 3: the database sign-in of the running site (SITE_URL): SignIn.aspx against the Users and
+''' The database sign-in of the running site (SITE_URL): SignIn.aspx against the Users and
 ''' UserRoles tables of site/db.sql, Managers.aspx for the Managers role, sign-out.
 ''' </summary>
 Public Class SecuritySiteTests

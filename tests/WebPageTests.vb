@@ -8,7 +8,7 @@ Imports BaseClasses.Web.UI.ViewState
 Imports BackEndExample.Business
 Imports WC = BaseClasses.Web.UI.WebControls
 
-' Part 4a: the page base, the control-hierarchy helpers, event registration and the view state of
+' The page base, the control-hierarchy helpers, event registration and the view state of
 ' the table controls, through the library's own classes.
 Public Class WebPageTests
 

@@ -4,7 +4,7 @@ Imports System.Text
 Imports System.Linq
 Imports System.Text.RegularExpressions
 
-' Part 4a: the example site's table page (ShowProductsTable.aspx) and record page
+' The example site's table page (ShowProductsTable.aspx) and record page
 ' (EditProducts.aspx) on the Products table of site/db.sql, through the running site (SITE_URL).
 Public Class WebSiteTests
 

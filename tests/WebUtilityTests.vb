@@ -3,7 +3,7 @@ Imports System.Web
 Imports BaseClasses.Utils
 Imports BaseClasses.Web
 
-' Part 4a: the URL, cookie and script helpers the pages and controls use.
+' The URL, cookie and script helpers the pages and controls use.
 Public Class WebUtilityTests
 
     <Fact>
