@@ -17,9 +17,9 @@ Namespace BackEndExample.Business
         Public Sub New()
             MyBase.New()
             Me.DataAdapter = New DynamicMySqlAdapter(Schema.ConnectionName)
-            Dim def As TableDefinition = UserSchema.NewTableDefinition("UserRoles", TypeName, Me.DataAdapter)
-            Dim userId As BaseColumn = UserSchema.Column(BaseColumn.ColumnTypes.Number, 0, "int", "UserID", def, True, False, "10.0", "User")
-            Dim roleName As BaseColumn = UserSchema.Column(BaseColumn.ColumnTypes.String, 1, "varchar", "RoleName", def, True, False, "40", "Role")
+            Dim def As TableDefinition = Schema.NewTableDefinition("UserRoles", TypeName, Me.DataAdapter)
+            Dim userId As BaseColumn = Schema.Column(BaseColumn.ColumnTypes.Number, 0, "int", "UserID", def, True, False, "10.0", "User")
+            Dim roleName As BaseColumn = Schema.Column(BaseColumn.ColumnTypes.String, 1, "varchar", "RoleName", def, True, False, "40", "Role")
             def.Columns = New BaseColumn() {userId, roleName}
             Dim pk As New PrimaryKey("PK_UserRoles", def)
             pk.AddColumn(userId)

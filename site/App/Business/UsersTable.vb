@@ -20,13 +20,13 @@ Namespace BackEndExample.Business
         Public Sub New()
             MyBase.New()
             Me.DataAdapter = New DynamicMySqlAdapter(Schema.ConnectionName)
-            Dim def As TableDefinition = UserSchema.NewTableDefinition("Users", TypeName, Me.DataAdapter)
-            Dim id As BaseColumn = UserSchema.Column(BaseColumn.ColumnTypes.Number, 0, "int", "UserID", def, False, True, "10.0", "User")
+            Dim def As TableDefinition = Schema.NewTableDefinition("Users", TypeName, Me.DataAdapter)
+            Dim id As BaseColumn = Schema.Column(BaseColumn.ColumnTypes.Number, 0, "int", "UserID", def, False, True, "10.0", "User")
             def.Columns = New BaseColumn() {
                 id,
-                UserSchema.Column(BaseColumn.ColumnTypes.String, 1, "varchar", "UserName", def, True, False, "40", "User name"),
-                UserSchema.Column(BaseColumn.ColumnTypes.Password, 2, "varchar", "UserPassword", def, True, False, "40", "Password"),
-                UserSchema.Column(BaseColumn.ColumnTypes.Email, 3, "varchar", "Email", def, False, False, "120", "Email")}
+                Schema.Column(BaseColumn.ColumnTypes.String, 1, "varchar", "UserName", def, True, False, "40", "User name"),
+                Schema.Column(BaseColumn.ColumnTypes.Password, 2, "varchar", "UserPassword", def, True, False, "40", "Password"),
+                Schema.Column(BaseColumn.ColumnTypes.Email, 3, "varchar", "Email", def, False, False, "120", "Email")}
             Dim pk As New PrimaryKey("PK_Users", def)
             pk.AddColumn(id)
             def.PrimaryKey = pk
@@ -111,40 +111,5 @@ Namespace BackEndExample.Business
         End Function
 
     End Class
-
-End Namespace
-
-Namespace BackEndExample.Business
-
-    ''' <summary>The table definitions of the user and role tables, as ProductsTable builds its own.</summary>
-    Friend Module UserSchema
-
-        Friend Function NewTableDefinition(ByVal name As String, ByVal typeName As String, ByVal adapter As BaseClasses.Data.IRelationalDataAdapter) As BaseClasses.Data.TableDefinition
-            Dim def As New BaseClasses.Data.TableDefinition()
-            def.AdapterMetaData = adapter.AdapterMetaData
-            def.TableType = BaseClasses.Data.TableDefinition.TableTypes.Generic
-            def.Name = name
-            def.TableCodeName = name
-            def.TableAliasName = name & "_"
-            def.TableClassName = typeName
-            def.ConnectionName = Schema.ConnectionName
-            def.IsAllowsRecordCreation = True
-            def.IsAllowsRecordDeletion = True
-            def.IsAllowsRecordModification = True
-            def.IsAllowsRecordViewing = True
-            Return def
-        End Function
-
-        Friend Function Column(ByVal type As BaseClasses.Data.BaseColumn.ColumnTypes, ByVal number As Short, ByVal dbType As String,
-                               ByVal name As String, ByVal def As BaseClasses.Data.TableDefinition, ByVal isRequired As Boolean,
-                               ByVal isIdentity As Boolean, ByVal maxLength As String, ByVal label As String) As BaseClasses.Data.BaseColumn
-            Return BaseClasses.Data.BaseColumn.CreateInstance(type, number, dbType, name, name, def,
-                isRequired, isIdentity, isIdentity, isIdentity, isIdentity, False, False, Nothing, False,
-                maxLength, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing,
-                False, False, False, False, False, False, False, False, False,
-                Nothing, Nothing, Nothing, Nothing, Nothing, label)
-        End Function
-
-    End Module
 
 End Namespace
