@@ -231,11 +231,7 @@ Public Class WebSiteTests
         s.Post(button:="ProductRecord$SaveButton")
         Assert.Equal(302, s.Status)
 
-        Dim list As New FormSession("/ShowProductsTable.aspx")
-        list.SetField("SearchText", name)
-        list.Post(button:="Products$SearchButton")
-        Assert.Equal({name}, list.Names())
-        Dim id As String = Regex.Match(list.Html, "<td class=""id""><span[^>]*>(\d+)</span>").Groups(1).Value
+        Dim id As String = ProductId(name)
 
         ' Show and edit.
         Dim r As New FormSession("/EditProducts.aspx?ProductID=" & id)
@@ -249,7 +245,7 @@ Public Class WebSiteTests
         ' Delete.
         r.Post(button:="ProductRecord$DeleteButton")
         Assert.Equal(302, r.Status)
-        list.Open("/ShowProductsTable.aspx")
+        Dim list As New FormSession("/ShowProductsTable.aspx")
         list.SetField("SearchText", name)
         list.Post(button:="Products$SearchButton")
         Assert.Empty(list.Names())
