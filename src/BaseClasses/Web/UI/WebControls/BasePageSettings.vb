@@ -59,7 +59,7 @@ Public Class BasePageSettings
 	Private Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) _
 		Handles Me.Load
 
-		' Cacheability and protocol settings are applied on every Load, including postbacks.
+		' Cacheability, access and protocol settings are applied on every Load, including postbacks.
 		Me.InitPageSettings()
 
 	End Sub
