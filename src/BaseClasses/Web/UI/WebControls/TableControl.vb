@@ -2257,8 +2257,8 @@ Public class TableControl
             Private _ForceCommit As Boolean = False
 
             ''' <summary>
-            ''' Returns True when any child record control asks to commit. Each child must be a
-            ''' RecordControl, or the cast throws.
+            ''' Returns True when ForceCommit is set or any child record control asks to commit.
+            ''' Each child must be a RecordControl, or the cast throws.
             ''' </summary>
             Public Function ShouldCommit() As Boolean Implements ITransactionalComponent.ShouldCommit
                 If Me.ForceCommit Then Return True
