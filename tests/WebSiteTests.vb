@@ -8,8 +8,9 @@ Imports System.Text.RegularExpressions
 ' (EditProducts.aspx) on the Products table of site/db.sql, through the running site (SITE_URL).
 Public Class WebSiteTests
 
-    ' A browser session on one page: the last response, its form fields, and postbacks of them.
-    Private Class FormSession
+    ' A browser session on one page: the last response, its form fields, and postbacks of them
+    ' (SecuritySiteTests signs in through it too).
+    Friend Class FormSession
         Private ReadOnly Cookies As New CookieContainer()
         Public Url As String
         Public Html As String
