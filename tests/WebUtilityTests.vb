@@ -66,6 +66,9 @@ Public Class WebUtilityTests
 
     <Fact>
     Public Sub UrlCookiesAreTheOnesTheSiteSets()
+        ' GetUrlCookies gives up after one second: the page is requested once before, so that a
+        ' slow first answer (compilation, a busy database) does not meet that limit.
+        SiteClient.Status("/EditProducts.aspx?ProductID=1")
         Dim cookies As Net.CookieCollection = NetUtils.GetUrlCookies(SiteClient.BaseUrl & "/EditProducts.aspx?ProductID=1")
         Assert.NotNull(cookies("ASP.NET_SessionId"))
         ' A site that cannot be reached gives no collection.
