@@ -4,12 +4,13 @@ Imports System.Text
 Imports System.Linq
 Imports System.Text.RegularExpressions
 
-' Part 4a: the example site's table page (ShowProductsTable.aspx) and record page
+' The example site's table page (ShowProductsTable.aspx) and record page
 ' (EditProducts.aspx) on the Products table of site/db.sql, through the running site (SITE_URL).
 Public Class WebSiteTests
 
-    ' A browser session on one page: the last response, its form fields, and postbacks of them.
-    Private Class FormSession
+    ' A browser session on one page: the last response, its form fields, and postbacks of them
+    ' (SecuritySiteTests signs in through it too).
+    Friend Class FormSession
         Private ReadOnly Cookies As New CookieContainer()
         Public Url As String
         Public Html As String
@@ -231,11 +232,7 @@ Public Class WebSiteTests
         s.Post(button:="ProductRecord$SaveButton")
         Assert.Equal(302, s.Status)
 
-        Dim list As New FormSession("/ShowProductsTable.aspx")
-        list.SetField("SearchText", name)
-        list.Post(button:="Products$SearchButton")
-        Assert.Equal({name}, list.Names())
-        Dim id As String = Regex.Match(list.Html, "<td class=""id""><span[^>]*>(\d+)</span>").Groups(1).Value
+        Dim id As String = ProductId(name)
 
         ' Show and edit.
         Dim r As New FormSession("/EditProducts.aspx?ProductID=" & id)
@@ -249,7 +246,7 @@ Public Class WebSiteTests
         ' Delete.
         r.Post(button:="ProductRecord$DeleteButton")
         Assert.Equal(302, r.Status)
-        list.Open("/ShowProductsTable.aspx")
+        Dim list As New FormSession("/ShowProductsTable.aspx")
         list.SetField("SearchText", name)
         list.Post(button:="Products$SearchButton")
         Assert.Empty(list.Names())
