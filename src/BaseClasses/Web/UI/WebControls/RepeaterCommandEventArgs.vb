@@ -2,6 +2,7 @@
 
 Imports System
 Imports System.Web.UI.WebControls
+Imports System.Web.UI
 
 #End Region
 
@@ -37,5 +38,10 @@ Namespace BaseClasses.Web.UI.WebControls
 			Me._commandSource = commandSource
 		End Sub
 	End Class	'RepeaterCommandEventArgs
+
+  ''' <summary>
+  ''' Handler signature for command events raised from repeater items.
+  ''' </summary>
+  Public Delegate Sub RepeaterCommandEventHandler(ByVal source As Object, ByVal e As RepeaterCommandEventArgs)
 
 End Namespace

@@ -3,6 +3,7 @@
 Imports System
 Imports System.Web
 Imports System.Web.UI.WebControls
+Imports System.Web.UI
 
 #End Region
 
@@ -30,5 +31,10 @@ Namespace BaseClasses.Web.UI.WebControls
 
 
 	End Class	'RepeaterItemEventArgs
+
+  ''' <summary>
+  ''' Handler signature for item events raised by the repeater.
+  ''' </summary>
+  Public Delegate Sub RepeaterItemEventHandler(ByVal sender As System.Object, ByVal e As RepeaterItemEventArgs)
 
 End Namespace
