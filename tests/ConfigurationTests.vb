@@ -1,6 +1,6 @@
 Imports BaseClasses.Configuration
 
-''' <summary>Part 3: the settings the library reads (the Web.config of a hosted test application, from tests/App.config).</summary>
+''' <summary>The settings the library reads (the Web.config of a hosted test application, from tests/App.config).</summary>
 Public Class ConfigurationTests
 
     <Fact>

@@ -2,7 +2,7 @@ Imports System.Web
 Imports BaseClasses.Utils
 
 ''' <summary>
-''' Part 3: encryption of serialised values (NetUtils.Encrypt and Decrypt) and URL parameters
+''' Encryption of serialised values (NetUtils.Encrypt and Decrypt) and URL parameters
 ''' (Crypto.GetDecryptedURLParameter, as BasePage asks it) through Crypto.
 ''' </summary>
 Public Class CryptoTests

@@ -4,7 +4,7 @@ Imports BaseClasses.Data.SqlProvider
 Imports BaseClasses.Utils
 Imports System.Linq
 
-' Part 1: the data core. The Products table of site/db.sql, as a generated application declares
+' The data core. The Products table of site/db.sql, as a generated application declares
 ' it: an XML table definition read by XmlTableDefinition, a PrimaryKeyTable with a
 ' DynamicMySqlAdapter on the connection named in App.config, and its PrimaryKeyRecord class.
 Public Class DataCoreProductsTable

@@ -3,14 +3,14 @@ Imports BaseClasses.Data
 Imports BaseClasses.Data.SqlProvider
 Imports BaseClasses.Utils
 
-' Part 1: the rules, branches and error paths the data core jobs rest on, on the table classes of
+' The rules, branches and error paths the data core jobs rest on, on the table classes of
 ' DataCoreTests.vb.
 Public Class DataRulesTests
 
     Private Shared ReadOnly Connection As BaseClasses.Configuration.DatabaseConnection
 
     ' In the test domain the connection is read from the test assembly's config file (see
-    ' DataCoreTests); a hosted application (Part3Context) reads it from its Web.config.
+    ' DataCoreTests); a hosted application (HostedTestApplication) reads it from its Web.config.
     Shared Sub New()
         Dim file As String = GetType(DataRulesTests).Assembly.Location & ".config"
         If Not System.IO.File.Exists(file) Then Return

@@ -2,7 +2,7 @@ Imports System.Diagnostics
 Imports BaseClasses.Utils
 
 ''' <summary>
-''' Part 3: mail through MailSender to a local SMTP catcher (Debian python3-aiosmtpd) on the host and
+''' Mail through MailSender to a local SMTP catcher (Debian python3-aiosmtpd) on the host and
 ''' port the mail settings name (tests/App.config).
 ''' </summary>
 Public Class MailTests

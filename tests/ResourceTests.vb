@@ -1,7 +1,7 @@
 Imports BaseClasses.Resources
 
 ''' <summary>
-''' Part 3: the library's messages (RU) and the application's (AppResources), from the site's
+''' The library's messages (RU) and the application's (AppResources), from the site's
 ''' App_GlobalResources in a hosted test application.
 ''' </summary>
 Public Class ResourceTests

@@ -4,7 +4,7 @@ Imports BaseClasses.Web.UI
 Imports R = BaseClasses.Utils.SecurityControls.ValidationResults
 
 ''' <summary>
-''' Part 3: the security modes BasePage chooses by the AuthenticationType setting, each with the role
+''' The security modes BasePage chooses by the AuthenticationType setting, each with the role
 ''' management of the RoleManagement setting, on a request with a session of its own.
 ''' </summary>
 Public Class SecurityTests

@@ -2,9 +2,9 @@ Imports BaseClasses.Configuration
 Imports BaseClasses.Data
 Imports BaseClasses.Data.SqlProvider
 
-' Part 2: the SQL adapters, the connections and stored procedures. The MySQL tests run on the
+' The SQL adapters, the connections and stored procedures. The MySQL tests run on the
 ' MariaDB of site/db.sql through the connection named in App.config (as in site/Web.config); they
-' run in the hosted application of Part3Context, since under Mono the connection strings of
+' run in the hosted test application (HostedTestApplication), since under Mono the connection strings of
 ' App.config are out of sight once System.Web has been used in this domain.
 Public Class SqlAdapterTests
 

@@ -8,10 +8,10 @@ Imports System.Web.SessionState
 ''' ASP.NET application domain of their own (ApplicationHost), whose Web.config is tests/App.config
 ''' with the given settings changed.
 ''' </summary>
-Public Module Part3Context
+Public Module HostedTestApplication
 
-    Private ReadOnly _hosts As New Dictionary(Of String, Part3HostRunner)
-    Private _factory As Part3HostFactory
+    Private ReadOnly _hosts As New Dictionary(Of String, HostedTestApplicationRunner)
+    Private _factory As HostedTestApplicationFactory
 
     ''' <summary>
     ''' Outside the host: runs the named test method of the instance's class in the host with these
@@ -19,7 +19,7 @@ Public Module Part3Context
     ''' caller goes on with the test.
     ''' </summary>
     Public Function RunHosted(test As Object, method As String, ParamArray settings As String()) As Boolean
-        If Part3HostRunner.InHost Then Return False
+        If HostedTestApplicationRunner.InHost Then Return False
         Dim failure As String = GetHost(settings).Invoke(test.GetType().AssemblyQualifiedName, method)
         If failure IsNot Nothing Then Throw New Xunit.Sdk.XunitException(failure)
         Return True
@@ -30,10 +30,10 @@ Public Module Part3Context
     ''' configuration of the domain that makes it to the hosted kind, which the other tests of
     ''' this domain must not see.
     ''' </summary>
-    Private Function HostFactory() As Part3HostFactory
+    Private Function HostFactory() As HostedTestApplicationFactory
         If _factory Is Nothing Then
-            Dim domain As AppDomain = AppDomain.CreateDomain("Part 3 hosts", Nothing, AppDomain.CurrentDomain.SetupInformation)
-            _factory = CType(domain.CreateInstanceAndUnwrap(GetType(Part3HostFactory).Assembly.FullName, GetType(Part3HostFactory).FullName), Part3HostFactory)
+            Dim domain As AppDomain = AppDomain.CreateDomain("Hosted test applications", Nothing, AppDomain.CurrentDomain.SetupInformation)
+            _factory = CType(domain.CreateInstanceAndUnwrap(GetType(HostedTestApplicationFactory).Assembly.FullName, GetType(HostedTestApplicationFactory).FullName), HostedTestApplicationFactory)
         End If
         Return _factory
     End Function
@@ -43,13 +43,13 @@ Public Module Part3Context
     ''' <summary>A folder of this test run's own (removed when it ends) for the hosted applications.</summary>
     Private Function HostsFolder() As String
         If _hostsFolder Is Nothing Then
-            _hostsFolder = Path.Combine(Path.GetTempPath(), "backend-part3-tests-" & Guid.NewGuid().ToString("N"))
+            _hostsFolder = Path.Combine(Path.GetTempPath(), "backend-hosted-tests-" & Guid.NewGuid().ToString("N"))
             AddHandler AppDomain.CurrentDomain.DomainUnload, Sub() Directory.Delete(_hostsFolder, True)
         End If
         Return _hostsFolder
     End Function
 
-    Private Function GetHost(settings As String()) As Part3HostRunner
+    Private Function GetHost(settings As String()) As HostedTestApplicationRunner
         Dim key As String = String.Join("|", settings)
         SyncLock _hosts
             If Not _hosts.ContainsKey(key) Then
@@ -103,12 +103,12 @@ Public Module Part3Context
 
 End Module
 
-''' <summary>Makes the hosted application domains (see Part3Context).</summary>
-Public Class Part3HostFactory
+''' <summary>Makes the hosted application domains (see HostedTestApplication).</summary>
+Public Class HostedTestApplicationFactory
     Inherits MarshalByRefObject
 
-    Public Function Create(dir As String) As Part3HostRunner
-        Return CType(System.Web.Hosting.ApplicationHost.CreateApplicationHost(GetType(Part3HostRunner), "/", dir), Part3HostRunner)
+    Public Function Create(dir As String) As HostedTestApplicationRunner
+        Return CType(System.Web.Hosting.ApplicationHost.CreateApplicationHost(GetType(HostedTestApplicationRunner), "/", dir), HostedTestApplicationRunner)
     End Function
 
     Public Overrides Function InitializeLifetimeService() As Object
@@ -117,7 +117,7 @@ Public Class Part3HostFactory
 End Class
 
 ''' <summary>Runs a test method inside the hosted application domain; gives back the failure text.</summary>
-Public Class Part3HostRunner
+Public Class HostedTestApplicationRunner
     Inherits MarshalByRefObject
 
     ''' <summary>True in a hosted application domain once it runs a test.</summary>
@@ -146,7 +146,7 @@ Public Class Part3HostRunner
 End Class
 
 ''' <summary>The role provider of the hosted test applications: CORP\jdoe is in Buyers.</summary>
-Public Class Part3RoleProvider
+Public Class TestRoleProvider
     Inherits System.Web.Security.RoleProvider
 
     Public Overrides Function GetRolesForUser(username As String) As String()

@@ -1,6 +1,6 @@
 Imports System.Web
 Imports System.Web.UI
-Namespace GalvaVik.Base
+Namespace BaseClasses
 
 #Region "IMenuComponent interface"
   ''' <summary>
