@@ -15,7 +15,8 @@ Public Class FieldControlTests
         p.EnableEventValidation = False
         Dim cal As New BaseClasses.Web.UI.WebControls.Calendar()
         cal.ID = "Cal"
-        cal.VisibleDate = New Date(2024, 5, 1)
+        ' No VisibleDate: the calendar shows the month of TodaysDate, and its year buttons start there.
+        cal.TodaysDate = New Date(2024, 5, 1)
         p.Controls.Add(cal)
         Dim html As String = Render(cal)
         Dim titleRow As String = html.Substring(html.IndexOf("<tr>", html.IndexOf("<table", html.IndexOf("<td"))))

@@ -278,9 +278,9 @@ Public Class Calendar
         End If
 
         ' The offset is added through the current culture's calendar, so the year step follows
-        ' that calendar's rules.
+        ' that calendar's rules. An unset VisibleDate shows the month of TodaysDate, as the base does.
         Dim newDate As Date = System.Globalization.DateTimeFormatInfo.CurrentInfo.Calendar.AddYears( _
-            Me.VisibleDate, numYears)
+            If(Me.VisibleDate = Date.MinValue, Me.TodaysDate, Me.VisibleDate), numYears)
 
         Dim formatSpecificText As String
         ' With the month name formats, the button shows the target year number. Otherwise it shows
