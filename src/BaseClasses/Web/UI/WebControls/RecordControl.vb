@@ -1153,10 +1153,13 @@ SkipParentUpdates:
                 End Select
             End If
             ' Only new records are created here. Records that support auto-save are flagged and
-            ' saved with the transaction, while others are inserted immediately.
+            ' saved with the transaction, while others are inserted immediately. The record is put
+            ' into the transaction's cache: a table control's added row was made before the
+            ' transaction began, and only cached records are written when it commits.
             If Me.IsCreateMode() Then
                 If TypeOf updateRec Is BaseClasses.ICacheableRecord Then
                     CType(updateRec, BaseClasses.ICacheableRecord).IsAutoSaveEnabled = True
+                    SqlTransaction.GetExistingTransaction().CacheRecord(CType(updateRec, BaseClasses.ICacheableRecord), False)
                 Else
                     updateRec.Create()
                 End If
