@@ -253,6 +253,27 @@ Public Class WebSiteTests
     End Sub
 
     <Fact>
+    Public Sub TableEditPageInsertsARowAddedAndFilledIn()
+        Dim name As String = "Bagel " & DateTime.Now.Ticks.ToString()
+        Dim s As New FormSession("/EditProductsTable.aspx")
+        s.Post(button:="Products$Add")
+        ' The added row is the last of the page.
+        Dim row As String = Regex.Matches(s.Html, "name=""([^""]*\$Row\$)ProductName""").Cast(Of Match)().Last().Groups(1).Value
+        s.Fields(row & "ProductName") = name
+        s.Fields(row & "UnitPrice") = "1.10"
+        s.Fields(row & "Category") = "Bakery"
+        s.Fields(row & "InStock") = "on"
+        s.Post(button:="Products$Save")
+        Assert.Equal(200, s.Status)
+
+        Dim r As New FormSession("/EditProducts.aspx?ProductID=" & ProductId(name))
+        Assert.Equal("Bakery", r.Fields(r.FieldName("Category")))
+        Assert.True(r.Fields.ContainsKey(r.FieldName("InStock")))
+        r.Post(button:="ProductRecord$DeleteButton")
+        Assert.Equal(302, r.Status)
+    End Sub
+
+    <Fact>
     Public Sub RecordPageRefusesAnEmptyNameAndAMalformedEmail()
         Dim r As New FormSession("/EditProducts.aspx?ProductID=1")
         r.SetField("ProductName", "")
