@@ -209,6 +209,21 @@ Public Class WebPageTests
         Public Overrides Sub SendKnownResponseHeader(index As Integer, value As String)
             Headers(System.Web.HttpWorkerRequest.GetKnownResponseHeaderName(index)) = value
         End Sub
+        ' A form to post and the session's cookie, if any.
+        Public Form As Byte(), Cookie As String
+        Public Overrides Function GetHttpVerbName() As String
+            Return If(Form Is Nothing, "GET", "POST")
+        End Function
+        Public Overrides Function GetPreloadedEntityBody() As Byte()
+            Return Form
+        End Function
+        Public Overrides Function GetKnownRequestHeader(index As Integer) As String
+            If index = HeaderCookie Then Return Cookie
+            If Form Is Nothing Then Return MyBase.GetKnownRequestHeader(index)
+            If index = HeaderContentType Then Return "application/x-www-form-urlencoded"
+            If index = HeaderContentLength Then Return Form.Length.ToString()
+            Return MyBase.GetKnownRequestHeader(index)
+        End Function
     End Class
 
     <Fact>
@@ -253,6 +268,43 @@ Public Class WebPageTests
         System.Web.HttpRuntime.ProcessRequest(req)
         Assert.Equal(302, req.Status)
         Assert.EndsWith("/Shared/Error.aspx", req.Headers("Location"))
+    End Sub
+
+    ''' <summary>A page with a quick selector that notes, on a postback, what its callers read of it.</summary>
+    Public Class QuickSelectorPage
+        Inherits BasePage
+        Public Shared Noted As String
+        Protected Overrides Sub OnLoad(e As EventArgs)
+            MyBase.OnLoad(e)
+            Dim qs As WC.QuickSelector = CType(FindControl("QS"), WC.QuickSelector)
+            If IsPostBack Then Noted = MiscUtils.IsValueSelectedPageRequest(qs) & "|" & MiscUtils.GetValueSelectedPageRequest(qs) & "|" & qs.SelectedValue
+        End Sub
+    End Class
+
+    <Fact>
+    Public Sub AQuickSelectorTakesItsItemsFromItsPostedValue()
+        If RunHosted(Me, NameOf(AQuickSelectorTakesItsItemsFromItsPostedValue),
+                     "SecurityDisabled", "True", "RoleManagement", "None", "WebServer", "https://shop.example") Then Return
+        System.IO.File.WriteAllText(System.IO.Path.Combine(System.Web.HttpRuntime.AppDomainAppPath, "Quick.aspx"),
+            "<%@ Page Language=""C#"" Inherits=""WebPageTests+QuickSelectorPage"" %><%@ Assembly Name=""App.Tests"" %>" &
+            "<%@ Register TagPrefix=""bc"" Namespace=""BaseClasses.Web.UI.WebControls"" Assembly=""BaseClasses"" %>" &
+            "<form runat=""server""><bc:QuickSelector ID=""QS"" runat=""server"" /></form>")
+        Dim body As New System.IO.StringWriter()
+        Dim first As New RecordingRequest("Quick.aspx", body)
+        System.Web.HttpRuntime.ProcessRequest(first)
+        Assert.Contains("name=""QS$Value"" value=""{&quot;List&quot;:[]}""", body.ToString())
+
+        ' Noted: IsValueSelectedPageRequest|GetValueSelectedPageRequest|SelectedValue.
+        For Each posted As String() In {({"{""List"":[{""Value"":""Dairy"",""Text"":""Dairy""}]}", "True|Dairy|Dairy"}), ({"", "False||"})}
+            ' The page's own hidden fields go back with the selector's.
+            Dim form As String = "QS%24Value=" & System.Web.HttpUtility.UrlEncode(posted(0))
+            For Each m As System.Text.RegularExpressions.Match In System.Text.RegularExpressions.Regex.Matches(body.ToString(), "name=""(__\w+)""[^>]* value=""([^""]*)""")
+                form &= "&" & m.Groups(1).Value & "=" & System.Web.HttpUtility.UrlEncode(System.Web.HttpUtility.HtmlDecode(m.Groups(2).Value))
+            Next
+            System.Web.HttpRuntime.ProcessRequest(New RecordingRequest("Quick.aspx", New System.IO.StringWriter()) With {
+                .Form = Text.Encoding.UTF8.GetBytes(form), .Cookie = first.Headers("Set-Cookie").Split(";"c)(0)})
+            Assert.Equal(posted(1), QuickSelectorPage.Noted)
+        Next
     End Sub
 
 End Class
