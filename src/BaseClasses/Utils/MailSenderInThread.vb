@@ -29,7 +29,7 @@ Public Class MailSenderInThread
         Dim relativeUrl As String = page.Request.Url.LocalPath
         Dim urlParts As String() = relativeUrl.Split("/"c)
         If urlParts.Length >= 2 Then
-            relativeUrl = urlParts(urlParts.Length - 2) + "/" + urlParts(urlParts.Length - 1)
+            relativeUrl = (urlParts(urlParts.Length - 2) + "/" + urlParts(urlParts.Length - 1)).TrimStart("/"c)
         End If
 
         Dim siteRootUrl As String = ""
