@@ -289,7 +289,7 @@ Public Class MailSender
             End If
 
             ' Either a body or at least one alternate view is enough.
-            If (Body.Length + AlternateViews.Count) < 1 Then
+            If (Len(Body) + AlternateViews.Count) < 1 Then
                 Throw New InvalidOperationException("You need to set up (content).")
             End If
 
