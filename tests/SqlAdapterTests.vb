@@ -130,6 +130,12 @@ Public Class SqlAdapterTests
         Public Function PageQuery(ByVal t As TableDefinition, ByVal filter As BaseFilter, ByVal startIndex As Integer, ByVal pageSize As Integer) As String
             Return GetRecordValuesQuery(t, AllColumns(t), AllColumns(t), New SqlBuilderColumnSelection(False, False), Nothing, filter, Nothing, Nothing, startIndex, pageSize)
         End Function
+        Public Function InsertCommand(ByVal t As TableDefinition) As String
+            Dim connection As New System.Data.SqlClient.SqlConnection("Server=x")
+            Dim command As IDbCommand = SqlProvider.GetCommand(Nothing, connection)
+            EncodeInsert(command, connection, t, New RecordValue(4), New Boolean() {False, True, False, False})
+            Return command.CommandText
+        End Function
     End Class
 
     Private Class OracleText
@@ -146,6 +152,13 @@ Public Class SqlAdapterTests
         Assert.Contains("ROW_NUMBER() OVER (ORDER BY [Products_].[COL_1] Asc) AS [IS_ROWNUM_COL]", sql)
         Assert.Contains("WHERE [IS_ROWNUM_COL] > 20 AND [IS_ROWNUM_COL] <= 30 ORDER BY [IS_ROWNUM_COL]", sql)
         Assert.Contains("[Products_].[Category] = 'Drinks'", sql)
+    End Sub
+
+    <Fact>
+    Public Sub SqlServerInsertSelectsTheNewIdentityInTheSameBatch()
+        Dim sql As String = New SqlServerText().InsertCommand(Products(AdapterMetaData.SQLAdapterType.SQLServer))
+        Assert.StartsWith("INSERT INTO [Products] ([ProductName],[Category],[UnitPrice])", sql)
+        Assert.EndsWith("; SELECT SCOPE_IDENTITY()", sql)
     End Sub
 
     <Fact>

@@ -252,27 +252,29 @@ Namespace BaseClasses.Data.SqlProvider
 
         ''' <summary>
         ''' Inserts the record and returns its key: an identity value is read back on the same
-        ''' connection, and the other primary key values come from recVal. Returns Nothing when no
-        ''' key element was collected.
+        ''' connection (over SqlClient by the insert's own command, see EncodeInsert), and the other
+        ''' primary key values come from recVal. Returns Nothing when no key element was collected.
         ''' </summary>
         Public Overridable Function InsertRecord(ByVal table As TableDefinition, ByVal recVal As RecordValue, ByVal columnsChanged() As Boolean) As KeyValue Implements IRelationalDataAdapter.InsertRecord
             Dim sql As String = ""
             Dim connection As IDbConnection = Nothing
             Try
                 Dim command As IDbCommand = GetCommand(connection, True)
-                Dim hasIdentityColumn As Boolean = False
-                RDbAdapterUtils.EncodeSQLInsert(command, connection, table, recVal, columnsChanged, GenArgs, hasIdentityColumn)
+                Dim hasIdentityColumn As Boolean = EncodeInsert(command, connection, table, recVal, columnsChanged)
                 sql = command.CommandText
+                Dim identityInBatch As Boolean = sql.EndsWith("SELECT SCOPE_IDENTITY()", StringComparison.InvariantCulture)
 
                 Dim outputValue As Object = Nothing
+                Dim identityValue As Object = Nothing
                 If sql.IndexOf("OUTPUT INSERTED.", StringComparison.InvariantCulture) >= 0 Then
                     outputValue = command.ExecuteScalar()
+                ElseIf identityInBatch Then
+                    identityValue = command.ExecuteScalar()
                 Else
                     SqlTransaction.ExecuteNonQuery(command)
                 End If
 
-                Dim identityValue As Object = Nothing
-                If hasIdentityColumn Then
+                If hasIdentityColumn AndAlso Not identityInBatch Then
                     Dim identityCommand As IDbCommand = GetCommand(connection, True)
                     identityCommand.CommandText = RDbAdapterUtils.EncodeGetSQLIdentity(Me.AdapterMetaData.AdapterType, connection)
                     identityValue = identityCommand.ExecuteScalar()
@@ -302,6 +304,20 @@ Namespace BaseClasses.Data.SqlProvider
             Catch ex As Exception
                 Throw LogAndConvert(ex, "InsertRecord", sql, connection, "Unable to create record. ")
             End Try
+        End Function
+
+        ''' <summary>
+        ''' Writes the INSERT of recVal into command; True when the table has an identity column.
+        ''' SqlClient runs a parameterised command through sp_executesql, a batch of its own, so the
+        ''' SCOPE_IDENTITY() of a second command is NULL: over SqlClient the INSERT selects it itself.
+        ''' </summary>
+        Protected Function EncodeInsert(ByVal command As IDbCommand, ByVal connection As IDbConnection, ByVal table As TableDefinition, ByVal recVal As RecordValue, ByVal columnsChanged() As Boolean) As Boolean
+            Dim hasIdentityColumn As Boolean = False
+            RDbAdapterUtils.EncodeSQLInsert(command, connection, table, recVal, columnsChanged, GenArgs, hasIdentityColumn)
+            If hasIdentityColumn AndAlso TypeOf connection Is System.Data.SqlClient.SqlConnection Then
+                command.CommandText &= "; SELECT SCOPE_IDENTITY()"
+            End If
+            Return hasIdentityColumn
         End Function
 
         ''' <summary>
