@@ -155,6 +155,14 @@ Public Class SqlAdapterTests
     End Sub
 
     <Fact>
+    Public Sub SqlServerPagesAnUnsortedSelectWithAWellFormedRowNumber()
+        Dim t As TableDefinition = Products(AdapterMetaData.SQLAdapterType.SQLServer)
+        t.PrimaryKey = Nothing
+        t.DefaultSort = Nothing
+        Assert.Contains("ROW_NUMBER() OVER (ORDER BY (SELECT NULL)) AS [IS_ROWNUM_COL]", New SqlServerText().PageQuery(t, Nothing, 0, 10))
+    End Sub
+
+    <Fact>
     Public Sub SqlServerInsertSelectsTheNewIdentityInTheSameBatch()
         Dim sql As String = New SqlServerText().InsertCommand(Products(AdapterMetaData.SQLAdapterType.SQLServer))
         Assert.StartsWith("INSERT INTO [Products] ([ProductName],[Category],[UnitPrice])", sql)

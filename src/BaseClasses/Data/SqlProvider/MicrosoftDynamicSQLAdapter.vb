@@ -513,9 +513,11 @@ Namespace BaseClasses.Data.SqlProvider
 
         ''' <summary>
         ''' SQL Server: numbers the sorted rows with ROW_NUMBER() and keeps those of the page. The
-        ''' row number is the first column, which MakeObjects skips.
+        ''' row number is the first column, which MakeObjects skips. With no sort the rows are
+        ''' numbered in the order they come (ORDER BY (SELECT NULL)).
         ''' </summary>
         Protected Overridable Function GeneratePagingQuery(ByVal outerColumns As String, ByVal innerSql As String, ByVal subQueryAlias As String, ByVal orderByClause As String, ByVal startIndex As Integer, ByVal pageSize As Integer) As String
+            If orderByClause.Trim() = "" Then orderByClause = "(SELECT NULL)"
             Dim rowNumber As String = RDbAdapterUtils.EncodeIdentifier(SQLRowNumberAlias, Me.AdapterMetaData.AdapterType)
             Dim numbered As String = String.Format("SELECT ROW_NUMBER() OVER (ORDER BY {0}) AS {1}, {2} FROM ( {3} ) {4}", orderByClause, rowNumber, outerColumns, innerSql, subQueryAlias)
             Return String.Format("SELECT * FROM ( {0} ) {1} WHERE {2} > {3} AND {2} <= {4} ORDER BY {2}", numbered, RDbAdapterUtils.EncodeIdentifier("IS_PAGE", Me.AdapterMetaData.AdapterType), rowNumber, startIndex, startIndex + pageSize)
