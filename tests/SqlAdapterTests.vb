@@ -138,6 +138,13 @@ Public Class SqlAdapterTests
         End Function
     End Class
 
+    Private Class AccessText
+        Inherits DynamicAccessAdapter
+        Public Function PageQuery(ByVal t As TableDefinition, ByVal startIndex As Integer, ByVal pageSize As Integer) As String
+            Return GetRecordValuesQuery(t, AllColumns(t), AllColumns(t), New SqlBuilderColumnSelection(False, False), Nothing, Nothing, Nothing, Nothing, startIndex, pageSize)
+        End Function
+    End Class
+
     Private Class OracleText
         Inherits Oracle9DynamicSQLAdapter
         Public Function PageQuery(ByVal startIndex As Integer, ByVal count As Integer) As String
@@ -167,6 +174,15 @@ Public Class SqlAdapterTests
         Dim sql As String = New SqlServerText().InsertCommand(Products(AdapterMetaData.SQLAdapterType.SQLServer))
         Assert.StartsWith("INSERT INTO [Products] ([ProductName],[Category],[UnitPrice])", sql)
         Assert.EndsWith("; SELECT SCOPE_IDENTITY()", sql)
+    End Sub
+
+    <Fact>
+    Public Sub AccessPagesWithTopFromTheFirstRow()
+        Dim sql As String = New AccessText().PageQuery(Products(AdapterMetaData.SQLAdapterType.Access), 20, 10)
+        Assert.StartsWith("SELECT TOP 30 [Products_].[COL_1], [Products_].[COL_2]", sql)
+        Assert.EndsWith("ORDER BY [Products_].[COL_1] Asc", sql)
+        Assert.DoesNotContain("ROW_NUMBER", sql)
+        Assert.DoesNotContain("OFFSET", sql)
     End Sub
 
     <Fact>

@@ -130,6 +130,8 @@ Namespace BaseClasses.Data.SqlProvider
 
             Dim pageSize As Integer = Math.Min(totalCount - startIndex, count)
             Dim pagingQuery As String = GetRecordValuesQuery(table, requestedSelection, workingSelection, distinctSelection, join, filter, groupBy, sortOrder, startIndex, pageSize)
+            ' Access's page starts at the first row (GeneratePagingQuery): the rows before it are skipped.
+            Dim skippedRows As Integer = If(Me.AdapterMetaData.AdapterType = AdapterMetaData.SQLAdapterType.Access, startIndex, 0)
 
             Dim reader As IDataReader = Nothing
             Dim connection As IDbConnection = Nothing
@@ -138,10 +140,13 @@ Namespace BaseClasses.Data.SqlProvider
                 command.CommandText = pagingQuery
 
                 Dim behavior As CommandBehavior = CommandBehavior.SingleResult Or CommandBehavior.SequentialAccess
-                If count < 2 Then
+                If count < 2 AndAlso skippedRows = 0 Then
                     behavior = behavior Or CommandBehavior.SingleRow
                 End If
                 reader = SqlTransaction.ExecuteReader(command, behavior)
+                For skipped As Integer = 1 To skippedRows
+                    reader.Read()
+                Next
 
                 Dim records As ArrayList = New ArrayList(Math.Min(pageSize, RDbAdapterUtils.MAX_INITIAL_RESULTLIST_ALLOCATION))
                 RDbAdapterUtils.MakeObjects(requestedSelection, reader, records, pageSize)
@@ -514,9 +519,14 @@ Namespace BaseClasses.Data.SqlProvider
         ''' <summary>
         ''' SQL Server: numbers the sorted rows with ROW_NUMBER() and keeps those of the page. The
         ''' row number is the first column, which MakeObjects skips. With no sort the rows are
-        ''' numbered in the order they come (ORDER BY (SELECT NULL)).
+        ''' numbered in the order they come (ORDER BY (SELECT NULL)). Access has neither ROW_NUMBER
+        ''' nor OFFSET: TOP reads the sorted rows up to the end of the page, and GetRecordValues
+        ''' skips those before it.
         ''' </summary>
         Protected Overridable Function GeneratePagingQuery(ByVal outerColumns As String, ByVal innerSql As String, ByVal subQueryAlias As String, ByVal orderByClause As String, ByVal startIndex As Integer, ByVal pageSize As Integer) As String
+            If Me.AdapterMetaData.AdapterType = AdapterMetaData.SQLAdapterType.Access Then
+                Return String.Format("SELECT TOP {0} {1} FROM ( {2} ) {3} {4}", startIndex + pageSize, outerColumns, innerSql, subQueryAlias, If(orderByClause.Trim() = "", "", "ORDER BY " & orderByClause))
+            End If
             If orderByClause.Trim() = "" Then orderByClause = "(SELECT NULL)"
             Dim rowNumber As String = RDbAdapterUtils.EncodeIdentifier(SQLRowNumberAlias, Me.AdapterMetaData.AdapterType)
             Dim numbered As String = String.Format("SELECT ROW_NUMBER() OVER (ORDER BY {0}) AS {1}, {2} FROM ( {3} ) {4}", orderByClause, rowNumber, outerColumns, innerSql, subQueryAlias)
