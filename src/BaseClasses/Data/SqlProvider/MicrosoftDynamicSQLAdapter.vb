@@ -130,6 +130,8 @@ Namespace BaseClasses.Data.SqlProvider
 
             Dim pageSize As Integer = Math.Min(totalCount - startIndex, count)
             Dim pagingQuery As String = GetRecordValuesQuery(table, requestedSelection, workingSelection, distinctSelection, join, filter, groupBy, sortOrder, startIndex, pageSize)
+            ' Access's page starts at the first row (GeneratePagingQuery): the rows before it are skipped.
+            Dim skippedRows As Integer = If(Me.AdapterMetaData.AdapterType = AdapterMetaData.SQLAdapterType.Access, startIndex, 0)
 
             Dim reader As IDataReader = Nothing
             Dim connection As IDbConnection = Nothing
@@ -138,10 +140,13 @@ Namespace BaseClasses.Data.SqlProvider
                 command.CommandText = pagingQuery
 
                 Dim behavior As CommandBehavior = CommandBehavior.SingleResult Or CommandBehavior.SequentialAccess
-                If count < 2 Then
+                If count < 2 AndAlso skippedRows = 0 Then
                     behavior = behavior Or CommandBehavior.SingleRow
                 End If
                 reader = SqlTransaction.ExecuteReader(command, behavior)
+                For skipped As Integer = 1 To skippedRows
+                    reader.Read()
+                Next
 
                 Dim records As ArrayList = New ArrayList(Math.Min(pageSize, RDbAdapterUtils.MAX_INITIAL_RESULTLIST_ALLOCATION))
                 RDbAdapterUtils.MakeObjects(requestedSelection, reader, records, pageSize)
@@ -252,27 +257,29 @@ Namespace BaseClasses.Data.SqlProvider
 
         ''' <summary>
         ''' Inserts the record and returns its key: an identity value is read back on the same
-        ''' connection, and the other primary key values come from recVal. Returns Nothing when no
-        ''' key element was collected.
+        ''' connection (over SqlClient by the insert's own command, see EncodeInsert), and the other
+        ''' primary key values come from recVal. Returns Nothing when no key element was collected.
         ''' </summary>
         Public Overridable Function InsertRecord(ByVal table As TableDefinition, ByVal recVal As RecordValue, ByVal columnsChanged() As Boolean) As KeyValue Implements IRelationalDataAdapter.InsertRecord
             Dim sql As String = ""
             Dim connection As IDbConnection = Nothing
             Try
                 Dim command As IDbCommand = GetCommand(connection, True)
-                Dim hasIdentityColumn As Boolean = False
-                RDbAdapterUtils.EncodeSQLInsert(command, connection, table, recVal, columnsChanged, GenArgs, hasIdentityColumn)
+                Dim hasIdentityColumn As Boolean = EncodeInsert(command, connection, table, recVal, columnsChanged)
                 sql = command.CommandText
+                Dim identityInBatch As Boolean = sql.EndsWith("SELECT SCOPE_IDENTITY()", StringComparison.InvariantCulture)
 
                 Dim outputValue As Object = Nothing
+                Dim identityValue As Object = Nothing
                 If sql.IndexOf("OUTPUT INSERTED.", StringComparison.InvariantCulture) >= 0 Then
                     outputValue = command.ExecuteScalar()
+                ElseIf identityInBatch Then
+                    identityValue = command.ExecuteScalar()
                 Else
                     SqlTransaction.ExecuteNonQuery(command)
                 End If
 
-                Dim identityValue As Object = Nothing
-                If hasIdentityColumn Then
+                If hasIdentityColumn AndAlso Not identityInBatch Then
                     Dim identityCommand As IDbCommand = GetCommand(connection, True)
                     identityCommand.CommandText = RDbAdapterUtils.EncodeGetSQLIdentity(Me.AdapterMetaData.AdapterType, connection)
                     identityValue = identityCommand.ExecuteScalar()
@@ -302,6 +309,20 @@ Namespace BaseClasses.Data.SqlProvider
             Catch ex As Exception
                 Throw LogAndConvert(ex, "InsertRecord", sql, connection, "Unable to create record. ")
             End Try
+        End Function
+
+        ''' <summary>
+        ''' Writes the INSERT of recVal into command; True when the table has an identity column.
+        ''' SqlClient runs a parameterised command through sp_executesql, a batch of its own, so the
+        ''' SCOPE_IDENTITY() of a second command is NULL: over SqlClient the INSERT selects it itself.
+        ''' </summary>
+        Protected Function EncodeInsert(ByVal command As IDbCommand, ByVal connection As IDbConnection, ByVal table As TableDefinition, ByVal recVal As RecordValue, ByVal columnsChanged() As Boolean) As Boolean
+            Dim hasIdentityColumn As Boolean = False
+            RDbAdapterUtils.EncodeSQLInsert(command, connection, table, recVal, columnsChanged, GenArgs, hasIdentityColumn)
+            If hasIdentityColumn AndAlso TypeOf connection Is System.Data.SqlClient.SqlConnection Then
+                command.CommandText &= "; SELECT SCOPE_IDENTITY()"
+            End If
+            Return hasIdentityColumn
         End Function
 
         ''' <summary>
@@ -497,9 +518,16 @@ Namespace BaseClasses.Data.SqlProvider
 
         ''' <summary>
         ''' SQL Server: numbers the sorted rows with ROW_NUMBER() and keeps those of the page. The
-        ''' row number is the first column, which MakeObjects skips.
+        ''' row number is the first column, which MakeObjects skips. With no sort the rows are
+        ''' numbered in the order they come (ORDER BY (SELECT NULL)). Access has neither ROW_NUMBER
+        ''' nor OFFSET: TOP reads the sorted rows up to the end of the page, and GetRecordValues
+        ''' skips those before it.
         ''' </summary>
         Protected Overridable Function GeneratePagingQuery(ByVal outerColumns As String, ByVal innerSql As String, ByVal subQueryAlias As String, ByVal orderByClause As String, ByVal startIndex As Integer, ByVal pageSize As Integer) As String
+            If Me.AdapterMetaData.AdapterType = AdapterMetaData.SQLAdapterType.Access Then
+                Return String.Format("SELECT TOP {0} {1} FROM ( {2} ) {3} {4}", startIndex + pageSize, outerColumns, innerSql, subQueryAlias, If(orderByClause.Trim() = "", "", "ORDER BY " & orderByClause))
+            End If
+            If orderByClause.Trim() = "" Then orderByClause = "(SELECT NULL)"
             Dim rowNumber As String = RDbAdapterUtils.EncodeIdentifier(SQLRowNumberAlias, Me.AdapterMetaData.AdapterType)
             Dim numbered As String = String.Format("SELECT ROW_NUMBER() OVER (ORDER BY {0}) AS {1}, {2} FROM ( {3} ) {4}", orderByClause, rowNumber, outerColumns, innerSql, subQueryAlias)
             Return String.Format("SELECT * FROM ( {0} ) {1} WHERE {2} > {3} AND {2} <= {4} ORDER BY {2}", numbered, RDbAdapterUtils.EncodeIdentifier("IS_PAGE", Me.AdapterMetaData.AdapterType), rowNumber, startIndex, startIndex + pageSize)
