@@ -1231,11 +1231,12 @@ Lset:
                     End If
             End Select
 
-            ' An expression that is not DK, ID or PK must contain a colon; without one IndexOf
-            ' returns -1 and Substring throws ArgumentOutOfRangeException. The prefix is compared
+            ' An expression that is not DK, ID or PK and has no colon names a column, as the tokens
+            ' of a redirect URL do: "ProductID" is read as "FV:ProductID". The prefix is compared
             ' case-sensitively here, although DK, ID and PK were matched case-insensitively above,
             ' so "fv:Price" reaches Case Else while "FV:Price" gives prefix "FV" and column name
             ' "Price".
+            If expression.IndexOf(":"c) < 0 Then expression = PREFIX_FV & ":" & expression
             Dim prefix As String = expression.Substring(0, expression.IndexOf(":"c))
             Select Case prefix
 
