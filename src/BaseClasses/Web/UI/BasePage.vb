@@ -1725,9 +1725,11 @@ Namespace BaseClasses.Web.UI
     ''' <summary>
     ''' Follows the redirect an event asks for: "back" and "backwithupdate" return to the previous
     ''' page, "close" and "closewindow" close the window, any other URL is redirected to. A URL
-    ''' longer than 1800 characters is ignored.
+    ''' longer than 1800 characters is ignored. The {tokens} of the URL are first resolved by the
+    ''' record or table control that is the default consumer of the event's source, if any.
     ''' </summary>
     Protected Friend Overridable Sub RedirectAfterEvent(ByVal args As ApplicationEventArgs)
+        ModifyRedirectUrl(TryCast(MiscUtils.GetEventConsumerComponent(TryCast(args.EventSource, Control)), Control), args)
         Dim redirectUrl As String = args.RedirectUrl
         If IsNothing(redirectUrl) Then Return
         If redirectUrl.Length > 1800 Then Exit Sub
