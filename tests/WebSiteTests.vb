@@ -451,6 +451,16 @@ Public Class WebSiteTests
     End Sub
 
     <Fact>
+    Public Sub ButtonsOfARecordRedirectWithTheTokensOfTheirUrlFilledFromIt()
+        Dim s As New FormSession("/ProductPages.aspx?ProductID=4")
+        s.Post(button:="ProductRecord$ChoicesButton")
+        Assert.EndsWith("/ProductChoices.aspx?ProductID=4", s.Location)
+        s.Open("/ProductPages.aspx?ProductID=4")
+        s.Post(button:="ProductRecord$ContactButton")
+        Assert.EndsWith("/ProductContact.aspx?ProductID=4", s.Location)
+    End Sub
+
+    <Fact>
     Public Sub RecordPageSavesTheContentOfAnUploadedFile()
         Dim name As String = "Honey " & DateTime.Now.Ticks.ToString()
         Dim r As New FormSession("/EditProducts.aspx")
