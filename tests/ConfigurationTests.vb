@@ -18,12 +18,16 @@ Public Class ConfigurationTests
 
     <Fact>
     Public Sub PageUrlsKeepRootedOnesAndFallBackWhenNotSet()
-        If RunHosted(Me, NameOf(PageUrlsKeepRootedOnesAndFallBackWhenNotSet)) Then Return
+        ' The page URLs are resolved once, by the first use of the settings in an application;
+        ' the repeated SignInPageUrl gives this test an application of its own, where that first
+        ' use is in the request below, and not in a test beside it with or without a request.
+        If RunHosted(Me, NameOf(PageUrlsKeepRootedOnesAndFallBackWhenNotSet), "SignInPageUrl", "Security/SignIn.aspx") Then Return
+        System.Web.HttpContext.Current = New System.Web.HttpContext(New System.Web.Hosting.SimpleWorkerRequest("Default.aspx", "", New System.IO.StringWriter()))
         Dim s As ApplicationSettings = ApplicationSettings.Current
-        ' A relative URL gets the application root ("/" here; none outside a request).
-        Assert.Equal(s.AppRootPath & "Security/SignIn.aspx", s.SignInPageUrl)
+        ' A relative URL gets the application root, "/".
+        Assert.Equal("/Security/SignIn.aspx", s.SignInPageUrl)
         Assert.Equal("/Shared/Error.aspx", s.ErrorPageUrl)
-        Assert.Equal(s.AppRootPath & "Shared/Forbidden.aspx", s.ForbiddenPageUrl)
+        Assert.Equal("/Shared/Forbidden.aspx", s.ForbiddenPageUrl)
         Assert.Equal(s.SignInPageUrl, s.MobileSignInPageUrl)
     End Sub
 
