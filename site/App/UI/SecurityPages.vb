@@ -16,10 +16,8 @@ Namespace BackEndExample.UI
             Dim userName As String = CType(FindControlRecursively("UserName"), TextBox).Text
             Dim password As String = CType(FindControlRecursively("Password"), TextBox).Text
             Dim errorMessage As String = ""
-            Dim nextPage As String = CStr(Session("LastPageBeforeLogin"))
             If Me.CurrentSecurity.SetLoginInfo(userName, password, errorMessage) Then
-                If String.IsNullOrEmpty(nextPage) Then nextPage = ApplicationSettings.Current.DefaultPageUrl
-                Response.Redirect(nextPage, False)
+                Me.RedirectBack()
             Else
                 If String.IsNullOrEmpty(errorMessage) Then errorMessage = AppResources.GetResourceValue("SignInRefused", Nothing)
                 CType(FindControlRecursively("Message"), Label).Text = errorMessage
