@@ -1321,31 +1321,20 @@ Lset:
 
 #Region "RecordBase methods"
         ''' <summary>
-        ''' The record as an element named name, with one child element a column, named by the
-        ''' column's internal name and holding its value as text (empty for a null value).
+        ''' The record as an element named name, holding its RecordValue as
+        ''' XmlDataObjectDefinition.SerializeRecordValueToXmlElement writes it.
         ''' </summary>
         Public Function SerializeXML(ByVal name As String) As System.Xml.XmlElement
             Dim elem As System.Xml.XmlElement = XmlDataObjectDefinition.MakeXmlElementNode(name)
-            For Each col As BaseColumn In Me.TableAccess.SelectedColumns
-                Dim val As ColumnValue = Me.GetInternalValue(col)
-                Dim text As String = ""
-                If Not IsNothing(val) AndAlso Not val.IsNull Then text = val.ToString()
-                elem.AppendChild(XmlDataObjectDefinition.MakeXmlElementNode(col.InternalName, text))
-            Next
+            elem.AppendChild(XmlDataObjectDefinition.SerializeRecordValueToXmlElement(Me.RecordValue))
             Return elem
         End Function
 
         ''' <summary>
-        ''' Read the column values back from the form SerializeXML writes.
+        ''' Read the record's values back from the form SerializeXML writes.
         ''' </summary>
         Public Sub DeSerializeFromXml(ByVal xml As String)
-            Dim elem As System.Xml.XmlElement = XmlDataObjectDefinition.MakeXmlElementFromString(xml)
-            For Each col As BaseColumn In Me.TableAccess.SelectedColumns
-                Dim child As System.Xml.XmlElement = elem(col.InternalName)
-                If Not IsNothing(child) Then
-                    Me.SetInternalValue(col, col.ParseDatabaseValue(child.InnerText))
-                End If
-            Next
+            Me.RecordValue = XmlDataObjectDefinition.DeserializeRecordValueFromXmlElement(XmlDataObjectDefinition.MakeXmlElementFromString(xml), XmlDataObjectDefinition.IML_TAG_RECORDVALUE)
         End Sub
 
         Public Function GetValue(fieldName As String) As ColumnValue
