@@ -96,11 +96,7 @@ Namespace BaseClasses.Web.UI.WebControls
             ByVal postCollection As System.Collections.Specialized.NameValueCollection) As Boolean
             Dim f As System.Web.HttpPostedFile = Page.Request.Files(postDataKey)
             If IsNothing(f) OrElse f.ContentLength < 1 Then Return False
-            Dim bytes(f.ContentLength - 1) As Byte
-            f.InputStream.Read(bytes, 0, bytes.Length)
-            Dim content As String = BaseClasses.Data.BinaryColumn.ToHexString(bytes)
-            If f.ContentType.StartsWith("text/") Then content = System.Text.Encoding.UTF8.GetString(bytes)
-            SetFile(New HttpPostedFileInfo(content, f.FileName, f.ContentType))
+            SetFile(New HttpPostedFileInfo(GetFileContent(f), f.FileName, f.ContentType))
             Return True
         End Function
 
