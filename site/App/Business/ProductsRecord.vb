@@ -15,10 +15,6 @@ Namespace BackEndExample.Business
             MyBase.New(ProductsTable.Instance)
         End Sub
 
-        Public Sub New(ByVal ta As PrimaryKeyTable)
-            MyBase.New(ta)
-        End Sub
-
     End Class
 
 End Namespace

@@ -41,12 +41,6 @@ Namespace BackEndExample.Business
             Me.RecordClassName = ProductsRecord.TypeName
         End Sub
 
-        Public Shared ReadOnly Property ProductIDColumn As BaseColumn
-            Get
-                Return Instance.TableDefinition.ColumnList.GetByAnyName("ProductID")
-            End Get
-        End Property
-
         Public Shared ReadOnly Property ProductNameColumn As BaseColumn
             Get
                 Return Instance.TableDefinition.ColumnList.GetByAnyName("ProductName")

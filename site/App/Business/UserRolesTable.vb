@@ -57,10 +57,6 @@ Namespace BackEndExample.Business
             MyBase.New(UserRolesTable.Instance)
         End Sub
 
-        Public Sub New(ByVal ta As PrimaryKeyTable)
-            MyBase.New(ta)
-        End Sub
-
         Public Function GetUserId() As String Implements IUserRecord.GetUserId
             Return Me.GetString(UserRolesTable.Instance.UserIdColumn)
         End Function

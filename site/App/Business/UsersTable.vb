@@ -80,10 +80,6 @@ Namespace BackEndExample.Business
             MyBase.New(UsersTable.Instance)
         End Sub
 
-        Public Sub New(ByVal ta As PrimaryKeyTable)
-            MyBase.New(ta)
-        End Sub
-
         Public Function GetUserId() As String Implements IUserRecord.GetUserId
             Return Me.GetString(UsersTable.Instance.UserIdColumn)
         End Function
