@@ -196,15 +196,18 @@ End Class
 
 Public Class DataCoreTests
 
-    Private Shared ReadOnly Connection As BaseClasses.Configuration.DatabaseConnection
+    Friend Shared ReadOnly Connection As BaseClasses.Configuration.DatabaseConnection
 
     ' Under Mono, the first use of System.Web in the test run (here HtmlDecode while the table
     ' definition is read) swaps the configuration for the web one, which in the test host has none
     ' of App.config's connection strings; the connection is therefore read from the test
     ' assembly's own config file and handed to each transaction.
+    ' A hosted application (HostedTestApplication) has no such file and reads its Web.config.
     Shared Sub New()
+        Dim file As String = GetType(DataCoreTests).Assembly.Location & ".config"
+        If Not System.IO.File.Exists(file) Then Return
         Dim doc As New System.Xml.XmlDocument()
-        doc.Load(GetType(DataCoreTests).Assembly.Location & ".config")
+        doc.Load(file)
         Dim add As System.Xml.XmlElement = CType(doc.SelectSingleNode("/configuration/connectionStrings/add[@name='DatabaseBackEnd']"), System.Xml.XmlElement)
         Connection = BaseClasses.Configuration.DatabaseConnection.Parse(add.GetAttribute("name"), add.GetAttribute("connectionString"), add.GetAttribute("providerName"))
     End Sub
@@ -381,9 +384,9 @@ Public Class DataCoreTests
     End Sub
 
     ' Work that is rolled back, so that no row stays behind.
-    Private Shared Function RolledBack(Of TResult)(ByVal work As Func(Of TResult)) As TResult
+    Friend Shared Function RolledBack(Of TResult)(ByVal work As Func(Of TResult)) As TResult
         DbUtils.StartTransaction()
-        SqlTransaction.GetExistingTransaction().NameStringTable(Connection.ConnectionName) = Connection
+        If Connection IsNot Nothing Then SqlTransaction.GetExistingTransaction().NameStringTable(Connection.ConnectionName) = Connection
         Try
             Return work()
         Finally

@@ -7,32 +7,8 @@ Imports BaseClasses.Utils
 ' DataCoreTests.vb.
 Public Class DataRulesTests
 
-    Private Shared ReadOnly Connection As BaseClasses.Configuration.DatabaseConnection
-
-    ' In the test domain the connection is read from the test assembly's config file (see
-    ' DataCoreTests); a hosted application (HostedTestApplication) reads it from its Web.config.
-    Shared Sub New()
-        Dim file As String = GetType(DataRulesTests).Assembly.Location & ".config"
-        If Not System.IO.File.Exists(file) Then Return
-        Dim doc As New System.Xml.XmlDocument()
-        doc.Load(file)
-        Dim add As System.Xml.XmlElement = CType(doc.SelectSingleNode("/configuration/connectionStrings/add[@name='DatabaseBackEnd']"), System.Xml.XmlElement)
-        Connection = BaseClasses.Configuration.DatabaseConnection.Parse(add.GetAttribute("name"), add.GetAttribute("connectionString"), add.GetAttribute("providerName"))
-    End Sub
-
     Private Shared Function T() As DataCoreProductsTable
         Return DataCoreProductsTable.Instance
-    End Function
-
-    Private Shared Function RolledBack(Of TResult)(ByVal work As Func(Of TResult)) As TResult
-        DbUtils.StartTransaction()
-        If Connection IsNot Nothing Then SqlTransaction.GetExistingTransaction().NameStringTable(Connection.ConnectionName) = Connection
-        Try
-            Return work()
-        Finally
-            DbUtils.RollBackTransaction()
-            DbUtils.EndTransaction()
-        End Try
     End Function
 
     Private Shared Function Key(ByVal id As Integer) As KeyValue
@@ -44,9 +20,9 @@ Public Class DataRulesTests
     <Fact>
     Public Sub AMissingRowIsReportedWithItsKeyWhenReadOrDeleted()
         If RunHosted(Me, NameOf(AMissingRowIsReportedWithItsKeyWhenReadOrDeleted)) Then Return
-        Dim ex As Exception = Assert.ThrowsAny(Of Exception)(Function() RolledBack(Function() T.GetRecordData(Key(987654), False).GetString(T.Column("ProductName"))))
+        Dim ex As Exception = Assert.ThrowsAny(Of Exception)(Function() DataCoreTests.RolledBack(Function() T.GetRecordData(Key(987654), False).GetString(T.Column("ProductName"))))
         Assert.Contains("987654", ex.Message)
-        ex = Assert.ThrowsAny(Of Exception)(Function() RolledBack(Function()
+        ex = Assert.ThrowsAny(Of Exception)(Function() DataCoreTests.RolledBack(Function()
                                                                       T.DeleteRecordData(Key(987654))
                                                                       Return 0
                                                                   End Function))
@@ -61,7 +37,7 @@ Public Class DataRulesTests
         Assert.Throws(Of InvalidOperationException)(Sub() rec.Save())
         Assert.Throws(Of InvalidOperationException)(Function() T.GetRecordData(Key(1), True))
         Assert.Throws(Of InvalidOperationException)(Sub() T.DeleteRecords(Nothing))
-        Assert.Throws(Of InvalidOperationException)(Function() RolledBack(Function()
+        Assert.Throws(Of InvalidOperationException)(Function() DataCoreTests.RolledBack(Function()
                                                                              DataCoreKeylessProducts.Instance.DeleteRecords(Nothing)
                                                                              Return 0
                                                                          End Function))
@@ -69,19 +45,19 @@ Public Class DataRulesTests
 
     <Fact>
     Public Sub ListsRefuseBadPagesKeysAndDistinctSorts()
-        Assert.Throws(Of ArgumentOutOfRangeException)(Function() RolledBack(Function() T.GetRecordList(Nothing, Nothing, -1, 10)))
-        Assert.Throws(Of ArgumentOutOfRangeException)(Function() RolledBack(Function() T.GetRecordList(Nothing, Nothing, 0, BaseTable.MAX_BATCH_SIZE + 1)))
-        Assert.Throws(Of ArgumentException)(Function() RolledBack(Function() T.GetRecordList(New KeyValue() {Key(1), Nothing}, Nothing, Nothing, 0, 10, 0)))
+        Assert.Throws(Of ArgumentOutOfRangeException)(Function() DataCoreTests.RolledBack(Function() T.GetRecordList(Nothing, Nothing, -1, 10)))
+        Assert.Throws(Of ArgumentOutOfRangeException)(Function() DataCoreTests.RolledBack(Function() T.GetRecordList(Nothing, Nothing, 0, BaseTable.MAX_BATCH_SIZE + 1)))
+        Assert.Throws(Of ArgumentException)(Function() DataCoreTests.RolledBack(Function() T.GetRecordList(New KeyValue() {Key(1), Nothing}, Nothing, Nothing, 0, 10, 0)))
         Dim sel As New SqlBuilderColumnSelection(False, True)
         sel.AddColumn(T.Column("Category"))
         Dim byName As New SqlBuilderSortOrder(False, False)
         byName.AddColumn(T.Column("ProductName"), SqlBuilderSortDirection.OrderDir.Asc)
-        Assert.Throws(Of ArgumentException)(Function() RolledBack(Function() T.GetColumnValues(sel, Nothing, byName, 0, 10)))
+        Assert.Throws(Of ArgumentException)(Function() DataCoreTests.RolledBack(Function() T.GetColumnValues(sel, Nothing, byName, 0, 10)))
     End Sub
 
     <Fact>
     Public Sub KeysReadManyRowsOrOneFromTheTransactionCache()
-        Dim names As String = RolledBack(Function()
+        Dim names As String = DataCoreTests.RolledBack(Function()
                                              Dim two As ArrayList = T.GetRecordList(New KeyValue() {Key(4), Key(1)}, Nothing, Nothing, 0, 10, 0)
                                              Dim once As IRecord = T.GetRecordData(Key(5), False)
                                              Dim again As ArrayList = T.GetRecordList(Key(5), Nothing, Nothing, 0, 1, 0)
@@ -107,7 +83,7 @@ Public Class DataRulesTests
         Assert.True(cs.IsValidValue(v))
         Assert.False(cs.IsValidValue(New CheckSumValue("12.5")))
         Assert.Equal(v, cs.ParseValue(cs.FormatValue(v)))
-        Dim kept As CheckSumValue = RolledBack(Function()
+        Dim kept As CheckSumValue = DataCoreTests.RolledBack(Function()
                                                    Dim rec As PrimaryKeyRecord = CType(T.GetRecordData(Key(1), True), PrimaryKeyRecord)
                                                    Assert.Throws(Of ArgumentOutOfRangeException)(Sub() rec.SetCheckSumValue(New CheckSumValue("12.5")))
                                                    rec.SetCheckSumValue(v)
@@ -130,7 +106,7 @@ Public Class DataRulesTests
         where.iAND(T.Column("Category"), BaseFilter.ComparisonOperator.EqualsTo, "Dairy")
         where.AddFilter(New ColumnValueFilter(T.Column("Category"), "Bakery", BaseFilter.ComparisonOperator.EqualsTo, False), CompoundFilter.CompoundingOperators.Or_Operator)
         where.iAND(T.Column("ProductID"), BaseFilter.ComparisonOperator.Less_Than_Or_Equal, "5")
-        Assert.Equal(3L, RolledBack(Function() T.GetRecordListCount(where.GetFilter(), Nothing)))
+        Assert.Equal(3L, DataCoreTests.RolledBack(Function() T.GetRecordListCount(where.GetFilter(), Nothing)))
     End Sub
 
     <Fact>
@@ -169,7 +145,7 @@ Public Class DataRulesTests
         Dim byName As New ColumnValueFilter(r.Column("ProductID"), "Butter", BaseFilter.ComparisonOperator.EqualsTo, True)
         Dim expanded As New SqlBuilderColumnSelection(True, True)
         expanded.AddColumn(r.Column("ProductID"))
-        Dim found As String = RolledBack(Function()
+        Dim found As String = DataCoreTests.RolledBack(Function()
                                              Dim comments As IEnumerable(Of String) = r.GetRecordList(New CompoundFilter(CompoundFilter.CompoundingOperators.And_Operator, byName, seeded), Nothing, 0, 10).Cast(Of IRecord)().Select(Function(x) x.GetString(r.Column("Comment")))
                                              Return String.Join(",", comments) & "|" & String.Join(",", r.GetColumnValues(expanded, seeded, Nothing, 0, 10))
                                          End Function)
@@ -180,7 +156,7 @@ Public Class DataRulesTests
     Public Sub ATransactionBelongsToItsThreadAndEndsOnlyCommittedOrRolledBack()
         DbUtils.StartTransaction()
         Try
-            If Connection IsNot Nothing Then SqlTransaction.GetExistingTransaction().NameStringTable(Connection.ConnectionName) = Connection
+            If DataCoreTests.Connection IsNot Nothing Then SqlTransaction.GetExistingTransaction().NameStringTable(DataCoreTests.Connection.ConnectionName) = DataCoreTests.Connection
             Dim other As SqlTransaction = SqlTransaction.GetExistingTransaction()
             Dim worker As New Threading.Thread(Sub() other = SqlTransaction.GetExistingTransaction())
             worker.Start()
@@ -196,6 +172,6 @@ Public Class DataRulesTests
             DbUtils.EndTransaction()
         End Try
         Assert.Null(SqlTransaction.GetExistingTransaction())
-        Assert.Equal(0L, RolledBack(Function() T.GetRecordListCount(New ColumnValueFilter(T.Column("ProductName"), "Unended milk", BaseFilter.ComparisonOperator.EqualsTo, False), Nothing)))
+        Assert.Equal(0L, DataCoreTests.RolledBack(Function() T.GetRecordListCount(New ColumnValueFilter(T.Column("ProductName"), "Unended milk", BaseFilter.ComparisonOperator.EqualsTo, False), Nothing)))
     End Sub
 End Class
