@@ -154,7 +154,7 @@ Public Class DatabaseConnection
                                 Return ConnectionType.SQLCLIENT
                             Case "System.Data.SqlServerCe"
                                 Return ConnectionType.SQLCECLIENT
-                            Case "System.Data.MySqlClient"
+                            Case "System.Data.MySqlClient", "MySql.Data.MySqlClient"
                                 Return ConnectionType.MYSQLCLIENT
                             Case "System.Data.OracleClient"
                                 Return ConnectionType.ORACLECLIENT
@@ -170,7 +170,7 @@ Public Class DatabaseConnection
                         Return ConnectionType.SQLCLIENT
                     Case "System.Data.SqlServerCe"
                         Return ConnectionType.SQLCECLIENT
-                    Case "System.Data.MySqlClient"
+                    Case "System.Data.MySqlClient", "MySql.Data.MySqlClient"
                         Return ConnectionType.MYSQLCLIENT
                     Case "System.Data.OracleClient"
                         Return ConnectionType.ORACLECLIENT
@@ -693,7 +693,7 @@ Public Class DatabaseConnection
             Return Me.ConnectionName.CompareTo(obj.ConnectionName)
         End If
         If Me.DatabaseName <> obj.DatabaseName Then
-            Return Me.DatabaseName.CompareTo(obj.DatabaseName)
+            Return String.Compare(Me.DatabaseName, obj.DatabaseName)
         End If
         If Me.DatabaseServer <> obj.DatabaseServer Then
             Return Me.DatabaseServer.CompareTo(obj.DatabaseServer)
@@ -839,9 +839,9 @@ Public Class DatabaseConnection
                 result &= "provider connection string=" & CType(remaining(_elementProviderConnectionString), String)
                 remaining.Remove(_elementProviderConnectionString.ToLower(CultureInfo.InvariantCulture))
             End If
-            If Not CType(remaining(_elementMultipleActiveResultSets), String) Is Nothing Then
-                multipleActiveResultSetsValue = CType(remaining(_elementMultipleActiveResultSets), String)
-                remaining.Remove(_elementProviderConnectionString.ToLower(CultureInfo.InvariantCulture))
+            If Not CType(remaining(_elementMultipleActiveResultSets.ToLower(CultureInfo.InvariantCulture)), String) Is Nothing Then
+                multipleActiveResultSetsValue = CType(remaining(_elementMultipleActiveResultSets.ToLower(CultureInfo.InvariantCulture)), String)
+                remaining.Remove(_elementMultipleActiveResultSets.ToLower(CultureInfo.InvariantCulture))
             End If
         Else
             ' Without Entity Framework output, the EF-only elements are dropped.
@@ -992,6 +992,7 @@ Public Class DatabaseConnection
             End If
         End If
         remaining.Remove(_elementJetDatabasePassword.ToLower(CultureInfo.InvariantCulture))
+        remaining.Remove(_elementSSCEDatabasePassword.ToLower(CultureInfo.InvariantCulture))
 
         If Not IsNothing(SystemDatabase) Then
             If TypeOfServer = ServerType.MS_ACCESS Then _
@@ -1083,7 +1084,7 @@ Public Class DatabaseConnection
                 Dim propValue As String = ""
 
                 ' A pair without "=" is stored with an empty value.
-                Dim parts As String() = pair.Split("="c)
+                Dim parts As String() = pair.Split(New Char() {"="c}, 2)
                 If parts.Length > 0 Then propName = parts(0)
                 If parts.Length > 1 Then propValue = parts(1)
 
