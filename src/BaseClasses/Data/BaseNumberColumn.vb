@@ -368,7 +368,7 @@ Namespace BaseClasses.Data
                 Throw New ArgumentNullException("formattedNumber")
             End If
 
-            If Not IsValidDecimalFormat(formatString) Then
+            If Not IsValidDoubleFormat(formatString) Then
                 Throw New ArgumentOutOfRangeException("formatString", formatString, Nothing)
             End If
 
@@ -849,7 +849,7 @@ Namespace BaseClasses.Data
 
 
             Catch sqex As System.Data.SqlTypes.SqlTruncateException
-                Return True
+                Return False
             Catch ove As System.OverflowException
                 Return False
             Catch ex As System.Exception
