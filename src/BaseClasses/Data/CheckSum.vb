@@ -166,7 +166,7 @@ Namespace BaseClasses.Data
                     End If
 
                 Case CheckSumMethods.Timestamp
-                    If Not (IsDate(val.Value)) Then
+                    If IsDate(val.Value) Then
                         Try
                             ParseDatabaseTimestamp(val.Value)
                         Catch
