@@ -284,6 +284,8 @@ Namespace BaseClasses.Data
 			Catch ex As Exception
 			End Try
 
+			result._Enabled = strEnabled
+
 			Return result
 		End Function
 
