@@ -226,8 +226,9 @@ SkipAttempt:
             End If
 
             ' Only non-negative numbers are tried as a column number.
-            If (IsNothing(col) AndAlso IsNumeric(name) AndAlso Convert.ToInt16(name) >= 0) Then
-                col = GetByNumber(Convert.ToInt16(name))
+            Dim number As Int16
+            If (IsNothing(col) AndAlso IsNumeric(name) AndAlso Int16.TryParse(name, number) AndAlso number >= 0) Then
+                col = GetByNumber(number)
             End If
 
             Return col
