@@ -36,8 +36,8 @@ Namespace BaseClasses.Data
         '''</summary>
         Public ReadOnly Property IsNull() As Boolean
             Get
-                ' This is True only when Value is Nothing. A stored DBNull.Value gives False.
-                Return IsNothing(Value)
+                ' This is True when Value is Nothing or a stored DBNull.Value.
+                Return IsNothing(Value) OrElse Convert.IsDBNull(Value)
             End Get
         End Property
 
