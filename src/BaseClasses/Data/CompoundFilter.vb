@@ -130,7 +130,7 @@ Namespace BaseClasses.Data
             '   n/a
             '*************************************************************************************************************************
 
-            Dim f As New TableJoin() With {.JoinType = BaseFilter.JoinType.Inner, .LeftColumn = column1}
+            Dim f As New TableJoin() With {.JoinType = joinType, .LeftColumn = column1}
             If Not (aliasInfo1 Is Nothing) Then f.LeftAlias = aliasInfo1
             f.RightColumn = column2
             If Not (aliasInfo2 Is Nothing) Then f.RightAlias = aliasInfo2
