@@ -364,11 +364,13 @@ Public Class CreditCardNumberColumn
                 End If
                 Return FormatValue(mungedValue, bIncludeDashes, False)
             End If
+        Catch ex As System.OverflowException
+            Throw
         Catch
         End Try
 
-        ' Conversion errors above are swallowed, so Nothing is returned both for them and for
-        ' storage types that are neither numeric nor string.
+        ' Overflow is raised to the caller; other conversion errors above are swallowed, so
+        ' Nothing is returned both for them and for storage types that are neither numeric nor string.
         Return Nothing
 
     End Function
