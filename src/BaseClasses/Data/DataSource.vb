@@ -457,7 +457,7 @@ Namespace BaseClasses.Data
         Public Sub AddJoin(ByVal column1 As BaseColumn, ByVal tableInstance1 As BaseTable, ByVal aliasInfo1 As IdentifierAliasInfo, ByVal column2 As BaseColumn, ByVal tableInstance2 As BaseTable, ByVal aliasInfo2 As IdentifierAliasInfo, ByVal op As BaseFilter.ComparisonOperator, ByVal bIsCaseSensitive As Boolean, ByVal joinType As BaseFilter.JoinType)
             Dim temp As New TableJoin()
 
-            temp.JoinType = BaseFilter.JoinType.Inner
+            temp.JoinType = joinType
             temp.LeftColumn = column1
             temp.LeftTableInstance = tableInstance1
             temp.LeftAlias = aliasInfo1
@@ -987,9 +987,14 @@ Namespace BaseClasses.Data
                             Dim rec As BaseRecord = DirectCast(tempList(i), BaseRecord)
                             Dim dimentionKey As String = ""
 
-                            If IndexField IsNot Nothing Then
-                                Dim newRecord As KeylessVirtualRecord = New KeylessVirtualRecord(keyfulTab)
-                                Me.aa.Add(newRecord)
+                            If IndexField IsNot Nothing AndAlso IndexField.Column IsNot Nothing Then
+                                Dim keyColumn As BaseColumn = limitedTab.TableDefinition.ColumnList.GetByCodeName(IndexField.Column.CodeName)
+                                If keyColumn IsNot Nothing Then
+                                    Dim keyValue As ColumnValue = rec.GetValue(keyColumn)
+                                    If keyValue IsNot Nothing AndAlso keyValue.Value IsNot Nothing Then
+                                        dimentionKey = keyValue.ToString()
+                                    End If
+                                End If
                             End If
 
                             Dim currentRecord As KeylessVirtualRecord
@@ -1367,6 +1372,9 @@ Namespace BaseClasses.Data
                 If id Is Nothing OrElse (String.IsNullOrEmpty(id.ToString()) AndAlso Not Me.IsOnlyAggregtates()) Then
                     data = Me.TotalRecordArray
                 End If
+                If data Is Nothing Then
+                    Return retVal
+                End If
 
 
                 For Each tempRecord As BaseRecord In data
@@ -1563,8 +1571,8 @@ Namespace BaseClasses.Data
 
                 If dimention > 0 AndAlso temp.Count < dimention Then
                     ' adjust dimention by adding missing numbers
-                    Dim length As Integer = temp.Count - dimention
-                    For i As Integer = 0 To dimention - length
+                    Dim length As Integer = dimention - temp.Count
+                    For i As Integer = 1 To length
                         temp.Add(retVal)
                     Next
                 End If
@@ -1747,8 +1755,8 @@ Namespace BaseClasses.Data
                 If dimention > 0 AndAlso temp.Count < dimention Then
                     ' if the number of column of decimals is less than dimention then 
                     ' padd some zero values to the end.
-                    Dim length As Integer = temp.Count - dimention
-                    For i As Integer = 0 To dimention - length
+                    Dim length As Integer = dimention - temp.Count
+                    For i As Integer = 1 To length
                         temp.Add(0)
                     Next
                 End If
