@@ -247,8 +247,8 @@ Namespace BaseClasses.Data
 				ElseIf (diffs And ExpressionProperties.PartiallyIndexed) <> 0 Then
 					Return MiscUtils.IIff((pr1 And ExpressionProperties.PartiallyIndexed) <> 0, -1, 1)
 				ElseIf (diffs And ExpressionProperties.CompoundExpression) <> 0 Then
-					' An expression carrying CompoundExpression is placed before one without it.
-					Return MiscUtils.IIff((pr1 And ExpressionProperties.CompoundExpression) <> 0, -1, 1)
+					' An expression carrying CompoundExpression is placed after one without it.
+					Return MiscUtils.IIff((pr1 And ExpressionProperties.CompoundExpression) <> 0, 1, -1)
 				Else
 					' Only expressions with identical flags reach this point, and they fall back
 					' to a culture-sensitive, case-sensitive comparison of the text.
