@@ -224,9 +224,9 @@ Namespace BaseClasses.Data
                     returnVal.Add(col)
 
                     ' Removing the matched name stops a shorter name contained in it from matching
-                    ' again. Only the internal name is removed, even when the match was on the
-                    ' code name.
+                    ' again. Both the internal name and the code name are removed.
                     dfka = dfka.Replace(col.InternalName.ToLowerInvariant(), "")
+                    If Not String.IsNullOrEmpty(col.CodeName) Then dfka = dfka.Replace(col.CodeName.ToLowerInvariant(), "")
                 End If
             Next
             Return returnVal
