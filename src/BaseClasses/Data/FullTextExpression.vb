@@ -132,6 +132,8 @@ Namespace BaseClasses.Data
 
             Dim conjunction As ConjunctionTypes = defaultConjunction
 
+            Dim defaultTermForm As TermForms = termForm
+
             Dim termExclude As Boolean = False
 
             Dim firstTerm As Boolean = True
@@ -149,12 +151,13 @@ Namespace BaseClasses.Data
             While Not parser.EndOfText
 
                 ' After each term, or each dropped stop word, the exclusion and the conjunction
-                ' reset. termForm does not reset, so a form set by +, ~, a quote, '*' or NEAR
-                ' carries over to the later terms of this level.
+                ' reset. termForm also resets to the form this level started with, so a form set
+                ' by +, ~, a quote, '*' or NEAR applies only to the next term.
                 If firstTerm Then
                     firstTerm = False
                     termExclude = False
                     conjunction = defaultConjunction
+                    termForm = defaultTermForm
                 End If
 
                 parser.MovePastWhitespace()
