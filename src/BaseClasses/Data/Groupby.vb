@@ -248,7 +248,7 @@ Namespace BaseClasses.Data
 						If (dc.IsValuesSortable(generationArgs.Adapter.AdapterMetaData)) Then
 							aliasInfo = New IdentifierAliasInfo
 							aliasInfo.CurrentTableAlias = fkTableAlias
-							resolvedGroupBy.AddColumn(dc)
+							resolvedGroupBy.AddColumn(dc, aliasInfo)
 						End If
 					Next
 				Else
