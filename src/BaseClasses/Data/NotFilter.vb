@@ -101,6 +101,9 @@ Namespace BaseClasses.Data
     ''' Check if all the filters are applied to this table
     ''' </summary>
     Protected Friend Overrides Function IsFilterForTable(ByVal table As TableDefinition) As Boolean
+      If Me.Filter Is Nothing Then
+        Return True
+      End If
       Return Me.Filter.IsFilterForTable(table)
     End Function
 
