@@ -267,6 +267,8 @@ Public Class SelectItem
                 _LeftItem = item
                 _Operation = op
                 _As = asClause
+            Case Else
+                Throw New Exception("Invalid operation passed to SelectItem constructor. Use overloaded constructor for Binary operation.")
         End Select
     End Sub
 
@@ -485,6 +487,8 @@ Public Class SelectItem
                 Return Operation.PLUS
             ElseIf op = "/".ToLower Then
                 Return Operation.DIVIDE
+            Else
+                Throw New Exception("Invalid operation passed to GetOperation.")
             End If
         End Function
 
