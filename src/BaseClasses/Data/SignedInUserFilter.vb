@@ -180,6 +180,7 @@ Public Class SignedInUserFilter
         Dim userId As String = da.SignedInUserId
         Dim orCF As New CompoundFilter(CompoundFilter.CompoundingOperators.Or_Operator)
         Dim cvf As New ColumnValueFilter(Me.Column, userId, Me.FilterOperator, False, Me.AliasInfo)
+        cvf.IsCaseSensitive = Me.IsCaseSensitive
         orCF.AddFilter(cvf)
         Return orCF.Resolve
     End Function
@@ -199,7 +200,7 @@ Public Class SignedInUserFilter
         If Not BaseClasses.Utils.StringUtils.InvariantUCase(Me.Column.TableDefinition.Name).Equals(BaseClasses.Utils.StringUtils.InvariantUCase(table.Name)) Then
             Return False
         End If
-        Return False
+        Return True
     End Function
 
     ''' <summary>
@@ -234,6 +235,7 @@ Public Class SignedInUserFilter
         ' Enum.Parse is called with ignoreCase False, so the operator text must match the enum
         ' name as ToString writes it in SerializeToXml. The case flag must parse as a Boolean.
         Dim resFilter As SignedInUserFilter = New SignedInUserFilter(col, IML, CType(System.Enum.Parse(GetType(BaseFilter.ComparisonOperator), op, False), BaseFilter.ComparisonOperator), Boolean.Parse(cs))
+        resFilter._Enabled = enabled
 
         Return resFilter
     End Function
