@@ -57,7 +57,7 @@ Public Class SqlFilter
         ' Empty text is passed through as is. Other text is parenthesized so it keeps its
         ' precedence when combined with other filters, e.g. "a=1 OR b=2" becomes "(a=1 OR b=2)".
         If (sql = "") Then
-        ElseIf (Left(sql, 1) = "(" AndAlso Right(sql, 1) = ")") Then
+        ElseIf (IsWholeParenthesized(sql)) Then
             ' do nothing
         Else
             sql = "(" & Me.FilterString & ")"
@@ -66,6 +66,30 @@ Public Class SqlFilter
         Dim retExpression As New FilterExpression(sql, FilterExpression.ExpressionProperties.Unspecified)
         Return retExpression
      End Function
+
+    Private Shared Function IsWholeParenthesized(ByVal sql As String) As Boolean
+        If Not (Left(sql, 1) = "(" AndAlso Right(sql, 1) = ")") Then
+            Return False
+        End If
+        Dim depth As Integer = 0
+        Dim inQuote As Boolean = False
+        For i As Integer = 0 To sql.Length - 1
+            Dim c As Char = sql(i)
+            If c = "'"c Then
+                inQuote = Not inQuote
+            ElseIf Not inQuote Then
+                If c = "("c Then
+                    depth += 1
+                ElseIf c = ")"c Then
+                    depth -= 1
+                    If depth <= 0 AndAlso i < sql.Length - 1 Then
+                        Return False
+                    End If
+                End If
+            End If
+        Next
+        Return depth = 0
+    End Function
 
 	Protected Friend Overrides Function Resolve() As BaseFilter
         ' nothing to resolve, since we immediately generate SQL
