@@ -1803,7 +1803,7 @@ Namespace BaseClasses.Data.SqlProvider
 																										ByVal filter As BaseFilter) As Boolean
 			' Selecting every primary key column is enough for distinct rows. Columns are matched
 			' by UniqueName, ignoring case.
-			If table.IsHasPrimaryKey() Then
+			If table.IsHasPrimaryKey() AndAlso selection IsNot Nothing Then
 				' If all the primary keys are selected, then we are done, no need to check any further
 				Dim isPkSelected As Boolean = True
 				For Each col As BaseColumn In table.PrimaryKey.Columns()
