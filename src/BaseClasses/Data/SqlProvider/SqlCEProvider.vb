@@ -8,9 +8,9 @@ Imports System.Data
 Namespace BaseClasses.Data.SqlProvider
 
     ''' <summary>
-    ''' Every member first checks the UseSQLCE setting and swallows all exceptions. When the setting
-    ''' is off or a call throws, the member returns False, Nothing or 0, so callers must check the
-    ''' result.
+    ''' Every member first checks the UseSQLCE setting and, except GetRows, swallows all exceptions.
+    ''' When the setting is off or a call throws, the member returns False, Nothing or 0, so callers
+    ''' must check the result.
     ''' </summary>
     Public Module SqlCEProvider
 
@@ -105,7 +105,7 @@ Namespace BaseClasses.Data.SqlProvider
 #Region "GetRows"
 
         ''' <summary>
-        ''' A result of 0 covers three cases: no rows, the setting is off, or a failure. ds is left
+        ''' A result of 0 covers two cases: no rows or the setting is off. Failures propagate. ds is left
         ''' to BaseSqlCEProvider and is not reset here.
         ''' </summary>
         Public Function GetRows(ByVal da As IDataAdapter, _
@@ -120,7 +120,7 @@ Namespace BaseClasses.Data.SqlProvider
 
                 Return BaseSqlCEProvider.GetRows(da, ds, startRecord, batchSize, tableName)
             Catch ex As Exception
-                Return 0
+                Throw
             End Try
         End Function     ' GetRows
 
