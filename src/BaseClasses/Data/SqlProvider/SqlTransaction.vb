@@ -516,7 +516,7 @@ Public Class SqlTransaction
 		'Now get it from the DatabaseConnections table
 		If (String.IsNullOrEmpty(connectionString)) Then
 			bLookedUpInAppSettings = False
-			If _NameStringTable.ContainsKey(connectionName) Then
+			If NameStringTable.ContainsKey(connectionName) Then
 				connectionString = CType(_NameStringTable.Item(connectionName), BaseClasses.Configuration.DatabaseConnection).ConnectionString
 			End If
 		End If
