@@ -223,6 +223,8 @@ Public Class StoredProcedure
 		Dim ret As Boolean = False
 		' Clears results of a previous run so outputs and errors reflect only this call.
 		_OutputParameters = Nothing
+		_DataSet = Nothing
+		_RecordResultSet = Nothing
 		ErrorMessage = Nothing
 		Dim connection As IDbConnection = Nothing
 		Dim transaction As SqlProvider.SqlTransaction = Nothing
