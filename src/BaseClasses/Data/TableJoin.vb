@@ -348,7 +348,7 @@ Namespace BaseClasses.Data
                                 Dim dependentJoins As List(Of TableJoin) = GetJoinsListForCustomQuery(jList(j).RightColumn.TableDefinition.TableCodeName, jList(j + 1).LeftColumn.InnerColumn.TableDefinition.TableCodeName, jList(j + 1).LeftTableInstance, joinedTables)
                                 If dependentJoins IsNot Nothing AndAlso dependentJoins.Count > 0 Then
                                     Dim leftColumnName As String = jList(j + 1).LeftColumn.CodeName
-                                    jList(j + 1).LeftColumn = jList(j + 1).LeftColumn.InnerColumn
+                                    jList(j + 1).LeftColumn = CType(jList(j + 1).LeftColumn.InnerColumn.Clone(), BaseColumn)
                                     jList(j + 1).LeftColumn.CodeName = leftColumnName
                                     For Each dj As TableJoin In dependentJoins
                                         ' The search stops at the first dependent join leaving
@@ -526,6 +526,11 @@ Namespace BaseClasses.Data
                                     Dim j As TableJoin = New TableJoin()
                                     j.RightColumn = jList(i).LeftColumn
                                     j.LeftColumn = jList(i).RightColumn
+                                    Dim swappedAlias As String = GetUniqueName(j.RightColumn.TableDefinition.TableCodeName, jTables)
+                                    If Not String.Equals(swappedAlias, j.RightColumn.TableDefinition.TableCodeName, StringComparison.InvariantCultureIgnoreCase) Then
+                                        j.RightAlias = New IdentifierAliasInfo(swappedAlias, "")
+                                        jTables.Add(swappedAlias)
+                                    End If
                                     j.JoinType = BaseFilter.JoinType.Inner
                                     j.JoinOperation = BaseFilter.ComparisonOperator.EqualsTo
                                     joinList.Insert(jIndex, j)
