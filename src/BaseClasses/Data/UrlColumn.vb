@@ -67,7 +67,9 @@ Namespace BaseClasses.Data
 				End If
 				If s.ToLower(System.Globalization.CultureInfo.InvariantCulture).StartsWith("http://", StringComparison.InvariantCulture) OrElse _
 					   s.ToLower(System.Globalization.CultureInfo.InvariantCulture).StartsWith("https://", StringComparison.InvariantCulture) OrElse _
-					   s.ToLower(System.Globalization.CultureInfo.InvariantCulture).StartsWith("ftp://", StringComparison.InvariantCulture) Then
+					   s.ToLower(System.Globalization.CultureInfo.InvariantCulture).StartsWith("ftp://", StringComparison.InvariantCulture) OrElse _
+					   s.ToLower(System.Globalization.CultureInfo.InvariantCulture).StartsWith("mailto:", StringComparison.InvariantCulture) OrElse _
+					   s.ToLower(System.Globalization.CultureInfo.InvariantCulture).StartsWith("news:", StringComparison.InvariantCulture) Then
 					' this is OK, don't add http:// to the front
 				Else
 					' url colum's value does not start with supported protocol
@@ -102,7 +104,8 @@ Namespace BaseClasses.Data
 				Dim foundProtocol As String = Nothing
 				' Check if the urlParam starts with any of the accepted protocols list
 				For Each protocol In protocolList
-					If Not IsNothing(protocol) AndAlso protocol.Trim().Length > 0 AndAlso urlParam.StartsWith(protocol, StringComparison.InvariantCulture) Then
+					If Not IsNothing(protocol) AndAlso protocol.Trim().Length > 0 AndAlso urlParam.StartsWith(protocol, StringComparison.InvariantCulture) AndAlso _
+					   (IsNothing(foundProtocol) OrElse protocol.Length > foundProtocol.Length) Then
 						foundProtocol = protocol
 					End If
 				Next
