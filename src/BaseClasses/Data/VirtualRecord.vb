@@ -28,8 +28,7 @@ Namespace BaseClasses.Data
 		Inherits BaseClasses.Data.PrimaryKeyRecord
 
 		''' <summary>
-		''' Only CreateInnerRecordInstance sets this, and only for an inner record with a valid key.
-		''' It stays False while every inner record is new.
+		''' Only CreateInnerRecordInstance sets this, once any inner record has been created.
 		''' </summary>
 		Private _InnerRecordCollectionLoaded As Boolean = False
 		''' <summary>
@@ -280,6 +279,7 @@ Namespace BaseClasses.Data
 				Dim dependentRecordsMap As New Hashtable(25, 0.75F)
 				Dim independentRecordsMap As New Hashtable(25, 0.75F)
 				Dim hasDependents As Boolean
+				Dim deferredRecords As New ArrayList()
 
 				' dependentRecordsMap is keyed by child record. independentRecordsMap maps each
 				' child to the set of parent records it joins to. False builds the maps without
@@ -306,17 +306,19 @@ Namespace BaseClasses.Data
 						Next
 						If (isDependent = False) Then
 							innerRecord.DeleteRecord()
+						Else
+							deferredRecords.Add(innerRecord)
 							hasDependents = True
 						End If
 					End If
 				Next
 
-				' The second pass runs only when the first pass deleted nothing.
-				If (hasDependents = False) Then
+				' The second pass runs only when the first pass deferred records.
+				If (hasDependents = True) Then
 					'
 					' Delete order sensitive records (e.g. records from tables which are often referenced by other non-virtual records (preference tables such as EmployeeType etc))
 					'
-					For Each innerRecord In innerRecords
+					For Each innerRecord In deferredRecords
 						If (innerRecord.IsCreated = True) Then
 							innerRecord.DeleteRecord()
 						End If
@@ -440,7 +442,7 @@ Namespace BaseClasses.Data
 					If (recMap.Contains(r1.GetCacheHashKey()) = False) Then
 						recMap.Add(r1.GetCacheHashKey(), r1)
 						If (addToDependencyMgr) Then
-							recDepMgr.CreateSaveOtherRecordFirstDependency(r2, r1, True)
+							recDepMgr.CreateSaveOtherRecordFirstDependency(r1, r2, True)
 						End If
 					End If
 				Else
@@ -510,8 +512,7 @@ Namespace BaseClasses.Data
 		' 
 		Private Sub EnsureInnerRecordsLoaded()
 
-			' Reloads on every call while the loaded flag is False, including when every inner
-			' record lacks a valid key.
+			' Reloads on every call while the loaded flag is False.
 			If (IsNothing(Me.InnerRecordsCollection) = True) OrElse (Me._InnerRecordCollectionLoaded = False) Then
 				Me.LoadInnerRecords()
 			End If
@@ -667,9 +668,9 @@ Namespace BaseClasses.Data
 
 				CType(innerRec, ICacheableRecord).IsValid = False
 
-				Me._InnerRecordCollectionLoaded = True
-
 			End If
+
+			Me._InnerRecordCollectionLoaded = True
 
 			Return innerRec
 
