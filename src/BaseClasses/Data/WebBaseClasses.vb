@@ -196,7 +196,7 @@ Namespace BaseClasses.Data
             ' A writable record is returned as is, not copied.
             If Not IsReadOnly Then Return Me
             If Not IsCreated Then
-                Throw New InvalidOperationException(Resources.RU.GetErrMsg(Resources.RU.ErrRes.GetRecord).Replace("{ID}", GetID.ToString))
+                Throw New InvalidOperationException(Resources.RU.GetErrMsg(Resources.RU.ErrRes.GetRecord).Replace("{ID}", Convert.ToString(GetID)))
             End If
             ' Only reached for a read-only created record. It returns the writable copy from the
             ' transaction cache or loads it.
@@ -531,17 +531,17 @@ Namespace BaseClasses.Data
                 CType(existingRecWritable, IPrimaryKeyRecord).DeleteRecord()
             Else
                 ' The record is not loaded in memory. Try to find it in the database.
-                Dim rec As IPrimaryKeyRecord
+                Dim rec As IPrimaryKeyRecord = Nothing
                 Try
-                    ' Any exception from loading or deleting falls back to a plain delete by key.
+                    ' An exception from loading falls back to a plain delete by key.
                     ' That delete raises no Deleting or Deleted events, and it throws if no row
                     ' matched.
                     rec = CType(GetRecordData(id, True), IPrimaryKeyRecord)
-                    rec.DeleteRecord()
                 Catch ex As Exception
                     ' The record could not be loaded; delete it directly.
                     DeleteRecordHelper(id)
                 End Try
+                If Not IsNothing(rec) Then rec.DeleteRecord()
             End If
         End Sub
 
