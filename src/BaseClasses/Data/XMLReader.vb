@@ -52,7 +52,7 @@ Public Class XmlReader
 
         If Not IsNothing(definition) AndAlso definition <> "" Then
             doc.LoadXml(definition)
-            root = doc.FirstChild
+            root = doc.DocumentElement
         End If
         If Not IsNothing(root) Then
             columnDefinition = root(_DEFAULT_COLUMN_DEFINTION_NAME)
@@ -188,11 +188,20 @@ Public Class XmlReader
         Dim internalNamesList As ArrayList = New ArrayList(prioritiesList.Count)
         Dim element As XMLElement
         Dim priority As Integer
+        Dim elemList As XmlNodeList = rootNode.SelectNodes("./*[@" & _DATA_PRIORITY & "]")
+        Dim previous As Integer
+        Dim first As Boolean = True
         For Each priority In prioritiesList
-            ' When two entries share a priority, both positions get the first such entry in
-            ' document order, so its name appears twice.
-            element = rootNode.SelectSingleNode("./*[@" & _DATA_PRIORITY & "='" & priority & "']")
-            internalNamesList.Add(element.GetAttribute(_DATA_INTERNAL_NAME))
+            ' Entries that share a priority are listed in document order.
+            If first OrElse priority <> previous Then
+                For Each element In elemList
+                    If CInt(element.GetAttribute(_DATA_PRIORITY)) = priority Then
+                        internalNamesList.Add(element.GetAttribute(_DATA_INTERNAL_NAME))
+                    End If
+                Next
+            End If
+            previous = priority
+            first = False
         Next
 
         Return internalNamesList
