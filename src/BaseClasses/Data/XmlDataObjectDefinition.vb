@@ -14,11 +14,11 @@ Namespace BaseClasses.Data
 
         Public Const IML_ATTRIBUTE_NAME As String = "Name"
         ''' <summary>
-        ''' Every element made by MakeXmlElementNode is owned by this one shared document. To place
+        ''' Every element made by MakeXmlElementNode is owned by this document, one per thread. To place
         ''' such an element into another XmlDocument it must first go through ImportNode, because
         ''' AppendChild across documents throws.
         ''' </summary>
-        Protected Shared doc As New XmlDocument()
+        <ThreadStatic> Protected Shared doc As New XmlDocument()
         Public Const IML_TAG_TABLE_UTILS As String = "tUt"
         Public Const IML_ATTRIBUTE_TABLE_UTILS As String = "tu"
         Public Const IML_ATTRIBUTE_APP_ID As String = "appId"
@@ -89,7 +89,7 @@ Namespace BaseClasses.Data
         End Function
 
         Public Shared Function MakeXmlElementNode(tag As String, innerText As String) As XmlElement
-            Dim myElement As XmlElement = doc.CreateElement(tag)
+            Dim myElement As XmlElement = GetDoc().CreateElement(tag)
             ' With Nothing the element gets no text, and it reads back as "" just like an empty
             ' string.
             If Not IsNothing(innerText) Then
@@ -100,6 +100,14 @@ Namespace BaseClasses.Data
 
         Public Shared Function MakeXmlElementNode(tag As String) As XmlElement
             Return MakeXmlElementNode(tag, Nothing)
+        End Function
+
+        Private Shared Function GetDoc() As XmlDocument
+            If IsNothing(doc) Then
+                doc = New XmlDocument()
+                doc.PreserveWhitespace = True
+            End If
+            Return doc
         End Function
 
         ' this function works only for lists
@@ -572,10 +580,9 @@ Namespace BaseClasses.Data
             ' With no resolver, external DTDs and entities are not fetched while loading.
             myXmlDoc.XmlResolver = Nothing
             myXmlDoc.LoadXml(myXmlStr)
-            ' The string must begin directly with the root element. FirstChild is cast to
-            ' XmlElement, so a leading XML declaration, a comment, or leading whitespace (kept
-            ' because whitespace is preserved) makes the cast throw.
-            Dim rootElement As XmlElement = CType(myXmlDoc.FirstChild, XmlElement)
+            ' The root element is returned even when an XML declaration, a comment, or leading
+            ' whitespace comes before it.
+            Dim rootElement As XmlElement = myXmlDoc.DocumentElement
             Return rootElement
         End Function
 
