@@ -130,7 +130,8 @@ Public Class XmlTableDefinition
         ' A null or empty string loads nothing, and a fresh TableDefinition root is built below.
         If anyContent Then doc.LoadXml(definitionStr)
 
-        root = doc.SelectSingleNode("./XMLDefinition")
+        root = doc.SelectSingleNode("./" & _TABLE_DEFINITION)
+        If IsNothing(root) Then root = doc.SelectSingleNode("./XMLDefinition")
 
         If IsNothing(root) Then
             root = doc.CreateElement(_TABLE_DEFINITION)
