@@ -79,14 +79,18 @@ Public Class [Global]
         Case "BROWSER"
             sRet = sRet & context.Request.ServerVariables("HTTP_USER_AGENT")
         Case "LOGGEDIN"
+            If context.Session Is Nothing Then Return System.Guid.NewGuid().ToString()
             ' A missing USER_ID converts to 0 under CLng, so the value is "False" rather than an
             ' error.
             sRet = sRet & CBool(CLng(context.Session("USER_ID")) > 0)
         Case "SESSIONID"
+            If context.Session Is Nothing Then Return System.Guid.NewGuid().ToString()
             sRet = sRet & (context.Session.SessionID)
         Case "APPLICATIONID"
+            If context.Session Is Nothing Then Return System.Guid.NewGuid().ToString()
             sRet = sRet & CStr(context.Session("APPLICATION_ID"))
         Case "USERID"
+            If context.Session Is Nothing Then Return System.Guid.NewGuid().ToString()
             sRet = sRet & CStr(context.Session("USER_ID"))
         Case "URLPATH"
             sRet = sRet & context.Request.Url.AbsolutePath
