@@ -70,7 +70,7 @@ Public Class AppResources
 
         ' Matches each "{...}" placeholder lazily, so "{a} and {b}" yields two matches, not one
         ' spanning both.
-        Dim oregex As New Regex("\{(\s*?.*?)*?\}")
+        Dim oregex As New Regex("\{([\s\S]*?)\}")
         Dim omatches As MatchCollection = oregex.Matches(keyval)
 
         For Each Match As Match In omatches
