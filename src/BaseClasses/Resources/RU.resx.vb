@@ -58,12 +58,12 @@ Namespace BaseClasses.Resources
         Private Sub New()
             Dim resources As String = "BaseClasses"
             Dim rootFolder As String = ""
-            ' MapPath needs a current request. Outside one, the exception is caught and the root
-            ' stays empty.
+            ' MapPath needs a current request. Outside one, the exception is caught and the
+            ' application's physical root folder is used instead.
             Try
                 rootFolder = System.Web.HttpContext.Current.Server.MapPath(Configuration.ApplicationSettings.Current.AppRootPath)
             Catch ex As System.Exception
-                rootFolder = ""
+                rootFolder = HttpRuntime.AppDomainAppPath
             End Try
             ' Adds a trailing separator so the folder name can be appended directly. An empty root
             ' becomes the separator alone here.
@@ -413,7 +413,18 @@ Namespace BaseClasses.Resources
                 Return Nothing
             End If
 
-            Dim resourceValue = GetInternalResourceValue(name, rui)
+            Dim resourceValue As String
+            If culture Is Nothing Then
+                resourceValue = GetInternalResourceValue(name, rui)
+            Else
+                Dim previousCulture As CultureInfo = System.Threading.Thread.CurrentThread.CurrentUICulture
+                Try
+                    System.Threading.Thread.CurrentThread.CurrentUICulture = culture
+                    resourceValue = GetInternalResourceValue(name, rui)
+                Finally
+                    System.Threading.Thread.CurrentThread.CurrentUICulture = previousCulture
+                End Try
+            End If
 
             Return resourceValue
         End Function
