@@ -202,10 +202,14 @@ Namespace BaseClasses.Utils
                     If (indexOfAN <> (indexOfNOT_AN + 4)) = True Then
                         Return SecurityControls.ValidationResults.Validated_inRole
                     End If
-                    ' Any further "ANONYMOUS" after that first one also admits the user. Otherwise
+                    ' Any further standalone "ANONYMOUS" after that first one also admits the user;
+                    ' one inside a later NOT_ANONYMOUS is skipped. Otherwise
                     ' NOT_ANONYMOUS alone does not admit a user on this path, and only Everyone
                     ' can.
                     indexOfAN = requiredRolesForDomains.IndexOf("ANONYMOUS", indexOfAN + 2, StringComparison.InvariantCulture)
+                    While (indexOfAN >= 4 AndAlso String.CompareOrdinal(requiredRolesForDomains, indexOfAN - 4, "NOT_", 0, 4) = 0)
+                        indexOfAN = requiredRolesForDomains.IndexOf("ANONYMOUS", indexOfAN + 2, StringComparison.InvariantCulture)
+                    End While
 
                     If (indexOfAN <> -1) = True Then
                         Return SecurityControls.ValidationResults.Validated_inRole
@@ -237,6 +241,9 @@ Namespace BaseClasses.Utils
             Dim root As DirectoryEntry = Nothing
 
             Dim tmpRoles As New List(Of String)
+
+            Dim ds As DirectorySearcher = Nothing
+            Dim src As System.DirectoryServices.SearchResultCollection = Nothing
 
             Try
 
@@ -278,7 +285,7 @@ Namespace BaseClasses.Utils
                     searchString = "sAMAccountName" & "=" & EscapeLdapFilterValue(user)
                 End If
 
-                Dim ds As DirectorySearcher = New DirectorySearcher(root, searchString)
+                ds = New DirectorySearcher(root, searchString)
 
                 ' Only memberOf is loaded, since nothing else from the entry is read.
                 ds.PropertiesToLoad.Clear()
@@ -293,7 +300,7 @@ Namespace BaseClasses.Utils
                 ' limit are still returned.
                 ds.PageSize = 199
 
-                Dim src As System.DirectoryServices.SearchResultCollection = ds.FindAll()
+                src = ds.FindAll()
 
                 If (src Is Nothing) Then
                     Return Nothing
@@ -349,15 +356,19 @@ Namespace BaseClasses.Utils
                 If Not tmpRoles.Contains("NOT_ANONYMOUS") Then
                     tmpRoles.Add("NOT_ANONYMOUS")
                 End If
-                If Not ds Is Nothing Then
-                    ds.Dispose()
-                End If
 
             Catch ex As Exception
                 ' Any failure returns Nothing, not an empty string; Finally still closes the root
                 ' entry.
                 Return Nothing
             Finally
+
+                If Not src Is Nothing Then
+                    src.Dispose()
+                End If
+                If Not ds Is Nothing Then
+                    ds.Dispose()
+                End If
 
                 If Not (root Is Nothing) Then
                     Try
@@ -391,7 +402,12 @@ Namespace BaseClasses.Utils
         ''' or Nothing when there are none. It replaces the filter on the searcher it is given.
         ''' </summary>
         Private Function GetResultsList(ByVal groupName As String, ByVal ds As System.DirectoryServices.DirectorySearcher) As List(Of String)
+            Return GetResultsList(groupName, ds, New List(Of String))
+        End Function
 
+        Private Function GetResultsList(ByVal groupName As String, ByVal ds As System.DirectoryServices.DirectorySearcher, ByVal visited As List(Of String)) As List(Of String)
+
+            visited.Add(groupName)
             Dim rList As New List(Of String)
 
             ' The group is looked up by CN alone, so every object with that CN adds its memberOf
@@ -415,12 +431,16 @@ Namespace BaseClasses.Utils
                         For Each obj In objCollection
 
                             For Each strObj In GetADSIroles(obj.ToString)
-                                ' A name already in this list is not expanded again within this
-                                ' call. Repeats can still enter through AddRange, and the caller
+                                ' A name already in this list is not added again, and a group
+                                ' already expanded in this lookup is not expanded again.
+                                ' Repeats can still enter through AddRange, and the caller
                                 ' drops them.
                                 If (Not rList.Contains(strObj)) Then
                                     rList.Add(strObj)
-                                    Dim iList As List(Of String) = GetResultsList(strObj, ds)
+                                    Dim iList As List(Of String) = Nothing
+                                    If (Not visited.Contains(strObj)) Then
+                                        iList = GetResultsList(strObj, ds, visited)
+                                    End If
                                     If (Not iList Is Nothing) Then
                                         rList.AddRange(iList)
                                     End If
@@ -431,6 +451,7 @@ Namespace BaseClasses.Utils
                         Next
                     End If
                 Next
+                src.Dispose()
 
             End If
             If (rList.Count > 0) Then
