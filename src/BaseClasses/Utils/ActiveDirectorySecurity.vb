@@ -447,7 +447,7 @@ Namespace BaseClasses.Utils
 
                 user.UserName = uName
                 Dim tmp() As String = uName.Split(accountSeparators, StringSplitOptions.RemoveEmptyEntries)
-                Dim provider() As String = tmp(1).ToLower.Split(separators, StringSplitOptions.RemoveEmptyEntries) 'this splits the domain name lets say dc.somehost.internal.com
+                Dim provider() As String = If(tmp.Length > 1, tmp(1).ToLower.Split(separators, StringSplitOptions.RemoveEmptyEntries), New String() {}) 'this splits the domain name lets say dc.somehost.internal.com
                 Dim last As Integer = provider.Length - 2
                 Select Case last
                     ' A part after "@" made only of dots splits to nothing, so no domain is added.
@@ -465,8 +465,12 @@ Namespace BaseClasses.Utils
                 If uName.Contains("/") Or uName.Contains("\") Then
                     ' Only the first two parts are used, so "a\b\c" gives domain a and name b.
                     Dim tmp() As String = uName.Split(accountSeparators, StringSplitOptions.RemoveEmptyEntries)
-                    user.UserDomains.Add(tmp(0).ToLower)
-                    user.UserName = tmp(1)
+                    If tmp.Length > 1 Then
+                        user.UserDomains.Add(tmp(0).ToLower)
+                        user.UserName = tmp(1)
+                    Else
+                        user.UserName = uName
+                    End If
                 Else
                     user.UserName = uName
                 End If
@@ -606,6 +610,9 @@ Namespace BaseClasses.Utils
                             ' If the first bind throws, it is tried once more with the name passed
                             ' through StringUtils.ModifyName. A throw from this retry counts as a
                             ' failed login for this provider.
+                            If rootDSE IsNot Nothing Then
+                                rootDSE.Dispose()
+                            End If
                             rootDSE = New DirectoryEntry(provider.LDAPString, StringUtils.ModifyName(user.UserName), uPass)
                             If rootDSE IsNot Nothing Then
                                 rootDSE.RefreshCache()
