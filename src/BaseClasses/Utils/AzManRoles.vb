@@ -173,6 +173,8 @@ Public Class AzManRoles
 
   Private Declare Auto Function LogonUser Lib "advapi32.dll" (ByVal lpszUsername As String, ByVal lpszDomain As String, ByVal lpszPassword As String, ByVal dwLogonType As Integer, ByVal dwLogonProvider As Integer, ByRef phToken As IntPtr) As Boolean
 
+  Private Declare Auto Function CloseHandle Lib "kernel32.dll" (ByVal hObject As IntPtr) As Boolean
+
   Private Function myGetRolesForUser(ByVal userName As String, ByVal userPassword As String, ByVal userDomain As String) As String()
     Dim results As String()
     Dim newMembers As String()
@@ -199,7 +201,7 @@ Public Class AzManRoles
     End If
     If Not Configuration.ApplicationSettings.Current.IsPermissionsEnoughForAzMan Then
       If HttpContext.Current IsNot Nothing AndAlso HttpContext.Current.User IsNot Nothing AndAlso HttpContext.Current.User.Identity IsNot Nothing AndAlso HttpContext.Current.User.Identity.Name IsNot Nothing AndAlso HttpContext.Current.User.Identity.Name.Trim() <> "" Then
-        If HttpContext.Current.User.Identity.Name.ToLower = (userDomain + "\" + trimmedLoginNameOnly) Then
+        If HttpContext.Current.User.Identity.Name.ToLower = (userDomain + "\" + trimmedLoginNameOnly).ToLower Then
           Try
             members = provider.GetRolesForUser(HttpContext.Current.User.Identity.Name())
             results = members
@@ -215,7 +217,8 @@ Public Class AzManRoles
         Dim newLogged As IntPtr = New IntPtr()
         Dim loggedOn As Boolean = LogonUser(trimmedLoginNameOnly, userDomain, userPassword, 2, 0, newLogged)
         If newLogged <> IntPtr.Zero Then
-          Dim newId As New WindowsIdentity(newLogged)
+          Try
+          Using newId As New WindowsIdentity(newLogged)
           Dim newPrincipal As RolePrincipal = New RolePrincipal(newId)
 
           HttpContext.Current.User = newPrincipal
@@ -231,6 +234,10 @@ Public Class AzManRoles
           End If
           HttpContext.Current = context
           HttpContext.Current.User = originalPrincipal
+          End Using
+          Finally
+            CloseHandle(newLogged)
+          End Try
         End If
         results = members
       Catch ex As Exception
