@@ -189,6 +189,7 @@ Namespace BaseClasses.Utils
             End If
 
             If separator < 0 Then
+                If retrn < 0 Then retrn = data.Length
                 newCell = data.Substring(rightIndex, retrn - rightIndex)
                 separator = retrn
             Else
@@ -221,15 +222,19 @@ Namespace BaseClasses.Utils
 
 					If stillQuotedCell < 0 Then
 						' no more cells are quoted, send it all
-						newCell = data.Substring(rightIndex)
+						newCell = newCell & data.Substring(rightIndex)
+						' Points three characters before the end, so the caller's increment lands on a
+						' trailing CrLf. For a length of 10 the index becomes 7 and decoding resumes
+						' at the Cr at 8. Without a trailing CrLf it points at the last character.
+						If data.EndsWith(vbCrLf, StringComparison.Ordinal) Then
+							stillQuotedCell = data.Length - vbCrLf.Length - 1
+						Else
+							stillQuotedCell = data.Length - 1
+						End If
 					Else
 						' we've parsed quotes to the end of the file, get the rest of the cell
-						newCell = data.Substring(rightIndex, data.Length - 1 - rightIndex)
+						newCell = newCell & data.Substring(rightIndex, data.Length - 1 - rightIndex)
 					End If
-					' Points three characters before the end, so the caller's increment lands on a
-					' trailing CrLf. For a length of 10 the index becomes 7 and decoding resumes
-					' at the Cr at 8.
-					stillQuotedCell = data.Length - vbCrLf.Length - 1
 					foundEnd = True
 
 				ElseIf data.Chars(stillQuotedCell + 1) = """" Then
