@@ -69,7 +69,7 @@ Public Class IntervalTimer
             If _StartTickCount <= _StopTickCount Then
                 timerDurationMilliseconds = _StopTickCount - _StartTickCount
             Else
-                Dim intervalToZero As Int64 = Integer.MaxValue
+                Dim intervalToZero As Int64 = CLng(UInt32.MaxValue) + 1L
                 intervalToZero += _StopTickCount
                 intervalToZero -= _StartTickCount
                 timerDurationMilliseconds = intervalToZero
