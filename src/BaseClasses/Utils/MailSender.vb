@@ -358,7 +358,7 @@ Public Class MailSender
         '// 3 different: <img>,<input>, and <a> patterns.
 
         UpdateSrcTag("<img[^>]*", content, IDs)
-        UpdateSrcTag("<input.*type[ \t\r]*=[ \t\r]*['""]image['""][^>]*", content, IDs)
+        UpdateSrcTag("<input[^>]*type[ \t\r]*=[ \t\r]*['""]image['""][^>]*", content, IDs)
         UpdateSrcTag("<a[^>]*", content, IDs)
 
         '// create an arraylist of the linked resources so 
@@ -389,6 +389,8 @@ Public Class MailSender
                 resources.Add(LinkedResource)
             Catch ex As Exception
                 Dim er As String = ex.Message
+                MiscUtils.LogApplicationEvent(er, EventLogEntryType.Error, False)
+                content = content.Replace("cid:" & strUrl, strUrl)
             End Try
         Next
 
@@ -486,9 +488,17 @@ Public Class MailSender
             Dim stream As Stream = response.GetResponseStream()
 
             Dim reader As New BinaryReader(stream)
-            ' Reads exactly ContentLength bytes. Any exception here or above leaves ContentStream
-            ' as Nothing.
-            Dim imageraw As Byte() = reader.ReadBytes(CInt(response.ContentLength))
+            ' Reads exactly ContentLength bytes, or the whole stream when the length is unknown.
+            ' Any exception here or above leaves ContentStream as Nothing.
+            Dim imageraw As Byte()
+            If response.ContentLength >= 0 Then
+                imageraw = reader.ReadBytes(CInt(response.ContentLength))
+            Else
+                Using buffer As New MemoryStream()
+                    stream.CopyTo(buffer)
+                    imageraw = buffer.ToArray()
+                End Using
+            End If
 
             ContentStream = New MemoryStream(imageraw)
         Catch ex As Exception
@@ -609,7 +619,7 @@ Public Class MailSender
                 m = m.NextMatch()
             End While
 
-            m = Regex.Match(content, "(url\()([^\)]*)(\))", RegexOptions.IgnoreCase)
+            m = Regex.Match(content, "(url\(\s*['""]?)([^'""\)]*)(['""]?\s*\))", RegexOptions.IgnoreCase)
             counter = 0
             While m.Success
                 localUrl = m.Groups(2).ToString()
