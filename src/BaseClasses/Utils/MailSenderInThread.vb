@@ -36,7 +36,7 @@ Public Class MailSenderInThread
 
         If urlParts.Length >= 1 Then
 
-            siteRootUrl = page.Request.Url.AbsoluteUri.ToString().Substring(0, (InStr(StringUtils.InvariantLCase((System.Web.HttpUtility.UrlDecode((page.Request.Url.AbsoluteUri.ToString())))), StringUtils.InvariantLCase(relativeUrl))) - 1)
+            siteRootUrl = Uri.UnescapeDataString(page.Request.Url.AbsoluteUri.ToString()).Substring(0, (InStr(StringUtils.InvariantLCase((Uri.UnescapeDataString((page.Request.Url.AbsoluteUri.ToString())))), StringUtils.InvariantLCase(relativeUrl))) - 1)
 
         Else
 
