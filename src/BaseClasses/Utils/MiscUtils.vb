@@ -551,7 +551,7 @@ Namespace BaseClasses.Utils
             For Each c As Control In contains
                 If c.GetType.IsSubclassOf(GetType(System.Web.UI.Control)) OrElse c.GetType Is GetType(System.Web.UI.Control) Then
                     found.Add(c)
-                    If Not c.Controls Is Nothing AndAlso c.Controls.Count > 0 Then
+                    If Not TypeOf c Is INamingContainer AndAlso Not c.Controls Is Nothing AndAlso c.Controls.Count > 0 Then
                         found.AddRange(FindControlsRecursively(c))
                     End If
                 End If
@@ -2066,16 +2066,18 @@ Namespace BaseClasses.Utils
                 Return New ListItemCollection
             End If
             If serializer Is Nothing Then
-                serializer = New JavaScriptSerializer
-                serializer.RegisterConverters(New JavaScriptConverter() {New ListItemCollectionConverter})
+                Dim newSerializer As New JavaScriptSerializer
+                newSerializer.RegisterConverters(New JavaScriptConverter() {New ListItemCollectionConverter})
+                Thread.VolatileWrite(serializer, newSerializer)
             End If
             Return serializer.Deserialize(Of ListItemCollection)(str)
         End Function
 
         Public Function SerializeJSON(ByVal items As ListItemCollection) As String
             If serializer Is Nothing Then
-                serializer = New JavaScriptSerializer
-                serializer.RegisterConverters(New JavaScriptConverter() {New ListItemCollectionConverter})
+                Dim newSerializer As New JavaScriptSerializer
+                newSerializer.RegisterConverters(New JavaScriptConverter() {New ListItemCollectionConverter})
+                Thread.VolatileWrite(serializer, newSerializer)
             End If
             If items Is Nothing Then
                 Return serializer.Serialize(New ListItemCollection)
@@ -2325,15 +2327,15 @@ Namespace BaseClasses.Utils
 
             Dim imgOut() As Byte = Nothing
             Try
-                Dim bmStream As MemoryStream = New MemoryStream(binaryData)
-                Dim bmImg As System.Drawing.Image = System.Drawing.Image.FromStream(bmStream)
+                Using bmStream As MemoryStream = New MemoryStream(binaryData)
+                Using bmImg As System.Drawing.Image = System.Drawing.Image.FromStream(bmStream)
                 Dim intHeight As Integer = bmImg.Height
                 Dim intwidth As Integer = bmImg.Width
 
                 Dim thImgHeight As Int32
                 Dim thImgWidth As Int32
                 Dim percent As Double
-                Dim thStream As MemoryStream = New MemoryStream
+                Using thStream As MemoryStream = New MemoryStream
                 If intwidth < 20 And intHeight < 20 Then
                     bmImg.Save(thStream, System.Drawing.Imaging.ImageFormat.Jpeg)
                     Dim imgtemp(CInt(thStream.Length)) As Byte
@@ -2359,6 +2361,10 @@ Namespace BaseClasses.Utils
                 Thumb.Save(thStream, System.Drawing.Imaging.ImageFormat.Jpeg)
                 ReDim imgOut(CInt(thStream.Length))
                 imgOut = thStream.ToArray
+                Thumb.Dispose()
+                End Using
+                End Using
+                End Using
 
             Catch ex As Exception
             End Try
@@ -2626,7 +2632,7 @@ Namespace BaseClasses.Utils
                 Else
                     Return CType(Math.Ceiling(dataSourceLength / columns), Integer)
                 End If
-            ElseIf dataSourceLength = pageSize * columns Then
+            Else
                 Return pageSize
             End If
         End Function
@@ -2698,8 +2704,8 @@ Namespace BaseClasses.Utils
                 Return
             End If
 
-            ' the IndexOf works fine for this one since index is 0 based
-            Dim currUrlIndex As Integer = request.Url.AbsoluteUri.IndexOf(request.Url.AbsolutePath)
+            ' the IndexOf works fine for this one since index is 0 based; search starts after the host part
+            Dim currUrlIndex As Integer = request.Url.AbsoluteUri.IndexOf(request.Url.AbsolutePath, request.Url.GetLeftPart(UriPartial.Authority).Length)
             ' add 1 so it points to the next character after the next slash.
             Dim currUrlStart As String = request.Url.AbsoluteUri.Substring(0, currUrlIndex + 1)
             Dim applicationName As String = BaseClasses.Configuration.ApplicationSettings.Current.GetAppSetting(BaseClasses.Configuration.ApplicationSettings.ConfigurationKey.ApplicationName)
@@ -2878,7 +2884,10 @@ Namespace BaseClasses.Utils
             reversedCodeNames.Reverse()
             For Each col As Data.BaseColumn In reversedCodeNames
                 Dim found As Integer = formula.IndexOf(col.CodeName)
-                If formula.IndexOf(col.CodeName) >= 0 Then
+                While found >= 0 AndAlso unsortedList.ContainsKey(found)
+                    found = formula.IndexOf(col.CodeName, found + 1)
+                End While
+                If found >= 0 Then
                     unsortedList.Add(found, col)
                 End If
             Next
