@@ -441,7 +441,7 @@ Public Module NetUtils
                 "InvalidUrlParam:" + paramName, _
                 Global.BaseClasses.Resources.RU.GetWrnMsg_MissingUrlParam_Num(paramName))
 
-        ElseIf bShowAlertIfNonInteger AndAlso Not IsNumeric(value) Then
+        ElseIf bShowAlertIfNonInteger AndAlso (Not IsNumeric(value) OrElse CDbl(value) <> Floor(CDbl(value))) Then
             MiscUtils.RegisterJScriptAlert( _
                 requester, _
                 "InvalidUrlParam:" + paramName, _
@@ -1172,7 +1172,7 @@ Public Module NetUtils
             ' Each part is serialized under the root element rootnode and encrypted before
             ' sending. join and filter have no Nothing check here.
             forJSON.Add(New KeyValuePair(Of String, String)("distinctSelection", Encrypt(distinctSelection.SerializeToXml("rootnode").OuterXml)))
-            forJSON.Add(New KeyValuePair(Of String, String)("join", Encrypt(join.SerializeToXml("rootnode").OuterXml)))
+            forJSON.Add(New KeyValuePair(Of String, String)("join", If(IsNothing(join), "", Encrypt(join.SerializeToXml("rootnode").OuterXml))))
             forJSON.Add(New KeyValuePair(Of String, String)("filter", Encrypt(filter.SerializeToXml("rootnode").OuterXml)))
 
             result = PostRequest(forJSON, "PostGetCount", table.TableCodeName)
@@ -1313,7 +1313,8 @@ Public Module NetUtils
                                                 End Try
                                             Case 3 'Bool
                                                 rv.ColumnValues(i).Value = Convert.ToBoolean(colValue.Value.ToString())
-                                            Case 4 'Currency 
+                                            Case 4 'Char
+                                                rv.ColumnValues(i).Value = Convert.ToChar(colValue.Value.ToString())
                                             Case 16 'DateTime
                                                 rv.ColumnValues(i).Value = Convert.ToDateTime(colValue.Value.ToString())
                                             Case 2 'Date
@@ -1418,10 +1419,10 @@ Public Module NetUtils
             Dim request As HttpRequestMessage = New HttpRequestMessage(HttpMethod.Post, uri)
             request.Content = content
 
-            Dim client As HttpClient = New HttpClient
+            Using client As HttpClient = New HttpClient
             ' Result blocks the request thread until the call finishes. No timeout is set, so
             ' HttpClient's default of 100 seconds applies. Failures arrive as AggregateException.
-            Dim response = client.SendAsync(request, HttpCompletionOption.ResponseContentRead).Result
+            Using response As HttpResponseMessage = client.SendAsync(request, HttpCompletionOption.ResponseContentRead).Result
             ' The body is read before the status check so that an error response's text can go
             ' into the exception message.
             Dim dataFromWebApi As String = response.Content.ReadAsStringAsync().Result
@@ -1438,6 +1439,8 @@ Public Module NetUtils
                     Throw New Exception(errorMessage)
                 End If
             End If
+            End Using
+            End Using
 
 
         Catch ae As AggregateException
