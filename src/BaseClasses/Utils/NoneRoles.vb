@@ -98,7 +98,7 @@ Public Class NoneRoles
             If (requiredRoles.IndexOf("</", StringComparison.InvariantCulture) = -1) Then
                 matchingRoles = requiredRoles
             ElseIf (requiredRoles.Trim.IndexOf("<", StringComparison.InvariantCulture) > 1) Then
-                matchingRoles = requiredRoles.Trim.Substring(0, requiredRoles.IndexOf("<", StringComparison.InvariantCulture))
+                matchingRoles = requiredRoles.Trim.Substring(0, requiredRoles.Trim.IndexOf("<", StringComparison.InvariantCulture))
             End If
         Else
             'Skip the length of the <PRoles> tag
