@@ -113,7 +113,7 @@ Public Class ProprietoryRoles
             If (requiredRoles.IndexOf("</", StringComparison.InvariantCulture) = -1) Then
                 Return requiredRoles
             ElseIf (requiredRoles.Trim.IndexOf("<", StringComparison.InvariantCulture) > 1) Then
-                Return requiredRoles.Trim.Substring(0, requiredRoles.IndexOf("<", StringComparison.InvariantCulture))
+                Return requiredRoles.Trim.Substring(0, requiredRoles.Trim.IndexOf("<", StringComparison.InvariantCulture))
             Else
                 Return ""
             End If
