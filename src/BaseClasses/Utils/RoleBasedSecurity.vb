@@ -430,6 +430,7 @@ Public Class RoleBasedSecurity
             Return True
         Else
             eventArgs = New LogInEventArgs(Events.LoggedIn, "", userName, False)
+            _loggingInDelegate.Invoke(eventArgs)
             ' A failed sign-in also signs out any current user and abandons the session.
             LogOutCurrentUser()
             Return False
