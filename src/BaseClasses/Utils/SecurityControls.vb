@@ -489,6 +489,7 @@ Namespace BaseClasses.Utils
 					End If
 
 				Catch ex As Exception
+					Throw
 				End Try
 			End If
 			Return Nothing
