@@ -164,7 +164,7 @@ Namespace BaseClasses.Utils
                 Else
                     'check parent site as wellas any lists in the parent site.
                     For Each usrKey In usrRoles.Keys
-                        If usrKey.Substring(0, usrKey.IndexOf("{")) = appKey Then
+                        If If(usrKey.IndexOf("{") >= 0, usrKey.Substring(0, usrKey.IndexOf("{")), usrKey) = appKey Then
                             If DirectCast(appRoles.Item(appKey), List(Of String)).Contains("Everyone") Then
                                 Return True
                             End If
