@@ -59,12 +59,12 @@ Namespace BaseClasses.Utils
             'when the content is copied in from somewhere else)
             'see: http://www.w3.org/TR/html4/sgml/entities.html and http://www.w3.org/2003/entities/
 
-            'lowercase only needed for Expression because MatchEvaluator returns a lowercase representation of the match.
-            ret = Regex.Replace(htmlContent, "&(\w*;)?", New MatchEvaluator(Function(m As Match) m.Value.ToLower()))
+            'lowercase only needed for entities that do not decode as written; MatchEvaluator returns a lowercase representation of those matches.
+            ret = Regex.Replace(htmlContent, "&(\w*;)?", New MatchEvaluator(Function(m As Match) If(HttpUtility.HtmlDecode(m.Value) <> m.Value, m.Value, m.Value.ToLower())))
             'part 2
             ret = HttpUtility.HtmlDecode(ret)
             'check for additional "&"
-            ret = Regex.Replace(ret, "&(\w*;)?", New MatchEvaluator(Function(m As Match) m.Value.ToLower()))
+            ret = Regex.Replace(ret, "&(\w*;)?", New MatchEvaluator(Function(m As Match) If(HttpUtility.HtmlDecode(m.Value) <> m.Value, m.Value, m.Value.ToLower())))
             ' The second lowercase-and-decode pass handles entities encoded twice. For example,
             ' "&AMP;NBSP;" becomes "&amp;NBSP;", then "&NBSP;", then "&nbsp;", and finally a
             ' no-break space. A third level of encoding survives as literal "&nbsp;" text, which
@@ -168,6 +168,10 @@ Namespace BaseClasses.Utils
                             Exit For
                         End If
                     Next
+                    If endIndex = original.Length - 1 AndAlso curEndInd < endIndex Then
+                        'the last word reaches the end of the string
+                        curBegInd = original.Length
+                    End If
                 Else
                     ' With no divider from begIndex on, the whole rest of the string is returned,
                     ' even beyond endIndex.
@@ -213,6 +217,9 @@ Namespace BaseClasses.Utils
                                 End If
                             End If
                         Next
+                        If curEndInd <> endIndex AndAlso reg.IsMatch(original.Chars(curEndInd)) Then
+                            curEndInd = curEndInd + 1
+                        End If
                     End If
                 End If
                 If curEndInd = endIndex Then
@@ -279,6 +286,9 @@ Namespace BaseClasses.Utils
                                 End If
                             End If
                         Next
+                        If begIndBack <> curBegInd AndAlso reg.IsMatch(original.Chars(begIndBack)) Then
+                            begIndBack = begIndBack + 1
+                        End If
                     End If
                 End If
                 If begIndBack = curBegInd Then
@@ -671,7 +681,7 @@ Namespace BaseClasses.Utils
 
             While 0 <= ind AndAlso ind < endIndex
                 found += 1
-                ind = source.IndexOf(c, ind + 1, endIndex - (ind + 1), StringComparison.InvariantCulture)
+                ind = source.IndexOf(c, ind + 1, endIndex - ind, StringComparison.InvariantCulture)
             End While
 
             If ind = endIndex Then
