@@ -32,12 +32,17 @@ Namespace BaseClasses.Utils
 
             t.Priority = fPriority
             t.Name = "Timeout Thread - 1st-"
-            ' SetPrincipalOnThread must be called before Run to take effect. This line also
-            ' replaces the calling thread's principal.
+            ' SetPrincipalOnThread must be called before Run to take effect. The calling thread's
+            ' principal is restored once the thread has started.
+            Dim previousPrincipal As IPrincipal = Thread.CurrentPrincipal
             If (Not IsNothing(fPrincipal)) Then
                 Thread.CurrentPrincipal = fPrincipal
             End If
-            t.Start()
+            Try
+                t.Start()
+            Finally
+                Thread.CurrentPrincipal = previousPrincipal
+            End Try
         End Sub
         Public Sub SetPrincipalOnThread(p As IPrincipal)
             fPrincipal = p
