@@ -219,7 +219,7 @@ Namespace BaseClasses.Utils
                 End If
                 record = MakeUser(identity.Name)
             Else
-                If password.Trim() = "" Or userName.Trim() = "" Then
+                If password Is Nothing OrElse userName Is Nothing OrElse password.Trim() = "" OrElse userName.Trim() = "" Then
                     Return False
                 End If
                 If BaseClasses.Configuration.ApplicationSettings.Current.RoleManagement = "ProprietoryRoles" Then
