@@ -129,7 +129,7 @@ Public Class AspxTextWriter
 
 		If (bEscapeSlashes) Then s = Replace(s, "/", "\x2F")
 
-		If (bConvertNewLines) Then s = Replace(s, ControlChars.CrLf, "\n")
+		If (bConvertNewLines) Then s = Replace(Replace(Replace(s, ControlChars.CrLf, "\n"), ControlChars.Cr, "\n"), ControlChars.Lf, "\n")
 		If (bConvertTabs) Then s = Replace(s, ControlChars.Tab, "\t")
 
 		Return s
