@@ -106,7 +106,7 @@ Public Class SessionNavigationHistory
 		''' If only one side has a null Url or referrer, the Equals call throws and the Catch
 		''' returns False.
 		''' </summary>
-		Public Overloads Function Equals(ByVal obj As Object) As Boolean
+		Public Overrides Function Equals(ByVal obj As Object) As Boolean
 			Try
 				If (IsNothing(obj)) Then Return False
 				If (Not (TypeOf obj Is RequestInfo)) Then Return False
