@@ -606,7 +606,7 @@ Namespace BaseClasses.Web.UI
 
     Public Shared Sub RedirectToDefaultPage(ByVal request As HttpRequest, ByVal response As HttpResponse)
         Dim userAgent As String = _
-                request.ServerVariables("HTTP_USER_AGENT").ToLowerInvariant().Trim()
+                If(request.ServerVariables("HTTP_USER_AGENT"), "").ToLowerInvariant().Trim()
         Dim aspxDefaultPage As String = ApplicationSettings.Current.DefaultPageUrl
         Dim mobileUserAgents As String = ApplicationSettings.Current.MobileUserAgents
         Dim mobileUserAgentArray() As String = mobileUserAgents.Split("|"c)
@@ -696,9 +696,9 @@ Namespace BaseClasses.Web.UI
 
         If Request.Item("RedirectStyle") <> "" Then
             If aspxForbiddenPage.Contains("?") Then
-                aspxForbiddenPage &= "&RedirectStyle=" & Request.Item("RedirectStyle")
+                aspxForbiddenPage &= "&RedirectStyle=" & HttpUtility.UrlEncode(Request.Item("RedirectStyle"))
             Else
-                aspxForbiddenPage &= "?RedirectStyle=" & Request.Item("RedirectStyle")
+                aspxForbiddenPage &= "?RedirectStyle=" & HttpUtility.UrlEncode(Request.Item("RedirectStyle"))
             End If
         End If
 
@@ -722,7 +722,7 @@ Namespace BaseClasses.Web.UI
     ''' </remarks>
     Public Overridable Sub RedirectToSSLPage()
         Dim NewURL As String
-        NewURL = "https://" + Request.ServerVariables("SERVER_NAME") + Request.ServerVariables("URL")
+        NewURL = "https://" + Request.ServerVariables("SERVER_NAME") + Request.ServerVariables("URL") + Request.Url.Query
 
         If NetUtils.IsEqual(Request, NewURL) Then
             Return
