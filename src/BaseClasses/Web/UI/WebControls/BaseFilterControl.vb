@@ -230,12 +230,13 @@ Public MustInherit Class BaseFilterControl
 
     Public Overridable Sub Filter(ByVal fc As BaseClasses.IFilterable, ByVal args As BaseClasses.ApplicationEventArgs) Implements BaseClasses.IFilterComponent.Filter
         ' The lock makes calls on the same instance run one at a time; any exception from the save
-        ' is discarded.
+        ' is passed on to the caller.
         SyncLock Me
             Try
                 Me.CurrentFilterable = fc
                 Me.OnSaveData()
             Catch ex As Exception
+                Throw
             End Try
         End SyncLock
     End Sub
