@@ -253,14 +253,8 @@ Namespace BaseClasses.Web.UI.WebControls
             ' and {4} UniqueID.
             strEx = String.Format(errMsg, New Object() {ControlChars.NewLine, c.Page.Request.CurrentExecutionFilePath, c.Page.Request.Url, e.ToString(), c.UniqueID})
             BaseClasses.Utils.MiscUtils.LogApplicationEvent(strEx, EventLogEntryType.Warning)
-            Dim strMsg As String
-            ' The bare message is shown only when it is non-empty and ends with a period.
-            ' Otherwise the full exception text, stack trace included, goes into the alert.
-            If Len(e.Message) > 0 AndAlso e.Message.EndsWith(".") Then
-                strMsg = e.Message
-            Else
-                strMsg = e.ToString()
-            End If
+            ' The alert shows the message alone; the full exception text is only logged.
+            Dim strMsg As String = e.Message
             ' Falls back to the control ID when the button has no text.
             If Len(buttonDescription) < 1 Then
                 buttonDescription = c.ID
