@@ -824,7 +824,7 @@ Implements BaseClasses.IEventConsumer, BaseClasses.IEventProducer, BaseClasses.I
             Try
                 Dim fkDef As ForeignKey = col.TableDefinition.GetExpandableNonCompositeForeignKey(col)
                 Dim pkColName As String = fkDef.GetPrimaryKeyColumnName(col)
-                Dim bundledKVList As New ArrayList(DfkaPreloadingMaxBatchSize)
+                Dim bundledKVList As New ArrayList(System.Math.Min(DfkaPreloadingMaxBatchSize, vals.Length))
                 Dim pkTable As BaseTable = fkDef.PrimaryKeyTableDefinition.CreateBaseTable()
                 Dim pkList As ArrayList
 
