@@ -160,7 +160,7 @@ Namespace BaseClasses.Web.UI.WebControls
             MyBase.OnPreRender(e)
 
             If Not IsUsesDefaultGroupNamingContainer Then
-                If Not Enabled AndAlso Not IsNothing(Page) Then
+                If IsEnabled AndAlso Not IsNothing(Page) Then
                     Page.RegisterRequiresPostBack(Me)
                 End If
             End If
