@@ -31,7 +31,9 @@ Namespace BaseClasses.Web.UI.WebControls
                     Return False
                 End If
             Catch ex As Exception
-                Return True
+                ' Text that is no date may still be a card's month and year, such as 12/27.
+                Dim cardMonth As DateTime
+                Return DateTime.TryParseExact(value.Trim(), New String() {"M/yy", "M/yyyy"}, System.Globalization.CultureInfo.InvariantCulture, System.Globalization.DateTimeStyles.None, cardMonth)
             End Try
 
             Return True
