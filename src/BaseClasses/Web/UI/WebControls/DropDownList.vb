@@ -294,7 +294,7 @@ Namespace BaseClasses.Web.UI.WebControls
 
         ' AppendValueToText
         Private Shared Sub AppendValueToText(ByVal item As System.Web.UI.WebControls.ListItem)
-            If Len(item.Value) > 1 Then
+            If Len(item.Value) > 0 Then
                 item.Text = String.Format("{0} ({1})", item.Text, item.Value)
             End If
         End Sub
