@@ -110,7 +110,7 @@ Namespace BaseClasses.Web.UI.WebControls
         Private Shared Function IsValidSubDomain(ByVal subdomain As String) As Boolean
             ' Only ASCII letters, digits and hyphens are accepted, and the whole label must match.
             Dim oRegex As New Regex( _
-                "^([a-z0-9-]+)$", _
+                "^([a-z0-9-]+)\z", _
                 RegexOptions.IgnoreCase _
                Or RegexOptions.Singleline)
             Return oRegex.IsMatch(subdomain)
