@@ -216,9 +216,9 @@ Namespace BaseClasses.Web.UI.WebControls
             Else
                 data = BaseClasses.Web.UI.DataSourceHelper.GetResolvedDataSource(Me.DataSource, Me.DataMember)
 
-                If Not IsNothing(data) Then
-                    ' The resolved data source must implement ICollection. A source that is only
-                    ' IEnumerable fails this cast.
+                If TypeOf data Is System.Collections.ICollection Then
+                    ' Capacity is preset only when the resolved data source implements
+                    ' ICollection. A source that is only IEnumerable is simply enumerated.
                     Me.ItemsArray.Capacity = CType(data, System.Collections.ICollection).Count
                 End If
             End If
