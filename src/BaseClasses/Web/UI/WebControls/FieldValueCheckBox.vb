@@ -453,7 +453,7 @@ End Property
         ' save but never force one for an unchanged value. The save is skipped only when
         ' OnlySaveIfChanged is set, the current value still equals the initial value, and
         ' IsDataExists is True.
-        If Me.OnlySaveIfChanged AndAlso Me.IsInitialValueCurrentValue AndAlso fieldContainer.IsDataExists Then
+        If Me.OnlySaveIfChanged AndAlso Me.IsInitialValueCurrentValue AndAlso Not IsNothing(fieldContainer) AndAlso fieldContainer.IsDataExists Then
             e.Cancel = True
         End If
     End Sub
