@@ -567,7 +567,7 @@ Namespace BaseClasses.Web.UI.WebControls
 				Try
 					Dim fkDef As BaseClasses.Data.ForeignKey = col.TableDefinition.GetExpandableNonCompositeForeignKey(col)
 					Dim parentColName As String = fkDef.GetPrimaryKeyColumnName(col)
-					Dim batch As ArrayList = new ArrayList(DfkaPreloadingMaxBatchSize)
+					Dim batch As ArrayList = new ArrayList(Math.Min(DfkaPreloadingMaxBatchSize, vals.Length))
 					Dim pkTable As BaseClasses.Data.BaseTable = fkDef.PrimaryKeyTableDefinition.CreateBaseTable()
 					Dim ignoredTotalCount As Integer
 					Dim keysToLoad() As BaseClasses.Data.KeyValue
