@@ -389,8 +389,8 @@ Namespace BaseClasses.Web.UI.WebControls
 				Return False
 			End If
 
-			' Only the backslash prefixes are checked on disk. Any other URL goes to UrlValidator.
-			If (Utils.StringUtils.StartsWithAny(url, ".\", "..\", "~\")) Then
+			' Only the relative prefixes are checked on disk. Any other URL goes to UrlValidator.
+			If (Utils.StringUtils.StartsWithAny(url, ".\", "..\", "~\", "./", "../", "~/")) Then
 				' relative link								
 				Dim qPos As Integer = url.IndexOf("?"c)
 				Dim newUrl As String
