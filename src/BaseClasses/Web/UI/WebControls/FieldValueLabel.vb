@@ -322,7 +322,7 @@ Namespace BaseClasses.Web.UI.WebControls
             ' value saved to an existing record. When the record does not exist yet, the value is
             ' saved even if unchanged. IsDataExists is only reached when the first two conditions
             ' are true.
-            If OnlySaveIfChanged AndAlso DirectCast(Me, ITracksInitialValue).IsInitialValueCurrentValue() AndAlso C.IsDataExists() Then
+            If OnlySaveIfChanged AndAlso DirectCast(Me, ITracksInitialValue).IsInitialValueCurrentValue() AndAlso Not IsNothing(C) AndAlso C.IsDataExists() Then
                 e.Cancel = True
             End If
         End Sub
