@@ -509,7 +509,7 @@ Namespace BaseClasses.Web.UI.WebControls
             ' cannot force an unchanged selection to be written. The write is skipped only when
             ' the selection equals the initial value and the container reports that data exists.
             ' Otherwise an unchanged value is still written.
-            If OnlySaveIfChanged AndAlso Me.IsInitialValueCurrentValue() AndAlso fieldContainer.IsDataExists() Then
+            If OnlySaveIfChanged AndAlso Me.IsInitialValueCurrentValue() AndAlso Not (IsNothing(fieldContainer)) AndAlso fieldContainer.IsDataExists() Then
                 e.Cancel = True
             End If
 
