@@ -198,7 +198,7 @@ Namespace BaseClasses.Web.UI.WebControls
 			' Runs after the container handler and the public event, so an unchanged value cancels
 			' the save even if a handler left Cancel false. It cancels only when the container
 			' reports existing data, so a new record still gets the value.
-			If Me.OnlySaveIfChanged AndAlso DirectCast(Me, ITracksInitialValue).IsInitialValueCurrentValue() AndAlso componentContainer.IsDataExists() Then
+			If Me.OnlySaveIfChanged AndAlso DirectCast(Me, ITracksInitialValue).IsInitialValueCurrentValue() AndAlso Not IsNothing(componentContainer) AndAlso componentContainer.IsDataExists() Then
 				e.Cancel = True
 			End If
 		End Sub
