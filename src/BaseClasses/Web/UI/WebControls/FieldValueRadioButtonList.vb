@@ -204,7 +204,7 @@ Namespace BaseClasses.Web.UI.WebControls
 
 			' Skip the write only when the value is unchanged since load and the record already
 			' exists; a new record still gets the value even if the user left it untouched.
-			If me.OnlySaveIfChanged AndAlso CType(Me, ITracksInitialValue).IsInitialValueCurrentValue() AndAlso container.IsDataExists() Then
+			If me.OnlySaveIfChanged AndAlso CType(Me, ITracksInitialValue).IsInitialValueCurrentValue() AndAlso Not IsNothing(container) AndAlso container.IsDataExists() Then
 				e.Cancel = True
 			End If
 		End Sub
