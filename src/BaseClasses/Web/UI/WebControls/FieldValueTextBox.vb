@@ -256,7 +256,7 @@ Namespace BaseClasses.Web.UI.WebControls
 			' This check runs after the container and the event handlers, so none of them can undo
 			' this cancel. An unchanged value is skipped only when the container reports existing
 			' data; a new record is still saved.
-			If OnlySaveIfChanged AndAlso CType(Me, ITracksInitialValue).IsInitialValueCurrentValue AndAlso fieldContainer.IsDataExists Then
+			If OnlySaveIfChanged AndAlso CType(Me, ITracksInitialValue).IsInitialValueCurrentValue AndAlso Not IsNothing(fieldContainer) AndAlso fieldContainer.IsDataExists Then
 				e.Cancel = True
 			End If
 		End Sub
