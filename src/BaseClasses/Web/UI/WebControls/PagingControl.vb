@@ -618,7 +618,7 @@ Namespace BaseClasses.Web.UI.WebControls
         End Sub
         ''' <summary>
         ''' Applies the page size and navigation to fc, then refreshes the figures. fc must be an
-        ''' IPageable. Every exception, including a failed cast, is swallowed by the empty Catch.
+        ''' IPageable. Every exception, including a failed cast, is logged as a warning and not rethrown.
         ''' </summary>
         Public Sub Filter(ByVal fc As BaseClasses.IFilterable, ByVal args As BaseClasses.ApplicationEventArgs) Implements BaseClasses.IFilterComponent.Filter
             Try
@@ -626,15 +626,16 @@ Namespace BaseClasses.Web.UI.WebControls
 
                 If Not IsAllowsPaging(p) Then Return
 
-                ' A page size box resets paging to the first page. Non-numeric or empty text gives
+                ' A changed page size resets paging to the first page. Non-numeric or empty text gives
                 ' 30. CInt rounds a decimal entry with halves to even, so "12.5" gives 12.
                 If Me.pageSizeControl IsNot Nothing Then
+                    Dim oldPageSize As Integer = p.PageSize
                     If Not IsNumeric(Me.pageSizeControl.Text) Then
                         p.PageSize = 30
                     Else
                         p.PageSize = CInt(Me.pageSizeControl.Text)
                     End If
-                    p.CurrentPageIndex = 0
+                    If p.PageSize <> oldPageSize Then p.CurrentPageIndex = 0
                 End If
 
                 ' Runs after the page size reset, so a navigation move overrides index 0. The
@@ -654,7 +655,9 @@ Namespace BaseClasses.Web.UI.WebControls
 
                 Me.SetupControl(p)
 
-            Catch
+            Catch ex As System.Exception
+                BaseClasses.Utils.MiscUtils.LogApplicationEvent(String.Format("Unexpected exception in {1}.{0}Details:{0}{2}", _
+                   vbCrLf, "PagingControl.Filter", ex.ToString), EventLogEntryType.Warning)
             End Try
         End Sub
 
