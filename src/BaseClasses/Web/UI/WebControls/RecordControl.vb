@@ -307,9 +307,9 @@ Public Class RecordControl
     ''' </example>
     ''' </remarks>
     Public Overridable Function GetDataReader() As BaseClasses.Data.DataReader Implements BaseClasses.IFilterable.GetDataReader
-        ' A reader is created only on the first request. On a postback it exists only if
-        ' LoadViewState restored it from ViewState.
-        If Not Me.Page.IsPostBack AndAlso IsNothing(_DataReader) Then
+        ' A reader is created whenever none exists. On a postback LoadViewState normally
+        ' restores it from ViewState first.
+        If IsNothing(_DataReader) Then
             _DataReader = New BaseClasses.Data.DataReader(Me.GetTable())
         End If
 
@@ -473,6 +473,7 @@ Public Class RecordControl
                 expression = expression.Substring(endPos + 1)
                 fieldExists = False
                 useField = False
+                value = Nothing
                 ' A prefix before the first colon names the control that owns the token, as in
                 ' "OtherControl:Field". Only tokens prefixed with this control's ID, or carrying
                 ' no control prefix, are resolved here.
@@ -482,7 +483,7 @@ Public Class RecordControl
                     controlPrefix = Nothing
                 End If
                 If Not IsNothing(controlPrefix) AndAlso controlPrefix.Length > 0 _
-                        AndAlso BaseClasses.Utils.StringUtils.InvariantLCase(controlPrefix) <> BaseClasses.Utils.StringUtils.InvariantLCase("NoUrlEncode:") _
+                        AndAlso BaseClasses.Utils.StringUtils.InvariantLCase(controlPrefix) <> BaseClasses.Utils.StringUtils.InvariantLCase("NoUrlEncode") _
                         AndAlso Not BaseClasses.Data.BaseRecord.IsKnownExpressionPrefix(controlPrefix) Then
                     ' this token belongs to another field or recordControl.
                     If controlPrefix = Me.ID Then
@@ -2055,6 +2056,7 @@ SkipOuterUpdates:
                 'To improve performance, normally we should get the first record, we expect that the collection will contain just one record
                 'but we may expect that the developer may not update the filter after the DataBound event is fired, so we will add an extra loop
                 'to ensure that the first returned record is set on the UI and not randomly
+                Try
                 recordId = Nothing
                 Dim recList As ArrayList = Me.GetDataReader.GetRecordList(Data.BaseTable.MIN_PAGE_NUMBER, Data.BaseTable.MAX_BATCH_SIZE)
                 If recList.Count > 0 Then
@@ -2064,9 +2066,11 @@ SkipOuterUpdates:
 
                 ' Only the primary-key filter added here is removed. Filters set by the page stay
                 ' on the reader for later queries and ViewState.
+                Finally
                 If Not pkFilter Is Nothing Then
                     Me.GetDataReader.GetFilter().RemoveFilter("LANRODEX_PK_FILTER_RECORD_CONTROL")
                 End If
+                End Try
 
             End If
 
