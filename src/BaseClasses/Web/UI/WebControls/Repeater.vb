@@ -68,8 +68,8 @@ Namespace BaseClasses.Web.UI.WebControls
 
 
 		''' <summary>
-		''' When binding, the resolved source must also implement ICollection, because its Count
-		''' presizes the item list.
+		''' When binding, a resolved source that implements ICollection presizes the item list
+		''' from its Count.
 		''' </summary>
 		Protected Overridable Sub CreateControlHierarchy(ByVal useDataSource As Boolean)
 			Dim itemSource As IEnumerable = Nothing
@@ -95,7 +95,7 @@ Namespace BaseClasses.Web.UI.WebControls
 				Dim resolvedDataSource As Object = Web.UI.DataSourceHelper.GetResolvedDataSource(DataSource, DataMember)
 				itemSource = CType(resolvedDataSource, IEnumerable)
 
-				If itemSource IsNot Nothing Then
+				If TypeOf itemSource Is ICollection Then
 					ItemsArray.Capacity = CType(itemSource, ICollection).Count
 				End If
 			End If
