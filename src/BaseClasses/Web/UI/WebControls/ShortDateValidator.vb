@@ -1,4 +1,5 @@
 Imports System.ComponentModel
+Imports System.Globalization
 Imports BaseClasses.Resources.RU.ErrRes
 Imports System.Web.UI
 Imports System.Web.UI.WebControls
@@ -23,9 +24,13 @@ Namespace BaseClasses.Web.UI.WebControls
       End If
 
       Try
-        ' The implicit String to Date conversion uses the current culture's date order. It also
-        ' accepts forms such as a time alone, and it throws on text it cannot read.
-        Dim d As Date = ValueToValidate
+        ' Parse in the current culture's date order. A time alone leaves the date part at its
+        ' minimum value and is rejected.
+        Dim d As Date
+        If Not Date.TryParse(ValueToValidate, CultureInfo.CurrentCulture, DateTimeStyles.AllowWhiteSpaces Or DateTimeStyles.NoCurrentDateDefault, d) _
+          OrElse d.Date = Date.MinValue.Date Then
+          Return False
+        End If
       Catch
         Return False
       End Try
