@@ -278,7 +278,7 @@ Public class TableControl
                     _SuppressErrors = Value
                 End Set
             End Property
-            Private _SuppressErrors As Boolean = True
+            Private _SuppressErrors As Boolean = False
 
 #End Region
 
@@ -771,7 +771,7 @@ Public class TableControl
                     ' Each pass takes the text up to the first closing brace from a working copy.
                     ' The substitution itself is made on args.RedirectUrl, so inserted values are
                     ' never parsed again as tokens.
-                    Do While ((redirectString.IndexOf("{"c) > 0) And (redirectString.IndexOf("}"c) > 0) And (redirectString.IndexOf("{"c) < redirectString.IndexOf("}"c)))
+                    Do While ((redirectString.IndexOf("{"c) >= 0) And (redirectString.IndexOf("}"c) > 0) And (redirectString.IndexOf("{"c) < redirectString.IndexOf("}"c)))
                         ' Extract one token.
                         Dim openingCurlyBraceIndex As Integer = redirectString.IndexOf("{"c)
                         Dim closingCurlyBraceIndex As Integer = redirectString.IndexOf("}"c)
@@ -799,7 +799,7 @@ Public class TableControl
                         End If
                         If Not IsNothing(objectName) AndAlso _
                             objectName.Length > 0 AndAlso _
-                            StringUtils.InvariantLCase(objectName) <> StringUtils.InvariantLCase("NoUrlEncode:") AndAlso _
+                            StringUtils.InvariantLCase(objectName) <> StringUtils.InvariantLCase("NoUrlEncode") AndAlso _
                             Not BaseRecord.IsKnownExpressionPrefix(objectName) AndAlso _
                             StringUtils.InvariantUCase(objectName) <> "PAGE" AndAlso _
                             StringUtils.InvariantUCase(objectName) <> "PAGECOUNT" AndAlso _
