@@ -126,12 +126,12 @@ Namespace GalvaVik.Base.Configuration
                 ' Set default provider if provider is not set. Don't change default
                 ' provider if provider is already set because several servers (SQL, Oracle)
                 ' use SQLOLEDB provider.
-                If (Not IsNothing(Value) And Value <> CType(0, ServerType)) Then
-                    ' Any nonzero type overwrites the Provider element with that type's default
-                    ' name, even when one is already set. The Provider setter then derives
+                If (Not IsNothing(Value) And Value <> CType(0, ServerType) AndAlso IsNothing(Me.Provider)) Then
+                    ' A nonzero type sets the Provider element to that type's default name only
+                    ' when none is set. The Provider setter then derives
                     ' _TypeOfServer from that name, which maps back to the same type for all four
-                    ' members. UNKNOWN throws ArgumentOutOfRangeException here, after
-                    ' _TypeOfServer has already been stored.
+                    ' members. With no provider set, UNKNOWN throws ArgumentOutOfRangeException
+                    ' here, after _TypeOfServer has already been stored.
                     Me.Provider = ServerTypeToProvider(Value)
                 End If
                 If (Value = ServerType.MS_ACCESS) Then
@@ -407,15 +407,15 @@ Namespace GalvaVik.Base.Configuration
         ''' </summary>
         Public Function CompareTo(ByVal obj As DatabaseConnection) As Integer
             If Me.ConnectionName <> obj.ConnectionName Then
-                Return Me.ConnectionName.CompareTo(obj.ConnectionName)
+                Return String.Compare(Me.ConnectionName, obj.ConnectionName)
             ElseIf Me.DatabaseName <> obj.DatabaseName Then
-                Return Me.DatabaseName.CompareTo(obj.DatabaseName)
+                Return String.Compare(Me.DatabaseName, obj.DatabaseName)
             ElseIf Me.DatabaseServer <> obj.DatabaseServer Then
-                Return Me.DatabaseServer.CompareTo(obj.DatabaseServer)
+                Return String.Compare(Me.DatabaseServer, obj.DatabaseServer)
             ElseIf Me.IntegratedSecurity <> obj.IntegratedSecurity Then
                 Return Me.IntegratedSecurity.CompareTo(obj.IntegratedSecurity)
             ElseIf Me.UserName <> obj.UserName Then
-                Return Me.UserName.CompareTo(obj.UserName)
+                Return String.Compare(Me.UserName, obj.UserName)
             Else
                 Return 0
             End If
