@@ -1073,7 +1073,7 @@ Namespace GalvaVik.Base.Data
 
       ElseIf IsColumnValueTypeDateTime() Then
 
-         Return Convert.ToDecimal(ConvertToDecimal(value))
+         Return Convert.ToDecimal(ConvertToDateTime(value))
 
       ElseIf IsColumnValueTypeBoolean() Then
 
