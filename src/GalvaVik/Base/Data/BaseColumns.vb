@@ -170,8 +170,9 @@ Namespace GalvaVik.Base.Data
           Return Nothing
         End If
       Catch
-        ' Any conversion failure returns Nothing instead of throwing.
-        Return Nothing
+        ' Any conversion failure throws instead of storing a null value.
+        Dim msg As String = GalvaVik.Base.Resources.RU.GetErrMsg_InvalidColumnValue(Me)
+        Throw New ArgumentOutOfRangeException("value", value, msg)
       End Try
 
     End Function
