@@ -660,7 +660,7 @@ Namespace GalvaVik.Base.Data
 			If IsNothing(value) Then Return False
 			Dim i As Integer
 			For i = 0 To KnownPrefixes.Length - 1
-				If value.IndexOf(KnownPrefixes(i)) > 0 Then Return True
+				If value.IndexOf(KnownPrefixes(i)) >= 0 Then Return True
 			Next
 			Return False
 		End Function
