@@ -618,9 +618,12 @@ Namespace GalvaVik.Base.Data
       idAliasInfo2.CurrentColumnAlias = columnAlias2
       idAliasInfo2.CurrentTableAlias = columnTableAlias2
 
-      ' The case-sensitive element is required here: Boolean.Parse fails when it is missing or
-      ' empty.
-      Dim filter As New ColumnJoinFilter(col, idAliasInfo, col2, idAliasInfo2, CType(System.Enum.Parse(GetType(ComparisonOperator), comparisonOp, False), ComparisonOperator), Boolean.Parse(caseSensitiveText))
+      ' XML without the case-sensitive element, or with it empty, keeps the default False.
+      Dim bIsCaseSensitive As Boolean = False
+      If Not caseSensitiveText Is Nothing AndAlso caseSensitiveText.Trim <> "" Then
+        bIsCaseSensitive = Boolean.Parse(caseSensitiveText)
+      End If
+      Dim filter As New ColumnJoinFilter(col, idAliasInfo, col2, idAliasInfo2, CType(System.Enum.Parse(GetType(ComparisonOperator), comparisonOp, False), ComparisonOperator), bIsCaseSensitive)
       filter._Enabled = isEnabled
       ' A missing or unparsable join mode is ignored, so the default Inner remains. Len(Nothing)
       ' is 0.
