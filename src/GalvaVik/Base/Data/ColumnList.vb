@@ -140,10 +140,12 @@ Namespace GalvaVik.Base.Data
 
             ' NOTE: Column names that are integers could conflict with column numbers,
             ' so the lookup by name takes priority over the lookup by number.
+            Dim number As Int16
             If (IsNothing(col) AndAlso _
                  IsNumeric(name) AndAlso _
-                 Convert.ToInt16(name) >= 0) Then
-                col = GetByNumber(Convert.ToInt16(name))
+                 Int16.TryParse(name, number) AndAlso _
+                 number >= 0) Then
+                col = GetByNumber(number)
             End If
 
             Return col
