@@ -275,6 +275,7 @@ Namespace GalvaVik.Base.Data
 			' The copy receives generated ids (Filter0, Filter1, ...) in the same order, not the
 			' original ids.
 			Dim result As CompoundFilter = New CompoundFilter(Me.CompoundingOperator)
+			result._Enabled = Me._Enabled
 			For Each filter As BaseFilter In Me.GetFilters
 				result.AddFilter(filter.Resolve)
 			Next
