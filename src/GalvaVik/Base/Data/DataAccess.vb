@@ -246,7 +246,7 @@ Namespace GalvaVik.Base.Data
 			lstColOps = XmlDataObjectDefinition.DeserializeSqlColumnOperationsFromXmlElement(myElement("Cols"))
 			For Each colOp In lstColOps
 				If Not IsNothing(colOp) Then
-					sqlbld.AddColumn(colOp.Column, colOp.Operation)
+					sqlbld.AddColumn(colOp.Column, colOp.AliasInfo, colOp.Operation)
 				End If
 			Next
 			Return sqlbld
@@ -507,7 +507,7 @@ Namespace GalvaVik.Base.Data
 			If Not StringUtils.InvariantUCase(Me.Column.TableDefinition.Name).Equals(StringUtils.InvariantUCase(table.Name)) Then
 				Return False
 			Else
-				Return False
+				Return True
 			End If
 		End Function
 
@@ -689,6 +689,7 @@ Namespace GalvaVik.Base.Data
 
 		Public Sub RemoveAllSearchStrings()
 			_SearchStrings.Clear()
+			RaiseFilterChanged()
 		End Sub
 
 		Public Function GetSearchStrings() As String()
