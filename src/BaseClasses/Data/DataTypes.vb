@@ -395,7 +395,7 @@ Public Class DataTypes
         Case "DBTYPE_DBTIME"
           Return OleDbType.DBTime
         Case "DBTYPE_DBTIMESTAMP"
-          Return OleDbType.Binary
+          Return OleDbType.DBTimeStamp
         Case "DBTYPE_DECIMAL"
           Return OleDbType.Decimal
         Case "DBTYPE_R8", "FLOAT"
