@@ -97,7 +97,10 @@ Namespace GalvaVik.Base.Data
 
 
         Protected Friend Overrides Function IsFilterForTable(ByVal table As TableDefinition) As Boolean
-            ' Requires Filter to be set. A Nothing Filter throws here.
+            ' A Nothing Filter gives no condition, so it names no other table.
+            If (Me.Filter Is Nothing) Then
+                Return True
+            End If
             Return (Me.Filter.IsFilterForTable(table))
         End Function
 
