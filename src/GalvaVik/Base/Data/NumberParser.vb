@@ -909,9 +909,9 @@ Namespace GalvaVik.Base.Data
                     Return False
                 End If
             Catch ste As SqlTypes.SqlTruncateException
-                ' Truncation during conversion counts as fitting, while overflow or any other
-                ' failure counts as not fitting.
-                Return True
+                ' Truncation during conversion, overflow or any other failure counts as not
+                ' fitting.
+                Return False
             Catch oe As OverflowException
                 Return False
             Catch e As Exception
@@ -974,7 +974,7 @@ Namespace GalvaVik.Base.Data
                 If precision > maxPrecision Then
                     Return False
                 End If
-                If scale > maxPrecision Then
+                If scale > maxScale Then
                     Return False
                 End If
             End If
