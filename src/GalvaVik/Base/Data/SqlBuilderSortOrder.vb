@@ -254,7 +254,7 @@ Namespace GalvaVik.Base.Data
         Dim sortOrd As New SqlBuilderSortOrder(Me.bExpandForeignKeyColums, Me.bIsCaseInSensitive)
 
         For Each sd As SqlBuilderSortDirection In Me.orderColumns
-            sortOrd.AddColumn(sd.Column, sd.OrderDirection)
+            sortOrd.AddColumn(sd.Column, sd.AliasInfo, sd.OrderDirection)
         Next
 
         ' return new sort order object
