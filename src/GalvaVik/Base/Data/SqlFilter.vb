@@ -56,7 +56,7 @@ Namespace GalvaVik.Base.Data
 
         If (filterString <> "") Then
 
-			If (Strings.Left(filterString, 1) <> "(" OrElse Strings.Right(filterString, 1) <> ")") Then
+			If (Strings.Left(filterString, 1) <> "(" OrElse Strings.Right(filterString, 1) <> ")" OrElse Not IsWrapped(filterString)) Then
 				filterString = "(" & Me.FilterString & ")"
 			End If
 
@@ -64,6 +64,20 @@ Namespace GalvaVik.Base.Data
 
         '---- append the user sql to the filter.
         Return New FilterExpression(filterString, FilterExpression.ExpressionProperties.Unspecified)
+	End Function
+
+	Private Shared Function IsWrapped(ByVal s As String) As Boolean
+		Dim depth As Integer = 0
+		Dim inQuote As Boolean = False
+		For i As Integer = 0 To s.Length - 1
+			If s(i) = "'"c Then inQuote = Not inQuote
+			If Not inQuote Then
+				If s(i) = "("c Then depth += 1
+				If s(i) = ")"c Then depth -= 1
+				If depth <= 0 AndAlso i < s.Length - 1 Then Return False
+			End If
+		Next
+		Return depth = 0
 	End Function
 
 	Protected Friend Overrides Function Resolve() As BaseFilter
