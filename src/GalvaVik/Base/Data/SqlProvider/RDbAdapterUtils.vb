@@ -500,10 +500,12 @@ Public Class RDbAdapterUtils
         ' will be 0001-01-01 00:00:00.000 which is an invalid value for SQL Server
         ' hence, change it to valid '9999-01-01 00:00:00.000'
         If finalValue = "0001-01-01 00:00:00.000" Then
-            ' Only the SQL Server format has milliseconds, so only its form of Date.MinValue
-            ' matches; the Access form is passed on unchanged. The SQL Server datetime type starts
+            ' Only the SQL Server format has milliseconds, so the Access form of Date.MinValue is
+            ' matched separately below. The SQL Server datetime type starts
             ' in 1753, so year 1 cannot be stored.
             finalValue = "9999-01-01 00:00:00.000"
+        ElseIf finalValue = "0001-01-01 00:00:00" Then
+            finalValue = "9999-01-01 00:00:00"
         End If
         Return ConvertStringToDateSQL(finalValue, adapterType)
     End Function
@@ -554,7 +556,7 @@ Public Class RDbAdapterUtils
         value = operand
         If bEncodeOperand Then
             Dim needsEscape As Boolean = False
-            If operand.IndexOfAny("\_%".ToCharArray) >= 0 Then
+            If operand.IndexOfAny("\_%".ToCharArray) >= 0 OrElse (adapterType = AdapterMetaData.SQLAdapterType.SQLServer AndAlso operand.IndexOf("["c) >= 0) Then
                 needsEscape = True
             End If
 
@@ -569,6 +571,7 @@ Public Class RDbAdapterUtils
                         ' Backslashes are doubled first, so the backslashes added for _ and % are
                         ' not doubled again. Example: 5%_a\b becomes 5\%\_a\\b.
                         value = operand.Replace("\", "\\")
+                        If adapterType = AdapterMetaData.SQLAdapterType.SQLServer Then value = value.Replace("[", "\[")
                         value = value.Replace("_", "\_")
                         value = value.Replace("%", "\%")
                     Case Else
@@ -1276,7 +1279,7 @@ Public Class RDbAdapterUtils
         ' Leading and trailing blanks are removed before msg is prefixed and the period is
         ' checked.
         errorMsg = errorMsg.Trim
-        errorMsg = errorMsg.Replace(vbCr, vbCrLf).Replace(vbLf, vbCrLf)
+        errorMsg = errorMsg.Replace(vbCrLf, vbLf).Replace(vbCr, vbLf).Replace(vbLf, vbCrLf)
 
 
         Dim errorMsgDetail As String = msg & errorMsg
