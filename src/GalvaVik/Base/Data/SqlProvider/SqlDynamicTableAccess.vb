@@ -705,7 +705,6 @@ Namespace GalvaVik.Base.Data.SqlProvider
 
 
 					reader = command.ExecuteReader( _
-										CommandBehavior.CloseConnection Or _
 										CommandBehavior.KeyInfo Or _
 										CommandBehavior.SingleResult)
 
