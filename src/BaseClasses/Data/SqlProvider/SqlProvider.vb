@@ -452,7 +452,8 @@ Namespace BaseClasses.Data.SqlProvider
               Case SqlDbType.DateTime.ToString.ToUpper(Globalization.CultureInfo.InvariantCulture)
                 colValue = sqlDataReader.GetDateTime(col)
                 Exit Select
-              Case SqlDbType.Decimal.ToString.ToUpper(Globalization.CultureInfo.InvariantCulture)
+              Case SqlDbType.Decimal.ToString.ToUpper(Globalization.CultureInfo.InvariantCulture) _
+                  , "NUMERIC"
                 colValue = sqlDataReader.GetDecimal(col)
                 Exit Select
               Case SqlDbType.Float.ToString.ToUpper(Globalization.CultureInfo.InvariantCulture)
@@ -534,7 +535,8 @@ Namespace BaseClasses.Data.SqlProvider
                   , "DBTYPE_I8"
                 colValue = oledbDataReader.GetInt64(col)
                 Exit Select
-              Case OleDbType.Binary.ToString.ToUpper(Globalization.CultureInfo.InvariantCulture)
+              Case OleDbType.Binary.ToString.ToUpper(Globalization.CultureInfo.InvariantCulture) _
+                  , "DBTYPE_BYTES"
                 colValue = oledbDataReader.GetValue(col)
                 Exit Select
               Case OleDbType.Boolean.ToString.ToUpper(Globalization.CultureInfo.InvariantCulture) _
@@ -590,15 +592,15 @@ Namespace BaseClasses.Data.SqlProvider
                 Exit Select
               Case OleDbType.UnsignedBigInt.ToString.ToUpper(Globalization.CultureInfo.InvariantCulture) _
                   , "DBTYPE_UI8"
-                colValue = oledbDataReader.GetInt64(col)
+                colValue = oledbDataReader.GetValue(col)
                 Exit Select
               Case OleDbType.UnsignedInt.ToString.ToUpper(Globalization.CultureInfo.InvariantCulture) _
                   , "DBTYPE_UI4"
-                colValue = oledbDataReader.GetInt32(col)
+                colValue = oledbDataReader.GetValue(col)
                 Exit Select
               Case OleDbType.UnsignedSmallInt.ToString.ToUpper(Globalization.CultureInfo.InvariantCulture) _
                   , "DBTYPE_UI2"
-                colValue = oledbDataReader.GetInt16(col)
+                colValue = oledbDataReader.GetValue(col)
                 Exit Select
               Case OleDbType.UnsignedTinyInt.ToString.ToUpper(Globalization.CultureInfo.InvariantCulture) _
                   , "DBTYPE_UI1"
