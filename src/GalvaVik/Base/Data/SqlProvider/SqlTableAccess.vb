@@ -884,6 +884,7 @@ Public MustInherit Class SqlTableAccess
 
     Public Overridable Function Export(ByVal titleStr As String, ByVal selectStr As String, ByVal joinStr As String, ByVal whereStr As String) As ArrayList
         Dim procName As String = "p" + applicationName + tableProperties.Name.Replace(" ", "_") + "Export"
+        Dim reader As IDataReader = Nothing
         Try
             Dim myConnection As IDbConnection
             Dim myTransaction As IDbTransaction
@@ -916,7 +917,7 @@ Public MustInherit Class SqlTableAccess
             exportCountParam.Direction = ParameterDirection.Output
             myCommand.Parameters.Add(exportCountParam)
 
-            Dim reader As IDataReader = myCommand.ExecuteReader(CommandBehavior.SingleResult Or CommandBehavior.SequentialAccess)
+            reader = myCommand.ExecuteReader(CommandBehavior.SingleResult Or CommandBehavior.SequentialAccess)
 
             ' The result always has two items: the exported count, then the first column of all
             ' rows joined with no separator.
@@ -937,6 +938,10 @@ Public MustInherit Class SqlTableAccess
         Catch e As Exception
             Dim newException As Exception = SqlProvider.ConvertDBException(e, "Unable to Export records. ")
             Throw newException
+        Finally
+            If Not reader Is Nothing AndAlso Not reader.IsClosed Then
+                reader.Close()
+            End If
         End Try
     End Function
 
