@@ -621,15 +621,13 @@ Namespace GalvaVik.Base.Data.SqlProvider
 					transactionObject.Commit()
 				End While
 			Catch ex As Exception
-				' Any failure rolls back every tracked transaction, then clears caches and
-				' connections and removes all event handlers, before the error is logged and
+				' Any failure is logged first, then rolls back every tracked transaction, clears
+				' caches and connections and removes all event handlers, before the error is
 				' converted. With SqlClient, transactions already committed earlier in this loop
 				' stay committed, because their rollback raises the completed-transaction error
 				' that OnRollBackHelper skips. If a RollingBack handler cancels, nothing is rolled
 				' back here.
-				RollBack()
 				LogCommitError(ex)
-				Dim sqlAdapterType As AdapterMetaData.SQLAdapterType = AdapterMetaData.ToAdapterType(transactionObject.Connection)
 
 				Dim connection As System.Data.IDbConnection
 				If (Not IsNothing(transactionObject)) Then
@@ -637,6 +635,13 @@ Namespace GalvaVik.Base.Data.SqlProvider
 				Else
 					connection = Nothing
 				End If
+				Dim sqlAdapterType As AdapterMetaData.SQLAdapterType = AdapterMetaData.ToAdapterType(connection)
+
+				Try
+					RollBack()
+				Catch rollbackEx As Exception
+					LogCommitError(rollbackEx, "RollBack")
+				End Try
 
 				Dim sourceEx As Exception
 				sourceEx = RDbAdapterUtils.ConvertDBException(connection, ex, "Unable to commit transaction. ", sqlAdapterType)
@@ -950,6 +955,10 @@ Namespace GalvaVik.Base.Data.SqlProvider
 				_RecordDependencyManager.RemoveAllDependencies()
 			End If
 
+			Dim cachedRec As Object
+			For Each cachedRec In RecordCache.Values
+				OnRecordUnCached(CType(cachedRec, ICacheableRecord))
+			Next
 			RecordCache.Clear()
 			ListCache.Clear()
 			DrillDownCache.Clear()
@@ -1521,9 +1530,8 @@ Namespace GalvaVik.Base.Data.SqlProvider
 			sb.Append("SQL Command Executed:")
 			sb.Append(vbCrLf)
 
-			' Milliseconds are appended without padding, so 7 ms prints as ".7", which reads like
-			' 700 ms.
-			sb.AppendFormat("{2}:{1}{3}{0}", vbCrLf, vbTab, "Executed at", startTime.ToString("s") & "." & startTime.Millisecond)
+			' Milliseconds are padded to three digits, so 7 ms prints as ".007".
+			sb.AppendFormat("{2}:{1}{3}{0}", vbCrLf, vbTab, "Executed at", startTime.ToString("s") & "." & startTime.Millisecond.ToString("000"))
 			sb.AppendFormat("{2}:{1}{3}{0}", vbCrLf, vbTab, "Execution duration", duration.TotalMilliseconds & "ms")
 			sb.Append(vbCrLf)
 
