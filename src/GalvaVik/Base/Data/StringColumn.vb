@@ -101,6 +101,7 @@ Namespace GalvaVik.Base.Data
 			If IsReadOnly Then Throw New InvalidOperationException(NOT_WRITABLE_MSG)
 			If Len(value) < 1 Then
 				_ConstraintString = Nothing
+				_ConstraintValues = Nothing
 			Else
 				Try
 					' Parsing runs before either field is assigned. A string that fails to parse
