@@ -233,7 +233,11 @@ Public MustInherit Class BaseTable
 			' on a second instantiation of this class.
 
 			Dim tableAccessClass As Type = Type.GetType(typeName, True, True)
-			Dim instance As Object = tableAccessClass.InvokeMember("Instance", Reflection.BindingFlags.DeclaredOnly Or Reflection.BindingFlags.Static Or Reflection.BindingFlags.Public Or Reflection.BindingFlags.GetField Or Reflection.BindingFlags.GetProperty, Nothing, tableAccessClass, New Object() {})
+			Dim instance As Object = Nothing
+			Try
+				instance = tableAccessClass.InvokeMember("Instance", Reflection.BindingFlags.DeclaredOnly Or Reflection.BindingFlags.Static Or Reflection.BindingFlags.Public Or Reflection.BindingFlags.GetField Or Reflection.BindingFlags.GetProperty, Nothing, tableAccessClass, New Object() {})
+			Catch ex As MissingMemberException
+			End Try
 
 			' Is it of the correct type?
 			If (Not IsNothing(instance)) AndAlso (TypeOf instance Is BaseTable) Then
@@ -351,6 +355,7 @@ Public MustInherit Class BaseTable
 		For Each column In Me.TableDefinition.Columns
 			dt.Columns.Add(New DataColumn(column.InternalName, DataTypes.TypeCodeToType(column.ColumnValueType)))
 		Next
+		If IsNothing(records) Then Return dt
 
 		' Now load the columns with the values from the RecordValue
 		For Each record In records
@@ -407,6 +412,7 @@ Public MustInherit Class BaseTable
 		For Each column In Me.TableDefinition.Columns
 			dt.Columns.Add(New DataColumn(column.InternalName, GetType(System.String)))
 		Next
+		If IsNothing(records) Then Return dt
 
 		' Now load the columns with the values from the RecordValue
 		For Each record In records
@@ -875,7 +881,7 @@ Public MustInherit Class BaseTable
 					' The list stays in the cache for as long as the transaction lives, so spare
 					' capacity is released first.
 					result.TrimToSize() ' this shouldn't keep expanding
-					Dim p As Pair = New Pair(result, totalRows)
+					Dim p As Pair = New Pair(result.Clone, totalRows)
 					trans.CacheList(key, p, False)
 				End If
 
@@ -1090,7 +1096,7 @@ Public MustInherit Class BaseTable
 				If Not IsNothing(trans) Then
 					' Values are cached with their total so a repeated drill-down in the same
 					' transaction reports the same count.
-					Dim p As Pair = New Pair(results, totalItems)
+					Dim p As Pair = New Pair(results.Clone, totalItems)
 					trans.CacheDrillDown(key, p, False, False)
 				End If
 
@@ -1145,7 +1151,7 @@ Public MustInherit Class BaseTable
 			Next col
 
 			' we finally know that we can set the distinct value
-			Dim distinctSelectCol As SqlBuilderColumnSelection = CType(selectStatCol, SqlBuilderColumnSelection)
+			Dim distinctSelectCol As SqlBuilderColumnSelection = CType(selectStatCol.Clone, SqlBuilderColumnSelection)
 			' Only the distinct flag depends on sortability here; the statistic itself comes from
 			' selectCol.
 			distinctSelectCol.IsDistinct = isWritable
