@@ -242,6 +242,7 @@ Namespace GalvaVik.Base.Data
                 CreateInnerRecordDependencies(Me.TableAccess.InnerFilter, recordHash, dependentMap, False)
 
                 Dim dependentRecordFound As Boolean = False
+                Dim skippedRecs As New ArrayList()
                 Dim irec As IRecordWithPrimaryKey
                 For Each irec In innerRecs
                     ' Only inner records reporting IsCreated are deleted.
@@ -262,6 +263,8 @@ Namespace GalvaVik.Base.Data
                             ' go ahead and delete this record
                             irec.DeleteRecord()
                             dependentRecordFound = True
+                        Else
+                            skippedRecs.Add(irec)
                         End If
                     End If
                 Next
@@ -273,6 +276,11 @@ Namespace GalvaVik.Base.Data
                         If irec.IsCreated Then
                             irec.DeleteRecord()
                         End If
+                    Next
+                Else
+                    ' Referenced records skipped above are deleted after the records that use them.
+                    For Each irec In skippedRecs
+                        irec.DeleteRecord()
                     Next
                 End If
 
@@ -469,6 +477,8 @@ Namespace GalvaVik.Base.Data
             If IsNothing(_InnerRecordsCollection) Then
                 ' The capacity is twice the key count, so 3 keys give 6.
                 _InnerRecordsCollection = New Hashtable(2 * keysToInnerTables.Length)
+            Else
+                _InnerRecordsCollection.Clear()
             End If
 
             Dim trans As SqlTransaction = SqlTransaction.GetExistingTransaction()
