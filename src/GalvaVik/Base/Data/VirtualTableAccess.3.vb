@@ -1013,7 +1013,8 @@ Public Class VirtualTableAccess
                 End If
             Else
                 statsCol = BaseColumn.ToDataBaseName(Me.TableDefinition.Columns(0))
-                statsFunc = "Count(" + statsCol + ")"
+                convertStatsCol = statsCol.Substring(statsCol.IndexOf(".") + 1)
+                statsFunc = "Count(" + convertStatsCol + ") FinalResultCol"
             End If
 
             Dim tempSearchString As StringBuilder = New StringBuilder(100)
@@ -1143,14 +1144,22 @@ Public Class VirtualTableAccess
             End If
             ' The tables are dropped in the same order as in GetList: the secondary table first,
             ' then the main one.
-            If secondaryTemporaryTableCreated Then
-                command.CommandText = "Drop table " + SECONDARY_TEMPORARY_TABLE_NAME
-                command.ExecuteNonQuery()
-            End If
-            If temporaryTableCreated Then
-                command.CommandText = "Drop table " + TEMPORARY_TABLE_NAME
-                command.ExecuteNonQuery()
-            End If
+            Try
+                If secondaryTemporaryTableCreated Then
+                    command.CommandText = "Drop table " + SECONDARY_TEMPORARY_TABLE_NAME
+                    command.ExecuteNonQuery()
+                End If
+            Catch ignoredEx As Exception
+                'Ignore
+            End Try
+            Try
+                If temporaryTableCreated Then
+                    command.CommandText = "Drop table " + TEMPORARY_TABLE_NAME
+                    command.ExecuteNonQuery()
+                End If
+            Catch ignoredEx As Exception
+                'Ignore
+            End Try
 
             trans.Release()
         End Try
