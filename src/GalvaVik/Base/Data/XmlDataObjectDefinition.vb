@@ -356,7 +356,7 @@ Namespace GalvaVik.Base.Data
             Dim retDoc As XmlDocument = New XmlDocument()
             retDoc.PreserveWhitespace = True
             retDoc.LoadXml(myXmlStr)
-            retVal = retDoc.FirstChild
+            retVal = retDoc.DocumentElement
             Return retVal
         End Function
 
