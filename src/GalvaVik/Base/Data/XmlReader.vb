@@ -49,10 +49,10 @@ Namespace GalvaVik.Base.Data
             If Not IsNothing(definitionToInit) _
                    AndAlso definitionToInit <> "" Then
                 doc.LoadXml(definitionToInit)
-                ' root is the first child node of the loaded document. An empty or Nothing string
+                ' root is the document element of the loaded document. An empty or Nothing string
                 ' leaves the document empty, so root and columnDefinition stay Nothing and the
                 ' getters return "".
-                root = doc.FirstChild
+                root = doc.DocumentElement
             End If
 
             ' get the root and column definition nodes
@@ -202,11 +202,19 @@ Namespace GalvaVik.Base.Data
 
             Dim priority As Integer
             Dim newList As New ArrayList(returnList.Count)
+            Dim previousPriority As Integer
+            Dim occurrence As Integer = 0
 
             For Each priority In returnList
-                ' When two children share a priority, this query returns the first of them each
-                ' time, so that child's InternalName is added twice and the other never appears.
-                dataElement = rootNode.SelectSingleNode("./*[@" & _DATA_PRIORITY & "='" & CStr(priority) & "']")
+                ' When two children share a priority, each repeat of that priority takes the next
+                ' child carrying it, in document order.
+                If newList.Count > 0 AndAlso priority = previousPriority Then
+                    occurrence += 1
+                Else
+                    occurrence = 0
+                End If
+                previousPriority = priority
+                dataElement = rootNode.SelectNodes("./*[@" & _DATA_PRIORITY & "='" & CStr(priority) & "']").Item(occurrence)
                 newList.Add(dataElement.GetAttribute(_DATA_INTERNAL_NAME))
             Next
             Return newList
