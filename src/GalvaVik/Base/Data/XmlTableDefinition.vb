@@ -111,9 +111,12 @@ Namespace GalvaVik.Base.Data
             If Not IsNothing(definitionStr) AndAlso definitionStr <> "" Then
                 doc.LoadXml(definitionStr)
             End If
-            ' The root is found only when the document element is named XMLDefinition. An empty
-            ' input instead gets a new element named TableDefinition.
+            ' The root is found only when the document element is named XMLDefinition or
+            ' TableDefinition. An empty input instead gets a new element named TableDefinition.
             root = doc.SelectSingleNode("./XMLDefinition")
+            If IsNothing(root) Then
+                root = doc.SelectSingleNode("./" & _TABLE_DEFINITION)
+            End If
             If IsNothing(root) Then
                 root = doc.CreateElement(_TABLE_DEFINITION)
                 doc.AppendChild(root)
