@@ -100,7 +100,7 @@ Namespace GalvaVik.Base.Utils
 
 						' A separator just before CR means an empty last cell: "a,\r" gives "a"
 						' and "".
-						If data.Chars(indexRow - 1) = separatorChar Then
+						If indexRow > 0 AndAlso data.Chars(indexRow - 1) = separatorChar Then
 							row.Add("")
 						End If
 						validRow = False
@@ -152,9 +152,9 @@ Namespace GalvaVik.Base.Utils
 				cellViewed = cellViewed - 1
 				indexRow = indexRow + 1
 			Loop
-			' The first CR clears validRow, so this only adds the row when the data contained no
-			' CR.
-			If validRow = True Then
+			' Without a CR the row is always added; after a CR the final row is added when it
+			' has cells.
+			If validRow = True Or row.Count > 0 Then
 				If maxColumns < row.Count Then
 					maxColumns = row.Count
 				End If
@@ -188,6 +188,7 @@ Namespace GalvaVik.Base.Utils
 
 			If (separatorPos < 0) Then
 				' we did not find any more separators
+				If crPos < 0 Then crPos = data.Length
 				cellValue = data.Substring(index2, crPos - index2)
 				separatorPos = crPos
 			Else
@@ -215,15 +216,19 @@ Namespace GalvaVik.Base.Utils
 			Do While found = false
 				quotePos = data.IndexOf("""", index2)
 				' With no closing quote, the cell takes the rest of the data. The scan resumes
-				' just before the trailing CRLF, which the file overload always supplies.
+				' just before a trailing CRLF, or at the end of the data when there is none.
 				If quotePos < 0 Or quotePos >= data.Length - 1 Then
 					'no quote or last char is quote, end of the cell value
 					If quotePos < 0 Then
-						cellValue = data.Substring(index2)
+						cellValue = cellValue + data.Substring(index2)
 					Else
-						cellValue = data.Substring(index2, data.Length - 1 - index2)
+						cellValue = cellValue + data.Substring(index2, data.Length - 1 - index2)
 					End If
-					quotePos = data.Length - vbCrLf.Length - 1
+					If data.EndsWith(vbCrLf, StringComparison.Ordinal) Then
+						quotePos = data.Length - vbCrLf.Length - 1
+					Else
+						quotePos = data.Length - 1
+					End If
 					found = True
 				Else
 					' A doubled quote is kept as one quote: "say ""hi""" gives say "hi".
