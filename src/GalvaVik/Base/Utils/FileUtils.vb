@@ -433,7 +433,7 @@ Namespace GalvaVik.Base.Utils
 			Dim textEncoding As Encoding = Encoding.UTF8
 			' The header checks look at this decoded prefix of at most 100 bytes. They run in
 			' order, so an earlier match wins.
-			Dim correctHead As String = New String(textEncoding.GetChars(bytes, 0, Math.Min(bytes.Length - 1, 100)))
+			Dim correctHead As String = New String(textEncoding.GetChars(bytes, 0, Math.Min(bytes.Length, 100)))
 			' Check front of file for pdf indicator
 			If correctHead.StartsWith("%PDF") Then
 				Return "pdf"
@@ -453,7 +453,7 @@ Namespace GalvaVik.Base.Utils
 			End If
 
 			' To check for Microsoft Word document, check the end of the file. Then check the bytes for Microsoft Excel.
-			Dim correctTail As String = New String(textEncoding.GetChars(bytes, Math.Max(bytes.Length - 500, 0), Math.Min(bytes.Length - 1, 500)))
+			Dim correctTail As String = New String(textEncoding.GetChars(bytes, Math.Max(bytes.Length - 500, 0), Math.Min(bytes.Length, 500)))
 			If correctTail.IndexOf("MSWordDoc") > 0 Then
 				Return "doc"
 			End If
@@ -517,7 +517,7 @@ Namespace GalvaVik.Base.Utils
 			Dim startIndex As Integer = 0
 
 			' Don't include file name at the end of base path
-			If File.Exists(basePath) OrElse Directory.Exists(basePath) = False Then
+			If baseComponents(length) = "" OrElse File.Exists(basePath) OrElse Directory.Exists(basePath) = False Then
 				length = length - 1
 			End If 'else it was a directory										
 
@@ -533,7 +533,7 @@ Namespace GalvaVik.Base.Utils
 			Next dirPath
 
 			' start from root drive
-			If length > 0 Then
+			If length >= 0 Then
 				Dim i As Integer
 				For i = 0 To length Step +1
 					If i > 0 Then
