@@ -97,7 +97,11 @@ Public Module MiscUtils
          ' The two leading blank lines separate the message from the text Windows puts before it
          ' in the event viewer.
          msg = vbNewLine & vbNewLine & msg
-         evlog.WriteEntry(msg, type)
+         Try
+            evlog.WriteEntry(msg, type)
+         Finally
+            evlog.Dispose()
+         End Try
       Catch e As Exception
          ' If we are seeing the same error repeatedly and this is 
          ' "LogEvents : True", then this error indicates that the 
