@@ -372,7 +372,8 @@ Namespace GalvaVik.Base.Utils
             ElseIf (bShowAlertIfNonNumeric AndAlso (Not IsNumeric(paramValue))) Then
                 MiscUtils.RegisterJScriptAlert(requester, "InvalidUrlParam:" & paramName, _
                         RU.GetWrnMsg_MissingUrlParam_Num(paramName))
-            ElseIf (bShowAlertIfNonInteger AndAlso (Not IsNumeric(paramValue))) Then
+            ElseIf (bShowAlertIfNonInteger AndAlso (Not IsNumeric(paramValue) OrElse _
+                    CDbl(paramValue) <> Math.Truncate(CDbl(paramValue)))) Then
                 MiscUtils.RegisterJScriptAlert(requester, "InvalidUrlParam:" & paramName, _
                         RU.GetWrnMsg_MissingUrlParam_Int(paramName))
             End If
@@ -621,13 +622,20 @@ Namespace GalvaVik.Base.Utils
                 Dim u1 As Uri = res.ResolveUri(r.Url, r.Url.ToString())
                 Dim u2 As Uri = res.ResolveUri(r.Url, urlString)
 
-                ' Uri.Equals compares the resolved absolute forms. Any failure while resolving
-                ' falls through to False.
-                Return Object.Equals(u1, u2)
+                ' Uri.Equals compares the resolved paths, and the query pairs are compared in
+                ' sorted order. Any failure while resolving falls through to False.
+                Return Object.Equals(New Uri(u1.GetLeftPart(UriPartial.Path)), New Uri(u2.GetLeftPart(UriPartial.Path))) _
+                    AndAlso SortedQuery(u1) = SortedQuery(u2)
             Catch
             End Try
 
             Return False
+        End Function
+
+        Private Function SortedQuery(ByVal u As Uri) As String
+            Dim parts() As String = u.Query.TrimStart("?"c).Split("&"c)
+            Array.Sort(parts, StringComparer.Ordinal)
+            Return String.Join("&", parts)
         End Function
 
 
