@@ -179,7 +179,7 @@ Namespace GalvaVik.Base.Utils
         End Function
 
         ''' <summary>
-        ''' Any exception is swallowed and gives Nothing, so callers cannot tell a failed lookup
+        ''' Any exception is logged and gives Nothing, so callers cannot tell a failed lookup
         ''' from wrong credentials.
         ''' </summary>
         Public Function GetUserInfo(ByVal userName As String, ByVal userPassword As String) As IUserIdentityRecord
@@ -202,6 +202,7 @@ Namespace GalvaVik.Base.Utils
                 End If
             Catch ex As Exception
                 ' Invalid RoutineId or some other error.
+                MiscUtils.LogGalvaVikEvent("Error in SystemUtils.GetUserInfo()." & vbCrLf & ex.ToString(), EventLogEntryType.Error)
             End Try
 
             Return Nothing
