@@ -3,6 +3,7 @@ Option Strict On
 Imports System
 Imports System.Collections
 Imports System.IO
+Imports System.Text.RegularExpressions
 Imports System.Web.UI
 
 Namespace GalvaVik.Base.Web
@@ -133,8 +134,8 @@ Public Class AspxTextWriter
             If bEscapeDoubleQuotes Then s = Replace(s, """", "\""")
         End If
         If bEscapeScriptTags Then
-            s = Replace(s, "<script", "\x3Cscript")
-            s = Replace(s, "</script", "\x3C\x2Fscript")
+            s = Regex.Replace(s, "<(?=script)", "\x3C", RegexOptions.IgnoreCase)
+            s = Regex.Replace(s, "</(?=script)", "\x3C\x2F", RegexOptions.IgnoreCase)
         End If
         If bEscapeLessThans Then s = Replace(s, "<", "\x3C")
         If bEscapeGreaterThans Then s = Replace(s, ">", "\x3E")
@@ -314,7 +315,7 @@ Public Class AspxTextWriter
 
         If bIsReplaceCurrentDocumentInHistory Then
             b.Append(", ")
-            b.Append(bIsReplaceCurrentDocumentInHistory)
+            b.Append("true")
         End If
 
         b.Append(")")
