@@ -44,9 +44,9 @@ Public Class SessionNavigationHistory
                 If Me._RequestTime <> that._RequestTime Then Return False
                 If Me._ClientWindow <> that._ClientWindow Then Return False
                 If IsNothing(Me._Url) AndAlso Not IsNothing(that._Url) Then Return False
-                If Not Me._Url.Equals(that._Url) Then Return False
+                If Not IsNothing(Me._Url) AndAlso Not Me._Url.Equals(that._Url) Then Return False
                 If IsNothing(Me._UrlReferrer) AndAlso Not IsNothing(that._UrlReferrer) Then Return False
-                If Not Me._UrlReferrer.Equals(that._UrlReferrer) Then Return False
+                If Not IsNothing(Me._UrlReferrer) AndAlso Not Me._UrlReferrer.Equals(that._UrlReferrer) Then Return False
                 If Me._CurrentExecutionFilePath <> that._CurrentExecutionFilePath Then Return False
 
                 Return True
