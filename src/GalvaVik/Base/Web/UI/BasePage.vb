@@ -313,7 +313,7 @@ Public Class BasePage
 
                 ' In the end, process all container record/table controls that were not explicitly referred in the redirect URL
                 For Each item In namingContainerControls
-                    If Not named.Contains(item.ID) Then
+                    If Not named.Contains(item.UniqueID) Then
                         If GetType(RecordControl).IsInstanceOfType(item) Then
                             CType(item, RecordControl).ModifyRedirectUrl(args)
                         ElseIf GetType(TableControl).IsInstanceOfType(item) Then
@@ -766,7 +766,7 @@ Public Class BasePage
             IsSessionValid = False
 
 			Dim eventDescription As String = "User logged out (" & SystemUtils.pageApplicationId & "," & SystemUtils.GetUserID() & "," & SystemUtils.GetLoginId() & ")"
-			MiscUtils.LogGalvaVikLoginEvent(eventDescription, EventLogEntryType.FailureAudit, GalvaVikEventID.LoginEventID_LogOut)
+			MiscUtils.LogGalvaVikLoginEvent(eventDescription, EventLogEntryType.SuccessAudit, GalvaVikEventID.LoginEventID_LogOut)
 		End If
 
 	End Sub
