@@ -168,9 +168,9 @@ Public Class BaseTableControl
 				Case "PAGECOUNT"
 					value = Me.PageCount
 				Case "TNAME"
-					value = HttpUtility.UrlEncode(Me.GetTable.TableDefinition.Name)
+					value = Me.GetTable.TableDefinition.Name
 				Case "TTYPE"
-					value = HttpUtility.UrlEncode(Me.GetTable.GetType().ToString())
+					value = Me.GetTable.GetType().ToString()
 				Case Else
 					' The selected record is fetched once and reused for every field token. On
 					' UpdateData it is fetched read-write so the just-saved values are seen.
