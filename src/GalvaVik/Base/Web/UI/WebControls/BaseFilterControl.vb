@@ -111,6 +111,9 @@ Namespace GalvaVik.Base.Web.UI.WebControls
                     End If
 
                 Catch ex As Exception
+                    Throw New Exception( _
+                        String.Concat("Unable to create or update the filter object for filter """, Me.UniqueID, """."), _
+                        ex)
                 End Try
 
             End SyncLock
