@@ -191,7 +191,7 @@ Implements GalvaVik.Base.IEventProducer
         Dim consumerNames() As String = Split(consumers, ",")
         For Each consumer As String In consumerNames
             Dim consumerNameL As String = StringUtils.InvariantLCase(consumer)
-            Dim consumerControl As IEventConsumer
+            Dim consumerControl As IEventConsumer = Nothing
             ' Keywords are matched case-insensitively. Ids are looked up with their original case.
             Select Case consumerNameL
                 Case CONSUMER_PAGE
