@@ -187,7 +187,9 @@ Inherits System.Web.UI.WebControls.Calendar
         Dim text As String
         ' Years are added with the current culture's calendar. In month formats the label is the
         ' target year, e.g. 2004 plus 1 shows "2005".
-        Dim newVisibleDate As DateTime = DateTimeFormatInfo.CurrentInfo.Calendar.AddYears(VisibleDate, numYears)
+        Dim baseVisibleDate As DateTime = VisibleDate
+        If baseVisibleDate.Equals(DateTime.MinValue) Then baseVisibleDate = TodaysDate
+        Dim newVisibleDate As DateTime = DateTimeFormatInfo.CurrentInfo.Calendar.AddYears(baseVisibleDate, numYears)
 
         Select Case NextPrevFormat
             Case System.Web.UI.WebControls.NextPrevFormat.ShortMonth, System.Web.UI.WebControls.NextPrevFormat.FullMonth
