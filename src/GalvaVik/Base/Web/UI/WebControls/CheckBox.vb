@@ -143,6 +143,10 @@ Implements ITracksInitialValue
             End If
         End If
         If Not IsUsesDefaultGroupNamingContainer Then
+            ' A disabled box is not posted by the browser, so its checked state is kept as is.
+            If Not Me.Enabled Then
+                Return False
+            End If
             ' Every box in a group posts under one shared name. NameValueCollection.Get returns
             ' the values comma-joined, e.g. "Grid1:Row0:a,Grid1:Row0:c".
             postDataKey = FullGroupName
