@@ -152,7 +152,7 @@ Namespace GalvaVik.Base.Web.UI.WebControls
         End If
       Else
         resolvedSource = DataSourceHelper.GetResolvedDataSource(DataSource, DataMember)
-        If Not IsNothing(resolvedSource) Then ItemsArray.Capacity = CType(resolvedSource, ICollection).Count
+        If TypeOf resolvedSource Is ICollection Then ItemsArray.Capacity = CType(resolvedSource, ICollection).Count
       End If
 
       ' Ensure header and footer will be displayed if desired
@@ -250,7 +250,7 @@ Namespace GalvaVik.Base.Web.UI.WebControls
       Else
         Me.EnsureChildControls()
 
-        Dim index As Integer = 0
+        Dim index As Integer = Me.ItemsArray.Count
         Dim cnt As Integer = 0
 
         cnt = Me.ItemsArray.Count
@@ -307,14 +307,14 @@ Namespace GalvaVik.Base.Web.UI.WebControls
     Public Function GetItemIndex(ByVal c As Control) As Integer
       If (c.UniqueID.StartsWith(Me.ItemContainer.UniqueID) = True) Then
         Dim childId As String = c.UniqueID.Substring(Me.ItemContainer.UniqueID.Length + 1)
-        childId = childId.Substring(0, childId.IndexOf(":"))
+        childId = childId.Substring(0, childId.IndexOf(Me.IdSeparator))
         Dim parentControl As Control = Me.ItemContainer.FindControl(childId)
         If (Not (IsNothing(parentControl)) AndAlso TypeOf parentControl Is RepeaterItem) Then
           Return CType(parentControl, RepeaterItem).ItemIndex
         End If
       ElseIf (c.UniqueID.StartsWith(Me.UniqueID) = True) Then
         Dim childId As String = c.UniqueID.Substring(Me.UniqueID.Length + 1)
-        childId = childId.Substring(0, childId.IndexOf(":"))
+        childId = childId.Substring(0, childId.IndexOf(Me.IdSeparator))
         Dim parentControl As Control = Me.FindControl(childId)
         If (Not (IsNothing(parentControl)) AndAlso TypeOf parentControl Is RepeaterItem) Then
           Return CType(parentControl, RepeaterItem).ItemIndex
