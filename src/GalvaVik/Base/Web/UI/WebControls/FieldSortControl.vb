@@ -151,17 +151,22 @@ Namespace GalvaVik.Base.Web.UI.WebControls
                 End If
                 Dim sSortBy As SqlBuilderSortOrder = fvc.GetDataReader().GetSortBy()
                 '2008/09/03 If there is no sql sort order aready
-                'then set the Dafual oreder by ascending.
+                'then set the configured sort order.
                 Dim sqlOrder As SqlBuilderSortDirection = sSortBy.GetColumn(field)
 
-                ' A column not yet in the sort replaces the whole sort with this column ascending.
+                ' A column not yet in the sort replaces the whole sort with this column in the
+                ' configured sort order.
                 ' A column already sorted flips direction in place and keeps the other sort
                 ' columns. For example, Asc becomes Desc and Desc becomes Asc.
                 If sqlOrder Is Nothing Then
                     sSortBy.RemoveAllColumns()
 
                     sSortBy = New SqlBuilderSortOrder(True, False)
-                    sSortBy.AddColumn(field, SqlBuilderSortDirection.OrderDir.Asc)
+                    If sortOrderParam = SortOrder.Descending Then
+                        sSortBy.AddColumn(field, SqlBuilderSortDirection.OrderDir.Desc)
+                    Else
+                        sSortBy.AddColumn(field, SqlBuilderSortDirection.OrderDir.Asc)
+                    End If
                 Else
                     sSortBy.ExpandForeignKeyColums = True
                     sSortBy.IsCaseInSensitive = False
