@@ -177,9 +177,8 @@ Namespace GalvaVik.Base.Web.UI.WebControls
 					Case Else
 						bChecked = TreatOtherValuesAsChecked
 				End Select
-				' The chosen state is sent through SetFieldValue as a Boolean, so the column's
-				' formatting of it decides the final Checked state.
-				SetFieldValue(New ColumnValue(bChecked, TypeCode.Boolean))
+				' The chosen state is applied directly as the final Checked state.
+				Checked = bChecked
 			End Set
 		End Property
 
@@ -253,7 +252,7 @@ Namespace GalvaVik.Base.Web.UI.WebControls
 			' never clears one set by the container or SavingData handlers above.
 			If OnlySaveIfChanged AndAlso _
 			  CType(Me, ITracksInitialValue).IsInitialValueCurrentValue() AndAlso _
-				Container.IsDataExists() Then
+				Not IsNothing(Container) AndAlso Container.IsDataExists() Then
 				e.Cancel = True
 			End If
 		End Sub
