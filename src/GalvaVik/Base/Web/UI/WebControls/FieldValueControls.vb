@@ -581,7 +581,7 @@ End Class
             If (Len(Me.DataFormat) > 0) Then
                 Return column.ParseValue(value, Me.DataFormat)
             Else
-                Return column.ParseValue(value, column.ToDisplayStringFormat)
+                Return column.ParseValue(value, column.DisplayFormat)
             End If
         Catch ex As Exception
             'Just consume the exception and return nothing.
