@@ -191,7 +191,7 @@ Namespace GalvaVik.Base.Web.UI.WebControls
             ' Saving is skipped only when the value still matches the one recorded at load and the
             ' container reports existing data. This runs after the container and the subscribers,
             ' so none of them can undo this cancel.
-            If Me.OnlySaveIfChanged AndAlso Me.IsInitialValueCurrentValue AndAlso FieldValueComponentContainer.IsDataExists() Then
+            If Me.OnlySaveIfChanged AndAlso Me.IsInitialValueCurrentValue AndAlso Not IsNothing(FieldValueComponentContainer) AndAlso FieldValueComponentContainer.IsDataExists() Then
                 e.Cancel = True
             End If
         End Sub
