@@ -237,6 +237,7 @@ Public Class FieldValueListBox
         ' using the default save logic.
         If Me.OnlySaveIfChanged AndAlso _
            Me.IsInitialValueCurrentValue() AndAlso _
+           Not IsNothing(parent) AndAlso _
            parent.IsDataExists() Then
             e.Cancel = True
         End If
