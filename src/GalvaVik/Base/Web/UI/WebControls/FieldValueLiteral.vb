@@ -179,7 +179,7 @@ Public Class FieldValueLiteral
         ' The unchanged-value cancel is applied only after the container and event handlers have
         ' run, so no handler can force a save of an unchanged value on an existing record. When no
         ' data exists yet, the unchanged value is still saved.
-        If Me.OnlySaveIfChanged AndAlso Me.IsInitialValueCurrentValue() AndAlso parentContainer.IsDataExists() Then
+        If Me.OnlySaveIfChanged AndAlso Me.IsInitialValueCurrentValue() AndAlso Not IsNothing(parentContainer) AndAlso parentContainer.IsDataExists() Then
             e.Cancel = True
         End If
     End Sub
