@@ -216,7 +216,7 @@ Namespace GalvaVik.Base.Web.UI.WebControls
       ' already exists, so a new record still gets the value written. This runs after the
       ' container handler and the SavingData event, so a listener cannot undo it by setting Cancel
       ' back to False.
-      If (OnlySaveIfChanged AndAlso Me.IsInitialValueCurrentValue() AndAlso oContainer.IsDataExists()) Then
+      If (OnlySaveIfChanged AndAlso Me.IsInitialValueCurrentValue() AndAlso (Not IsNothing(oContainer)) AndAlso oContainer.IsDataExists()) Then
         e.Cancel = True
       End If
     End Sub
