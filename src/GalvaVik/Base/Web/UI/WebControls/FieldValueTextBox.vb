@@ -229,7 +229,7 @@ Namespace GalvaVik.Base.Web.UI.WebControls
             If Not IsNothing(fieldContainer) Then fieldContainer.SavingDataEventHandler(Me, e)
             RaiseEvent SavingData(Me, e)
             ' cancels saving data if data not changed when OnlySaveIfChanged = true
-            If Me.OnlySaveIfChanged AndAlso DirectCast(Me, ITracksInitialValue).IsInitialValueCurrentValue AndAlso fieldContainer.IsDataExists Then
+            If Me.OnlySaveIfChanged AndAlso DirectCast(Me, ITracksInitialValue).IsInitialValueCurrentValue AndAlso Not IsNothing(fieldContainer) AndAlso fieldContainer.IsDataExists Then
                 e.Cancel = True
             End If
 
