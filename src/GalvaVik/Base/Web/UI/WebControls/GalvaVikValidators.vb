@@ -347,7 +347,9 @@ Namespace GalvaVik.Base.Web.UI.WebControls
                     Return False
                 End If
             Catch ex As Exception
-                Return True
+                ' Text that is no date may still be a card's month and year, such as 12/27.
+                Dim cardMonth As DateTime
+                Return DateTime.TryParseExact(value.Trim(), New String() {"M/yy", "M/yyyy"}, System.Globalization.CultureInfo.InvariantCulture, System.Globalization.DateTimeStyles.None, cardMonth)
             End Try
             Return True
         End Function
