@@ -321,6 +321,7 @@ Public Class PagingControl
             End If
 
             If Not pageSizeControl is nothing
+              Dim oldPageSize As Integer = tableControl.PageSize
               If Not IsNumeric (pageSizeControl.Text)
                 tableControl.PageSize = 30
               Else
@@ -330,9 +331,11 @@ Public Class PagingControl
                 tableControl.PageSize = CInt(pageSizeControl.Text)
               End If
 
-              ' Whenever a page-size box is configured, every Filter call restarts at the first
+              ' Whenever the page size changes, the Filter call restarts at the first
               ' page before the navigation move below.
-              tableControl.CurrentPageIndex = 0
+              If tableControl.PageSize <> oldPageSize Then
+                tableControl.CurrentPageIndex = 0
+              End If
             End If
 
             If Not firstPageControl is Nothing
@@ -349,7 +352,12 @@ Public Class PagingControl
             End If
 
             SetupControl (tableControl)
-        Catch
+        Catch ex As Exception
+            ' log unexpected exceptions
+            Dim eventDesc As String = "Unexpected exception in {1}.{0}Page: {2}.{0}URL: {3}.{0}Event: {4}.{0}Details:{0}{5}"
+            Dim logMessage As String = String.Format(eventDesc, vbCrLf, _
+                                                         "PagingControl.Filter", Page.Request.CurrentExecutionFilePath, Page.Request.Url, args, ex.ToString())
+            Utils.MiscUtils.LogGalvaVikEvent(logMessage, EventLogEntryType.Warning)
         End Try
     End Sub
 
