@@ -298,7 +298,7 @@ Namespace GalvaVik.Base.Web.UI.WebControls
          ' sRedirectUrl is only a scanning cursor. It is cut after each "}" so the loop moves
          ' forward, while the replacements are made in args.RedirectUrl.
          sRedirectUrl = args.RedirectUrl
-         While sRedirectUrl.IndexOf("{"c) > 0 _
+         While sRedirectUrl.IndexOf("{"c) >= 0 _
                And sRedirectUrl.IndexOf("}"c) > 0 _
                And sRedirectUrl.IndexOf("{"c) < sRedirectUrl.IndexOf("}"c)
             Dim i As Integer = sRedirectUrl.IndexOf("{"c)
@@ -339,7 +339,7 @@ Namespace GalvaVik.Base.Web.UI.WebControls
                   s = s.Substring("NoUrlEncode:".Length)
                End If
 
-               Dim colValue As Object
+               Dim colValue As Object = Nothing
                ' Evaluation errors are ignored and treated as no value.
                Try
                   If Not IsNothing(thisRecord) Then
