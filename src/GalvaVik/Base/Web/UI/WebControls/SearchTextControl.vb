@@ -201,7 +201,7 @@ Public Class SearchTextControl
         ElseIf Not checkBoxListControl Is Nothing Then
             checkBoxListControl.ClearSelection()
             ' select the items with the values specified
-            For Each value As String In valueList
+            For Each value As String In If(valueList, New String() {})
                 Dim ctrl As ListItem = checkBoxListControl.Items.FindByValue(value)
                 If Not ctrl Is Nothing Then
                     ctrl.Selected = True
@@ -278,11 +278,9 @@ Public Class SearchTextControl
 
             Dim searchClause As String() = Me.GetValueFromControl()
 
-            ' The filter is cleared when there is no list, the list is empty, or its only entry is
-            ' empty. In VB a Nothing entry compares equal to "", so {Nothing} also clears. Or
-            ' evaluates both sides, which is allowed here because the AndAlso before it ensures at
-            ' least one element.
-            Dim clearFilter As Boolean = Not ((Not IsNothing(searchClause) AndAlso (UBound(searchClause) > -1)) AndAlso (UBound(searchClause) <> 0 Or searchClause(  0) <> ""))
+            ' The filter is cleared when there is no list, the list is empty, or all its entries are
+            ' empty. In VB a Nothing entry compares equal to "", so {Nothing} also clears.
+            Dim clearFilter As Boolean = Not (Not IsNothing(searchClause) AndAlso Array.Exists(searchClause, Function(s As String) s <> ""))
 
             ' An existing filter keeps the operator, case setting and columns it was created with.
             ' Only its search strings are replaced.
@@ -308,7 +306,11 @@ Public Class SearchTextControl
                     rowsReader.GetFilter().AddFilter(filterName, searchFilter)
                 End If
             End If
-        Catch
+        Catch ex As Exception
+            ' log unexpected exceptions
+            Dim logMessage As String = String.Format("Unexpected exception in {1}.{0}Details:{0}{2}", vbCrLf, _
+                                                     "SearchTextControl.Filter", ex.ToString())
+            Utils.MiscUtils.LogGalvaVikEvent(logMessage, EventLogEntryType.Warning)
         End Try
     End Sub
 
