@@ -323,7 +323,7 @@ Namespace GalvaVik.Base.Web.UI.WebControls
             ' remainingUrl only moves the scan past each placeholder. Replacements are made on
             ' args.RedirectUrl, using the original placeholder text, so a placeholder that appears
             ' twice is replaced everywhere.
-            While remainingUrl.IndexOf("{"c) > 0 And remainingUrl.IndexOf("}"c) > 0 And remainingUrl.IndexOf("{"c) < remainingUrl.IndexOf("}"c)
+            While remainingUrl.IndexOf("{"c) >= 0 And remainingUrl.IndexOf("}"c) > 0 And remainingUrl.IndexOf("{"c) < remainingUrl.IndexOf("}"c)
                 expressionStartPosition = remainingUrl.IndexOf("{"c)
                 expressionEndPosition = remainingUrl.IndexOf("}"c)
                 expressionMatch = remainingUrl.Substring(expressionStartPosition + 1, expressionEndPosition - expressionStartPosition - 1)
@@ -336,6 +336,8 @@ Namespace GalvaVik.Base.Web.UI.WebControls
 
                 If expressionMatch.IndexOf(":") > 0 Then
                     AllowedRecordControlNames = expressionMatch.Substring(0, expressionMatch.IndexOf(":"))
+                Else
+                    AllowedRecordControlNames = Nothing
                 End If
                 ' A prefix before ":" that names another control leaves the placeholder in place
                 ' (isNotOnForm), and the page resolves it at the end. A prefix equal to this
@@ -364,7 +366,7 @@ Namespace GalvaVik.Base.Web.UI.WebControls
                         urlEncode = False
                         expressionMatch = expressionMatch.Substring("NoUrlEncode:".Length)
                     End If
-                    Dim target As Object
+                    Dim target As Object = Nothing
                     Select Case StringUtils.InvariantUCase(expressionMatch)
                         Case "PAGE"
                             target = CurrentPageIndex
@@ -1529,11 +1531,11 @@ Namespace GalvaVik.Base.Web.UI.WebControls
 
         ''' <summary>
         ''' Only record keys are stored, not field values; a Nothing record keeps its slot as a
-        ''' Nothing key. _Records must not be Nothing here.
+        ''' Nothing key. When _Records is Nothing, nothing is stored.
         ''' </summary>
         Private Sub SaveDataToViewState()
             Dim theTableAccess As TableAccess = Me.GetTable()
-            If theTableAccess.TableDefinition.IsHasDefaultKey Then
+            If theTableAccess.TableDefinition.IsHasDefaultKey AndAlso Not IsNothing(Me._Records) Then
                 Dim recordIDs As ArrayList = New ArrayList(Me._Records.Count)
                 Dim record As IRecord
                 For Each record In Me._Records
