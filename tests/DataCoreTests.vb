@@ -313,6 +313,11 @@ Public Class DataCoreTests
         Dim total As Integer = 0
         Assert.Equal("Cheddar", InTransaction(Function() Names(T.GetRecordList(all, ByName(SqlBuilderSortDirection.OrderDir.Desc), 1, 1, total))))
         Assert.Equal(2, total)
+        ' SQL text of two groups joined by OR keeps its precedence inside an AND.
+        Dim dairyAndSql As New CompoundFilter(CompoundFilter.CompoundingOperators.And_Operator)
+        dairyAndSql.AddFilter(Category("Dairy"))
+        dairyAndSql.AddFilter(New SqlFilter("(Category = 'Bakery') OR (Category = 'Drinks')"))
+        Assert.Equal(0L, InTransaction(Function() T.GetRecordListCount(dairyAndSql, Nothing)))
     End Sub
 
     <Fact>
@@ -587,6 +592,7 @@ Public Class DataCoreTests
                                               rec.SetString("1", v.Column("UserID"))
                                               rec.SetString("2", v.Column("Rating"))
                                               rec.SetString("Virtual review", v.Column("Comment"))
+                                              Assert.Equal("2", rec.GetString(v.Column("Rating")))
                                               rec.Save()
                                               Dim comment As New ColumnValueFilter(R.Column("Comment"), "Virtual review", BaseFilter.ComparisonOperator.EqualsTo, False)
                                               Dim added As Long = R.GetRecordListCount(comment, Nothing)

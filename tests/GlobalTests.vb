@@ -11,6 +11,8 @@ Public Class GlobalTests
     Public Sub VaryByCustomStringKeepsOneSlotPerTokenInOrder()
         Dim g As New BaseClasses.Global()
         Assert.Equal("/shop/list.aspx;;/shop/list.aspx;", g.GetVaryByCustomString(Context("/shop/list.aspx"), "urlpath;nosuchtoken;URLPATH"))
+        ' A request without a session still gets a key for a user token.
+        Assert.NotEqual("", g.GetVaryByCustomString(Context("/shop/list.aspx"), "userid"))
     End Sub
 
     ' Global_BeginRequest_KB887459 runs in the host's pipeline: it is checked through the running site.

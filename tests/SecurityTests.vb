@@ -47,6 +47,14 @@ Public Class SecurityTests
     End Sub
 
     <Fact>
+    Public Sub DirectoryGroupsKeepAnAnonymousUserOffASignedInOnlyPage()
+        If RunHosted(Me, NameOf(DirectoryGroupsKeepAnAnonymousUserOffASignedInOnlyPage)) Then Return
+        NewRequestWithSession()
+        Assert.Equal(R.NotValidated, New ActiveDirectoryGroups().ValidateUserRoles("NOT_ANONYMOUS;All Domains\NOT_ANONYMOUS"))
+        Assert.Equal(R.Validated_inRole, New ActiveDirectoryGroups().ValidateUserRoles("NOT_ANONYMOUS;ANONYMOUS"))
+    End Sub
+
+    <Fact>
     Public Sub ACancelledSignInLeavesNobodySignedIn()
         If RunHosted(Me, NameOf(ACancelledSignInLeavesNobodySignedIn)) Then Return
         NewRequestWithSession()

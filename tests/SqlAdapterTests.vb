@@ -201,6 +201,7 @@ Public Class SqlAdapterTests
         Assert.Equal("backend", c.DatabaseName)
         Assert.Equal("backend", c.UserName)
         Assert.Equal("Server=127.0.0.1;Port=3306;Database=backend;User Id=backend;Pwd=backend", c.ToConnectionString())
+        Assert.Equal("a=b", DatabaseConnection.Parse(ConnectionName, "Server=127.0.0.1;Uid=backend;Pwd=a=b", "MySql.Data.MySqlClient").Password)
         Assert.Equal(AdapterMetaData.SQLAdapterType.MySQL, AdapterMetaData.ToAdapterType(c.TypeOfServer))
     End Sub
 

@@ -45,6 +45,13 @@ Public Class DelimitedDecoderTests
         Assert.Equal("c", CType(rows(1), ArrayList)(0))
         Assert.Equal(7, maxColumns)
     End Sub
+
+    <Fact>
+    Public Sub TextWithoutATrailingLineBreakKeepsItsLastCell()
+        Dim maxColumns As Integer = 0
+        Assert.Equal(New Object() {"a", "b"}, CType(New DelimitedDecoder(","c).Decode("a,b", -1, maxColumns)(0), ArrayList).ToArray())
+        Assert.Equal(New Object() {"a""b"}, CType(New DelimitedDecoder(","c).Decode("""a""""b""", -1, maxColumns)(0), ArrayList).ToArray())
+    End Sub
 End Class
 
 Public Class FileSortTests

@@ -89,6 +89,7 @@ Public Class ValidatorTests
     Public Sub ShortDateRefusesADayThatDoesNotExist()
         Assert.True(Validates(New ShortDateValidator(), "2024-02-29"))
         Assert.False(Validates(New ShortDateValidator(), "2023-02-29"))
+        Assert.False(Validates(New ShortDateValidator(), "10:30"))
     End Sub
 
     <Fact>
@@ -106,6 +107,8 @@ Public Class ValidatorTests
         Assert.False(Validates(New CreditCardNumberValidator(), "4111111111111112"))
         Assert.False(Validates(New CreditCardDateValidator(), "1/2/2024 10:30:00.000"))
         Assert.True(Validates(New CreditCardDateValidator(), "1/2/2024"))
+        Assert.False(Validates(New CreditCardDateValidator(), "not a date"))
+        Assert.True(Validates(New CreditCardDateValidator(), "02/30"))
     End Sub
 
     <Fact>
