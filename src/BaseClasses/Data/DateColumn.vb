@@ -269,14 +269,14 @@ Public Class DateColumn
                 Dim datevalue As Date = CType(mungedValue.Value, Date)
 
                 ' Numeric storage needs a DbFormat that produces only digits, such as "yyyyMMdd";
-                ' otherwise Long.Parse fails and the catch returns Nothing.
+                ' otherwise Long.Parse fails and the catch throws.
                 Dim longvalue As Long = Long.Parse(datevalue.ToString(Me.DbFormat))
 
                 Return System.Convert.ChangeType(longvalue, Me.DbDataSystemType)
 
             End If
         Catch
-            Return Nothing
+            Throw New System.Exception(RU.GetErrMsg_InvalidColumnValue(Me))
         End Try
 
         ' Storage types that are not date/time, string or numeric get Nothing.
