@@ -133,6 +133,7 @@ Namespace BaseClasses.Data
 			' Nothing or "" removes the constraint string.
 			If Len(value) < 1 Then
 				_ConstraintString = Nothing
+				_ConstraintValues = Nothing
 			Else
 				Try
 					' Values are parsed before the string is stored, so a string that fails to
