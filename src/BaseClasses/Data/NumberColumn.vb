@@ -118,6 +118,7 @@ Namespace BaseClasses.Data
 
             If Len(value) < 1 Then
                 _ConstraintString = Nothing
+                _ConstraintValues = Nothing
             Else
                 ' _ConstraintString and _ConstraintValues are assigned only after parsing
                 ' succeeds, so a rejected string leaves the previous constraint in place. The
