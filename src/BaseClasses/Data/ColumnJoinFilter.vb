@@ -243,7 +243,7 @@ Namespace BaseClasses.Data
 		''' <summary>
 		''' Rebuilds a filter written by SerializeToXml. The "Cols" element must hold at least two
 		''' columns; the first becomes Column and the second Column2. The operator must match a
-		''' ComparisonOperator name exactly, with case, and the case-sensitive value must parse as a
+		''' ComparisonOperator name exactly, with case, and a non-empty case-sensitive value must parse as a
 		''' Boolean, or this throws.
 		''' </summary>
 		Public Shared Function DeSerializeFromXml(ByVal myElementStr As String) As ColumnJoinFilter
@@ -275,7 +275,7 @@ Namespace BaseClasses.Data
 			Dim identAliasInfo2 As New IdentifierAliasInfo()
 			identAliasInfo2.CurrentColumnAlias = aliasName2
 			identAliasInfo2.CurrentTableAlias = aliasTableName2
-			Dim result As New ColumnJoinFilter(firstColumn, identAliasInfo, secondColumn, identAliasInfo2, CType(System.Enum.Parse(GetType(BaseFilter.ComparisonOperator), op, False), BaseFilter.ComparisonOperator), System.Boolean.Parse(bIsCaseSensitive))
+			Dim result As New ColumnJoinFilter(firstColumn, identAliasInfo, secondColumn, identAliasInfo2, CType(System.Enum.Parse(GetType(BaseFilter.ComparisonOperator), op, False), BaseFilter.ComparisonOperator), (Not bIsCaseSensitive Is Nothing AndAlso bIsCaseSensitive.Trim() <> "" AndAlso System.Boolean.Parse(bIsCaseSensitive)))
 			' A missing, empty or unparsable join mode is ignored, leaving the Inner default.
 			Try
 				If Len(joinModeText) > 0 Then
