@@ -432,11 +432,9 @@ Namespace BaseClasses.Data
             Me.RaiseFilterChanged()
         End Sub
 
-        ''' <summary>
-        ''' Unlike the Add methods, clearing does not call RaiseFilterChanged.
-        ''' </summary>
         Public Sub RemoveAllSearchStrings()
             _SearchStrings.Clear()
+            Me.RaiseFilterChanged()
         End Sub
 
         ''' <summary>
