@@ -908,7 +908,7 @@ Namespace BaseClasses.Data
                 ' decimal point. Translate maxPrecision to unscaled precision.
                 maxPrecision = maxPrecision - maxScale
                 If left > maxPrecision Then Return False
-                If right > maxPrecision Then Return False
+                If right > maxScale Then Return False
             End If
             Return True
 
