@@ -1677,8 +1677,8 @@ Namespace BaseClasses.Data
 
                     If dimention > 0 AndAlso temp.Count < dimention Then
                         ' adjust dimention by adding missing numbers
-                        Dim length As Integer = temp.Count - dimention
-                        For i As Integer = 0 To dimention - length
+                        Dim length As Integer = dimention - temp.Count
+                        For i As Integer = 1 To length
                             temp.Add(0)
                         Next
                     End If
@@ -1861,8 +1861,8 @@ Namespace BaseClasses.Data
                 Next i
 
                 If dimention > 0 AndAlso temp.Count < dimention Then
-                    Dim length As Integer = temp.Count - dimention
-                    For i As Integer = 0 To dimention - length
+                    Dim length As Integer = dimention - temp.Count
+                    For i As Integer = 1 To length
                         temp.Add("")
                     Next
                 End If
