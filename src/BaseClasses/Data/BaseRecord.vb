@@ -1196,10 +1196,9 @@ Lset:
             Else
                 For i As Integer = 0 To KnownPrefixes.Length - 1
                     ' Unlike IsKnownExpressionPrefix, this is a case-sensitive substring search
-                    ' that counts a prefix only when it starts after the first character. For
-                    ' example, "=FV:Name" returns True because "FV" is found at index 1, and any
-                    ' word with "ID" past its first letter also returns True.
-                    If (value.IndexOf(KnownPrefixes(i)) > 0) Then
+                    ' at any position. For example, "FV:Name" and "=FV:Name" both return True, as
+                    ' does any word containing "ID".
+                    If (value.IndexOf(KnownPrefixes(i)) >= 0) Then
                         Return True
                     End If
                 Next
