@@ -267,11 +267,11 @@ Namespace BaseClasses.Data
 
         Public Function Clone() As Object Implements System.ICloneable.Clone
             ' New entries are made, so Reverse on the clone leaves this list alone. Column objects
-            ' are shared, and alias info is not copied.
+            ' are shared.
             Dim o As New SqlBuilderSortOrder(Me.ExpandForeignKeyColums, Me.IsCaseInSensitive)
             Dim sortBuilderDirection As SqlBuilderSortDirection
             For Each sortBuilderDirection In orderColumns
-                o.AddColumn(sortBuilderDirection.Column, sortBuilderDirection.OrderDirection)
+                o.AddColumn(sortBuilderDirection.Column, sortBuilderDirection.AliasInfo, sortBuilderDirection.OrderDirection)
             Next
             Return o
         End Function
