@@ -696,13 +696,13 @@ Public Class DatabaseConnection
             Return String.Compare(Me.DatabaseName, obj.DatabaseName)
         End If
         If Me.DatabaseServer <> obj.DatabaseServer Then
-            Return Me.DatabaseServer.CompareTo(obj.DatabaseServer)
+            Return String.Compare(Me.DatabaseServer, obj.DatabaseServer)
         End If
         If Me.IntegratedSecurity <> obj.IntegratedSecurity Then
             Return Me.IntegratedSecurity.CompareTo(obj.IntegratedSecurity)
         End If
         If Me.UserName <> obj.UserName Then
-            Return Me.UserName.CompareTo(obj.UserName)
+            Return String.Compare(Me.UserName, obj.UserName)
         End If
         Return 0
     End Function
