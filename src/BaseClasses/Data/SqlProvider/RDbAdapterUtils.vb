@@ -751,7 +751,7 @@ Namespace BaseClasses.Data.SqlProvider
 						bNeedsEscapedEncoding = True
 					End If
 				Else
-					If operand.IndexOfAny("\_%".ToCharArray) >= 0 Then
+					If operand.IndexOfAny("\_%".ToCharArray) >= 0 OrElse (adapterType = AdapterMetaData.SQLAdapterType.SQLServer AndAlso operand.IndexOf("["c) >= 0) Then
 						bNeedsEscapedEncoding = True
 					End If
 				End If
@@ -778,6 +778,7 @@ Namespace BaseClasses.Data.SqlProvider
 							' needs a LIKE clause that names "\" as its escape.
 							value = value.Replace("_", "\_")
 							value = value.Replace("%", "\%")
+							If adapterType = AdapterMetaData.SQLAdapterType.SQLServer Then value = value.Replace("[", "\[")
 						Case Else
 							Throw New System.ArgumentException("adapterType")
 					End Select
@@ -1585,7 +1586,7 @@ Namespace BaseClasses.Data.SqlProvider
 			End If
 
 			newMessage = newMessage.Trim()
-			newMessage = newMessage.Replace(vbCr, vbCrLf).Replace(vbLf, vbCrLf)
+			newMessage = newMessage.Replace(vbCrLf, vbLf).Replace(vbCr, vbLf).Replace(vbLf, vbCrLf)
 
 			Dim errorMessage As String = msg & newMessage
 			If Not errorMessage.EndsWith(".", StringComparison.InvariantCulture) Then
@@ -1614,7 +1615,7 @@ Namespace BaseClasses.Data.SqlProvider
 
 
 			newMessage = newMessage.Trim()
-			newMessage = newMessage.Replace(vbCr, vbCrLf).Replace(vbLf, vbCrLf)
+			newMessage = newMessage.Replace(vbCrLf, vbLf).Replace(vbCr, vbLf).Replace(vbLf, vbCrLf)
 
 			Dim errorMessage As String = msg & newMessage
 			If Not errorMessage.EndsWith(".", StringComparison.InvariantCulture) Then
