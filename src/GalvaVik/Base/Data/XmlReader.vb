@@ -214,7 +214,7 @@ Namespace GalvaVik.Base.Data
                     occurrence = 0
                 End If
                 previousPriority = priority
-                dataElement = rootNode.SelectNodes("./*[@" & _DATA_PRIORITY & "='" & CStr(priority) & "']").Item(occurrence)
+                dataElement = rootNode.SelectNodes("./*[number(@" & _DATA_PRIORITY & ")=" & CStr(priority) & "]").Item(occurrence)
                 newList.Add(dataElement.GetAttribute(_DATA_INTERNAL_NAME))
             Next
             Return newList
