@@ -322,7 +322,7 @@ Namespace GalvaVik.Base.Data
                 ElseIf (diff And ExpressionProperties.PartiallyIndexed) <> 0 Then
                     Return MiscUtils.IIff(Not (x_properties And ExpressionProperties.PartiallyIndexed) = 0, -1, 1)
                 ElseIf (diff And ExpressionProperties.CompoundExpression) <> 0 Then
-                    Return MiscUtils.IIff(Not (x_properties And ExpressionProperties.CompoundExpression) = 0, -1, 1)
+                    Return MiscUtils.IIff(Not (x_properties And ExpressionProperties.CompoundExpression) = 0, 1, -1)
                 End If
                 ' When no ranking flag differs, the SQL text is compared with the current culture,
                 ' so equally ranked clauses still get a stable order.
