@@ -53,6 +53,7 @@ Namespace GalvaVik.Base.Data
             ' Len of Nothing is 0, so Nothing and "" both clear the constraint string.
             If Len(value) < 1 Then
                 _ConstraintString = Nothing
+                _ConstraintValues = Nothing
             Else
                 Try
                     'validate it, and store the processed set of values which were
