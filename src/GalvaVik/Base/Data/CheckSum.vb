@@ -248,7 +248,7 @@ Namespace GalvaVik.Base.Data
 					End If
 
 				Case CheckSumMethods.Timestamp
-					If Not IsDate(val.Value) Then
+					If IsDate(val.Value) Then
 						Try
 							Me.ParseDatabaseTimestamp(val.Value)
 						Catch
