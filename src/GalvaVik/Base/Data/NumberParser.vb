@@ -382,7 +382,7 @@ Namespace GalvaVik.Base.Data
                 Throw New ArgumentNullException("formattedNumber")
             End If
 
-            If Not IsValidDecimalFormat(formatString) Then
+            If Not IsValidDoubleFormat(formatString) Then
                 Throw New ArgumentOutOfRangeException("formatString", formatString, Nothing)
             End If
 
