@@ -7,11 +7,11 @@ Namespace GalvaVik.Base.Data
         Public Const IML_ATTRIBUTE_NAME As String = "Name"
 
         ''' <summary>
-        ''' Every element made by MakeXmlElementNode belongs to this one shared document. Appending
+        ''' Every element made by MakeXmlElementNode belongs to this document, one per thread. Appending
         ''' such an element to a node of another document throws unless the element is first
         ''' imported there.
         ''' </summary>
-        Protected Shared doc As XmlDocument
+        <ThreadStatic()> Protected Shared doc As XmlDocument
 
         Public Const IML_TAG_TABLE_UTILS As String = "tUt"
         Public Const IML_ATTRIBUTE_TABLE_UTILS As String = "tu"
@@ -57,6 +57,10 @@ Namespace GalvaVik.Base.Data
                                             ByVal tag As String, _
                                             ByVal innerText As String) As XmlElement
             Dim returnNode As XmlElement
+            If doc Is Nothing Then
+                doc = New XmlDocument()
+                doc.PreserveWhitespace = True
+            End If
             returnNode = doc.CreateElement(tag)
             ' A Nothing text leaves the element empty.
             If (Not IsNothing(innerText)) Then
