@@ -634,9 +634,8 @@ Namespace GalvaVik.Base.Configuration
         End Function
 
         ''' <summary>
-        ''' Parse splits on ';' and then on '=', with no quoting or trimming. Only the text between
-        ''' the first and second '=' is kept, so "Pwd=a=b" stores "a". " Server=x" stores the key "
-        ''' server", which no property recognizes. A name without '=' gets "". A later duplicate
+        ''' Parse splits on ';' and then on the first '=', with no quoting or trimming. " Server=x"
+        ''' stores the key " server", which no property recognizes. A name without '=' gets "". A later duplicate
         ''' name replaces an earlier one. A Nothing string returns Nothing.
         ''' </summary>
         Public Shared Function Parse(ByVal connectionName As String, ByVal connectionString As String) As DatabaseConnection
@@ -656,7 +655,7 @@ Namespace GalvaVik.Base.Configuration
                 For Each element In parts
                     name = Nothing
                     value = ""
-                    item = element.Split("="c)
+                    item = element.Split(New Char() {"="c}, 2)
                     If (item.Length > 0) Then
                         name = item(0)
                         If (item.Length > 1) Then
