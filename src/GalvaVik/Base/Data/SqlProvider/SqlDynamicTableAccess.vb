@@ -992,7 +992,6 @@ Namespace GalvaVik.Base.Data.SqlProvider
 
 
 					reader = command.ExecuteReader( _
-									CommandBehavior.CloseConnection Or _
 									CommandBehavior.KeyInfo Or _
 									CommandBehavior.SingleResult)
 
