@@ -712,7 +712,9 @@ Namespace GalvaVik.Base.Data
 
       If Not s.ToLower(System.Globalization.CultureInfo.InvariantCulture).StartsWith("http://") AndAlso _
          Not s.ToLower(System.Globalization.CultureInfo.InvariantCulture).StartsWith("https://") AndAlso _
-         Not s.ToLower(System.Globalization.CultureInfo.InvariantCulture).StartsWith("ftp://") Then
+         Not s.ToLower(System.Globalization.CultureInfo.InvariantCulture).StartsWith("ftp://") AndAlso _
+         Not s.ToLower(System.Globalization.CultureInfo.InvariantCulture).StartsWith("mailto:") AndAlso _
+         Not s.ToLower(System.Globalization.CultureInfo.InvariantCulture).StartsWith("news:") Then
         ' The prefix goes through the same base parse as the value itself.
         s = MyBase.ParseValue("http://", format).ToString() + s
       End If
