@@ -113,17 +113,21 @@ Public Class [Global]
                 GetVaryByCustomStringHelper = GetVaryByCustomStringHelper & context.Request.ServerVariables("HTTP_USER_AGENT")
 
             Case "LOGGEDIN"
+                If IsNothing(context.Session) Then Return System.Guid.NewGuid().ToString()
                 ' If USER_ID is missing, CLng(Nothing) is 0, so this yields "False". Any positive
                 ' id yields "True".
                 GetVaryByCustomStringHelper = GetVaryByCustomStringHelper & CStr(CLng(context.Session.Item("USER_ID")) > 0)
 
             Case "SESSIONID"
+                If IsNothing(context.Session) Then Return System.Guid.NewGuid().ToString()
                 GetVaryByCustomStringHelper = GetVaryByCustomStringHelper & CStr(context.Session.SessionID)
 
             Case "APPLICATIONID"
+                If IsNothing(context.Session) Then Return System.Guid.NewGuid().ToString()
                 GetVaryByCustomStringHelper = GetVaryByCustomStringHelper & CStr(context.Session.Item("APPLICATION_ID"))
 
             Case "USERID"
+                If IsNothing(context.Session) Then Return System.Guid.NewGuid().ToString()
                 GetVaryByCustomStringHelper = GetVaryByCustomStringHelper & CStr(context.Session.Item("USER_ID"))
 
             Case "URLPATH"
