@@ -344,7 +344,7 @@ Namespace GalvaVik.Base.Web.UI.WebControls
                 ' control's ID is stripped, and a missing value then becomes an empty string.
                 If Not IsNothing(AllowedRecordControlNames) AndAlso AllowedRecordControlNames.Length > 0 _
                   AndAlso StringUtils.InvariantLCase(AllowedRecordControlNames) <> _
-                  StringUtils.InvariantLCase("NoUrlEncode:") AndAlso _
+                  StringUtils.InvariantLCase("NoUrlEncode") AndAlso _
                   Not BaseRecord.IsKnownExpressionPrefix(AllowedRecordControlNames) _
                   AndAlso StringUtils.InvariantUCase(AllowedRecordControlNames) <> "PAGE" _
                   AndAlso StringUtils.InvariantUCase(AllowedRecordControlNames) <> "PAGECOUNT" _
@@ -373,9 +373,9 @@ Namespace GalvaVik.Base.Web.UI.WebControls
                         Case "PAGECOUNT"
                             target = PageCount
                         Case "TNAME"
-                            target = HttpUtility.UrlEncode(Me.GetTable.TableDefinition.Name)
+                            target = Me.GetTable.TableDefinition.Name
                         Case "TTYPE"
-                            target = HttpUtility.UrlEncode(Me.GetTable.GetType.ToString())
+                            target = Me.GetTable.GetType.ToString()
                         Case Else
                             Dim theRecord As IRecord
                             If IsNothing(theRecord) Then
