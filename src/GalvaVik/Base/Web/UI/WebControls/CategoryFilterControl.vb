@@ -763,7 +763,7 @@ Namespace GalvaVik.Base.Web.UI.WebControls
                         Dim foreignKey As ForeignKey = col.TableDefinition.GetExpandableNonCompositeForeignKey(col)
                         Dim primaryKeyColumName As String = foreignKey.GetPrimaryKeyColumnName(col)
 
-                        Dim unfetchedKeyValueList As ArrayList = New ArrayList(DfkaPreloadingMaxBatchSize)
+                        Dim unfetchedKeyValueList As ArrayList = New ArrayList(Math.Min(DfkaPreloadingMaxBatchSize, vals.Length))
 
 
                         ' Step 1: preload the DFKA of the DDLB.
