@@ -462,7 +462,7 @@ Public Class FieldValueFilterControl
         Try
             fk = col.TableDefinition.GetExpandableNonCompositeForeignKey(col)
             Dim primaryKeyColName As String = fk.GetPrimaryKeyColumnName(col)
-            Dim keyValues As New ArrayList(DfkaPreloadingMaxBatchSize)
+            Dim keyValues As New ArrayList(Math.Min(DfkaPreloadingMaxBatchSize, vals.Length))
             Dim ft As TableAccess = fk.PrimaryKeyTableDefinition.CreateTableAccess()
             For Each vstr As String In vals
                 ' Empty strings stand for the no-value choice and are not keys.
