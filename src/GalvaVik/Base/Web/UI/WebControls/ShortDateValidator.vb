@@ -30,7 +30,8 @@ Namespace GalvaVik.Base.Web.UI.WebControls
             Try
                 ' The conversion follows the current culture's date format. Any conversion failure
                 ' is caught and reported as invalid.
-                Dim d As DateTime = CType( value, DateTime )
+                Dim d As DateTime
+                If Not DateTime.TryParse(value, System.Globalization.CultureInfo.CurrentCulture, System.Globalization.DateTimeStyles.AllowWhiteSpaces Or System.Globalization.DateTimeStyles.NoCurrentDateDefault, d) OrElse d.Date = DateTime.MinValue.Date Then Return False
             Catch
                 Return False
             End Try
