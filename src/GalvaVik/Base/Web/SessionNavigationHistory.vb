@@ -30,11 +30,9 @@ Public Class SessionNavigationHistory
         End Sub
 
         ''' <summary>
-        ''' Overloads rather than Overrides, so calls made through Object.Equals use reference
-        ''' equality and not this comparison. Any exception raised while comparing counts as not
-        ''' equal.
+        ''' Any exception raised while comparing counts as not equal.
         ''' </summary>
-        Public Overloads Function Equals(ByVal obj As Object) As Boolean
+        Public Overrides Function Equals(ByVal obj As Object) As Boolean
             Try
                 If IsNothing(obj) Then Return False
                 If Not GetType(RequestInfo).IsInstanceOfType(obj) Then Return False
