@@ -658,9 +658,8 @@ Namespace GalvaVik.Base.Web.UI.WebControls
 
     Private Shared Sub AppendValueToText(ByVal item As ListItem)
 
-      If Len(item.Value) > 1 Then
-        'the value has more than 1 character (is more than whitespace),
-        'so it is worth displaying
+      If Len(item.Value) > 0 Then
+        'the value is not empty, so it is worth displaying
         item.Text = String.Format("{0} ({1})", item.Text, item.Value)
       End If
 
