@@ -268,7 +268,7 @@ Public Class BasePage
                 ' everything up to and including that "}". For
                 ' "Edit.aspx?a={Rec1:PK}&b={Rec2:FV:Name}" the passes yield "Rec1:PK" and then
                 ' "Rec2:FV:Name".
-                While (s.IndexOf("{"c) > 0) And (s.IndexOf("}"c) > 0) And (s.IndexOf("{"c) < s.IndexOf("}"c))
+                While (s.IndexOf("{"c) >= 0) And (s.IndexOf("}"c) > 0) And (s.IndexOf("{"c) < s.IndexOf("}"c))
 
                     Dim nStart As Integer = s.IndexOf("{"c)
                     Dim nEnd As Integer = s.IndexOf("}"c)
@@ -677,9 +677,9 @@ Public Class BasePage
     End Sub
 
     Public Overridable Sub RedirectToSSLPage()
-    	' The secure URL is built from the server name and path only. The query string and any
-    	' port are not carried over.
-    	Dim secureUrl As String = "https://" & Request.ServerVariables("SERVER_NAME") & Request.ServerVariables("URL")
+    	' The secure URL is built from the server name, path and query string. Any port is not
+    	' carried over.
+    	Dim secureUrl As String = "https://" & Request.ServerVariables("SERVER_NAME") & Request.ServerVariables("URL") & Request.Url.Query
     	If NetUtils.IsEqual(Request, secureUrl) Then Return
 
         RemoveCurrentRequestFromSessionNavigationHistory()
