@@ -127,7 +127,7 @@ Namespace GalvaVik.Base.Web.UI.WebControls
         Private Shared Function IsValidSubDomain(ByVal subdomain As String) As Boolean
             ' The pattern is anchored at both ends, so the whole label must come from the class;
             ' an underscore fails. A new Regex is built on every call.
-            Dim re As New Regex("^([a-z0-9-]+)$", RegexOptions.IgnoreCase Or RegexOptions.CultureInvariant)
+            Dim re As New Regex("^([a-z0-9-]+)\z", RegexOptions.IgnoreCase Or RegexOptions.CultureInvariant)
 
             Return re.IsMatch(subdomain)
         End Function
