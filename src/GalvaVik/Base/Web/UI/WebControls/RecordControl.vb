@@ -309,7 +309,7 @@ Namespace GalvaVik.Base.Web.UI.WebControls
 
             Dim bDoNotTry As Boolean = False
             Dim bProcessed As Boolean = False
-            Dim colPrefix As String
+            Dim colPrefix As String = Nothing
             ' A prefix before ":" names the control that should resolve the placeholder.
             ' "{Ctl1:Name}" is resolved here only when this control's ID is "Ctl1"; other prefixes
             ' are left for other controls or the page.
@@ -318,7 +318,7 @@ Namespace GalvaVik.Base.Web.UI.WebControls
             End If
             If Not IsNothing(colPrefix) AndAlso colPrefix.Length > 0 _
                   AndAlso StringUtils.InvariantLCase(colPrefix) _
-                     <> StringUtils.InvariantLCase("NoUrlEncode:") _
+                     <> StringUtils.InvariantLCase("NoUrlEncode") _
                   AndAlso Not BaseRecord.IsKnownExpressionPrefix(colPrefix) Then
                If colPrefix = Me.ID Then
                   ' Avoid column name with the same name as the control ID that is used to specify the prefix
