@@ -218,11 +218,11 @@ Implements GalvaVik.Base.IEventProducer
 
     Friend Shared Sub RegisterButtonClickExceptionAlert(ByVal c As Control, ByVal buttonDescription As String, ByVal e As Exception)
         Dim message As String
-        ' A message ending in "." is shown as is. Anything else shows the full exception text.
+        ' A message ending in "." is shown as is. Anything else shows the message alone; the full text is only logged.
         If Len(e.Message) > 0 AndAlso e.Message.EndsWith(".") Then
             message = e.Message
         Else
-            message = e.ToString
+            message = e.Message
         End If
 
         ' Placeholder {4}, the UniqueID, deliberately appears second.
