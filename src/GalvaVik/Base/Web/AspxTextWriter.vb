@@ -109,8 +109,7 @@ Public Class AspxTextWriter
     ''' <summary>
     ''' Backslashes are escaped before anything else, so the backslashes added by later steps are
     ''' not doubled. For example, ' becomes \' and not \\'. Script tags are handled before the
-    ''' general "&lt;" pass. Only the vbCrLf pair becomes \n; a lone CR or LF passes through
-    ''' unchanged.
+    ''' general "&lt;" pass. A vbCrLf pair, a lone CR and a lone LF each become \n.
     ''' </summary>
     Public Shared Function JScriptStringLiteralEncode( _
             ByVal s As String, _
@@ -141,7 +140,7 @@ Public Class AspxTextWriter
         If bEscapeGreaterThans Then s = Replace(s, ">", "\x3E")
         If bEscapeSlashes Then s = Replace(s, "/", "\x2F")
 
-        If bConvertNewLines Then s = Replace(s, vbCrLf, "\n")
+        If bConvertNewLines Then s = Replace(Replace(Replace(s, vbCrLf, "\n"), vbCr, "\n"), vbLf, "\n")
         If bConvertTabs Then s = Replace(s, vbTab, "\t")
 
         Return s
