@@ -15,8 +15,7 @@ Namespace GalvaVik.Base.Web.UI.WebControls
         Inherits BaseGalvaVikValidator
 
         ''' <summary>
-        ''' Order matters: "http" comes before "https" so a later prefix match can override an
-        ''' earlier one.
+        ''' The longest matching prefix wins, so "https" is found even where "http" also matches.
         ''' </summary>
         Public Shared ReadOnly ALL_PROTOCOLS As String = "http,https,ftp,mailto,news"
 
@@ -58,7 +57,7 @@ Namespace GalvaVik.Base.Web.UI.WebControls
 
                 For Each protocol In protocols
                     If Not IsNothing(protocol) AndAlso protocol.Trim.Length > 0 Then
-                        If urlParam.StartsWith(protocol) Then
+                        If urlParam.StartsWith(protocol) AndAlso (IsNothing(protocolFoud) OrElse protocol.Length > protocolFoud.Length) Then
                             protocolFoud = protocol
                         End If
                     End If
