@@ -275,7 +275,7 @@ Public Class BasePage
                     Dim GotValue As String = s.Substring(nStart + 1, nEnd - nStart - 1)
                     s = s.Substring(nEnd + 1)
 
-                    Dim sRecCntlName As String
+                    Dim sRecCntlName As String = Nothing
                     ' The control name is the text before the first ":" of a token, so in
                     ' "Rec2:FV:Name" it is "Rec2".
                     If GotValue.IndexOf(":") > 0 Then
@@ -284,7 +284,7 @@ Public Class BasePage
 
                     If Not IsNothing(sRecCntlName) _
                     AndAlso sRecCntlName.Length > 0 _
-                    AndAlso StringUtils.InvariantLCase(sRecCntlName) <> StringUtils.InvariantLCase("NoUrlEncode:") _
+                    AndAlso StringUtils.InvariantLCase(sRecCntlName) <> StringUtils.InvariantLCase("NoUrlEncode") _
                     AndAlso Not GalvaVik.Base.Data.BaseRecord.IsKnownExpressionPrefix(sRecCntlName) Then
 
 
