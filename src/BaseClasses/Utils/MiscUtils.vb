@@ -2241,7 +2241,11 @@ Namespace BaseClasses.Utils
                 If _eventLogSource = "Application" Then
                     eventText = ControlChars.NewLine & ControlChars.NewLine & eventText
                 End If
-                eventLog.WriteEntry(eventText, type)
+                Try
+                    eventLog.WriteEntry(eventText, type)
+                Finally
+                    eventLog.Dispose()
+                End Try
 
             Catch ex As Exception
                 ' Exception logging cannot throw an exception
