@@ -248,6 +248,10 @@ Namespace BaseClasses.Utils
                             Exit For
                         End If
                     Next
+                    If endIndex = original.Length - 1 AndAlso curEndInd < endIndex Then
+                        'the last word reaches the end of the string
+                        curBegInd = original.Length
+                    End If
                 Else
                     curBegInd = original.Length
                 End If
