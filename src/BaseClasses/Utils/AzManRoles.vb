@@ -111,6 +111,9 @@ Public Class AzManRoles
         End If
 
         beginingDomainNotAnon = roleList.IndexOf("ANONYMOUS", beginingDomainNotAnon + 2, StringComparison.InvariantCulture)
+        While beginingDomainNotAnon >= 4 AndAlso String.CompareOrdinal(roleList, beginingDomainNotAnon - 4, "NOT_", 0, 4) = 0
+          beginingDomainNotAnon = roleList.IndexOf("ANONYMOUS", beginingDomainNotAnon + 2, StringComparison.InvariantCulture)
+        End While
 
         If beginingDomainNotAnon <> -1 Then
           Return SecurityControls.ValidationResults.Validated_inRole
