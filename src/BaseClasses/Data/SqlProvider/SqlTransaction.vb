@@ -423,15 +423,15 @@ Public Class SqlTransaction
 			Loop
 
 		Catch ex As System.Exception
-			'Rolls back the entire transaction
-			Me.RollBack()
-
-			' Log the exception and rethrow the error
+			' Log the exception, read the connection before the rollback clears it, then roll back and rethrow
 			Me.LogCommitError(ex)
-			' stran still holds the transaction whose Commit threw. Its connection is used to give
-			' the error a provider-specific message.
-			Dim adapterType As AdapterMetaData.SQLAdapterType = AdapterMetaData.ToAdapterType(stran.Connection)
 			Dim connection As System.Data.IDbConnection = If(Microsoft.VisualBasic.IsNothing(stran), Nothing, stran.Connection)
+			Try
+				Me.RollBack()
+			Catch rollbackEx As System.Exception
+				Me.LogCommitError(rollbackEx, "RollBack")
+			End Try
+			Dim adapterType As AdapterMetaData.SQLAdapterType = AdapterMetaData.ToAdapterType(connection)
 			Dim ex1 As Exception = RDbAdapterUtils.ConvertDBException(connection, ex, "Unable to commit transaction. ", adapterType)
 			Throw ex1
 		End Try
@@ -720,6 +720,9 @@ Public Class SqlTransaction
 		If Not Microsoft.VisualBasic.IsNothing(_RecordDependencyManager) Then
 			_RecordDependencyManager.RemoveAllDependencies()
 		End If
+		For Each cachedRec As ICacheableRecord In Me.RecordCache.Values
+			Me.OnRecordUnCached(cachedRec)
+		Next
 		Me.RecordCache.Clear()
 		Me.ListCache.Clear()
 		Me.DrillDownCache.Clear()
@@ -1271,8 +1274,8 @@ Public Class SqlTransaction
 
 		buf.Append("SQL Command Executed:")
 		buf.Append(ControlChars.CrLf)
-		' Milliseconds are appended unpadded, so 5 ms prints as ".5" and 500 ms as ".500".
-		buf.AppendFormat("{2}:{1}{3}{0}", ControlChars.CrLf, vbTab, "Executed at", startTime.ToString("s") & "." & startTime.Millisecond)
+		' Milliseconds are padded to three digits, so 5 ms prints as ".005".
+		buf.AppendFormat("{2}:{1}{3}{0}", ControlChars.CrLf, vbTab, "Executed at", startTime.ToString("s") & "." & startTime.Millisecond.ToString("000"))
 		' TotalMilliseconds is fractional, e.g. "12.5ms".
 		buf.AppendFormat("{2}:{1}{3}{0}", ControlChars.CrLf, vbTab, "Execution duration", duration.TotalMilliseconds & "ms")
 		buf.Append(ControlChars.CrLf)
