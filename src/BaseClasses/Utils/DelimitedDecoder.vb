@@ -108,8 +108,7 @@ Namespace BaseClasses.Utils
 						If index > 0 AndAlso data.Chars(index - 1) = Me.separatorChar Then
 							oneRecord.Add("")
 						End If
-						' Once any line end is seen, the final block below adds nothing, so only
-						' Cr-terminated records are returned.
+						' After a line end, the final block below adds only a record that has cells.
 						includeORecELement = False
 						' maxColumns is only ever raised, so the caller's starting value acts as a
 						' floor.
@@ -156,7 +155,7 @@ Namespace BaseClasses.Utils
 				recCounter -= 1
 				index += 1
 			Loop
-			If includeORecELement Then
+			If includeORecELement Or oneRecord.Count > 0 Then
 				If maxColumns < oneRecord.Count Then
 					maxColumns = oneRecord.Count
 				End If
