@@ -514,13 +514,13 @@ Public Module FileUtils
 
   Public Function GetFileExtension(ByVal bytes() As Byte) As String
         Dim utf8 As System.Text.Encoding = System.Text.Encoding.UTF8
-        ' Null or empty input throws, because the counts below become -1. The head window covers
+        ' Null input throws here, and empty input at the ico check below. The head window covers
         ' at most the first 100 bytes.
-        Dim EndofArray As Integer = Math.Min(bytes.Length - 1, 100)
+        Dim EndofArray As Integer = Math.Min(bytes.Length, 100)
         ' The tail window starts 500 bytes before the end. For a 1000-byte input, that is bytes
-        ' 500 to 999. For a 300-byte input, it starts at 0 and covers 299 bytes.
+        ' 500 to 999. For a 300-byte input, it starts at 0 and covers all 300 bytes.
         Dim BeginingOfArray As Integer = Math.Max(bytes.Length - 500, 0)
-        Dim SizeOfArray As Integer = Math.Min(bytes.Length - 1, 500)
+        Dim SizeOfArray As Integer = Math.Min(bytes.Length, 500)
         Dim fileStart As String = New String(utf8.GetChars(bytes, 0, EndofArray))
         Dim filEnd As String = New String(utf8.GetChars(bytes, BeginingOfArray, SizeOfArray))
         Dim temp As Short
@@ -606,7 +606,7 @@ Public Module FileUtils
 
     ' A base path that does not exist is also treated as a file path, and its last token is
     ' dropped.
-    If File.Exists(basePath) OrElse Not Directory.Exists(basePath) Then
+    If basePathTokens(tokenCount) = "" OrElse File.Exists(basePath) OrElse Not Directory.Exists(basePath) Then
       'Base path is not a directory; assume its last token is a file name
       tokenCount = tokenCount - 1
     End If
