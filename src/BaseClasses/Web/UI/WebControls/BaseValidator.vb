@@ -37,8 +37,8 @@ Namespace BaseClasses.Web.UI.WebControls
             ' Every validator deriving from this class keeps this shared evaluator name; they differ only in
             ' ClientValidationFunction.
             EvaluationFunction = "Fev_BaseValidatorEvaluateIsValid"
-            Me.Display = ValidatorDisplay.Dynamic
-            Me.Text = "*"
+            Me.Display = DEFAULT_DISPLAY
+            Me.Text = DEFAULT_TEXT
             Me.CssClass = DEFAULT_CSS_CLASS
         End Sub
 
