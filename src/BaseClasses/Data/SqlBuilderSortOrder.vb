@@ -181,7 +181,6 @@ Namespace BaseClasses.Data
                     Next
                 Else
                     'just copy the clause and its direction
-                    'BASECLASSES-41
                     newOrderByClause.AddColumn(orderColumnDirection.Column, orderColumnDirection.AliasInfo, orderColumnDirection.OrderDirection)
                 End If
             Next

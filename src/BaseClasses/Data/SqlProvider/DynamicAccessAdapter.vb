@@ -110,13 +110,11 @@ Namespace BaseClasses.Data.SqlProvider
 				reader = SqlTransaction.ExecuteReader(cmd, cmdBehavior)
 
 				' create datasets from the retrieved data
-				' Fixed for PATMD-890
 				Dim recordList As New ArrayList
 				RDbAdapterUtils.MakeObjects(sqlSelectColumns, reader, recordList, BaseTable.MAX_BATCH_SIZE)
 
 				Dim exportValues As StringBuilder
 				exportValues = New StringBuilder
-				'-- Fixed for PATMD-890
 				For Each record As RecordValue In recordList
 					If (exportValues.Length > 0) Then
 						exportValues.Append(vbCrLf)  'Each record value in separate line

@@ -70,7 +70,6 @@ Namespace BaseClasses.Web.UI.WebControls
         End Sub
 
         Private Sub Button_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Click
-            'BASECLASSES-145
             If Me.CausesValidation Then
                 ' ASP.NET runs Page.Validate before Click for a validating button. An invalid page
                 ' raises no event.
