@@ -4,7 +4,7 @@ Imports BaseClasses.Utils
 Public Class FileUtilityTests
     Implements IDisposable
 
-    Private ReadOnly root As DirectoryInfo = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "p7files" & Guid.NewGuid().ToString("N")))
+    Private ReadOnly root As DirectoryInfo = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "fileutils" & Guid.NewGuid().ToString("N")))
 
     Private Function Put(relative As String, text As String) As String
         Dim full As String = Path.Combine(root.FullName, relative)

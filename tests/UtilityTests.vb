@@ -58,7 +58,7 @@ Public Class FileSortTests
 
     <Fact>
     Public Sub SortsFilesByLastWriteTimeNewestFirstWithTiesByLastAccessTime()
-        Dim dir As DirectoryInfo = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "p7sort" & Guid.NewGuid().ToString("N")))
+        Dim dir As DirectoryInfo = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "filesort" & Guid.NewGuid().ToString("N")))
         Try
             Dim names As String() = {"old", "newA", "newB"}
             For Each n As String In names
@@ -247,7 +247,7 @@ Public Class DbUtilsTests
         ' Run in an application domain of its own, whose Web.config gives the connection string.
         If RunHosted(Me, NameOf(RollBackDiscardsWhatTheTransactionWroteAndEndReleasesIt)) Then Return
         Dim t As BaseClasses.Data.TableDefinition = Products()
-        Dim name As String = "p7 " & Guid.NewGuid().ToString("N")
+        Dim name As String = "Rolled back " & Guid.NewGuid().ToString("N")
 
         DbUtils.StartTransaction()
         DbUtils.StartTransaction()
