@@ -668,7 +668,7 @@ Public MustInherit Class BaseTable
 	''' <returns>ArrayList of matching rows.</returns>
 	Public Function GetRecordList(ByVal filter As BaseFilter, ByVal orderBy As SqlBuilderSortOrder, ByVal pageIndex As Int32, ByVal pageSize As Int32, ByRef totalRows As Int32) As ArrayList Implements ITable.GetRecordList
 		Dim col As BaseColumn
-		Dim isWriteable As Boolean = True
+		Dim allColumnsSortable As Boolean = True
 
 		' Create a selection set based on all the columns (and be sure to thusly get any data
 		' from the DataAdapter about whether we're distinct or not).
@@ -679,8 +679,8 @@ Public MustInherit Class BaseTable
 			' Once one column is not sortable the flag stays False and the adapter is not asked
 			' again. The distinct selection is therefore DISTINCT only when every column is
 			' sortable.
-			If isWriteable Then
-				isWriteable = col.IsValuesSortable(DataAdapter.AdapterMetaData)
+			If allColumnsSortable Then
+				allColumnsSortable = col.IsValuesSortable(DataAdapter.AdapterMetaData)
 			End If ' get the info from the adapter, if we haven't yet
 		Next col
 
@@ -689,7 +689,7 @@ Public MustInherit Class BaseTable
 		Dim workingSelectCol As SqlBuilderColumnSelection = CType(selectCol.Clone, SqlBuilderColumnSelection)
 		Dim distinctSelectCol As SqlBuilderColumnSelection = CType(selectCol.Clone, SqlBuilderColumnSelection)
 		' distinctSelectCol is the only copy whose distinct flag is changed.
-		distinctSelectCol.IsDistinct = isWriteable
+		distinctSelectCol.IsDistinct = allColumnsSortable
 
 		Return GetList(selectCol, workingSelectCol, distinctSelectCol, filter, orderBy, pageIndex, pageSize, totalRows)
 	End Function
@@ -912,7 +912,7 @@ Public MustInherit Class BaseTable
 			End If
 
 			Dim col As BaseColumn
-			Dim isWritable As Boolean = True
+			Dim allColumnsSortable As Boolean = True
 
 			' Create a selection set based on all the columns (and be sure to thusly get any data
 			' from the DataAdapter about whether we're distinct or not).
@@ -920,13 +920,13 @@ Public MustInherit Class BaseTable
 			For Each col In Me.TableDefinition.ColumnList
 				selectCol.AddColumn(col, SqlBuilderColumnOperation.OperationType.None)
 
-				If isWritable Then
-					isWritable = col.IsValuesSortable(DataAdapter.AdapterMetaData)
+				If allColumnsSortable Then
+					allColumnsSortable = col.IsValuesSortable(DataAdapter.AdapterMetaData)
 				End If ' get the info from the adapter, if we haven't yet
 			Next col
 
 			' we finally know that we can set the distinct value
-			selectCol.IsDistinct = isWritable
+			selectCol.IsDistinct = allColumnsSortable
 
 			' Call the filtered version of the same function
 			' add the table access level filter 
@@ -1138,15 +1138,15 @@ Public MustInherit Class BaseTable
 			End If
 
 			Dim col As BaseColumn
-			Dim isWritable As Boolean = True
+			Dim allColumnsSortable As Boolean = True
 
 			' get info about flags
 			Dim selectStatCol As New SqlBuilderColumnSelection(False, False)	' a select column that has ALL values so we can find IsDistinct
 			For Each col In Me.TableDefinition.ColumnList
 				selectStatCol.AddColumn(col, SqlBuilderColumnOperation.OperationType.None)
 
-				If isWritable Then
-					isWritable = col.IsValuesSortable(DataAdapter.AdapterMetaData)
+				If allColumnsSortable Then
+					allColumnsSortable = col.IsValuesSortable(DataAdapter.AdapterMetaData)
 				End If ' get the info from the adapter, if we haven't yet
 			Next col
 
@@ -1154,7 +1154,7 @@ Public MustInherit Class BaseTable
 			Dim distinctSelectCol As SqlBuilderColumnSelection = CType(selectStatCol.Clone, SqlBuilderColumnSelection)
 			' Only the distinct flag depends on sortability here; the statistic itself comes from
 			' selectCol.
-			distinctSelectCol.IsDistinct = isWritable
+			distinctSelectCol.IsDistinct = allColumnsSortable
 
 			' add the table access level filter 
 			Dim combinedFilter As BaseFilter = Me.PrepareFinalFilter(filter)
@@ -1210,22 +1210,22 @@ Public MustInherit Class BaseTable
 				transaction = SqlTransaction.GetOrCreateTransaction("BaseTable.Export")
 
 				Dim col As BaseColumn
-				Dim isWriteable As Boolean = True
+				Dim allColumnsSortable As Boolean = True
 				Dim requestedCol As New SqlBuilderColumnSelection(True, True) ' we want just the exportables.
 				For Each col In Me.TableDefinition.ColumnList
 					' Only exportable columns appear in the CSV, and only they decide whether the
 					' export runs DISTINCT.
 					If col.IsValuesExportable(DataAdapter.AdapterMetaData) Then
 						requestedCol.AddColumn(col, SqlBuilderColumnOperation.OperationType.None)
-						If isWriteable Then
-							isWriteable = col.IsValuesSortable(DataAdapter.AdapterMetaData)
+						If allColumnsSortable Then
+							allColumnsSortable = col.IsValuesSortable(DataAdapter.AdapterMetaData)
 						End If
 					End If
 				Next col
 
 				Dim workingSelectCol As SqlBuilderColumnSelection = Nothing
 				Dim distinctSelectCol As SqlBuilderColumnSelection = CType(requestedCol.Clone, SqlBuilderColumnSelection)
-				distinctSelectCol.IsDistinct = isWriteable
+				distinctSelectCol.IsDistinct = allColumnsSortable
 
 				' Obtain the raw record values
 				Dim totalRows As Int32 = 0
@@ -1425,17 +1425,17 @@ Public MustInherit Class BaseTable
 	''' </summary>
 	Public Overridable Function GetRecordList(ByVal join As BaseFilter, ByVal filter As BaseFilter, ByVal groupBy As GroupBy, ByVal orderBy As OrderBy, _
 	 ByVal pageIndex As Int32, ByVal pageSize As Int32, ByRef totalRows As Int32) As ArrayList Implements ITable.GetRecordList
-		Dim isWriteable As Boolean = True
+		Dim allColumnsSortable As Boolean = True
 		Dim selectCol As New SqlBuilderColumnSelection(False, False)
 		For Each col As BaseColumn In Me.TableDefinition.ColumnList
 			selectCol.AddColumn(col, SqlBuilderColumnOperation.OperationType.None)
-			If isWriteable Then
-				isWriteable = col.IsValuesSortable(DataAdapter.AdapterMetaData)
+			If allColumnsSortable Then
+				allColumnsSortable = col.IsValuesSortable(DataAdapter.AdapterMetaData)
 			End If
 		Next col
 		Dim workingSelectCol As SqlBuilderColumnSelection = CType(selectCol.Clone, SqlBuilderColumnSelection)
 		Dim distinctSelectCol As SqlBuilderColumnSelection = CType(selectCol.Clone, SqlBuilderColumnSelection)
-		distinctSelectCol.IsDistinct = isWriteable
+		distinctSelectCol.IsDistinct = allColumnsSortable
 
 		Return GetRecordList(selectCol, workingSelectCol, distinctSelectCol, join, filter, groupBy, orderBy, pageIndex, pageSize, totalRows, False)
 	End Function
