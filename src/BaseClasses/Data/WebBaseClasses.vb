@@ -402,7 +402,7 @@ Namespace BaseClasses.Data
             End If
 
             Try
-                Dim uniqueSortedColumnList As Boolean = True
+                Dim allColumnsSortable As Boolean = True
 
                 Dim select1 As SqlBuilderColumnSelection = New SqlBuilderColumnSelection(False, False)
                 Dim col As BaseColumn
@@ -410,14 +410,14 @@ Namespace BaseClasses.Data
                     select1.AddColumn(col, SqlBuilderColumnOperation.OperationType.None)
                     ' Once one column is not sortable the flag stays False, because the If skips
                     ' further checks. DISTINCT is used only when every column is sortable.
-                    If uniqueSortedColumnList Then uniqueSortedColumnList = col.IsValuesSortable(TableAccess.DataAdapter.AdapterMetaData)
+                    If allColumnsSortable Then allColumnsSortable = col.IsValuesSortable(TableAccess.DataAdapter.AdapterMetaData)
                 Next
 
                 ' This is important. If the column may have non-unique values, then
                 ' you cannot use distinct for selecting values.
                 Dim quickSelect As SqlBuilderColumnSelection = CType(select1.Clone, SqlBuilderColumnSelection)
                 Dim select2 As SqlBuilderColumnSelection = CType(select1.Clone, SqlBuilderColumnSelection)
-                select2.IsDistinct = uniqueSortedColumnList
+                select2.IsDistinct = allColumnsSortable
 
                 Dim filter As PrimaryKeyValueFilter = _
                     New PrimaryKeyValueFilter( _
@@ -622,20 +622,20 @@ Namespace BaseClasses.Data
                     End If
                 End If
 
-                Dim uniqueSortedColumnList As Boolean = True
+                Dim allColumnsSortable As Boolean = True
 
                 Dim select1 As SqlBuilderColumnSelection = New SqlBuilderColumnSelection(False, False)
                 Dim col As BaseColumn
                 For Each col In Me.TableDefinition.ColumnList
                     select1.AddColumn(col, SqlBuilderColumnOperation.OperationType.None)
-                    If uniqueSortedColumnList Then uniqueSortedColumnList = col.IsValuesSortable(Me.DataAdapter.AdapterMetaData)
+                    If allColumnsSortable Then allColumnsSortable = col.IsValuesSortable(Me.DataAdapter.AdapterMetaData)
                 Next
 
                 ' This is important. If the column may have non-unique values, then
                 ' you cannot use distinct for selecting values.
                 Dim quickSelect As SqlBuilderColumnSelection = CType(select1.Clone, SqlBuilderColumnSelection)
                 Dim select2 As SqlBuilderColumnSelection = CType(select1.Clone, SqlBuilderColumnSelection)
-                select2.IsDistinct = uniqueSortedColumnList
+                select2.IsDistinct = allColumnsSortable
 
                 Dim filter As PrimaryKeyValueFilter = _
                     New PrimaryKeyValueFilter( _
