@@ -774,7 +774,7 @@ Namespace BaseClasses.Data
             Dim isEnabled As Boolean = CType(myElement.GetAttribute("enabled"), Boolean)
             Dim bExpandForeignKey As Boolean = CType(XmlDataObjectDefinition.DeserializeElementNode(myElement, Data.ParameterValueFilter.IML_TAG_EXPAND_FOREIGN_KEY), Boolean)
             Dim op As String = XmlDataObjectDefinition.DeserializeElementNode(myElement, IML_TAG_OPERATOR)
-            Dim bIsCaseInSensitive As String = XmlDataObjectDefinition.DeserializeElementNode(myElement, IML_TAG_CASE_SENSITIVE)
+            Dim caseSensitiveText As String = XmlDataObjectDefinition.DeserializeElementNode(myElement, IML_TAG_CASE_SENSITIVE)
 
             Dim c As ParameterValueFilter = New ParameterValueFilter(col, colParam)
             Dim filterAliasInfo As New IdentifierAliasInfo
@@ -789,8 +789,8 @@ Namespace BaseClasses.Data
             ' writes it with ToString().
             c._ComparisonOperator = CType([Enum].Parse(GetType(BaseFilter.ComparisonOperator), op, False), BaseFilter.ComparisonOperator)
             ' A missing or blank case-sensitive node keeps the default of False.
-            If bIsCaseInSensitive IsNot Nothing AndAlso bIsCaseInSensitive.Trim() <> "" Then
-                c.IsCaseSensitive = Boolean.Parse(bIsCaseInSensitive)
+            If caseSensitiveText IsNot Nothing AndAlso caseSensitiveText.Trim() <> "" Then
+                c.IsCaseSensitive = Boolean.Parse(caseSensitiveText)
             End If
             Return c
         End Function

@@ -262,12 +262,12 @@ Namespace BaseClasses.Data
 			Dim aliasTableName2 As String = XmlDataObjectDefinition.DeserializeElementNode(myElement, IML_TAG_COLUMN_TABLE_ALIAS_2)
 
 			' Enabled
-			Dim strEnabled As Boolean = CType(myElement.GetAttribute("enabled"), Boolean)
+			Dim isEnabled As Boolean = CType(myElement.GetAttribute("enabled"), Boolean)
 
 			' Deserialize remaining values
 			Dim op As String = XmlDataObjectDefinition.DeserializeElementNode(myElement, IML_TAG_OPERATOR)
 			Dim joinModeText As String = XmlDataObjectDefinition.DeserializeElementNode(myElement, IML_TAG_JOIN_MODE)
-			Dim bIsCaseSensitive As String = XmlDataObjectDefinition.DeserializeElementNode(myElement, IML_TAG_CASE_SENSITIVE)
+			Dim caseSensitiveText As String = XmlDataObjectDefinition.DeserializeElementNode(myElement, IML_TAG_CASE_SENSITIVE)
 
 			Dim identAliasInfo As New IdentifierAliasInfo()
 			identAliasInfo.CurrentColumnAlias = aliasName
@@ -275,7 +275,7 @@ Namespace BaseClasses.Data
 			Dim identAliasInfo2 As New IdentifierAliasInfo()
 			identAliasInfo2.CurrentColumnAlias = aliasName2
 			identAliasInfo2.CurrentTableAlias = aliasTableName2
-			Dim result As New ColumnJoinFilter(firstColumn, identAliasInfo, secondColumn, identAliasInfo2, CType(System.Enum.Parse(GetType(BaseFilter.ComparisonOperator), op, False), BaseFilter.ComparisonOperator), (Not bIsCaseSensitive Is Nothing AndAlso bIsCaseSensitive.Trim() <> "" AndAlso System.Boolean.Parse(bIsCaseSensitive)))
+			Dim result As New ColumnJoinFilter(firstColumn, identAliasInfo, secondColumn, identAliasInfo2, CType(System.Enum.Parse(GetType(BaseFilter.ComparisonOperator), op, False), BaseFilter.ComparisonOperator), (Not caseSensitiveText Is Nothing AndAlso caseSensitiveText.Trim() <> "" AndAlso System.Boolean.Parse(caseSensitiveText)))
 			' A missing, empty or unparsable join mode is ignored, leaving the Inner default.
 			Try
 				If Len(joinModeText) > 0 Then
@@ -284,7 +284,7 @@ Namespace BaseClasses.Data
 			Catch ex As Exception
 			End Try
 
-			result._Enabled = strEnabled
+			result._Enabled = isEnabled
 
 			Return result
 		End Function

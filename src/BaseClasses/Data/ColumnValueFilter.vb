@@ -261,10 +261,10 @@ Namespace BaseClasses.Data
 			' Deserialize remaining values
 			Dim colVal As String = XmlDataObjectDefinition.DeserializeElementNode(myElement, "ColVal")
 			' Enabled
-			Dim strEnabled As Boolean = CType(myElement.GetAttribute("enabled"), Boolean)
+			Dim isEnabled As Boolean = CType(myElement.GetAttribute("enabled"), Boolean)
 			Dim bExpandForeignKeyCol As Boolean = CType(XmlDataObjectDefinition.DeserializeElementNode(myElement, IML_TAG_EXPAND_FOREIGN_KEY), Boolean)
 			Dim op As String = XmlDataObjectDefinition.DeserializeElementNode(myElement, IML_TAG_OPERATOR)
-			Dim bIsCaseSensitive As String = XmlDataObjectDefinition.DeserializeElementNode(myElement, IML_TAG_CASE_SENSITIVE)
+			Dim caseSensitiveText As String = XmlDataObjectDefinition.DeserializeElementNode(myElement, IML_TAG_CASE_SENSITIVE)
 
 			Dim result As New ColumnValueFilter(filterColumn, colVal)
 			Dim identAliasInfo As New IdentifierAliasInfo
@@ -274,10 +274,10 @@ Namespace BaseClasses.Data
 			' ExpandForeignKey, Enabled and the operator go straight to the fields, so no
 			' FilterChanged is raised for them.
 			result._ExpandForeignKey = bExpandForeignKeyCol
-			result._Enabled = strEnabled
+			result._Enabled = isEnabled
 			result._ComparisonOperator = CType([Enum].Parse(GetType(BaseFilter.ComparisonOperator), op, False), BaseFilter.ComparisonOperator)
-			If Not bIsCaseSensitive Is Nothing AndAlso bIsCaseSensitive.Trim() <> "" Then
-				result.IsCaseSensitive = System.Boolean.Parse(bIsCaseSensitive)
+			If Not caseSensitiveText Is Nothing AndAlso caseSensitiveText.Trim() <> "" Then
+				result.IsCaseSensitive = System.Boolean.Parse(caseSensitiveText)
 			End If
 
 			Return result
