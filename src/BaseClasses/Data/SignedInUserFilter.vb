@@ -211,7 +211,7 @@ Public Class SignedInUserFilter
     Public Shared Function DeSerializeFromXml(ByVal myElementStr As String) As SignedInUserFilter
         Dim myElement As XmlElement = XmlDataObjectDefinition.MakeXmlElementFromString(myElementStr)
 
-        Dim IML As IdentifierAliasInfo
+        Dim identAliasInfo As IdentifierAliasInfo
         Dim col As BaseColumn
         Dim colAlias As String
         Dim tblAlias As String
@@ -227,14 +227,14 @@ Public Class SignedInUserFilter
         cs = XmlDataObjectDefinition.DeserializeElementNode(myElement, IML_TAG_CASE_SENSITIVE)
         ' An IdentifierAliasInfo is always created here. A filter serialized without AliasInfo
         ' therefore comes back with one rather than Nothing.
-        IML = New IdentifierAliasInfo()
-        IML.CurrentColumnAlias = colAlias
-        IML.CurrentTableAlias = tblAlias
+        identAliasInfo = New IdentifierAliasInfo()
+        identAliasInfo.CurrentColumnAlias = colAlias
+        identAliasInfo.CurrentTableAlias = tblAlias
 
 
         ' Enum.Parse is called with ignoreCase False, so the operator text must match the enum
         ' name as ToString writes it in SerializeToXml. The case flag must parse as a Boolean.
-        Dim resFilter As SignedInUserFilter = New SignedInUserFilter(col, IML, CType(System.Enum.Parse(GetType(BaseFilter.ComparisonOperator), op, False), BaseFilter.ComparisonOperator), Boolean.Parse(cs))
+        Dim resFilter As SignedInUserFilter = New SignedInUserFilter(col, identAliasInfo, CType(System.Enum.Parse(GetType(BaseFilter.ComparisonOperator), op, False), BaseFilter.ComparisonOperator), Boolean.Parse(cs))
         resFilter._Enabled = enabled
 
         Return resFilter
