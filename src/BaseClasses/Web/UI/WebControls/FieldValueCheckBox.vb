@@ -276,9 +276,7 @@ End Property
             End If
         End Get
         Set(ByVal Value As String)
-            ' checkedState is not assigned to Checked directly. It goes through SetFieldValue as a
-            ' Boolean, which formats it with the column and matches the text again, so the final
-            ' Checked depends on how the column formats True and False.
+            ' The chosen state is applied directly as the final Checked state.
             Dim checkedState As Boolean
             Select Case Value
                 Case Me.CheckedValue
@@ -288,7 +286,7 @@ End Property
                 Case Else
                     checkedState = Me.TreatOtherValuesAsChecked
             End Select
-            Me.SetFieldValue(New ColumnValue(checkedState, TypeCode.Boolean))
+            Me.Checked = checkedState
         End Set
     End Property
 
