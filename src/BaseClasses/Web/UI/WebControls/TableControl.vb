@@ -790,7 +790,7 @@ Public class TableControl
                         '
                         ' Determine whether this is a API call on a remote component.
                         '
-                        Dim objectName As String
+                        Dim objectName As String = Nothing
                         Dim isThisObject As Boolean = False
                         ' Text before the first colon names the control the token belongs to. For
                         ' "Orders:CustomerID" that is "Orders".
@@ -833,7 +833,7 @@ Public class TableControl
                             '
                             ' Parse the extracted token to replace it with a value.
                             '
-                            Dim objValue As Object
+                            Dim objValue As Object = Nothing
                             Select Case StringUtils.InvariantUCase(token)
                                 Case "PAGE"
                                     ' PAGE gives the zero-based page index, not a one-based page
@@ -844,10 +844,10 @@ Public class TableControl
                                     objValue = Me.PageCount
 
                                 Case "TNAME"
-                                    objValue = HttpUtility.UrlEncode(Me.GetTable().TableDefinition.Name)
+                                    objValue = Me.GetTable().TableDefinition.Name
 
                                 Case "TTYPE"
-                                    objValue = HttpUtility.UrlEncode(Me.GetTable().GetType().ToString())
+                                    objValue = Me.GetTable().GetType().ToString()
 
                                 Case Else
                                     ' In the default case, we evaluate the token against the selected record.
