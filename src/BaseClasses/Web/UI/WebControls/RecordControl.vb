@@ -461,7 +461,7 @@ Public Class RecordControl
             Dim value As Object
             Dim fieldExists, useField As Boolean
             Dim controlPrefix As String
-            While expression.IndexOf("{"c) > 0 And _
+            While expression.IndexOf("{"c) >= 0 And _
                     expression.IndexOf("}"c) > 0 And _
                     expression.IndexOf("{"c) < (expression.IndexOf("}"c))
                 startPos = expression.IndexOf("{"c)
