@@ -1782,7 +1782,7 @@ Namespace BaseClasses.Web.UI
 
                 Dim named As New ArrayList
                 Dim s As String = args.RedirectUrl
-                While (s.IndexOf("{"c) > 0) AndAlso (s.IndexOf("}"c) > 0) AndAlso (s.IndexOf("{"c) < s.IndexOf("}"c))
+                While (s.IndexOf("{"c) >= 0) AndAlso (s.IndexOf("}"c) > 0) AndAlso (s.IndexOf("{"c) < s.IndexOf("}"c))
                     Dim nStart As Integer = s.IndexOf("{"c)
                     Dim nEnd As Integer = s.IndexOf("}"c)
                     Dim gotValue As String = s.Substring(nStart + 1, nEnd - nStart - 1)
