@@ -61,7 +61,7 @@ Namespace BaseClasses.Web.UI.WebControls
         ' the scheme becuase we don't set a base and it will throw an exception
         ' even when the url is a valid relative url.
         For Each currentProtocol In s
-          If Not IsNothing(currentProtocol) AndAlso currentProtocol.Trim.Length > 0 AndAlso urlParam.StartsWith(currentProtocol) Then
+          If Not IsNothing(currentProtocol) AndAlso currentProtocol.Trim.Length > 0 AndAlso urlParam.StartsWith(currentProtocol) AndAlso (IsNothing(currentProtocolStr) OrElse currentProtocol.Length > currentProtocolStr.Length) Then
             currentProtocolStr = currentProtocol
           End If
         Next
