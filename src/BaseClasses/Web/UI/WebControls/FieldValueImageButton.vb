@@ -306,9 +306,9 @@ Namespace BaseClasses.Web.UI.WebControls
                 Return False
             End If
 
-            ' Paths starting with ".\", "..\" or "~\" are checked on disk, which needs Page to be
+            ' Paths starting with ".\", "..\", "~\", "./", "../" or "~/" are checked on disk, which needs Page to be
             ' set. The query string is cut off first because MapPath expects a file path.
-            If StartsWithAny(url, New String() {".\", "..\", "~\"}) Then
+            If StartsWithAny(url, New String() {".\", "..\", "~\", "./", "../", "~/"}) Then
                 Dim iQuestionMarkAt As Integer = url.IndexOf("?"c)
                 Dim filePath As String
                 If iQuestionMarkAt < 0 Then
