@@ -236,12 +236,16 @@ Namespace BaseClasses.Web.UI.WebControls
 
       Dim sb As BaseClasses.Data.SqlBuilderSortOrder = fvc.GetDataReader().GetSortBy()
       Dim cso As BaseClasses.Data.SqlBuilderSortDirection = sb.GetColumn(fld)
-      ' If the field is not in the current sort, the sort is replaced by that field ascending
-      ' alone. Otherwise only that column's direction flips, and the other sort columns are kept.
+      ' If the field is not in the current sort, the sort is replaced by that field alone, in the
+      ' configured sort order. Otherwise only that column's direction flips, and the other sort columns are kept.
       If cso Is Nothing Then
         sb.RemoveAllColumns()
         sb = New BaseClasses.Data.SqlBuilderSortOrder(True, False)
-        sb.AddColumn(fld, Data.SqlBuilderSortDirection.OrderDir.Asc)
+        If SortOrderParam = SortOrderValue.Descending Then
+          sb.AddColumn(fld, Data.SqlBuilderSortDirection.OrderDir.Desc)
+        Else
+          sb.AddColumn(fld, Data.SqlBuilderSortDirection.OrderDir.Asc)
+        End If
       Else
         sb.ExpandForeignKeyColums = True
         sb.IsCaseInSensitive = False
