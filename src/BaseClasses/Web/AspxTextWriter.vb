@@ -118,10 +118,10 @@ Public Class AspxTextWriter
 		End If
 
 		If (bEscapeScriptTags) Then
-			s = Replace(s, "<script", "\x3Cscript") ' <- Contains the "<"
+			s = System.Text.RegularExpressions.Regex.Replace(s, "<(?=script)", "\x3C", System.Text.RegularExpressions.RegexOptions.IgnoreCase) ' <- Contains the "<"
 			' The "<script" pass can't touch "</script" because of the slash, so the order of
 			' these two lines doesn't matter.
-			s = Replace(s, "</script", "\x3C\x2Fscript") ' <- Contains the "<" and one "/"
+			s = System.Text.RegularExpressions.Regex.Replace(s, "</(?=script)", "\x3C\x2F", System.Text.RegularExpressions.RegexOptions.IgnoreCase) ' <- Contains the "<" and one "/"
 		End If
 
 		If (bEscapeLessThans) Then s = Replace(s, "<", "\x3C")
