@@ -196,8 +196,10 @@ Namespace BaseClasses.Web.UI.WebControls
                     Me.CurrentFilterable.GetDataReader.GetFilter.AddFilter(Me.CreateFilterKey, f)
 
                 End If
-            Catch
+            Catch ex As System.Exception
                 ' there could be an error, but we don't need to propagate it here.
+                BaseClasses.Utils.MiscUtils.LogApplicationEvent(String.Format("Unexpected exception in {1}.{0}Details:{0}{2}", _
+                   vbCrLf, "SearchFilterControl.CreateFilter", ex.ToString), EventLogEntryType.Warning)
             End Try
         End Sub
 
