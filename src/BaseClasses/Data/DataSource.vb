@@ -845,10 +845,10 @@ Namespace BaseClasses.Data
                 ' place, so it runs after every step that adds joins.
                 Dim cf As CompoundFilter = Me.CreateCompoundFilter()
 
-                ' The page size is capped at 1073741824 (2^30) before it is multiplied into
+                ' The page size is capped at BaseTable.MAX_BATCH_SIZE (2^30) before it is multiplied into
                 ' TopCount. The stored PageSize keeps the value that was passed in.
-                If pageSize > 1073741824 Then
-                    pageSize = 1073741824
+                If pageSize > BaseTable.MAX_BATCH_SIZE Then
+                    pageSize = BaseTable.MAX_BATCH_SIZE
                 End If
 
                 ' Without paging, TopCount is pageIndex + 1, which is 1 for the first page. With

@@ -298,7 +298,7 @@ Namespace BaseClasses.Utils
                 ds.SearchScope = SearchScope.Subtree
                 ' A nonzero page size makes the search paged, so results past the server's size
                 ' limit are still returned.
-                ds.PageSize = 199
+                ds.PageSize = SecurityConstants.ADPageSize
 
                 src = ds.FindAll()
 

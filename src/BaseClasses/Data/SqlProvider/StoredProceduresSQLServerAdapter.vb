@@ -488,9 +488,9 @@ Namespace BaseClasses.Data.SqlProvider
             ' rather than ignored.
             If (Not sortOrder Is Nothing) Then Throw New NotImplementedException("Export does not currently support sorting.")
 
-            ' This rejects any startIndex above 0 while count is below 1073741824. startIndex 0
+            ' This rejects any startIndex above 0 while count is below BaseTable.MAX_BATCH_SIZE. startIndex 0
             ' passes whatever the count.
-            If (((startIndex + 1) > 1) And (count < 1073741824)) Then Throw New NotImplementedException("Export does not currently support paging.")
+            If (((startIndex + 1) > 1) And (count < BaseTable.MAX_BATCH_SIZE)) Then Throw New NotImplementedException("Export does not currently support paging.")
 
             Dim spname As String = table.TableStoredProcPrefix + "Export"
             Dim reader As IDataReader = Nothing
