@@ -365,7 +365,7 @@ Namespace BaseClasses.Data
             Dim myElement As System.Xml.XmlElement = XmlDataObjectDefinition.MakeXmlElementNode(name)
             ' The direction is stored by enum name, for example "Asc", and read back with
             ' ToOrderDir.
-            Dim odElement As System.Xml.XmlElement = XmlDataObjectDefinition.MakeXmlElementNode(IML_TAG_ORDER_DIR, CType(_orderDir, OrderDir).ToString())
+            Dim odElement As System.Xml.XmlElement = XmlDataObjectDefinition.MakeXmlElementNode(IML_TAG_ORDER_DIR, _orderDir.ToString())
             colElement = XmlDataObjectDefinition.SerializeColumnToXmlElement(Me._col)
             myElement.AppendChild(odElement)
             myElement.AppendChild(colElement)

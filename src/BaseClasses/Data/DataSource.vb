@@ -1954,7 +1954,7 @@ Namespace BaseClasses.Data
                         ' Both the first row and the total row are probed. An empty result or an
                         ' exception from either gives Nothing.
                         Dim valStringValue As String = evaluateFormula(composedString, DirectCast(Me.aa(0), BaseRecord), format, variables)
-                        totalStringValue = evaluateFormula(composedString, DirectCast(totalRecord, BaseRecord), format, variables)
+                        totalStringValue = evaluateFormula(composedString, totalRecord, format, variables)
 
                         If String.IsNullOrEmpty(valStringValue) OrElse String.IsNullOrEmpty(totalStringValue) Then
                             Return Nothing

@@ -401,7 +401,7 @@ Public Module FileUtils
     If bReadOnly Then
       ' The attributes are written only when the flag is missing, which avoids a write that would
       ' change nothing.
-      If ((CType(fa, FileAttributes) And FileAttributes.ReadOnly) = 0) Then
+      If ((fa And FileAttributes.ReadOnly) = 0) Then
         File.SetAttributes(fileName, (fa Or FileAttributes.ReadOnly))
       End If
     Else

@@ -401,7 +401,7 @@ Namespace BaseClasses.Data.SqlProvider
             Dim hasDefaultSort As Boolean = False
             ' first check if we want to force stable ordering in the query
 
-            If Not table.DefaultSort Is Nothing AndAlso CType(table.DefaultSort.Items, Array).Length > 0 Then
+            If Not table.DefaultSort Is Nothing AndAlso table.DefaultSort.Items.Length > 0 Then
                 ' hasDefaultSort ends True only when the default sort has items and every one of
                 ' its columns is in the outer selection; a single missing column turns it off.
                 Dim order As OrderByItem
@@ -418,7 +418,7 @@ Namespace BaseClasses.Data.SqlProvider
 
             ' The caller's sort keeps precedence. When hasDefaultSort is set, default sort columns
             ' are appended only if the caller's sort lacks them.
-            If Not sortOrder Is Nothing AndAlso CType(sortOrder.Items, Array).Length > 0 Then
+            If Not sortOrder Is Nothing AndAlso sortOrder.Items.Length > 0 Then
                 ' make a copy of the sortOrder object so that the 
                 ' original is not modified.Note that calling the 
                 ' Clone method on the OrderBy object results

@@ -153,7 +153,7 @@ Namespace BaseClasses.Web.UI.WebControls
 
             End If
 
-            Return MyBase.IPostBackDataHandler_LoadPostData(postDataKey, CType(postCollection, System.Collections.Specialized.NameValueCollection))
+            Return MyBase.IPostBackDataHandler_LoadPostData(postDataKey, postCollection)
         End Function 'IPostBackDataHandler.LoadPostData
 
         Protected Overrides Sub OnPreRender(ByVal e As System.EventArgs)
