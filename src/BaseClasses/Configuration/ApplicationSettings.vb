@@ -122,8 +122,7 @@ Namespace BaseClasses.Configuration
                 ' and "/" stays "/".
                 If IsNothing(_AppRootPath) Then
                     Try
-                        Dim absoluteUrl As String = System.Web.HttpContext.Current.Request.ApplicationPath
-                        _AppRootPath = absoluteUrl
+                        _AppRootPath = System.Web.HttpContext.Current.Request.ApplicationPath
                     Catch
                         _AppRootPath = Nothing
                     End Try

@@ -311,8 +311,7 @@ Namespace BaseClasses.Data
                 Me.IsSaved = True
                 Me.ClearValuesChanged()
 
-                Dim t As SqlTransaction = SqlTransaction.GetExistingTransaction
-                t.CacheRecord(Me, False)
+                SqlTransaction.GetExistingTransaction().CacheRecord(Me, False)
             Finally
                 ' The row is read back on the next use, with the values the database gave it.
                 Me.IsValid = False

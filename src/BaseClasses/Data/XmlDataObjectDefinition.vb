@@ -582,8 +582,7 @@ Namespace BaseClasses.Data
             myXmlDoc.LoadXml(myXmlStr)
             ' The root element is returned even when an XML declaration, a comment, or leading
             ' whitespace comes before it.
-            Dim rootElement As XmlElement = myXmlDoc.DocumentElement
-            Return rootElement
+            Return myXmlDoc.DocumentElement
         End Function
 
 
