@@ -738,7 +738,7 @@ Public Class XmlTableDefinition
             Dim colDBType As String
             Dim colRequired As Boolean
             Dim colIdentity As Boolean
-            Dim colIndex As Boolean
+            Dim colIndexed As Boolean
             Dim colUnique As Boolean
             Dim colComputed As Boolean
             Dim colPrimaryKey As String
@@ -798,7 +798,7 @@ Public Class XmlTableDefinition
                 tableName = HttpUtility.HtmlDecode(tableDef.Name)
                 colRequired = (GetValue(count, _COLUMN_REQUIRED) = "Y")
                 colIdentity = (GetValue(count, _IDENTITY) = "Y")
-                colIndex = (GetValue(count, _INDEX) = "Y")
+                colIndexed = (GetValue(count, _INDEX) = "Y")
                 colUnique = (GetValue(count, _UNIQUE) = "Y")
                 colReadOnly = (GetValue(count, _READ_ONLY) = "Y")
                 colComputed = (GetValue(count, _COMPUTED) = "Y")
@@ -852,7 +852,7 @@ Public Class XmlTableDefinition
                 End If
 
                 column = BaseColumn.CreateInstance(colType, CShort(count), colDBType, columnName, temp,
-                                                   tableDef, colRequired, colIdentity, colIndex, colUnique,
+                                                   tableDef, colRequired, colIdentity, colIndexed, colUnique,
                                                    colReadOnly, colComputed, colCaseSensitive, colCollation,
                                                    colFullTextIndexed, colLengthSet, colConstraint, colDefault,
                                                    colDBDefault, colUserFormat, colDBFormat, colFunction, tableDef.IsReadOnly,

@@ -142,9 +142,9 @@ Namespace BaseClasses.Utils
 
                     Dim OutputRoles As String = ""
 
-                    For Each xx As String In domainList
+                    For Each domainName As String In domainList
 
-                        OutputRoles &= ";" & xx & "\NOT_ANONYMOUS"
+                        OutputRoles &= ";" & domainName & "\NOT_ANONYMOUS"
 
                     Next
 

@@ -336,8 +336,8 @@ Namespace BaseClasses.Data.SqlProvider
                 Dim command As IDbCommand = GetCommand(connection, True)
                 RDbAdapterUtils.EncodeSQLUpdate(command, connection, table, recordId, recValue, columnsChanged, GenArgs)
                 sql = command.CommandText
-                Dim nupd As Integer = SqlTransaction.ExecuteNonQuery(command)
-                If nupd > 1 Then
+                Dim updatedRows As Integer = SqlTransaction.ExecuteNonQuery(command)
+                If updatedRows > 1 Then
                     Throw New ArgumentOutOfRangeException("Multiple records got updated instead of one record updated.")
                 End If
             Catch ex As Exception

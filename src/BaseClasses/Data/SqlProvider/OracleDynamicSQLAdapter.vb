@@ -848,10 +848,10 @@ Namespace BaseClasses.Data.SqlProvider
                 RDbAdapterUtils.EncodeSQLUpdate(command, connection, table, recordId, recValue, columnsChanged, GenArgs)
                 sql = command.CommandText
                 SqlProvider.SubstituteParameterNames(command)
-                Dim nupd As Integer = SqlTransaction.ExecuteNonQuery(command)
+                Dim updatedRows As Integer = SqlTransaction.ExecuteNonQuery(command)
                 ' When this is thrown, the rows are already changed in the transaction; nothing in
                 ' this method rolls them back.
-                If nupd > 1 Then
+                If updatedRows > 1 Then
                     Throw New ArgumentOutOfRangeException("Multiple records got updated instead of one record updated.")
                 End If
             Catch ex As Exception
