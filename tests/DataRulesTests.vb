@@ -3,7 +3,7 @@ Imports BaseClasses.Data
 Imports BaseClasses.Data.SqlProvider
 Imports BaseClasses.Utils
 
-' The rules, branches and error paths the data core jobs rest on, on the table classes of
+' The rules, branches and error paths the data core rests on, on the table classes of
 ' DataCoreTests.vb.
 Public Class DataRulesTests
 
