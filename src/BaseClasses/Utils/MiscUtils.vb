@@ -2068,7 +2068,7 @@ Namespace BaseClasses.Utils
             If serializer Is Nothing Then
                 Dim newSerializer As New JavaScriptSerializer
                 newSerializer.RegisterConverters(New JavaScriptConverter() {New ListItemCollectionConverter})
-                Thread.VolatileWrite(serializer, newSerializer)
+                Volatile.Write(serializer, newSerializer)
             End If
             Return serializer.Deserialize(Of ListItemCollection)(str)
         End Function
@@ -2077,7 +2077,7 @@ Namespace BaseClasses.Utils
             If serializer Is Nothing Then
                 Dim newSerializer As New JavaScriptSerializer
                 newSerializer.RegisterConverters(New JavaScriptConverter() {New ListItemCollectionConverter})
-                Thread.VolatileWrite(serializer, newSerializer)
+                Volatile.Write(serializer, newSerializer)
             End If
             If items Is Nothing Then
                 Return serializer.Serialize(New ListItemCollection)
