@@ -643,8 +643,8 @@ Namespace GalvaVik.Base.Data
 			' throwOnError False and ignoreCase True: an unresolvable class name gives Nothing
 			' instead of an exception.
 			Dim rt As Type = Type.GetType(t.RecordClassName, False, True)
-			Dim hasPrimaryKey As Boolean = Not TypeOf t Is ITableWithPrimaryKey
-			Dim RecHash As New RecordCacheHashKey(bIsWritable, hasPrimaryKey, rt, recordID, Nothing)
+			Dim isKeyless As Boolean = Not TypeOf t Is ITableWithPrimaryKey
+			Dim RecHash As New RecordCacheHashKey(bIsWritable, isKeyless, rt, recordID, Nothing)
 			Return RecHash
 		End Function
 
