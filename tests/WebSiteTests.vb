@@ -164,6 +164,14 @@ Public Class WebSiteTests
         s.Post(target:=LinkTarget(s, "FirstLink"))
         Assert.Equal("1", s.Label("CurrentPage"))
         Assert.Equal(firstPage, s.Names())
+
+        ' The page keeps its latest state for the session and URL, so a post of the form of an
+        ' earlier page goes on from the latest one.
+        Dim firstForm As New Dictionary(Of String, String)(s.Fields)
+        s.Post(target:=LinkTarget(s, "NextLink"))
+        s.Fields = firstForm
+        s.Post()
+        Assert.Equal("2", s.Label("CurrentPage"))
     End Sub
 
     <Fact>

@@ -1190,7 +1190,10 @@ Namespace BaseClasses.Web.UI
     ''' </remarks>
     ''' ---------------------------------------------------------------------------------
     Protected Overrides Function LoadPageStateFromPersistenceMedium() As Object
-        Dim viewState As Object = OnLoadPageStateFromPersistenceMedium()
+        Dim args As New BaseClasses.Web.UI.ViewState.LoadingPageStateFromPersistenceMediumEventArgs(False, Nothing)
+        RaiseEvent LoadingPageStateFromPersistenceMedium(Me, args)
+        Dim viewState As Object = If(args.Cancel, args.ViewState, OnLoadPageStateFromPersistenceMedium())
+        RaiseEvent LoadedPageStateFromPersistenceMedium(Me, New BaseClasses.Web.UI.ViewState.LoadedPageStateFromPersistenceMediumEventArgs(viewState))
         Return viewState
     End Function
 
@@ -1206,7 +1209,10 @@ Namespace BaseClasses.Web.UI
     ''' </remarks>
     ''' ---------------------------------------------------------------------------------
     Protected Overrides Sub SavePageStateToPersistenceMedium(viewState As Object)
-        OnSavePageStateToPersistenceMedium(viewState)
+        Dim args As New BaseClasses.Web.UI.ViewState.SavingPageStateToPersistenceMediumEventArgs(False, viewState)
+        RaiseEvent SavingPageStateToPersistenceMedium(Me, args)
+        If Not args.Cancel Then OnSavePageStateToPersistenceMedium(viewState)
+        RaiseEvent SavedPageStateToPersistenceMedium(Me, New BaseClasses.Web.UI.ViewState.SavedPageStateToPersistenceMediumEventArgs(viewState))
     End Sub
 
     ''' ---------------------------------------------------------------------------------
