@@ -179,15 +179,15 @@ Public Class StoredProceduresOracleAdapter
             q_join_param.Value = IIf(Len(sortStr) = 0, DBNull.Value, sortStr)
             Call mycommand.Parameters.Add(q_join_param)
 
-            pagenumberparam = SqlProvider.GetParameter("p_page_number", OracleType.Int16, myconnection)
+            pagenumberparam = SqlProvider.GetParameter("p_page_number", OracleType.Int32, myconnection)
             pagenumberparam.Value = pageNumber
             Call mycommand.Parameters.Add(pagenumberparam)
 
-            batchsizeparam = SqlProvider.GetParameter("p_batch_size", OracleType.Int16, myconnection)
+            batchsizeparam = SqlProvider.GetParameter("p_batch_size", OracleType.Int32, myconnection)
             batchsizeparam.Value = batchSize
             Call mycommand.Parameters.Add(batchsizeparam)
 
-            totalsize = SqlProvider.GetParameter("p_total_size", OracleType.Int16, myconnection)
+            totalsize = SqlProvider.GetParameter("p_total_size", OracleType.Int32, myconnection)
             totalsize.Direction = ParameterDirection.Output
             Call mycommand.Parameters.Add(totalsize)
 
@@ -317,8 +317,8 @@ Public Class StoredProceduresOracleAdapter
 			Dim batchsizeparam As IDataParameter
 			Dim totalsize As IDataParameter
 
-			' DrillDown takes VarChar and Int32 parameters, while GetList, GetStats and Export
-			' declare NVarChar and Int16.
+			' DrillDown takes VarChar parameters, while GetList, GetStats and Export declare
+			' NVarChar.
 			P_param = SqlProvider.GetParameter("p_select_str", OracleType.VarChar, myConnection)
 			P_param.Value = IIf(Len(pSelectionStr) = 0, DBNull.Value, pSelectionStr)
 			Call mycommand.Parameters.Add(P_param)
@@ -434,11 +434,11 @@ Public Class StoredProceduresOracleAdapter
             Call mycommand.Parameters.Add(q_join_param)
 
 
-            Dim pagenumberparam As IDataParameter = SqlProvider.GetParameter("p_page_number", OracleType.Int16, myconnection)
+            Dim pagenumberparam As IDataParameter = SqlProvider.GetParameter("p_page_number", OracleType.Int32, myconnection)
             pagenumberparam.Value = pageNumber
             Call mycommand.Parameters.Add(pagenumberparam)
 
-            Dim batchsizeparam As IDataParameter = SqlProvider.GetParameter("p_batch_size", OracleType.Int16, myconnection)
+            Dim batchsizeparam As IDataParameter = SqlProvider.GetParameter("p_batch_size", OracleType.Int32, myconnection)
             batchsizeparam.Value = batchSize
             Call mycommand.Parameters.Add(batchsizeparam)
 
@@ -548,7 +548,7 @@ Public Class StoredProceduresOracleAdapter
             P_order_param.Value = IIf(Len(whereStr) = 0, DBNull.Value, whereStr)
             Call mycommand.Parameters.Add(P_order_param)
 
-            num_exported_param = SqlProvider.GetParameter("p_num_exported", OracleType.Int16, myconnection)
+            num_exported_param = SqlProvider.GetParameter("p_num_exported", OracleType.Int32, myconnection)
             num_exported_param.Direction = ParameterDirection.Output
             Call mycommand.Parameters.Add(num_exported_param)
 
@@ -998,12 +998,12 @@ Public Class StoredProceduresOracleAdapter
 
             Dim num_deleted_param As IDataParameter
 
-            num_deleted_param = SqlProvider.GetParameter("p_num_deleted", OracleType.Int16, myconnection)
+            num_deleted_param = SqlProvider.GetParameter("p_num_deleted", OracleType.Int32, myconnection)
             num_deleted_param.Direction = ParameterDirection.Output
             Call mycommand.Parameters.Add(num_deleted_param)
 
             ' This runs the command directly, not through SqlTransaction.ExecuteNonQuery as
-            ' UpdateRecord and DeleteRecord do. The count comes from the Int16 p_num_deleted
+            ' UpdateRecord and DeleteRecord do. The count comes from the Int32 p_num_deleted
             ' output.
             mycommand.ExecuteNonQuery()
             totalCount = CInt(num_deleted_param.Value)
@@ -1064,8 +1064,8 @@ Public Class StoredProceduresOracleAdapter
 			pageNumber = Math.Floor(startIndex / count) + 1
 		End If
 
-		' p_batch_size is declared Int16 for GetList and GetStats, so the size is capped at 32767.
-		' A count of 100000 becomes 32767. pageNumber is not capped.
+		' The batch size is capped at 32767: a count of 100000 becomes 32767. pageNumber is not
+		' capped.
 		If (count > Int16.MaxValue) Then
 			batchsize = CInt(Int16.MaxValue)
 		Else
