@@ -36,8 +36,10 @@ Public Class FileUtilityTests
 
         Dim moved As String = Path.Combine(root.FullName, "moved")
         Directory.CreateDirectory(moved)
+        File.WriteAllText(Path.Combine(copy, ".hidden"), "h")
         FileUtils.MoveDirectory(copy, moved, False)
         Assert.False(Directory.Exists(copy))
+        Assert.Equal("h", FileUtils.ReadTextFile(Path.Combine(moved, ".hidden")))
         Assert.Equal("b", FileUtils.ReadTextFile(Path.Combine(moved, "b.txt")))
         Assert.True(File.Exists(Path.Combine(moved, "deep", "c.txt")))
 

@@ -314,8 +314,9 @@ Public Module FileUtils
             ' namespace, so a qualified name such as System.IO would not resolve below this line.
             Dim System As Integer = CInt(attrs) And CInt(FileAttributes.System)
 
-            ' Hidden and system files are neither copied nor moved.
-            If hidden = 0 AndAlso System = 0 Then
+            ' Hidden and system files are not copied. A move takes them too, so the source folder
+            ' is empty when it is deleted below.
+            If (hidden = 0 AndAlso System = 0) OrElse operation = FileOperation.Move Then
                 Dim filename As String = Path.GetFileName(filepath)
                 Dim newFilePath As String = Path.Combine(destinationDirectory, filename)
                 Dim fileWasMovedAlready As Boolean = False
