@@ -219,6 +219,7 @@ Namespace BaseClasses.Data
                         cjf.ToSql(generationArgs, joinList)
 
                         Dim fkPkDispCols() As BaseColumn = fKey.GetPrimaryKeyDisplayColumns()
+                        Dim itemsBefore As Integer = colList.Items.Length
                         For ii As Integer = 0 To fkPkDispCols.Length - 1
                             Dim fKeyColumn As BaseColumn = fkPkDispCols(ii)
                             ' Display columns the adapter cannot sort by are skipped. The rest
@@ -232,7 +233,7 @@ Namespace BaseClasses.Data
                             End If
                         Next
 
-                        If colList.Items.Length = 0 Then
+                        If colList.Items.Length = itemsBefore Then
                             colList.AddColumn(orderItem.Column, orderItem.AliasInfo, orderItem.OrderDirection)
                         End If
                     Else
