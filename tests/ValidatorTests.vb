@@ -119,6 +119,10 @@ Public Class ValidatorTests
         Dim v As New UsaZipCodeValidator()
         v.IsRequires9Digits = True
         Assert.False(Validates(v, "12345"))
+        ' A text column of the database gets the nine digits the column checked, without the dash.
+        Dim zip As New BaseClasses.Data.UsaZipCodeColumn(0, "Zip", "Zip", New BaseClasses.Data.TableDefinition(), 9, "", Nothing, "Zip")
+        zip.DbDataSystemType = TypeCode.String
+        Assert.Equal("123456789", zip.ToDatabaseValue(New BaseClasses.Data.ColumnValue("12345-6789")))
     End Sub
 
     <Fact>

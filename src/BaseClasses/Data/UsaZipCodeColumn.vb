@@ -158,7 +158,7 @@ Namespace BaseClasses.Data
 					If DataTypes.IsTypeCodeNumeric(Me.DbDataSystemType) Then
 						Return Convert.ChangeType(nvalue.Value, Me.DbDataSystemType)
 					ElseIf DataTypes.IsTypeCodeString(Me.DbDataSystemType) Then
-						Return Me.FormatValue(nvalue, Me.DbFormat)
+						Return nvalue.ToString()
 					Else
 						' Database types that are neither numeric nor string also receive Nothing.
 						Return Nothing

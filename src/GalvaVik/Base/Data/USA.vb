@@ -182,9 +182,8 @@ Namespace GalvaVik.Base.Data
 
 				ElseIf DataTypes.IsTypeCodeString(Me.DbDataSystemType) Then
 
-					' A string database column receives the formatted text, including the dash for
-					' nine digits.
-					Return Me.FormatValue(cv, Me.DbFormat)
+					' A string database column receives the digits, as checked, without the dash.
+					Return cv.ToString()
 
 				Else
 
