@@ -159,9 +159,7 @@ Public Class MailSender
 			Else
 				message.BodyFormat = MailFormat.Text
 			End If
-			' The subject is HTML-encoded whatever the body format, so "A & B" is sent as "A &amp;
-			' B". The body is sent unchanged.
-			message.Subject = HttpUtility.HtmlEncode(subject)
+			message.Subject = subject
 			message.Body = content
 			SmtpMail.Send(message)
 
