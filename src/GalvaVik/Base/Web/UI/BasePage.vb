@@ -1078,7 +1078,6 @@ Public Class BasePage
         Dim sParameterValue As String
         For Each sParameterName In Request.QueryString
             sParameterValue = Request.QueryString(sParameterName)
-            If Not sParameterValue Is Nothing Then sParameterValue = Server.UrlDecode(sParameterValue)
             SystemUtils.SetDataAccessSettingsParameterValue(sParameterName, sParameterValue)
         Next
     End Sub
