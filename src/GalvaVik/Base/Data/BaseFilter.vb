@@ -574,7 +574,7 @@ Namespace GalvaVik.Base.Data
                 Case ComparisonOperator.Equals, ComparisonOperator.Not_Equals
                     If (StringUtils.InvariantUCase(rightOperandToCheckIfCaseSensitive) = "NULL" AndAlso _
                         leftOperand.IsColumnValueTypeString() AndAlso _
-                        encoder(adapter)) Then
+                        RDbAdapterUtils.IsEmptyStringEqualsNull(adapter.AdapterMetaData.AdapterType)) Then
 
                         ' Also compare against the empty string.
                         Dim emptyStringExpr As FilterExpression = ToSqlClause(leftOperandIdentifier, False, True, _
